@@ -1,0 +1,5 @@
+''' <summary>
+''' Has no members.
+''' </summary>
+Public Class Bitmap
+End Class

@@ -1,0 +1,9 @@
+Public Class StringFormat
+
+    ''' <summary>
+    ''' Has no options, and construction stores nothing.
+    ''' </summary>
+    Public Sub New()
+    End Sub
+
+End Class

@@ -1,0 +1,13 @@
+namespace Geospatial.IO.Vectors
+{
+	/// <summary>
+	/// Has no members besides an empty constructor.
+	/// </summary>
+	class GeoJSON
+	{
+		public GeoJSON()
+		{
+
+		}
+	}
+}

@@ -1,0 +1,27 @@
+using Geospatial.Vectors;
+using Utility;
+using Utility.DataStructures;
+
+namespace Geospatial.Rasters
+{
+    /// <summary>
+    /// Marker interface that says this warehouses a raster definition.
+    /// </summary>
+    public interface IRasterDefinition
+    {
+        /// <summary>
+        /// Gets the RasterDefinition object.
+        /// </summary>
+        /// <value>
+        /// The raster definition for this object (warehouse)
+        /// </value>
+        RasterDefinition RasterDefinition { get; }
+    }
+
+    /// <summary>
+    /// Represents an object that can both resample data and store it continuously in memory as a 2-d array/table.
+    /// </summary>
+    /// <typeparam name="T"></typeparam>
+    public interface IRaster<T> : IResample<T>, ISurface<T>, IRasterDefinition where T : struct
+    { }
+}

@@ -1,0 +1,75 @@
+using System;
+using System.Linq;
+using Geospatial.Vectors;
+using Utility;
+
+namespace Geospatial.Rasters
+{
+    /// <summary>
+    /// ITileProviderNew object, which can deliver blocks of raster values based on a given set of idx locations. This differes from
+    /// IRasterSource<T> because it is random access.
+    /// </summary>
+    /// <typeparam name="T"></typeparam>
+    public interface ITileProvider<T> : IRasterDefinition, ISurface<T> where T : struct
+    {
+        /// <summary>
+        /// Gets the total count of tiles wholly contained within this data source
+        /// </summary>
+        /// <value>
+        /// The total count of tiles.
+        /// </value>
+        int TileCount { get; }
+
+        /// <summary>
+        /// Gets the size of any square tile in this data source.
+        /// </summary>
+        /// <value>
+        /// The size of the tile.
+        /// </value>
+        int TileSize { get; }
+
+        // note that it is up to the user to supply multithreaded function calls/responses.
+        bool CanReadTilesInParallel { get; }
+
+        /// <summary>
+        /// Gets the raster definition based on the tile count size, and the tile size. this represents a tiled representation so
+        /// therefore will always be a squared
+        /// </summary>
+        /// <value>
+        /// The tiled raster definition.
+        /// </value>
+        RasterDefinition TiledRasterDefinition { get; }
+
+        /// <summary>
+        /// Reads the tile from this data source. If the tile IsOutsideBounds requested it will ALWAYS return noDataValues.
+        /// </summary>
+        /// <param name="tileIdx">Index of the tile.</param>
+        /// <param name="data">The data.</param>
+        void ReadTile(Pixel tileIdx, ref T[] data);
+    }
+
+    /// <summary>
+    /// Tiles are written by tile index; GetTileRasterDefinition gives where a tile sits in the
+    /// world grid.
+    /// </summary>
+    public interface ITileWriter<T> where T : struct
+    {
+        /// <summary>
+        /// When false, callers must make WriteTile calls one at a time.
+        /// </summary>
+        bool CanWriteTilesInParallel { get; }
+        RasterDefinition TiledRasterDefinition { get; }
+        RasterDefinition WorldRasterDefinition { get; }
+        void WriteTile(Pixel tileIdx, T[] data);
+        RasterDefinition GetTileRasterDefinition(Pixel tileIdx);
+    }
+
+    public interface IPyramidTileProvider<T> where T: struct
+    {
+        /// <summary>
+        /// Tile sizes and definitions can differ between levels, so look up each level's own
+        /// settings.
+        /// </summary>
+        ITileProvider<T>[] PyramidLevel { get; } // each tile provider may have different tiling, or raster, or datatype...
+    }
+}

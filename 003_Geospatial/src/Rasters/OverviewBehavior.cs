@@ -1,0 +1,17 @@
+namespace Geospatial.Rasters {
+    /// <summary>
+    /// Point that overview generation keeps fixed.
+    /// </summary>
+    public enum OverviewAnchorPoint { TopLeft = 0, Center = 1 }
+
+    /// <summary>
+    /// Picks whether overviews keep the extent and change the cell size, or change the extent, with
+    /// the option to always grow or always shrink.
+    /// </summary>
+    public enum OverviewBehavior {
+        ModifyCellsize = 0,
+        ModifyExtent = 1,
+        ModifyExtentAlwaysGrow = 2,
+        ModifyExtentAlwaysShrink = 3
+    }
+}

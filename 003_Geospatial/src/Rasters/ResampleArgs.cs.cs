@@ -1,0 +1,105 @@
+using Geospatial.Transformers;
+using Geospatial.Vectors;
+using System;
+
+namespace Geospatial.Rasters
+{
+    /// <summary>Algorithm arguments for resampling.</summary>
+    public class ResampleArgs
+    {
+        /// <summary>Raster regisration of queried data.</summary>
+        public RasterDefinition Raster { get; set; }
+
+        /// <summary>Algorithm interpolation mode.</summary>
+        public InterpolationMode Mode { get; set; }
+
+        /// <summary>If exists (and <see cref="Mode"/> = InterpolationMode.Nearest), this can be used to shrink or grow
+        /// the size of a cell.</summary>
+        public float ResampleCellSizeRatio { get; set; } = 1.0f;
+
+        /// <summary>
+        /// Any mode not listed here, such as Nearest, returns false.
+        /// </summary>
+        public bool InterpolationModeRequiresNeighboringCells =>
+            Mode == InterpolationMode.AreaAveraged ||
+            Mode == InterpolationMode.Hybrid ||
+            Mode == InterpolationMode.Linear ||
+            Mode == InterpolationMode.Smooth;
+
+        /// <summary>
+        /// When false, EnsureBuffer only sizes the buffer, so a reused array keeps its old contents
+        /// in cells the resampler does not write.
+        /// </summary>
+        public bool InitializeBufferToNoData { get; set; } = true;
+
+        public ResampleArgs(RasterDefinition queryRaster)
+        {
+            Raster = queryRaster;
+        }
+
+        public ResampleArgs(RasterDefinition queryRaster, InterpolationMode mode)
+        {
+            Raster = queryRaster;
+            Mode = mode;
+        }
+
+        /// <summary>
+        /// The buffer is sized to Raster.CellCount.
+        /// </summary>
+        public void EnsureBuffer<T>(ref T[] outData, T noData) where T : struct
+        {
+            if (InitializeBufferToNoData)
+            {
+                Utility.Math.ArraySetAll(ref outData, noData, Raster.CellCount);
+            }
+            else
+            {
+                Utility.Math.EnsureArraySize(ref outData, Raster.CellCount);
+            }
+        }
+
+        /// <summary>
+        /// The first dimension is the profile and the second is the cell index in Raster.
+        /// </summary>
+        public void EnsureTimeSeriesBuffer<T>(ref T[,] outData, int profileCount, T noData) where T: struct
+        {
+            Utility.Math.EnsureArraySize(ref outData, profileCount, Raster.CellCount);
+
+            if (InitializeBufferToNoData)
+                Utility.Math.ArraySetAll(outData, noData);
+        }
+
+        public ResampleArgs Clone()
+        {
+            // Copies every settable property. A new property must be added here, or Transform and
+            // TryTransform will drop it.
+            return new ResampleArgs(Raster, Mode)
+            {
+                InitializeBufferToNoData = InitializeBufferToNoData,
+                ResampleCellSizeRatio = ResampleCellSizeRatio
+            };
+        }
+
+        public ResampleArgs Transform(ISpatialTransformer transformer)
+        {
+            ResampleArgs dup = this.Clone();
+            dup.Raster = dup.Raster.Transform(transformer);
+            return dup;
+        }
+
+        public bool TryTransform(ISpatialTransformer transformer, out ResampleArgs warpedArgs)
+        {
+            // warpedArgs is always assigned. On failure it is a copy whose Raster is
+            // untransformed.
+            warpedArgs = this.Clone();
+
+            if(Raster.TryTransform(transformer, out var xRaster))
+            {
+                warpedArgs.Raster = xRaster;
+                return true;
+            }
+
+            return false;
+        }
+    }
+}

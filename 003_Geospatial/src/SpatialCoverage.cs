@@ -1,0 +1,11 @@
+namespace Geospatial {
+    /// <summary>
+    /// Numeric values are explicit, so stored or cast values keep their meaning if members are
+    /// reordered.
+    /// </summary>
+    public enum SpatialCoverage {
+        NoCoverage = 0,
+        PartialCoverage = 1,
+        CompleteCoverage = 2
+    }
+}

@@ -1,0 +1,3 @@
+namespace Geospatial.Vectors.Clipper.Internals {
+    internal enum Direction { dRightToLeft, dLeftToRight };
+}

@@ -1,0 +1,3 @@
+namespace Geospatial.Vectors.Clipper {
+    public enum JoinType { Square, Round, Miter };
+}

@@ -1,0 +1,6 @@
+namespace Geospatial.Vectors.Rasterizers {
+    public enum CellRenderMethod {
+        Pretty,
+        AsComputed
+    }
+}

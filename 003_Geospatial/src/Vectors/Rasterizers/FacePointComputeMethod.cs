@@ -1,0 +1,6 @@
+namespace Geospatial.Vectors.Rasterizers {
+    public enum FacePointComputeMethod {
+        FaceTrueVelocityWeighted,
+        FacePerpLeastSquaresWeighted
+    }
+}

@@ -1,0 +1,7 @@
+namespace Geospatial.Vectors.Rasterizers {
+    public enum Orientation {
+        Scalar,
+        Normal,
+        Unknown
+    }
+}

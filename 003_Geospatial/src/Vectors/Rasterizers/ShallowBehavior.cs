@@ -1,0 +1,8 @@
+using Geospatial.Vectors.Meshes;
+
+namespace Geospatial.Vectors.Rasterizers {
+    public enum ShallowBehavior {
+        Normal,
+        ReduceToHorizontal
+    }
+}

@@ -1,0 +1,12 @@
+namespace Geospatial.Rendering.Charting
+{
+	/// <summary>
+	/// How a series is drawn.
+	/// </summary>
+	public enum ChartType
+	{
+		Point,
+		Line,
+		Polygon,
+	}
+}

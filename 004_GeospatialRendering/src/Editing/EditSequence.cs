@@ -1,0 +1,5 @@
+namespace Geospatial.Rendering.Editing;
+
+public class EditSequence
+{
+}

@@ -1,0 +1,28 @@
+using Geospatial.Vectors;
+using System.Collections.Generic;
+using Utility.ContextActions;
+
+namespace Geospatial.Rendering.Layers
+{
+	/// <summary>
+	/// ValidExtent bounds the data. The hit and hover methods take the cursor query and return
+	/// lists of items.
+	/// </summary>
+	public interface IRenderLayer
+    {
+        string Name { get; set; }
+
+        Extent ValidExtent { get; }
+
+        bool Render(PlotRequest plot);
+
+        List<IContextBase> GetLayerContextActions();
+        List<IContextBase> GetMapContextActions(HitTestArgs hitTest);
+        List<IMapHover> MapHover(HitTestArgs hitTest, PlotRequest plot);
+    }
+
+    public interface IRenderLayerCollection : IRenderLayer, IEnumerable<IRenderLayer>
+    {
+        List<IRenderLayer> Layers { get; }
+    }
+}

@@ -1,0 +1,111 @@
+using System.Collections.Generic;
+using System.Linq;
+using Geospatial.DataStructures;
+using Geospatial.Vectors;
+using Utility;
+using Utility.Extensions;
+using Utility.Memory;
+
+namespace Geospatial.Rendering.Layers
+{
+    /// <summary>
+    /// Draws points as filled squares and hit-tests them within a set number of pixels.
+    /// </summary>
+    public class PointRenderLayer : VectorRenderLayer
+    {
+        private readonly IList<Point> _points;
+        private readonly Extent _ext;
+
+        /// <summary>
+        /// For the public constructor this is a private copy; for the protected one it is the
+        /// caller's list itself.
+        /// </summary>
+        public IList<Point> Points => _points;
+        public override Extent ValidExtent => _ext;
+
+        public PointRenderLayer(IEnumerable<Point> points)
+        {
+            _points = points.ToList();
+            // The extent is taken from the passed sequence, so a sequence that can only be read
+            // once gives an empty extent here.
+            _ext = Extent.Union(points);
+        }
+
+        /// <summary>
+        /// Keeps the caller's list without copying; the bool only tells this overload apart. The
+        /// extent is worked out once here and does not follow later edits to the list.
+        /// </summary>
+        protected PointRenderLayer(IList<Point> points, bool mutabilityFakeArgument)
+        {
+            _points = points;
+            _ext = Extent.Union(_points);
+        }
+
+        protected override bool RenderInternal(PlotRequest plot)
+        {
+            if (!ValidExtent.Overlaps(plot.RasterQuery.Extent))
+                return false;
+
+            using var arrHandle = plot.IntegerScratchSpace.Acquire();
+            var clr = VectorSymbology.FillColor.ToARGB();
+            var arr = arrHandle.Buffer;
+            var anyPaint = false;
+            int rows = plot.RasterQuery.Rows;
+            int cols = plot.RasterQuery.Cols;
+            var pointRadius = (int)System.Math.Round(VectorSymbology.PointSize / 2f, System.MidpointRounding.AwayFromZero);
+            var diagCellSize = pointRadius * plot.RasterQuery.CellSize;
+            var plotExt = plot.RasterQuery.Extent.Extend(diagCellSize);
+            // Every point is tested; the spatial index is used only for hit-testing.
+            for (var i = 0; i < _points.Count; i++)
+            {
+                var p = _points[i];
+                if (plotExt.Contains(p))
+                {
+                    var px = plot.RasterQuery.CellIndex2D(p);
+                    for (var y = px.Y - pointRadius; y <= px.Y + pointRadius; y++)
+                    {
+                        if (y < 0) continue;
+                        if (y >= rows) break;
+
+                        for (var x = px.X - pointRadius; x <= px.X + pointRadius; x++)
+                        {
+                            if (x < 0) continue;
+                            if (x >= cols) break;
+
+                            arr[plot.RasterQuery.CellIndex(y, x)] = clr;
+                            anyPaint = true;
+                        }
+                    }
+                }
+            }
+
+            if (anyPaint)
+                plot.Splat(arrHandle.Buffer);
+            return anyPaint;
+        }
+
+        public override bool Highlight(int idx, PlotRequest req)
+        {
+            return false;
+        }
+
+        protected override SpatialIndex<int> ComputeSpatialIndex()
+        {
+            return SpatialIndex.FromPoints(_points);
+        }
+        public override bool HitTest(int candidateIdx, HitTestArgs args)
+        {
+           // The tolerance is measured in screen pixels and turned into map units with the
+           // window's cell size.
+           return _points[candidateIdx].CloseToXY(args.QueryPoint, args.MapWindow.CellSize * HitTestPixelCount);
+        }
+    }
+
+    /// <summary>
+    /// Shares the caller's point list instead of copying it.
+    /// </summary>
+    public class VirtualPointRenderLayer : PointRenderLayer
+    {
+        public VirtualPointRenderLayer(IList<Point> points) : base(points, true) { }
+    }
+}

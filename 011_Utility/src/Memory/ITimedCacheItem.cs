@@ -1,0 +1,7 @@
+namespace Utility.Memory;
+
+public interface ITimedCacheItem
+{
+    public long LastAccessedTime { get; }
+    public long ItemSize { get; }
+}

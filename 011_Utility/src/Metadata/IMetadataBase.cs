@@ -1,0 +1,5 @@
+namespace Utility.Metadata;
+public interface IMetadataBase
+{
+	public string Key { get; }
+}

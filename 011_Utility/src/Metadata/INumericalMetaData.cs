@@ -1,0 +1,5 @@
+namespace Utility.Metadata;
+public interface INumericalMetaData: IMetadataBase
+{
+	float Value { get; }
+}

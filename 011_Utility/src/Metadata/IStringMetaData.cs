@@ -1,0 +1,5 @@
+namespace Utility.Metadata;
+public interface IStringMetaData : IMetadataBase
+{
+	string Value { get; }
+}

@@ -1,0 +1,8 @@
+namespace Utility.Reflection
+{
+	public enum AssemblyExcludeCriteria
+	{
+		None,
+		AllSystemAndMicrosoft
+	};
+}

@@ -1,0 +1,9 @@
+namespace Utility.Reflection
+{
+	public enum AssemblySearchCriteria
+	{
+		CurrentExecutingAssembly,
+		AllLoadedAssemblies,
+		AllLoadedAssembliesThatReferenceThisOne
+	};
+}

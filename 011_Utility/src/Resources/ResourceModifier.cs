@@ -1,0 +1,8 @@
+namespace Utility.Resources;
+public enum ResourceModifier
+{
+	Default,
+	Add,
+	Delete,
+	Save
+}

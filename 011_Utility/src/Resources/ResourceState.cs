@@ -1,0 +1,7 @@
+namespace Utility.Resources;
+public enum ResourceState
+{
+	Default,
+	Disabled,
+	Enabled
+}

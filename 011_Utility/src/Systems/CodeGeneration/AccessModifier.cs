@@ -1,0 +1,7 @@
+namespace Utility.Systems.CodeGeneration;
+public enum AccessModifier
+{
+    Public,
+    Protected,
+    Private
+}

@@ -1,0 +1,8 @@
+namespace Utility.Systems.CodeGeneration;
+
+/// <summary>
+/// Holds no members.
+/// </summary>
+public class ComparisonCollection
+{
+}

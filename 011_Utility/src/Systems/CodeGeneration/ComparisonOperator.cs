@@ -1,0 +1,11 @@
+namespace Utility.Systems.CodeGeneration;
+
+public enum ComparisonOperator
+{
+    EQ,
+    NEQ,
+    GT,
+    GTE,
+    LT,
+    LTE
+}

@@ -1,0 +1,5 @@
+namespace Utility.Systems.CodeGeneration;
+public enum InstanceModifier
+{
+    None, Static, Constant
+}

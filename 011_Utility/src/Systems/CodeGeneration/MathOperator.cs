@@ -1,0 +1,8 @@
+namespace Utility.Systems.CodeGeneration;
+public enum MathOperator
+{
+    Add,
+    Multiply,
+    Subtract,
+    Divide
+}

@@ -1,0 +1,11 @@
+namespace Utility.Systems.CodeGeneration;
+public enum Types
+{
+    Bool,
+    String,
+    Int,
+    Long,
+    Float,
+    Double,
+    Void
+}

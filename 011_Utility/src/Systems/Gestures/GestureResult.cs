@@ -1,0 +1,12 @@
+namespace Utility.Systems.Gestures;
+
+public enum GestureResult
+{
+	Ignore,
+	HoldStart,
+	HoldEnd,
+	Single,
+	Double,
+	InterjectionIgnored,
+	InterjectionSucceeded,
+}

@@ -1,0 +1,7 @@
+namespace Utility.Units;
+
+public enum DirectionConvention
+{
+	GoingToward,
+	ComingFrom
+}

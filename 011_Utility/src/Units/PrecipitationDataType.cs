@@ -1,0 +1,9 @@
+namespace Utility.Units;
+public enum PrecipitationDataType
+{
+	Unknown,
+	PeriodAverageRate,
+	InstantaneousRate,
+	PeriodCumulative,
+	Cumulative
+}

@@ -1,0 +1,6 @@
+namespace Utility.Validation;
+
+public interface IErrorLevel
+{
+	public ValidationErrorLevel ErrorLevel { get; }
+}
