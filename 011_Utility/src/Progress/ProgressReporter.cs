@@ -6,8 +6,12 @@ using Utility.Logging;
 
 namespace Utility.Progress;
 
-public delegate void MessageReportedEventHandler(object sender, Message message);
-public delegate void ProgressReportedEventHandler(object sender, int progress);
+/// <summary>
+/// These delegates match the IProgressTarget method signatures, so targets can be wired
+/// straight to the events.
+/// </summary>
+public delegate void MessageReportedEventHandler(ProgressReporter sender, Message message);
+public delegate void ProgressReportedEventHandler(ProgressReporter sender, int prog);
 
 /// <summary>
 /// Progress reporter which can consume either a <seealso cref="ILogger"/> or a local stream or both.
