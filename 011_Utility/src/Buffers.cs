@@ -997,7 +997,7 @@ namespace Utility
 			int andMask = ((-1) << (23 - nBitsPreserve));
 			// The int mask is reinterpreted bit for bit as a float so that it can be passed
 			// through the float AND routine.
-			float maskFloat = Unsafe.As<int, float>(ref andMask);
+			float maskFloat = System.Runtime.CompilerServices.Unsafe.As<int, float>(ref andMask);
 			AndConstant(bufferIO, maskFloat);
 		}
 		//Use nBitsPreserve to specify how many bits to preserve in mantissa during truncation
@@ -1019,7 +1019,7 @@ namespace Utility
 
 			//Mask out the least significant <= 23 bits in mantissa
 			int andMask = ((-1) << (23 - nBitsPreserve));
-			float maskFloat = Unsafe.As<int, float>(ref andMask);
+			float maskFloat = System.Runtime.CompilerServices.Unsafe.As<int, float>(ref andMask);
 			AndConstant(bufferIO, maskFloat, noDataValue);
 		}
 
@@ -1058,16 +1058,16 @@ namespace Utility
 			}
 
 			//Managed method.
-			var andInt = Unsafe.As<float, int>(ref andMask);
+			var andInt = System.Runtime.CompilerServices.Unsafe.As<float, int>(ref andMask);
 
 			for (var i = vectoredLength; i < length; i++)
 			{
 				var orig = bufferIO[i];
 				if (orig != noDataValue)
 				{
-					var bits = Unsafe.As<float, int>(ref bufferIO[i]);
+					var bits = System.Runtime.CompilerServices.Unsafe.As<float, int>(ref bufferIO[i]);
 					var maskedbits = bits & andInt;
-					var maskedOrig = Unsafe.As<int, float>(ref maskedbits);
+					var maskedOrig = System.Runtime.CompilerServices.Unsafe.As<int, float>(ref maskedbits);
 					bufferIO[i] = maskedOrig;
 				}
 			}

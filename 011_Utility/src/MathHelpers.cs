@@ -8,7 +8,7 @@ using Utility.DataStructures;
 
 namespace Utility
 {
-    public static class MathHelpers
+    public static partial class MathHelpers
     {
         public const float OneLessEpsilon = 0.9999999f;
 

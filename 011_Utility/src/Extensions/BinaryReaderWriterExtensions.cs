@@ -54,7 +54,7 @@ public static class BinaryReaderWriterExtensions {
             return (T[])(Object)br.ReadArrayBool();
         }
 
-        int itemCount = ReadItemCount(br, Unsafe.SizeOf<T>());
+        int itemCount = ReadItemCount(br, System.Runtime.CompilerServices.Unsafe.SizeOf<T>());
         if (itemCount == 0) {
             return [];
         } else {
