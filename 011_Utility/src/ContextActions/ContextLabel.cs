@@ -1,4 +1,3 @@
-using APIUtility;
 
 namespace Utility.ContextActions
 {

@@ -700,7 +700,7 @@ public static class FileHelpers {
         LaunchExplorerAndSelect(fileOrDirectory);
     }
 
-    public static void LaunchExplorerAndSelect(string fileOrDirectory) {
+    public static void LaunchExplorerAndSelect(this string fileOrDirectory) {
 
         if(RuntimeInformation.IsOSPlatform(OSPlatform.Windows)) {
             LaunchExplorerAndSelect_Windows(fileOrDirectory);

@@ -10,6 +10,7 @@ namespace Utility.Progress;
 public class ConsoleProgressParser
 {
 	public event MessageReportedEventHandler? MessageReported;
+	public event ProgressReportedEventHandler? ProgressReported;
 
 	public StringBuilder StandardOutText = new();
 	public StringBuilder StandardErrorText = new();
@@ -52,6 +53,14 @@ public class ConsoleProgressParser
 	{
 		// The event is raised with a null sender rather than this parser.
 		MessageReported?.Invoke(null, new Message(msg));
+	}
+
+	/// <summary>
+	/// Raised by parsers that read a percentage from the output, with a null sender like messages.
+	/// </summary>
+	protected void ReportProgress(int progress)
+	{
+		ProgressReported?.Invoke(null, progress);
 	}
 
 	public void Reset()

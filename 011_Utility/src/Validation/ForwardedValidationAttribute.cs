@@ -76,7 +76,7 @@ public class ForwardedValidationAttribute : LeveledValidationAttribute
 			// Non-leveled attributes are wrapped as Error-level results by the helper.
 			var result = ValidationHelpers.EvaluateValidationAttribute(value, attr, context);
 			if(result is not null && result.Count > 0)
-				results.AddRange(result);
+				Extensions.IListExtensions.AddRange(results, result);
 		}
 
 		return results;

@@ -3,7 +3,6 @@ using Microsoft.Extensions.Logging;
 using System.Reflection;
 using System.Xml.Linq;
 using Utility.Logging;
-using Utility.Strings;
 
 namespace Utility.Serialization.XML;
 
