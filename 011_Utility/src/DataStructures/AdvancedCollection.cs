@@ -5,7 +5,6 @@ using System.Diagnostics.CodeAnalysis;
 using Utility.Extensions;
 using Utility.Interfaces;
 using Utility.Interfaces.Misc;
-using Utility.Mathematics;
 
 namespace Utility.DataStructures;
 

@@ -172,11 +172,24 @@ public class ProgressReporter : IProgress<int>
 
 	private void RaiseProg(int scaledProg)
 	{
+		OnProgressReported(scaledProg);
 		ProgressReported?.Invoke(this, scaledProg);
 		// Events bubble to every ancestor with the already fully scaled value, while the target
 		// only receives it once.
 		Parent?.RaiseProg(scaledProg);
 	}
+
+	/// <summary>
+	/// Called with every progress value this reporter or one of its sub-tasks reports, fully
+	/// scaled, before the event is raised.
+	/// </summary>
+	protected virtual void OnProgressReported(int prog) { }
+
+	/// <summary>
+	/// Called with every message this reporter or one of its sub-tasks reports, before the event is
+	/// raised.
+	/// </summary>
+	protected virtual void OnMessageReported(Message msg) { }
 
 	public void ReportProgressFraction(float prog)
 	{
@@ -221,6 +234,7 @@ public class ProgressReporter : IProgress<int>
 
 	private void RaiseMessage(Message msg)
 	{
+		OnMessageReported(msg);
 		MessageReported?.Invoke(this, msg);
 		Parent?.RaiseMessage(msg);
 	}
