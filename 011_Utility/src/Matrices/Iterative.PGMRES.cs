@@ -6,7 +6,7 @@ namespace Utility.Matrices {
     /// after a fixed number of iterations once a given threshold has been reached.
     /// This approach consumes less memory and usually requires only slightly more iteration steps than the regular GMRES method.
     /// Furthermore a preconditioner can be set which will be used for a preconditioned GMRES method.</remarks>
-    public class PGMRES<T>:MatrixSolver<T>
+    public partial class PGMRES<T>:MatrixSolver<T>
         where T :unmanaged, System.Numerics.IFloatingPoint<T>, System.Numerics.IRootFunctions<T> {
         #region Private Fields
         private int _n;

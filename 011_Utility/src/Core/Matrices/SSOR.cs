@@ -6,7 +6,7 @@ namespace Utility.Core.Matrices;
 /// <summary>
 /// Symmetric successive overrelaxation
 /// </summary>
-public class SSOR<T> : IPreconditioner<T> where T : unmanaged, IFloatingPoint<T>, IRootFunctions<T>
+public partial class SSOR<T> : IPreconditioner<T> where T : unmanaged, IFloatingPoint<T>, IRootFunctions<T>
 {
     public SparseMatrix<T> M;
     public T         Error0;
