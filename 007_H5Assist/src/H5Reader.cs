@@ -173,21 +173,12 @@ public partial class H5Reader : IDisposable
 
     public int GetDatasetCount(string group) => Children(group).Count(c => c.Type == H5.I_DATASET);
 
-    /// <summary>Full paths of every group below a group, at any depth.</summary>
+    /// <summary>Absolute paths of the groups directly under a group.</summary>
     public List<string> GetFullyQualifiedGroupNames(string group)
     {
-        var list = new List<string>();
-        void Walk(string g)
-        {
-            foreach (var c in GetGroupNames(g))
-            {
-                string p = Norm(g) == "/" ? "/" + c : Norm(g) + "/" + c;
-                list.Add(p);
-                Walk(p);
-            }
-        }
-        Walk(group);
-        return list;
+        string g = Norm(group);
+        if (!g.StartsWith('/')) g = "/" + g;
+        return GetGroupNames(g).Select(c => g == "/" ? "/" + c : g + "/" + c).ToList();
     }
 
     /// <summary>True when the last link of the path is an external link.</summary>

@@ -71,7 +71,7 @@ internal static unsafe class H5
         {
             if (_initialized) return;
             H5open();
-            H5Eset_auto2(0, 0, 0);
+            if (Environment.GetEnvironmentVariable("H5DEBUG") == null) H5Eset_auto2(0, 0, 0);
             var lib = Resolve(Lib, typeof(H5).Assembly, null);
             long G(string sym) => Marshal.ReadInt64(NativeLibrary.GetExport(lib, sym));
             T_NATIVE_SCHAR = G("H5T_NATIVE_SCHAR_g");
@@ -180,6 +180,7 @@ internal static unsafe class H5
     [DllImport(Lib)] internal static extern int H5Pget_layout(long plist);
     [DllImport(Lib)] internal static extern int H5Pset_deflate(long plist, uint level);
     [DllImport(Lib)] internal static extern int H5Pget_nfilters(long plist);
+    [DllImport(Lib)] internal static extern int H5Pget_filter2(long plist, uint idx, uint* flags, nuint* cdNelmts, uint* cdValues, nuint nameLen, byte* name, uint* config);
     [DllImport(Lib)] internal static extern int H5Pset_chunk_cache(long dapl, nuint slots, nuint bytes, double w0);
 
     #endregion
@@ -222,6 +223,21 @@ internal static unsafe class H5
     #endregion
 
     #region Helpers
+
+    /// <summary>The filter ids of a dataset creation property list, in pipeline order.</summary>
+    internal static int[] Filters(long dcpl)
+    {
+        int n = H5Pget_nfilters(dcpl);
+        var ids = new int[Math.Max(0, n)];
+        for (uint i = 0; i < ids.Length; i++)
+        {
+            uint flags, config; nuint nelmts = 8; uint* cd = stackalloc uint[8]; byte* name = stackalloc byte[64];
+            ids[i] = H5Pget_filter2(dcpl, i, &flags, &nelmts, cd, 64, name, &config);
+        }
+        return ids;
+    }
+
+    internal const int Z_FILTER_DEFLATE = 1;
 
     internal static void Check(int status, string what)
     {

@@ -374,8 +374,9 @@ namespace H5Assist.VB
         }
 
         /// <summary>
-        /// Writes one whole chunk (chunk coordinates, not element offsets) of an open chunked dataset. The chunk is
-        /// stored as given, marked as not passed through the dataset's filters.
+        /// Writes one whole chunk (chunk coordinates, not element offsets) of an open chunked dataset, storing it
+        /// directly (compressed here when the dataset is gzipped); other filters, or another element type, go
+        /// through the dataset.
         /// </summary>
         public unsafe void WriteChunkDirect<T>(H5DatasetID dset, int[] chunkIdx, Memory<T> data) where T : unmanaged
         {
@@ -385,16 +386,25 @@ namespace H5Assist.VB
             for (int i = 0; i < chunk.Length; i++) offset[i] = (ulong)chunkIdx[i] * chunk[i];
             long n = chunk.Aggregate(1L, (a, b) => a * (long)b);
             long dcpl = H5.H5Dget_create_plist(dset.ID);
-            int nfilters = H5.H5Pget_nfilters(dcpl);
+            var filters = H5.Filters(dcpl);
             H5.H5Pclose(dcpl);
             long ft = H5.H5Dget_type(dset.ID);
             bool same = (int)H5.H5Tget_size(ft) == sizeof(T) && H5Types.ToClr(ft) == typeof(T);
             H5.H5Tclose(ft);
             using var pin = data.Pin();
-            if (same && data.Length >= n)
+            if (same && data.Length >= n && filters.All(f => f == H5.Z_FILTER_DEFLATE))
             {
-                uint mask = nfilters == 0 ? 0u : (uint)((1L << nfilters) - 1);
-                H5.Check(H5.H5Dwrite_chunk(dset.ID, H5.P_DEFAULT, mask, offset, (nuint)(n * sizeof(T)), pin.Pointer), "write chunk");
+                // The chunk is stored as the filter pipeline would store it: zlib-compressed when the dataset is gzipped.
+                var raw = new ReadOnlySpan<byte>(pin.Pointer, (int)(n * sizeof(T)));
+                if (filters.Length == 0)
+                {
+                    H5.Check(H5.H5Dwrite_chunk(dset.ID, H5.P_DEFAULT, 0, offset, (nuint)raw.Length, pin.Pointer), "write chunk");
+                    return;
+                }
+                byte[] packed = raw.ToArray();
+                foreach (var _ in filters) packed = Zlib(packed);
+                fixed (byte* p = packed)
+                    H5.Check(H5.H5Dwrite_chunk(dset.ID, H5.P_DEFAULT, 0, offset, (nuint)packed.Length, p), "write chunk");
                 return;
             }
             // Otherwise write the part of the chunk that lies inside the dataset through a hyperslab.
@@ -410,6 +420,13 @@ namespace H5Assist.VB
                 H5.Check(H5.H5Dwrite(dset.ID, H5Types.Native(typeof(T)), ms, fs, H5.P_DEFAULT, pin.Pointer), "write chunk");
             }
             finally { H5.H5Sclose(ms); H5.H5Sclose(fs); }
+        }
+
+        static byte[] Zlib(byte[] data)
+        {
+            using var ms = new MemoryStream();
+            using (var z = new System.IO.Compression.ZLibStream(ms, System.IO.Compression.CompressionLevel.Fastest, true)) z.Write(data);
+            return ms.ToArray();
         }
 
         public void WriteChunkDirect<T>(H5DatasetID dset, int[] chunkIdx, T[] data) where T : unmanaged => WriteChunkDirect(dset, chunkIdx, data.AsMemory());
@@ -523,6 +540,23 @@ namespace H5Assist.VB
             var arr = Array.CreateInstance(elementType, values.Length);
             for (int i = 0; i < values.Length; i++) arr.SetValue(values[i], i);
             WriteAttributeCore(objectName, attributeName, arr, scalar);
+        }
+
+        internal long OpenDatasetIdInternal(string name) => OpenDatasetId(name);
+
+        /// <summary>Writes a 1-D dataset of null-terminated strings at least length bytes long.</summary>
+        internal void WriteFixedStrings(string name, IList<string> values, int length)
+        {
+            long ft = H5.H5Tcopy(H5.T_C_S1);
+            int bytes = values.Count == 0 ? 0 : values.Max(v => System.Text.Encoding.UTF8.GetByteCount(v ?? ""));
+            H5.H5Tset_size(ft, (nuint)(Math.Max(length, bytes) + 1));
+            H5.H5Tset_strpad(ft, H5.T_STR_NULLTERM);
+            try
+            {
+                long d = CreateDataset(name, ft, new[] { (ulong)values.Count }, null, null, false);
+                try { H5Types.Write(d, false, H5.S_ALL, H5.S_ALL, values.ToArray()); } finally { H5.H5Dclose(d); }
+            }
+            finally { H5.H5Tclose(ft); }
         }
 
         /// <summary>Copies the attributes of one object of this file to another.</summary>
