@@ -4,6 +4,7 @@ using BitMiracle.LibTiff.Classic;
 using Geospatial.Rasters;
 
 using Utility;
+using Parallel = System.Threading.Tasks.Parallel;
 
 namespace TiffAssist;
 

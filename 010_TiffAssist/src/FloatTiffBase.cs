@@ -7,6 +7,7 @@ using System.Text;
 using System.Threading.Tasks;
 using Geospatial.Rasters;
 using System.IO;
+using System.Xml.Linq;
 
 namespace TiffAssist
 {
@@ -858,7 +859,7 @@ namespace TiffAssist
             var GDALTagString = GdalTag.ToString();
             // The tag must be set before base.Dispose closes the TIFF image.
             if (!String.IsNullOrEmpty(GDALTagString))
-                _tiffImage.SetField(TiffTag.GDAL_METADATA, new object[] { GDALTagString });
+                _tiffImage.SetField((TiffTag)CustomTags.GDAL_METADATA, new object[] { GDALTagString });
 
             base.Dispose(isDisposing);
         }

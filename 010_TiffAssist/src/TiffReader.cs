@@ -35,7 +35,7 @@ namespace TiffAssist
         /// Falls back to NaN for float and double, and to default for other types, when the tag is
         /// missing or cannot be converted.
         /// </summary>
-        public T GetNoData(int directory)
+        public T GetNoData(int directory = 0)
         {
             T nodata = default(T);
             try

@@ -251,7 +251,7 @@ namespace TiffAssist
         }
 
 
-        public bool IsTiled(int DirectoryNumber)
+        public bool IsTiled(int DirectoryNumber = 0)
         {
             SetDirectory((short)DirectoryNumber);
             return _tiffImage.IsTiled();
@@ -267,7 +267,7 @@ namespace TiffAssist
             return base.GetImageWidth(DirectoryNumber);
         }
 
-        public new int GetNumBitsPerSample(int DirectoryNumber)
+        public new int GetNumBitsPerSample(int DirectoryNumber = 0)
         {
             return base.GetNumBitsPerSample(DirectoryNumber);
         }
@@ -292,12 +292,12 @@ namespace TiffAssist
             return base.GetNumTilesWide(DirectoryNumber);
         }
 
-        public new int GetTileHeight(int DirectoryNumber)
+        public new int GetTileHeight(int DirectoryNumber = 0)
         {
             return base.GetTileHeight(DirectoryNumber);
         }
 
-        public new int GetTileWidth(int DirectoryNumber)
+        public new int GetTileWidth(int DirectoryNumber = 0)
         {
             return base.GetTileWidth(DirectoryNumber);
         }
