@@ -214,7 +214,7 @@ namespace TiffAssist
 
         /// <summary>
         /// Opens an existing file in append mode without deleting it and sets a single tag in the
-        /// given directory; disposing the writer commits the change.
+        /// given directory, which is then rewritten with the change.
         /// </summary>
         public static void SetCustomTag(string tiffFilename, int directoryNumber, CustomTags tag, object value)
         {
@@ -222,6 +222,7 @@ namespace TiffAssist
             {
                 writer.SetDirectory((short)directoryNumber);
                 writer._tiffImage.SetField((TiffTag)tag, new object[] { value });
+                writer._tiffImage.RewriteDirectory();
             }
         }
 
