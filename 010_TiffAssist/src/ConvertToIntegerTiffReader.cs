@@ -135,6 +135,15 @@ public class ConvertToIntegerTiffReader : IDisposable
 
     }
 
+    /// <summary>
+    /// As above, into arr, which is replaced by a new array unless it holds exactly one full tile.
+    /// </summary>
+    public void GetTileFillOOB(int DirectoryNumber, int TileNumber, int fillValue, ref int[] arr)
+    {
+        if (arr?.Length != _tileSize * _tileSize) arr = new int[_tileSize * _tileSize];
+        GetTileFillOOB(DirectoryNumber, TileNumber, fillValue, arr.AsMemory());
+    }
+
     public void Dispose()
     {
         _btr?.Dispose();
