@@ -30,7 +30,7 @@ public sealed class TiffFile : IDisposable
     /// <summary>One tile's bytes as stored, decompressed; callers hold Lock.</summary>
     internal byte[] ReadTile(int directory, int tileIdx)
     {
-        _tif.SetDirectory((short)directory);
+        if (_tif.CurrentDirectory() != directory) _tif.SetDirectory((short)directory);
         var buf = new byte[_tif.TileSize()];
         if (_tif.ReadEncodedTile(tileIdx, buf, 0, buf.Length) < 0)
             throw new IOException($"Tile {tileIdx} of image {directory} cannot be read.");
