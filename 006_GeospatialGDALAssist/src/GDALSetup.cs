@@ -72,6 +72,14 @@ namespace Geospatial.GDALAssist
                 return;
             }
 
+            // Off Windows GDAL is the system's: gdal-bin's tools in /usr/bin, gdal-data's files,
+            // and the plugins GDAL finds by itself.
+            if (!OperatingSystem.IsWindows())
+            {
+                Initialize("/usr/bin", "/usr/share/gdal", null, Path.Combine(gdalDirectory, "common", "Web Map Services"));
+                return;
+            }
+
             if (!System.IO.Directory.Exists(gdalDirectory))
             {
                 throw new DirectoryNotFoundException(gdalDirectory);
@@ -135,7 +143,7 @@ namespace Geospatial.GDALAssist
             Environment.SetEnvironmentVariable("GDAL_TIFF_OVR_BLOCKSIZE", "256");
 
             // Set up the temp directory for all commandline and other associated outputfiles
-            TempDirectory = Path.GetTempPath() + "GARNEMEX_RAS_IMAGES" + "\\";
+            TempDirectory = Path.Combine(Path.GetTempPath(), "GARNEMEX_RAS_IMAGES") + Path.DirectorySeparatorChar;
             // Leftover files are deleted best-effort; a file still locked by another process is
             // silently left in place.
             try
@@ -157,7 +165,7 @@ namespace Geospatial.GDALAssist
 
             // The lambda reads ToolDirectory when called, so these start infos use its value at
             // this point in the method, before it is assigned further down.
-            Func<string, ProcessStartInfo> createPsi = exeName => new ProcessStartInfo(ToolDirectory + exeName)
+            Func<string, ProcessStartInfo> createPsi = exeName => new ProcessStartInfo(ToolDirectory + (OperatingSystem.IsWindows() ? exeName : Path.GetFileNameWithoutExtension(exeName)))
             {
                 CreateNoWindow = true,
                 UseShellExecute = false,
@@ -182,12 +190,12 @@ namespace Geospatial.GDALAssist
             // Falls back to roaming APPDATA when LOCALAPPDATA is unset.
             if (string.IsNullOrEmpty(currentUserLocalApplicationData))
             {
-                currentUserLocalApplicationData = Environment.GetEnvironmentVariable("APPDATA");
+                currentUserLocalApplicationData = Environment.GetEnvironmentVariable("APPDATA") ?? Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData);
             }
-            GARNEMEXAppDataDirectory = currentUserLocalApplicationData + "\\GARNEMEX";
-            MappingDirectory = currentUserLocalApplicationData + "\\GARNEMEX\\Mapping";
+            GARNEMEXAppDataDirectory = Path.Combine(currentUserLocalApplicationData, "GARNEMEX");
+            MappingDirectory = Path.Combine(GARNEMEXAppDataDirectory, "Mapping");
             // Including the version number keeps XML copies for different versions apart.
-            XMLDirectory = MappingDirectory + "\\" + RAS_VERSION_NUMBER + "\\XML";
+            XMLDirectory = Path.Combine(MappingDirectory, RAS_VERSION_NUMBER, "XML");
 
             if (!System.IO.Directory.Exists(GARNEMEXAppDataDirectory))
                 System.IO.Directory.CreateDirectory(GARNEMEXAppDataDirectory);
@@ -236,11 +244,11 @@ namespace Geospatial.GDALAssist
             }
 
             ToolDirectory = GDALToolDirectory;
-            // Guarantees a trailing backslash so exe names can be appended directly; an empty
+            // Guarantees a trailing separator so exe names can be appended directly; an empty
             // directory string would throw here.
-            if(ToolDirectory[ToolDirectory.Length-1] != '\\')
+            if(ToolDirectory[ToolDirectory.Length-1] != Path.DirectorySeparatorChar)
             {
-                ToolDirectory += "\\";
+                ToolDirectory += Path.DirectorySeparatorChar;
             }
 
             OS.PrependToPathIfDNE(GDALToolDirectory);
@@ -251,17 +259,17 @@ namespace Geospatial.GDALAssist
             Gdal.SetConfigOption("GDAL_DATA", GDALDataDirectory);
             Environment.SetEnvironmentVariable("GDAL_DRIVER_PATH", GDALPluginDirectory);
             Gdal.SetConfigOption("GDAL_DRIVER_PATH", GDALPluginDirectory);
-            string projDir = GDALDataDirectory;
+            string projDir = OperatingSystem.IsWindows() ? GDALDataDirectory : "/usr/share/proj";
             Environment.SetEnvironmentVariable("PROJ_LIB", projDir);
             Gdal.SetConfigOption("PROJ_LIB", projDir);
-            // PROJ search path is pointed at the GDAL data directory, so PROJ resource files must
-            // live there too.
+            // On Windows the PROJ search path is the GDAL data directory, so PROJ resource files
+            // must live there too; elsewhere it is proj-data's folder.
             Osr.SetPROJSearchPath(projDir);
             // 256 * 1024 * 1024 = 268435456 bytes of raster block cache.
             Gdal.SetCacheMax(256 * 1024 * 1024); // 256MB
 
-            // Set the temporary file directory that gdal uses to the root of the c drive.
-            Gdal.SetConfigOption("CPL_TMPDIR", "c:\\");
+            // Set the temporary file directory that gdal uses to the root of the c drive (elsewhere the temp folder).
+            Gdal.SetConfigOption("CPL_TMPDIR", OperatingSystem.IsWindows() ? "c:\\" : Path.GetTempPath());
             // Register all of the GDAL drivers possible
             Gdal.AllRegister();
 

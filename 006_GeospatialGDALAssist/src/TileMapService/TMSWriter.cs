@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using System.Data.SQLite;
 using System.Linq;
 using Utility.Progress;
+using Geospatial.IO.TileMapService;
 
 namespace Geospatial.GDALAssist.TileMapService
 {

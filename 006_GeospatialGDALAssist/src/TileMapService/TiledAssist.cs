@@ -4,7 +4,7 @@ using System.Data;
 using System.Data.SQLite;
 using System.IO;
 using System.Linq;
-using System.Runtime.Remoting.Contexts;
+using Geospatial.IO.TileMapService;
 using Geospatial.Core;
 using Geospatial.Sampling;
 using Geospatial.Vectors;
