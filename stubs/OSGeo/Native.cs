@@ -246,7 +246,7 @@ internal static class Native
     [DllImport(Lib)] internal static extern int OSRValidate(IntPtr srs);
     [DllImport(Lib)] internal static extern IntPtr OCTNewCoordinateTransformation(IntPtr src, IntPtr dst);
     [DllImport(Lib)] internal static extern void OCTDestroyCoordinateTransformation(IntPtr ct);
-    [DllImport(Lib)] internal static extern int OCTTransform(IntPtr ct, int count, [In, Out] double[] x, [In, Out] double[] y, [In, Out] double[] z);
+    [DllImport(Lib)] internal static extern int OCTTransformEx(IntPtr ct, int count, [In, Out] double[] x, [In, Out] double[] y, [In, Out] double[] z, [Out] int[] success);
     [DllImport(Lib)] internal static extern IntPtr OCTNewCoordinateTransformationOptions();
     [DllImport(Lib)] internal static extern void OCTDestroyCoordinateTransformationOptions(HandleRef options);
     [DllImport(Lib)] internal static extern int OCTCoordinateTransformationOptionsSetAreaOfInterest(HandleRef options, double west, double south, double east, double north);

@@ -120,10 +120,14 @@ public sealed class CoordinateTransformation : IDisposable
         if (_handle == IntPtr.Zero) throw new ApplicationException(LastError());
     }
 
-    /// <summary>Transforms the points in place; z may be null.</summary>
+    /// <summary>
+    /// Transforms the points in place; z may be null. Points PROJ cannot transform are left as it
+    /// sets them; only a call where none succeeds is an error.
+    /// </summary>
     public void TransformPoints(int count, double[] x, double[] y, double[] z)
     {
-        if (OCTTransform(_handle, count, x, y, z) == 0 && UseExceptions)
+        var success = new int[count];
+        if (OCTTransformEx(_handle, count, x, y, z, success) == 0 && count > 0 && !success.Contains(1) && UseExceptions)
             throw new ApplicationException(LastError());
     }
 
