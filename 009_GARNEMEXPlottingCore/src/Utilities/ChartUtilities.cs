@@ -6,11 +6,9 @@ using SciChart.Charting.Visuals;
 using GARNEMEX.Plotting.Core.DataModel;
 using System.Windows;
 using System.Collections;
-using GARNEMEX.Plotting.Core.Common;
 using SciChart.Data.Model;
 using System.Windows.Controls;
 using NLog;
-using GARNEMEX.Plotting.Core.Interface.Components;
 
 namespace GARNEMEX.Plotting.Core.Utilities
 {

@@ -2,7 +2,6 @@ using GARNEMEX.CS.Collections;
 using GARNEMEX.CS.ViewModels;
 using GARNEMEX.Plotting.Core;
 using GARNEMEX.Plotting.Core.DataModel.MetaData;
-using GARNEMEX.Plotting.Core.SharedComponentsModel;
 using GARNEMEX.Plotting.Core.ViewModel;
 using System.Windows;
 using System.Windows.Threading;

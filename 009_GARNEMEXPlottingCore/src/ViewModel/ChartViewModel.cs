@@ -8,7 +8,6 @@ using GARNEMEX.CS.Collections;
 using GARNEMEX.CS.ViewModels;
 using GARNEMEX.Plotting.Core.DataModel;
 using GARNEMEX.Plotting.Core.DataModel.MetaData;
-using GARNEMEX.Plotting.Core.SharedComponentsModel;
 using System.Windows.Threading;
 using System.Diagnostics;
 

@@ -3,7 +3,6 @@ using System.Windows.Controls;
 using System.Windows.Media;
 using GARNEMEX.CS.ViewModels;
 using GARNEMEX.Plotting.Core.DataModel;
-using GARNEMEX.Plotting.Core.SharedComponentsModel;
 
 namespace GARNEMEX.Plotting.Core.ViewModel
 {

@@ -20,14 +20,11 @@ using System.Windows.Annotations;
 using System.Windows.Media.Animation;
 using System.Windows.Threading;
 using System.Collections;
-using GARNEMEX.Plotting.Core.Interface.Components;
 using GARNEMEX.Plotting.Core.Utilities;
 using GARNEMEX.Plotting.Core.DataModel.MetaData;
 using SciChart.Charting.ViewportManagers;
 using SciChart.Core.Extensions;
 using System.Collections.Concurrent;
-using GARNEMEX.Message;
-using MessageType = GARNEMEX.Plotting.Core.Common.MessageType;
 using GARNEMEX.CS.Collections;
 using GARNEMEX.CS.ViewModels;
 
