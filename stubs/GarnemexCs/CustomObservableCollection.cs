@@ -12,7 +12,8 @@ namespace GARNEMEX.CS.Collections
 
         public CustomObservableCollection(IEnumerable<T> items) : base(items) { }
 
-        public bool IsEmpty() => Count == 0;
+        /// <summary>Tells the listeners to read the whole collection again.</summary>
+        public void Refresh() => Edit(true, null, () => { });
 
         public void AddRange(IEnumerable<T> items, bool suppressCollectionChanged = false)
         {

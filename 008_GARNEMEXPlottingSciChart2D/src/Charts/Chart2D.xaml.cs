@@ -32,7 +32,6 @@ using SciChart.Charting.Model.DataSeries;
 using SciChart.Charting.Visuals;
 using SciChart.Charting.Visuals.Axes;
 using SciChart.Charting.Visuals.RenderableSeries;
-using SciChart.Charting.Visuals.TradeChart;
 using SciChart.Core;
 using SciChart.Core.Framework;
 using SciChart.Data.Model;

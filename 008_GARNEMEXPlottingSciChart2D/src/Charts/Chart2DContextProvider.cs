@@ -7,7 +7,6 @@ using GARNEMEX.Plotting.Core.Charts.ContextMenu;
 using GARNEMEX.Plotting.Core.DataModel;
 using GARNEMEX.Plotting.Core.DataModel.MetaData;
 using GARNEMEX.Plotting.SciChart2D.Charts.State;
-using GARNEMEX.Plotting.SciChart2D.Model;
 using SciChart.Charting.Visuals.RenderableSeries;
 using SciChart.Core.Extensions;
 

@@ -5,7 +5,6 @@ using GARNEMEX.Plotting.Core.Charts.Modifiers;
 using GARNEMEX.Plotting.Core.Controller;
 using GARNEMEX.Plotting.Core.DataModel;
 using GARNEMEX.Plotting.Core.DataModel.MetaData;
-using GARNEMEX.Plotting.Core.Interfaces.Charts;
 using GARNEMEX.Plotting.SciChart2D.Charts;
 using GARNEMEX.Plotting.SciChart2D.Charts.State;
 

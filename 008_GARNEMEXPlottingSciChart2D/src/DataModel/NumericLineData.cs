@@ -67,7 +67,7 @@ namespace GARNEMEX.Plotting.SciChart2D.DataModel
         /// </summary>
         public bool UseLogAxis(HECPL.Axis axis)
         {
-            if (axis == HECPL.Axis.XAxis)
+            if (axis == HECPL.Axis.X)
             {
                 return UseLogXAxis;
             }

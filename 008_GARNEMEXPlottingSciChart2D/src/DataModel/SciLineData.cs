@@ -152,7 +152,7 @@ namespace GARNEMEX.Plotting.SciChart2D.DataModel
             SymbolType = DataModel.SymbolType.None;
             StrokeThickness = 1.0;
             SymbolStrokeThickness = 1.0;
-            FillPattern = FillPattern.None;
+            FillPattern = FillPattern.Solid;
             Sorted = false;
             FlipXAxisValues = false;
             FlipYAxisValues = false;

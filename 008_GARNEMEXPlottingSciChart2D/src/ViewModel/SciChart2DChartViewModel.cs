@@ -322,7 +322,7 @@ namespace GARNEMEX.Plotting.SciChart2D.ViewModel
                     
                     //Update Actions on View Models
                     ViewModelOnPropertyChanged(_lineDataViewModels[indexOfViewModel],
-                        new PropertyChangedEventArgs(nameof(LineDataViewModel.XData)));
+                        new PropertyChangedEventArgs(nameof(SciLineData2D<double, double>.XData)));
                 }
             }
 
@@ -352,7 +352,7 @@ namespace GARNEMEX.Plotting.SciChart2D.ViewModel
                         // direct call, so listeners still hear about the removal.
                         PropertyChangedEventManager.RemoveHandler(viewModel, ViewModelOnPropertyChanged, string.Empty);
                         ViewModelOnPropertyChanged(viewModel,
-                            new PropertyChangedEventArgs(nameof(LineDataViewModel.XData)));
+                            new PropertyChangedEventArgs(nameof(SciLineData2D<double, double>.XData)));
                         break;
                     }
                 }
@@ -397,7 +397,7 @@ namespace GARNEMEX.Plotting.SciChart2D.ViewModel
                 // The first XData notice reaches the default case and raises
                 // LineDataViewModelUpdatedEvent for the new series.
                 ViewModelOnPropertyChanged(vm,
-                    new PropertyChangedEventArgs(nameof(LineDataViewModel.XData)));
+                    new PropertyChangedEventArgs(nameof(SciLineData2D<double, double>.XData)));
             }
 
             ReconcileLegendVisibility();
@@ -411,14 +411,14 @@ namespace GARNEMEX.Plotting.SciChart2D.ViewModel
                 case nameof(LineDataViewModel.RenderSeries):
                     ReconcileRenderSeries(sender as LineDataViewModel);
                     break;
-                case nameof(LineDataViewModel.XAxisName):
-                case nameof(LineDataViewModel.XAxisAlignment):
+                case nameof(SciLineData.XAxisName):
+                case nameof(SciLineData.XAxisAlignment):
                     // The axis cases need a LineDataViewModel sender to read its LineData.
                     if (viewModel == null) return;
                     SciChartAxisViewModelUtilities.UpdateAxis(viewModel.LineData as SciLineData, this, Axis.X);
                     break;
-                case nameof(LineDataViewModel.YAxisName):
-                case nameof(LineDataViewModel.YAxisAlignment):
+                case nameof(SciLineData.YAxisName):
+                case nameof(SciLineData.YAxisAlignment):
                     if (viewModel == null) return;
                     SciChartAxisViewModelUtilities.UpdateAxis(viewModel.LineData as SciLineData, this, Axis.Y);
                     break;

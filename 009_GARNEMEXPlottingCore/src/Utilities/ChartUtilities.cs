@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using GARNEMEX.Plotting.Core.Charts;
-using SciChart.Charting.ViewportManagers;
 using SciChart.Charting.Visuals;
 using GARNEMEX.Plotting.Core.DataModel;
 using System.Windows;

@@ -22,7 +22,6 @@ using System.Windows.Threading;
 using System.Collections;
 using GARNEMEX.Plotting.Core.Utilities;
 using GARNEMEX.Plotting.Core.DataModel.MetaData;
-using SciChart.Charting.ViewportManagers;
 using SciChart.Core.Extensions;
 using System.Collections.Concurrent;
 using GARNEMEX.CS.Collections;

@@ -1,7 +1,6 @@
 namespace GARNEMEX.Plotting.SciChart2D.Charts.Sci;
 using System;
 using SciChart.Drawing.Common;
-using SciChart.Drawing.HighQualityRasterizer;
 using SciChart.Drawing.HighSpeedRasterizer;
 
 /// <summary>

@@ -26,7 +26,7 @@ static class SciChartAxisUtilities
     static SciChart.Charting.Model.AxisCollection GetAxisCollection(SciChartSurface surface, Axis axis)
     {
         // Any value other than X_AXIS is treated as the Y axes.
-        if(axis == Axis.X_AXIS)
+        if(axis == Axis.X)
         {
             return surface.XAxes;
         }

@@ -179,10 +179,10 @@ internal static class SciChartAxisViewModelUtilities
         switch (axis)
         {
             case Axis.X:
-                axes = chartViewModel.AxisViewModel.XAxisViewModels;
+                axes = ((SciChartAxisViewModel)chartViewModel.AxisViewModel).XAxisViewModels;
                 break;
             case Axis.Y:
-                axes = chartViewModel.AxisViewModel.YAxisViewModels;
+                axes = ((SciChartAxisViewModel)chartViewModel.AxisViewModel).YAxisViewModels;
                 break;
             default:
                 // Any axis value other than X or Y throws.

@@ -85,14 +85,14 @@ namespace GARNEMEX.Plotting.SciChart2D.Editors.Data
                 if (shownXAxis || collapseXAxis == false)
                 {
                     shownXAxis = false;
-                    string xValue = GetLineDataValue(lineData, Core.Axis.XAxis);
+                    string xValue = GetLineDataValue(lineData, Core.Axis.X);
                     sb.Append(xValue).Append("\t");
                 }
-                string yValue = GetLineDataValue(lineData, Core.Axis.YAxis);
+                string yValue = GetLineDataValue(lineData, Core.Axis.Y);
                 sb.Append(yValue);
                 if (lineData.HasZAxis)
                 {
-                    string zValue = GetLineDataValue(lineData, Core.Axis.ZAxis);
+                    string zValue = GetLineDataValue(lineData, Core.Axis.Z);
                     sb.Append("\t").Append(zValue);
                 }
                 // No tab goes after the last line's values.
@@ -114,15 +114,15 @@ namespace GARNEMEX.Plotting.SciChart2D.Editors.Data
             string formatString = null;
             switch (axis)
             {
-                case Axis.XAxis:
+                case Axis.X:
                     dataArray = lineData.XArray;
                     formatString = lineData.XValueTableFormat;
                     break;
-                case Axis.YAxis:
+                case Axis.Y:
                     dataArray = lineData.YArray;
                     formatString = lineData.YValueTableFormat;
                     break;
-                case Axis.ZAxis:
+                case Axis.Z:
                     Console.WriteLine("ZAxis is not supported at this time.");
                     break;
             }
@@ -228,7 +228,7 @@ namespace GARNEMEX.Plotting.SciChart2D.Editors.Data
             SciLineData lineData = LineData[lineIndex];
             if (isWithinArray(lineData, axis))
             {
-                if (axis == Axis.XAxis)
+                if (axis == Axis.X)
                 {
                     var array = lineData.XArray;
                 }
@@ -255,7 +255,7 @@ namespace GARNEMEX.Plotting.SciChart2D.Editors.Data
                 SciLineData lineData = LineData[lineIndex];
                 if (isWithinArray(lineData, axis))
                 {
-                    Array array = (axis == Axis.XAxis ? lineData.XArray : lineData.YArray);
+                    Array array = (axis == Axis.X ? lineData.XArray : lineData.YArray);
                     // Array.SetValue throws if value cannot be stored in the array's element type,
                     // such as a DateTime into a double array.
                     array.SetValue(value, RowIndex);
@@ -269,7 +269,7 @@ namespace GARNEMEX.Plotting.SciChart2D.Editors.Data
         /// </summary>
         private bool isWithinArray(SciLineData lineData, Axis axis)
         {
-            Array array = (axis == Axis.XAxis) ? lineData.XArray : lineData.YArray;
+            Array array = (axis == Axis.X) ? lineData.XArray : lineData.YArray;
             return ((RowIndex >= 0) && (RowIndex < array.Length));
         }
 
@@ -282,7 +282,7 @@ namespace GARNEMEX.Plotting.SciChart2D.Editors.Data
             if (ValidateLineDataIndex(lineIndex))
             {
                 SciLineData lineData = LineData[lineIndex];
-                type = axis == Axis.XAxis ? lineData.XType : lineData.YType;
+                type = axis == Axis.X ? lineData.XType : lineData.YType;
             }
             return type;
         }

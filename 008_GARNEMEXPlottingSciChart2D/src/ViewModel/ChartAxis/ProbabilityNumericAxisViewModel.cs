@@ -3,7 +3,6 @@ using GARNEMEX.Plotting.SciChart2D.Charts.Sci.ChartAxis.Probability;
 using SciChart.Charting;
 using SciChart.Charting.Model.ChartSeries;
 using SciChart.Charting.Numerics.TickProviders;
-using SciChart.Charting.Theming;
 using SciChart.Charting.Visuals.Axes.LabelProviders;
 using SciChart.Data.Model;
 

@@ -1,6 +1,5 @@
 using System.Windows;
 using SciChart.Charting;
-using SciChart.Charting.Common.Extensions;
 using GARNEMEX.Plotting.Core.DataModel;
 using GARNEMEX.Plotting.Core.ViewModel;
 using GARNEMEX.Plotting.SciChart2D.ViewModel.LineData;

@@ -2,7 +2,6 @@ using System.ComponentModel;
 using System.Windows;
 using System.Windows.Media;
 using SciChart.Charting;
-using SciChart.Charting.Common.Extensions;
 using SciChart.Charting.Model.ChartSeries;
 using SciChart.Charting.Model.DataSeries;
 using GARNEMEX.Plotting.Core.ViewModel;

@@ -6,10 +6,7 @@ using GARNEMEX.Plotting.Core.DataModel;
 using GARNEMEX.Plotting.SciChart2D.ViewModel.Legend;
 using GARNEMEX.Plotting.SciChart2D.DataModel;
 using GARNEMEX.Plotting.SciChart2D.DataModel.HeatMap;
-using GARNEMEX.Plotting.SciChart2D.Services;
-using GARNEMEX.Plotting.SciChart2D.Services.HeatMaps;
 using GARNEMEX.Plotting.Core.ViewModel;
-using SciChart.Charting.ViewportManagers;
 
 namespace GARNEMEX.Plotting.SciChart2D.ViewModel.LineData
 {

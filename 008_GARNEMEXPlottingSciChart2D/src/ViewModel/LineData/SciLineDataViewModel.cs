@@ -1,7 +1,6 @@
 using System.Windows;
 using NLog;
 using SciChart.Charting;
-using SciChart.Charting.Common.Extensions;
 using SciChart.Charting.Model.ChartSeries;
 using SciChart.Charting.Model.DataSeries;
 using SciChart.Charting.Visuals.RenderableSeries;

@@ -44,8 +44,8 @@ namespace GARNEMEX.Plotting.SciChart2D.Charts.Sci.Factories
             renderSeries.AntiAliasing = true;
             // Axis ids are the axis names with units, which must match the ids of the chart axes
             // or the series will not bind to them.
-            renderSeries.XAxisId = data.GetAxisNameWithUnits(Axis.XAxis);
-            renderSeries.YAxisId = data.GetAxisNameWithUnits(Axis.YAxis);
+            renderSeries.XAxisId = data.GetAxisNameWithUnits(Axis.X);
+            renderSeries.YAxisId = data.GetAxisNameWithUnits(Axis.Y);
 
             // A palette is wrapped only when given; without one the series keeps its current
             // palette provider.

@@ -107,8 +107,8 @@ namespace GARNEMEX.Plotting.SciChart2D.Charts.Sci.Factories
                 vm.ColorMap.GradientStops.Add(gs);
             }
 
-            vm.XAxisId = data.GetAxisId(Axis.XAxis);
-            vm.YAxisId = data.GetAxisId(Axis.YAxis);
+            vm.XAxisId = data.GetAxisId(Axis.X);
+            vm.YAxisId = data.GetAxisId(Axis.Y);
         }
 
         public override bool CanUpdateRenderableSeries(IRenderableSeriesViewModel series, ILineData data)

@@ -4,7 +4,6 @@ using GARNEMEX.Plotting.SciChart2D.DataModel;
 using System;
 using SciChart.Charting.Model.ChartSeries;
 using SciChart.Charting.Model.DataSeries;
-using GARNEMEX.Plotting.SciChart2D.Charts.Sci.Styles;
 
 namespace GARNEMEX.Plotting.SciChart2D.Charts.Sci.Factories
 {

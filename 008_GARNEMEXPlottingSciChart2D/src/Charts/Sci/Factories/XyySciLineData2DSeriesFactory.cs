@@ -3,7 +3,6 @@ using SciChart.Charting.Model.DataSeries;
 using GARNEMEX.Plotting.Core.DataModel;
 using GARNEMEX.Plotting.SciChart2D.DataModel;
 using System;
-using GARNEMEX.Plotting.SciChart2D.Charts.Sci.Styles;
 
 namespace GARNEMEX.Plotting.SciChart2D.Charts.Sci.Factories
 {

@@ -1,7 +1,6 @@
 using GARNEMEX.Plotting.SciChart2D.Charts.Sci.PointMarkers.Renderers;
 using SciChart.Core.Extensions;
 using SciChart.Drawing.Common;
-using SciChart.Drawing.VisualXcceleratorRasterizer;
 using System.Windows;
 
 namespace GARNEMEX.Plotting.SciChart2D.Charts.Sci.PointMarkers

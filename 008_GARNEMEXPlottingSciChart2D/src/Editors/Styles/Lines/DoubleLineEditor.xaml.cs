@@ -1,7 +1,6 @@
 using System.ComponentModel;
 using System.Windows;
 using System.Windows.Controls;
-using GARNEMEX.CS.Extensions;
 using GARNEMEX.Plotting.SciChart2D.Editors.Styles.ViewModels.XyyEditor;
 
 namespace GARNEMEX.Plotting.SciChart2D.Editors.Styles.Lines

@@ -1,6 +1,5 @@
 using System.Windows;
 using System.Windows.Controls;
-using static GARNEMEX.Plotting.Core.Charts.ContextMenu.ContextMenuConstants;
 using GARNEMEX.Plotting.Core.Charts.ContextMenu;
 using System.Text;
 using System;

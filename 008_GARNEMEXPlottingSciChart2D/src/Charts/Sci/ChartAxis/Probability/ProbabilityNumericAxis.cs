@@ -3,7 +3,7 @@ using System.Linq;
 using System.Windows;
 using System.Windows.Media;
 using GARNEMEX.Plotting.SciChart2D.ViewModel.ChartAxis;
-using SciChart.Charting.ThemeManager;
+using SciChart.Charting.Numerics.CoordinateCalculators;
 using SciChart.Charting.Visuals.Axes;
 using SciChart.Charting.Visuals.Axes.LabelProviders;
 using SciChart.Core.Framework;
