@@ -20,8 +20,6 @@ namespace SciChart.Charting.Visuals.Axes
 
     public interface IAxisDelta<T> where T : IComparable
     {
-        T MajorDelta { get; set; }
-        T MinorDelta { get; set; }
     }
 
     public interface IAxis
@@ -213,21 +211,15 @@ namespace SciChart.Charting.Visuals.Axes.LabelProviders
     public interface ILabelProvider
     {
         string FormatLabel(IComparable dataValue);
-        string FormatCursorLabel(IComparable dataValue);
     }
 
-    /// <summary>Formats numbers with the axis's cursor format, or in general form.</summary>
+    /// <summary>Formats numbers with the axis's text format, or in general form.</summary>
     public class NumericLabelProvider : ILabelProvider
     {
-        public string CursorTextFormatting { get; set; }
-
         public string TextFormatting { get; set; }
 
         public virtual string FormatLabel(IComparable dataValue) =>
             dataValue is IFormattable f && TextFormatting != null ? f.ToString(TextFormatting, null) : dataValue?.ToString();
-
-        public virtual string FormatCursorLabel(IComparable dataValue) =>
-            dataValue is IFormattable f && CursorTextFormatting != null ? f.ToString(CursorTextFormatting, null) : dataValue?.ToString();
     }
 }
 
@@ -239,30 +231,14 @@ namespace SciChart.Charting.Numerics.TickProviders
     {
     }
 
-    /// <summary>Places ticks at the multiples of the axis deltas within the range.</summary>
+    /// <summary>Works out where an axis puts its ticks; the stand-in draws no axis and gives none.</summary>
     public class NumericTickProvider : ITickProvider
     {
-        public IList<double> GetMajorTicks(IRange<double> tickRange, IAxisDelta<double> tickDelta) => CalculateMajorTicks(tickRange, tickDelta);
-
-        public IList<double> GetMinorTicks(IRange<double> tickRange, IAxisDelta<double> tickDelta) =>
-            CalculateMinorTicks(tickRange, tickDelta, CalculateMajorTicks(tickRange, tickDelta));
-
-        protected virtual IList<double> CalculateMajorTicks(IRange<double> tickRange, IAxisDelta<double> tickDelta) =>
-            Multiples(tickRange, tickDelta.MajorDelta);
+        protected virtual IList<double> CalculateMajorTicks(IRange<double> tickRange, IAxisDelta<double> tickDelta) => new List<double>();
 
         protected virtual IList<double> CalculateMinorTicks(IRange<double> tickRange, IAxisDelta<double> tickDelta, IList<double> majorTicks) =>
             CalculateMinorTicks(tickRange, tickDelta);
 
-        protected virtual IList<double> CalculateMinorTicks(IRange<double> tickRange, IAxisDelta<double> tickDelta) =>
-            Multiples(tickRange, tickDelta.MinorDelta);
-
-        private static IList<double> Multiples(IRange<double> range, double delta)
-        {
-            var ticks = new List<double>();
-            if (delta <= 0) return ticks;
-            for (double t = Math.Ceiling(range.Min / delta) * delta; t <= range.Max; t += delta)
-                ticks.Add(t);
-            return ticks;
-        }
+        protected virtual IList<double> CalculateMinorTicks(IRange<double> tickRange, IAxisDelta<double> tickDelta) => new List<double>();
     }
 }

@@ -14,11 +14,9 @@ namespace SciChart.Core.Utility
     {
         public static SciChartDebugLogger Instance { get; } = new SciChartDebugLogger();
 
-        private ISciChartLoggerFacade _logger;
+        public ISciChartLoggerFacade Logger { get; private set; }
 
-        public void SetLogger(ISciChartLoggerFacade logger) => _logger = logger;
-
-        public void WriteLine(string format, params object[] args) => _logger?.Log(format, args);
+        public void SetLogger(ISciChartLoggerFacade logger) => Logger = logger;
     }
 }
 
@@ -28,13 +26,7 @@ namespace SciChart.Core.Framework
     {
     }
 
-    public interface ISuspendable
-    {
-        bool IsSuspended { get; }
-        IUpdateSuspender SuspendUpdates();
-    }
-
-    /// <summary>Counts nested suspensions of an ISuspendable; the last one disposed runs the resume action.</summary>
+    /// <summary>Runs the resume action when disposed, once.</summary>
     public sealed class UpdateSuspender : IUpdateSuspender
     {
         private readonly Action _onResume;
@@ -64,22 +56,10 @@ namespace SciChart.Core.Utility.Mouse
 
     public class ModifierMouseArgs : EventArgs
     {
-        public ModifierMouseArgs() { }
-
-        public ModifierMouseArgs(Point mousePoint, MouseButtons mouseButtons, ModifierKeys modifier, bool isMaster)
-        {
-            MousePoint = mousePoint;
-            MouseButtons = mouseButtons;
-            Modifier = modifier;
-            IsMaster = isMaster;
-        }
-
         public Point MousePoint { get; set; }
         public MouseButtons MouseButtons { get; set; }
-        public ModifierKeys Modifier { get; set; }
         public bool IsMaster { get; set; }
         public bool Handled { get; set; }
-        public int Delta { get; set; }
     }
 
     /// <summary>Names the group of modifiers that share mouse events across charts (kept only).</summary>
@@ -90,14 +70,12 @@ namespace SciChart.Core.Utility.Mouse
 
         public static void SetMouseEventGroup(DependencyObject element, string group) => element.SetValue(MouseEventGroupProperty, group);
 
-        public static string GetMouseEventGroup(DependencyObject element) => (string)element.GetValue(MouseEventGroupProperty);
     }
 
     public class ModifierKeyArgs : EventArgs
     {
         public ModifierKeyArgs(Key key) { Key = key; }
         public Key Key { get; }
-        public bool Handled { get; set; }
     }
 }
 

@@ -7,13 +7,8 @@ namespace SciChart.Charting
 {
     public static class SciChart2DInitializer
     {
-        public static string LicenseText { get; private set; }
-
-        public static Task LoadLibrariesAndLicenseAsync(string license, string tempDirectory)
-        {
-            LicenseText = license;
-            return Task.CompletedTask;
-        }
+        /// <summary>There is nothing to load or to license: the stand-in draws nothing.</summary>
+        public static Task LoadLibrariesAndLicenseAsync(string license, string tempDirectory) => Task.CompletedTask;
     }
 }
 

@@ -8,7 +8,6 @@ using System.Windows.Media.Imaging;
 using SciChart.Charting.ChartModifiers;
 using SciChart.Charting.Model;
 using SciChart.Charting.Model.DataSeries;
-using SciChart.Charting.Model;
 using SciChart.Charting.Visuals.RenderableSeries;
 using SciChart.Charting.Visuals.Axes;
 using SciChart.Core;
@@ -68,7 +67,7 @@ namespace SciChart.Charting.Visuals
         }
     }
 
-    public class SciChartSurface : Control, ISuspendable
+    public class SciChartSurface : Control
     {
         public static readonly DependencyProperty RenderableSeriesProperty = DependencyProperty.Register(
             nameof(RenderableSeries), typeof(ObservableCollection<IRenderableSeries>), typeof(SciChartSurface),
@@ -92,7 +91,6 @@ namespace SciChart.Charting.Visuals
         public ChartModifierSurface ModifierSurface { get; } = new ChartModifierSurface();
         public IRenderSurface RenderSurface { get; set; } = new HighSpeedRenderSurface();
         public ZoomHistoryManager ZoomHistoryManager { get; set; } = new ZoomHistoryManager();
-        public bool IsSuspended => _suspendCount > 0;
 
         public ObservableCollection<IRenderableSeries> RenderableSeries
         {
@@ -241,10 +239,6 @@ namespace SciChart.Charting.Visuals.RenderableSeries
         }
     }
 
-    public class FastLineRenderableSeries : BaseRenderableSeries
-    {
-    }
-
     public class FastBandRenderableSeries : BaseRenderableSeries
     {
         public bool IsDigitalLine { get; set; }
@@ -288,10 +282,6 @@ namespace SciChart.Charting.Visuals.RenderableSeries
             return -1;
         }
     }
-
-    public class FastUniformHeatmapRenderableSeries : BaseHeatmapRenderableSeries
-    {
-    }
 }
 
 namespace SciChart.Charting.Visuals.PointMarkers
@@ -308,7 +298,7 @@ namespace SciChart.Charting.Visuals.PointMarkers
     /// <summary>A marker drawn at each point of a series through a render context.</summary>
     public abstract class BasePointMarker : ContentControl, IPointMarker
     {
-        public new Color Fill { get; set; }
+        public Color Fill { get; set; }
         public Color Stroke { get; set; }
         public double StrokeThickness { get; set; } = 1;
 
