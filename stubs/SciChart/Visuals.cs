@@ -1,5 +1,5 @@
 // Plain stand-in for the commercial chart renderer's surface, renderable series and point markers: WPF elements
-// that keep their axes, series and modifiers and hand them the mouse; nothing is drawn.
+// that keep their axes, series and modifiers; nothing is drawn and no mouse input is passed on.
 using System.Collections.ObjectModel;
 using System.Windows;
 using System.Windows.Controls;
@@ -84,10 +84,10 @@ namespace SciChart.Charting.Visuals
 
         public AxisCollection XAxes { get; } = new AxisCollection();
         public AxisCollection YAxes { get; } = new AxisCollection();
-        public AxisArea AxisAreaLeft { get; } = new AxisArea { Name = "AxisAreaLeft" };
-        public AxisArea AxisAreaRight { get; } = new AxisArea { Name = "AxisAreaRight" };
-        public AxisArea AxisAreaTop { get; } = new AxisArea { Name = "AxisAreaTop" };
-        public AxisArea AxisAreaBottom { get; } = new AxisArea { Name = "AxisAreaBottom" };
+        public AxisArea AxisAreaLeft { get; } = new AxisArea();
+        public AxisArea AxisAreaRight { get; } = new AxisArea();
+        public AxisArea AxisAreaTop { get; } = new AxisArea();
+        public AxisArea AxisAreaBottom { get; } = new AxisArea();
         public ChartModifierSurface ModifierSurface { get; } = new ChartModifierSurface();
         public IRenderSurface RenderSurface { get; set; } = new HighSpeedRenderSurface();
         public ZoomHistoryManager ZoomHistoryManager { get; set; } = new ZoomHistoryManager();
@@ -137,15 +137,20 @@ namespace SciChart.Charting.Visuals
             return bitmap;
         }
 
-        /// <summary>Writes the surface to a file as an image of the type given.</summary>
+        /// <summary>Writes the surface to a file as an image, or an XPS document, of the type given.</summary>
         public void ExportToFile(string fileName, ExportType exportType, bool useXamlRenderSurface, Size? size = null)
         {
+            if (exportType == ExportType.Xps)
+            {
+                using var document = new System.Windows.Xps.Packaging.XpsDocument(fileName, System.IO.FileAccess.ReadWrite);
+                System.Windows.Xps.Packaging.XpsDocument.CreateXpsDocumentWriter(document).Write(this);
+                return;
+            }
             BitmapEncoder encoder = exportType switch
             {
                 ExportType.Jpeg => new JpegBitmapEncoder(),
-                ExportType.Bitmap => new BmpBitmapEncoder(),
                 ExportType.Png => new PngBitmapEncoder(),
-                _ => throw new NotSupportedException(exportType + " export"),
+                _ => new BmpBitmapEncoder(),
             };
             encoder.Frames.Add(BitmapFrame.Create(ExportToBitmapSource(useXamlRenderSurface, size)));
             using var stream = System.IO.File.Create(fileName);
