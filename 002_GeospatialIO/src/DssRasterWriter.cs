@@ -360,7 +360,7 @@ namespace Geospatial.IO
             }
         }
 
-        public static Rasters.RasterDefinition GetNativeRaster(Grid grid)
+        public static RasterDefinition GetNativeRaster(Grid grid)
         {
             int xct = grid.NumberOfCellsX;
             int yct = grid.NumberOfCellsY;

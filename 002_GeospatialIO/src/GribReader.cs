@@ -55,8 +55,8 @@ namespace Geospatial.IO
 			if (sectionNum == 2)
 			{
 				ParseSection2(bytes);
-				PeekSectionHeader(bytes, out sectionLength, out sectionNum);
 				bytes = bytes.Slice(sectionLength);
+				PeekSectionHeader(bytes, out sectionLength, out sectionNum);
 			}
 
 			if (sectionNum == 3)

@@ -115,7 +115,7 @@ public class H5MultiBandRasterProvider<T> : IDisposable, IMultiBandRasterProvide
                 if (item.RasterDefinition.IsNull())
                     return OperationResult.Fail(MessageCodes.GetCouldNotFindOrParseRequiredData(
                                                     fn, datasetName,
-                                                    nameof(Rasters.RasterDefinition)));
+                                                    nameof(RasterDefinition)));
 
                 // A tiled dataset always uses 256x256 blocks, matching
                 // H5MultiBandTileWriter.DefaultTileSize. An untiled dataset is read as one block

@@ -333,8 +333,8 @@ namespace Geospatial.IO.ORM
         static H5Serializers()
         {
             _serializers = new Dictionary<Type, H5Serializer>();
-            Register(typeof(Rasters.RasterDefinition), new H5RasterDefinitionSerializer());
-            Register(typeof(Vectors.Extent), new H5ExtentSerializer());
+            Register(typeof(Geospatial.Rasters.RasterDefinition), new H5RasterDefinitionSerializer());
+            Register(typeof(Geospatial.Vectors.Extent), new H5ExtentSerializer());
         }
 
         public static void Register(Type t, H5Serializer serializer)
@@ -373,7 +373,7 @@ namespace Geospatial.IO.ORM
         public override void Write(H5Writer hw, string group, string attrPrefix, object o)
         {
             // Objects of another type are ignored here, while the extent serializer throws.
-            if(o is Rasters.RasterDefinition raster)
+            if(o is Geospatial.Rasters.RasterDefinition raster)
             {
                 HDF5VectorReader.WriteAttribute(hw, group, raster, attrPrefix);
             }
@@ -389,7 +389,7 @@ namespace Geospatial.IO.ORM
 
         public override void Write(H5Writer hw, string group, string attrPrefix, object o)
         {
-            if(o is Vectors.Extent extent)
+            if(o is Geospatial.Vectors.Extent extent)
                 HDF5VectorReader.WriteAttribute(hw, group, extent, attrPrefix);
             else
                 throw new Exception("Object not of type Extent");

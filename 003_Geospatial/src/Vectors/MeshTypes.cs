@@ -23,7 +23,11 @@ namespace Geospatial.Vectors
         /// <summary>
         /// OldVersion means the mesh was built by an earlier version.
         /// </summary>
-        OldVersion
+        OldVersion,
+        /// <summary>
+        /// TargetMissing means the file does not hold the mesh, or a part of it, that was asked for.
+        /// </summary>
+        TargetMissing
     }
 
     /// <summary>
