@@ -5,6 +5,7 @@ using Geospatial.Vectors;
 using Microsoft.Extensions.Logging;
 using OSGeo.OGR;
 using OSGeo.OSR;
+using Feature = OSGeo.OGR.Feature;
 using System.Buffers.Binary;
 using System.Diagnostics;
 using System.Runtime.CompilerServices;
