@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using Utility.Extensions;
 using System.Data.SQLite;
 using Geospatial.Vectors;
-using Geospatial.Imaging;
 using Geospatial.GDALAssist;
 using System.Linq;
 

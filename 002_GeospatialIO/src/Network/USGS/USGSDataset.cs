@@ -1,4 +1,3 @@
-using Geospatial.Geometries;
 using System.Text.Json;
 
 
