@@ -1,4 +1,4 @@
-// Plain stand-in for the commercial chart renderer's data model (ranges, coordinate calculators); no rendering.
+// Plain stand-in for the commercial chart renderer's data model: value ranges.
 namespace SciChart.Data.Model
 {
     public interface IRange : ICloneable

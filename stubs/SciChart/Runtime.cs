@@ -1,5 +1,5 @@
-// Plain stand-in for the commercial chart renderer's start-up and helpers. It loads no native library; the licence
-// text handed in is only kept, since this stand-in draws nothing.
+// Plain stand-in for the commercial chart renderer's start-up and helpers. It loads no native library and takes no
+// licence: this stand-in draws nothing.
 using System.Windows;
 using System.Windows.Media;
 
