@@ -152,7 +152,6 @@ namespace SciChart.Charting.Model.ChartSeries
 
     public class LogarithmicNumericAxisViewModel : NumericAxisViewModel
     {
-        public double LogarithmicBase { get => Get<double>(10); set => Set(value); }
     }
 
     public class DateTimeAxisViewModel : AxisBaseViewModel
