@@ -1,16 +1,13 @@
 using System;
 using System.Collections.Generic;
 using GARNEMEX.Plotting.Core.Charts;
-using SciChart.Charting.ViewportManagers;
 using SciChart.Charting.Visuals;
 using GARNEMEX.Plotting.Core.DataModel;
 using System.Windows;
 using System.Collections;
-using GARNEMEX.Plotting.Core.Common;
 using SciChart.Data.Model;
 using System.Windows.Controls;
 using NLog;
-using GARNEMEX.Plotting.Core.Interface.Components;
 
 namespace GARNEMEX.Plotting.Core.Utilities
 {
