@@ -20,6 +20,19 @@ public class MessageClass
 	/// </summary>
 	public static readonly MessageClass Text = new("Text", MessageSeverity.Information, "{Text}");
 
+	public static readonly MessageClass TextWarning = new("TextWarning", MessageSeverity.Warning, "{Text}");
+	public static readonly MessageClass TextError = new("TextError", MessageSeverity.Error, "{Text}");
+
+	/// <summary>
+	/// The class of plain-text messages reported at <paramref name="level"/>.
+	/// </summary>
+	public static MessageClass ForLevel(Microsoft.Extensions.Logging.LogLevel level) => level switch
+	{
+		>= Microsoft.Extensions.Logging.LogLevel.Error => TextError,
+		Microsoft.Extensions.Logging.LogLevel.Warning => TextWarning,
+		_ => Text
+	};
+
 	public string Identifier { get; }
 	public MessageSeverity DefaultSeverity { get; }
 	public string TextTemplate { get; }

@@ -30,7 +30,9 @@ namespace Utility.Processes
         {
             // The /k switch keeps the console open after the file runs, and the path is quoted so
             // spaces survive.
-            ProcessStartInfo startInfo = new ProcessStartInfo("cmd.exe", "/k " + file.InDoubleQuotes());
+            ProcessStartInfo startInfo = OperatingSystem.IsWindows()
+                ? new ProcessStartInfo("cmd.exe", "/k " + file.InDoubleQuotes())
+                : new ProcessStartInfo("/bin/sh", file.InDoubleQuotes());
             startInfo.RedirectStandardError = false;
             startInfo.RedirectStandardOutput = false;
             startInfo.UseShellExecute = false;
@@ -177,11 +179,20 @@ namespace Utility.Processes
 
         public static Process GetParentProcess()
         {
+            if (!OperatingSystem.IsWindows())
+                return GetParentProcess(Environment.ProcessId);
             return GetParentProcess(Process.GetCurrentProcess().Handle);
         }
 
         public static Process GetParentProcess(int id)
         {
+            // Off Windows the parent id is the fourth field of /proc/<id>/stat, after the
+            // parenthesised name.
+            if (!OperatingSystem.IsWindows())
+            {
+                string stat = System.IO.File.ReadAllText($"/proc/{id}/stat");
+                return Process.GetProcessById(int.Parse(stat[(stat.LastIndexOf(')') + 2)..].Split(' ')[1]));
+            }
             Process process = Process.GetProcessById(id);
             return GetParentProcess(process.Handle);
         }

@@ -219,7 +219,7 @@ public class ProgressReporter : IProgress<int>
 
 		// The Message overload checks the level again; for this path both checks use the same
 		// level.
-		ReportMessage(new Message(msg, data), level);
+		ReportMessage(new Message(MessageClass.ForLevel(level), msg, data), level);
 	}
 	public void ReportMessage(Message msg, LogLevel level = LogLevel.Information)
 	{
