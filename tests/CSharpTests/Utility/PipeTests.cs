@@ -16,4 +16,22 @@ public class PipeTests
 		Assert.Equal("Perimeter 1", Pipe.ReadString(r));
 		Assert.Equal(new[] { "a", "", "c" }, Pipe.ReadStringArray(r));
 	}
+
+	[Fact]
+	public void ArraysOfValuesFlagsAndDatesRoundTrip()
+	{
+		var ms = new MemoryStream();
+		var w = new BinaryWriter(ms);
+		var when = new[] { new DateTime(2026, 1, 2, 3, 4, 5) };
+		Pipe.WriteArray(w, new[] { 1.5, -2.0 });
+		Pipe.WriteArray(w, new[] { true, false, true });
+		Pipe.WriteArray(w, when);
+		Pipe.WriteArray(w, Array.Empty<int>());
+		ms.Position = 0;
+		var r = new BinaryReader(ms);
+		Assert.Equal(new[] { 1.5, -2.0 }, Pipe.ReadArray<double>(r));
+		Assert.Equal(new[] { true, false, true }, Pipe.ReadArray<bool>(r));
+		Assert.Equal(when, Pipe.ReadArray<DateTime>(r));
+		Assert.Empty(Pipe.ReadArray<int>(r));
+	}
 }
