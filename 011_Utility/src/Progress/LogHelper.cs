@@ -15,7 +15,12 @@ namespace Utility.Progress
         Warning,
         FatalError,
         ProgressUpdate,
-        Debug
+        Debug,
+        // Names the callers of ReportMessage use for the same kinds.
+        Info = Status,
+        Error = FatalError,
+        ErrorMsg = FatalError,
+        Diagnostic = Debug
     }
 
     public enum LogVerbosity

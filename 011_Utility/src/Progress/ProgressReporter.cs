@@ -221,6 +221,20 @@ public class ProgressReporter : IProgress<int>
 		// level.
 		ReportMessage(new Message(MessageClass.ForLevel(level), msg, data), level);
 	}
+	/// <summary>
+	/// Reports at the log level of the message kind: errors, warnings, debug output, or information.
+	/// </summary>
+	public void ReportMessage(string msg, MessageType type)
+	{
+		ReportMessage(msg, type switch
+		{
+			MessageType.FatalError => LogLevel.Error,
+			MessageType.Warning => LogLevel.Warning,
+			MessageType.Debug => LogLevel.Debug,
+			_ => LogLevel.Information
+		});
+	}
+
 	public void ReportMessage(Message msg, LogLevel level = LogLevel.Information)
 	{
 		if (!_allowMutation)

@@ -33,7 +33,7 @@ public class ProgressTests
 		var logger = new ListLogger();
 		var pr = new ProgressReporter(new LoggerProgressTarget(logger));
 		pr.ReportError("bad");
-		pr.ReportWarning("odd");
+		pr.ReportMessage("odd", MessageType.Warning);
 		pr.ReportMessage("fine");
 		Assert.Equal([(LogLevel.Error, "bad"), (LogLevel.Warning, "WARNING: odd"), (LogLevel.Trace, "fine")], logger.Entries);
 
