@@ -27,7 +27,7 @@ public class OperationResult
 		return res;
 	}
 
-	public static OperationResult Fail(string message) => Fail(new Message(message));
+	public static OperationResult Fail(string message) => Fail(new Message(MessageClass.TextError, message, []));
 
 	public static OperationResult Fail(string operation, Exception e) => Fail(Exception.Create(operation, e.Message));
 

@@ -96,13 +96,13 @@ public class CacheManager<TKey, TValue> : ICacheManager<TKey, TValue>, ICacheMan
 			var e = new Entry { Value = value, Size = _sizeOf(value), LastAccess = ++_clock };
 			_entries[key] = e;
 			_currentSize += e.Size;
-			evicted = EvictOver(MaxCacheSizeBytes, key);
+			evicted = EvictOver(MaxCacheSizeBytes, true, key);
 		}
 		RaiseEvicted(evicted);
 		return value;
 	}
 
-	private List<KeyValuePair<TKey, TValue>> EvictOver(long limit, TKey keep)
+	private List<KeyValuePair<TKey, TValue>> EvictOver(long limit, bool hasKeep, TKey keep)
 	{
 		List<KeyValuePair<TKey, TValue>> evicted = null;
 		if (_currentSize <= limit)
@@ -111,7 +111,7 @@ public class CacheManager<TKey, TValue> : ICacheManager<TKey, TValue>, ICacheMan
 		{
 			if (_currentSize <= limit)
 				break;
-			if (limit > 0 && _entries.Comparer.Equals(kv.Key, keep))
+			if (hasKeep && _entries.Comparer.Equals(kv.Key, keep))
 				continue;
 			_entries.Remove(kv.Key);
 			_currentSize -= kv.Value.Size;
@@ -151,7 +151,7 @@ public class CacheManager<TKey, TValue> : ICacheManager<TKey, TValue>, ICacheMan
 	{
 		List<KeyValuePair<TKey, TValue>> evicted;
 		lock (_sync)
-			evicted = EvictOver(-1, default);
+			evicted = EvictOver(-1, false, default);
 		RaiseEvicted(evicted);
 	}
 
@@ -159,7 +159,7 @@ public class CacheManager<TKey, TValue> : ICacheManager<TKey, TValue>, ICacheMan
 	{
 		List<KeyValuePair<TKey, TValue>> evicted;
 		lock (_sync)
-			evicted = EvictOver(MaxCacheSizeBytes, default);
+			evicted = EvictOver(MaxCacheSizeBytes, false, default);
 		RaiseEvicted(evicted);
 	}
 	#endregion
