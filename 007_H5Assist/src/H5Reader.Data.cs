@@ -154,6 +154,14 @@ public partial class H5Reader
 
     public void ReadRow<T>(H5DatasetID dset, int row, T[] buffer) where T : unmanaged => ReadPartialRow(dset, row, 0, buffer.AsMemory());
 
+    /// <summary>Reads one whole row of an open 2-D dataset into a new array.</summary>
+    public void ReadRow<T>(H5DatasetID dset, int row, out T[] buffer) where T : unmanaged
+    {
+        var dims = DatasetDims(dset.ID);
+        buffer = new T[dims.Length > 1 ? (long)dims[^1] : 1];
+        ReadPartialRow(dset, row, 0, buffer.AsMemory());
+    }
+
     /// <summary>Reads buffer.Length values of one row, starting at column offset.</summary>
     public unsafe void ReadPartialRow<T>(H5DatasetID dset, int row, int offset, Memory<T> buffer) where T : unmanaged
     {
@@ -230,26 +238,24 @@ public partial class H5Reader
     }
 
     /// <summary>
-    /// Reads a jagged set stored as an info dataset (rows of start index and count) and a values dataset
-    /// (rows of values), handing the values rows of each item to build.
+    /// Reads a jagged set stored as an info dataset (rows of start row and row count) and a values dataset
+    /// (rows of values), handing each item's block of values rows to each, in order.
     /// </summary>
-    public List<TOut> ReadJagged<T, TOut>(string infoDataset, string valuesDataset, Func<T[,], TOut> build)
+    public void ReadJagged(string infoDataset, string valuesDataset, Action<double[,]> each)
     {
         int[,] info = null;
         ReadDataset(infoDataset, ref info);
-        T[,] values = null;
+        double[,] values = null;
         ReadDataset(valuesDataset, ref values);
         int cols = values.GetLength(1);
-        var result = new List<TOut>(info.GetLength(0));
         for (int i = 0; i < info.GetLength(0); i++)
         {
             int start = info[i, 0], count = info[i, 1];
-            var item = new T[count, cols];
+            var item = new double[count, cols];
             for (int r = 0; r < count; r++)
                 for (int c = 0; c < cols; c++) item[r, c] = values[start + r, c];
-            result.Add(build(item));
+            each(item);
         }
-        return result;
     }
 
     #endregion

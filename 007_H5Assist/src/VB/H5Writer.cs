@@ -473,6 +473,35 @@ namespace H5Assist.VB
 
         #endregion
 
+        /// <summary>
+        /// Writes a jagged set as an info dataset (per item: start row and row count in the values dataset) and a
+        /// values dataset of cols columns; fill puts the values of one row of an item into its buffer.
+        /// </summary>
+        public void WriteJagged<TItem>(string infoDataset, string valuesDataset, IList<TItem> items, int cols,
+            Func<TItem, int> count, Action<TItem, int, double[]> fill)
+        {
+            var info = new int[items.Count, 2];
+            int total = 0;
+            for (int i = 0; i < items.Count; i++)
+            {
+                info[i, 0] = total;
+                info[i, 1] = count(items[i]);
+                total += info[i, 1];
+            }
+            var values = new double[total, cols];
+            var buf = new double[cols];
+            int row = 0;
+            for (int i = 0; i < items.Count; i++)
+                for (int k = 0; k < info[i, 1]; k++, row++)
+                {
+                    Array.Clear(buf);
+                    fill(items[i], k, buf);
+                    for (int c = 0; c < cols; c++) values[row, c] = buf[c];
+                }
+            WriteArray(infoDataset, info);
+            WriteArray(valuesDataset, values);
+        }
+
         #region Compound datasets
 
         /// <summary>Creates an empty 1-D compound dataset of the given fields that grows by AddCompoundElement.</summary>
