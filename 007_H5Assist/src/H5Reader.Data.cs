@@ -82,13 +82,14 @@ public partial class H5Reader
     /// <summary>Reads a block of a dataset into dest, with start and count per dimension.</summary>
     internal static void ReadBlock(long d, ulong[] start, ulong[] count, Array dest)
     {
+        long n = count.Aggregate(1L, (a, b) => a * (long)b);
+        if (n == 0) return;
         long fs = H5.H5Dget_space(d);
         long ms = H5.H5Screate_simple(count.Length, count, null);
         try
         {
             H5.Check(H5.H5Sselect_hyperslab(fs, 0, start, null, count, null), "select");
-            long n = count.Aggregate(1L, (a, b) => a * (long)b);
-            if (n > 0) H5Types.Read(d, false, ms, fs, dest, n);
+            H5Types.Read(d, false, ms, fs, dest, n);
         }
         finally { H5.H5Sclose(ms); H5.H5Sclose(fs); }
     }

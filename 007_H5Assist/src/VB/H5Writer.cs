@@ -285,6 +285,7 @@ namespace H5Assist.VB
 
         void WriteBlock(long d, ulong[] start, ulong[] count, Array data)
         {
+            if (count.Any(c => c == 0)) return;
             long fs = H5.H5Dget_space(d);
             long ms = H5.H5Screate_simple(count.Length, count, null);
             try
