@@ -36,7 +36,7 @@ public class CompoundTypeDefinition
 
     public void AddField<T>(string name) => AddField(typeof(T), name);
 
-    /// <summary>Adds a numeric (or bool) field; strings need AddStringField.</summary>
+    /// <summary>Adds a numeric field, or a bool field (stored as an 8-bit FALSE/TRUE enum); strings need AddStringField.</summary>
     public void AddField(Type type, string name)
     {
         if (type == typeof(string)) throw new ArgumentException("String fields need a length: use AddStringField.", nameof(type));
@@ -66,6 +66,7 @@ public class CompoundTypeDefinition
                 H5.H5Tset_size(ft, (nuint)f.Size);
                 H5.H5Tset_strpad(ft, H5.T_STR_NULLPAD);
             }
+            else if (f.Type == typeof(bool)) ft = H5.CreateBoolType();
             else ft = H5.H5Tcopy(H5Types.Native(f.Type));
             H5.Check(H5.H5Tinsert(t, f.Name, (nuint)f.Offset, ft), "insert field " + f.Name);
             H5.H5Tclose(ft);

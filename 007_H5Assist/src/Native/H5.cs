@@ -202,6 +202,8 @@ internal static unsafe class H5
     [DllImport(Lib)] internal static extern nint H5Tget_member_name(long type, uint idx);
     [DllImport(Lib)] internal static extern nuint H5Tget_member_offset(long type, uint idx);
     [DllImport(Lib)] internal static extern long H5Tget_member_type(long type, uint idx);
+    [DllImport(Lib)] internal static extern long H5Tenum_create(long baseType);
+    [DllImport(Lib)] internal static extern int H5Tenum_insert(long type, string name, void* value);
     [DllImport(Lib)] internal static extern int H5Tget_array_ndims(long type);
     [DllImport(Lib)] internal static extern int H5Tget_array_dims2(long type, ulong[] dims);
 
@@ -238,6 +240,16 @@ internal static unsafe class H5
     }
 
     internal const int Z_FILTER_DEFLATE = 1;
+
+    /// <summary>The boolean type of compound fields: an 8-bit enum FALSE = 0, TRUE = 1 (the caller closes it).</summary>
+    internal static long CreateBoolType()
+    {
+        long t = H5Tenum_create(T_NATIVE_SCHAR);
+        sbyte f = 0, tr = 1;
+        H5Tenum_insert(t, "FALSE", &f);
+        H5Tenum_insert(t, "TRUE", &tr);
+        return t;
+    }
 
     internal static void Check(int status, string what)
     {

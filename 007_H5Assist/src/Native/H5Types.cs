@@ -40,6 +40,7 @@ internal static unsafe class H5Types
             case H5.T_ENUM:
             case H5.T_BITFIELD:
                 bool unsigned = cls != H5.T_ENUM && H5.H5Tget_sign(type) == H5.T_SGN_NONE;
+                if (cls == H5.T_ENUM && size == 1 && IsBoolEnum(type)) return typeof(bool);
                 if (cls == H5.T_ENUM)
                 {
                     long sup = H5.H5Tget_super(type);
@@ -59,6 +60,20 @@ internal static unsafe class H5Types
             case H5.T_OPAQUE: return typeof(byte);
             default: return typeof(object);
         }
+    }
+
+    /// <summary>True for a two-member enum named FALSE and TRUE, the way booleans are stored in compound fields.</summary>
+    static bool IsBoolEnum(long type)
+    {
+        if (H5.H5Tget_nmembers(type) != 2) return false;
+        var names = new string[2];
+        for (uint i = 0; i < 2; i++)
+        {
+            nint p = H5.H5Tget_member_name(type, i);
+            names[i] = Marshal.PtrToStringUTF8(p)?.ToUpperInvariant();
+            H5.H5free_memory(p);
+        }
+        return names.Contains("FALSE") && names.Contains("TRUE");
     }
 
     static long TypeOf(long obj, bool attr) => attr ? H5.H5Aget_type(obj) : H5.H5Dget_type(obj);

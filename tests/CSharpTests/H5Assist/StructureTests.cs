@@ -42,8 +42,9 @@ public class StructureTests
             def.AddStringField("Name", 8);
             def.AddField<int>("ID");
             def.AddField(typeof(double), "Value");
+            def.AddField<bool>("Permanent");
             w.Create1DCompoundDataset("Tables/Rows", 10, def);
-            w.AddCompoundElement("Tables/Rows", "first", 1, 1.5);
+            w.AddCompoundElement("Tables/Rows", "first", 1, 1.5, true);
             w.AddCompoundElement("Tables/Rows", "second", 2, -2.5);
 
             w.Create1DCompoundDataset("Tables/Columns", 10, def);
@@ -57,7 +58,8 @@ public class StructureTests
         using var r = new global::H5Assist.H5Reader(f);
         Assert.Equal(typeof(CompoundFieldDefinition), r.GetDatasetType("Tables/Rows"));
         var cols = r.ReadCompoundElements("Tables/Rows");
-        Assert.Equal(new[] { "Name", "ID", "Value" }, cols.Keys.Select(k => k.Name));
+        Assert.Equal(new[] { "Name", "ID", "Value", "Permanent" }, cols.Keys.Select(k => k.Name));
+        Assert.Equal(new[] { true, false }, (bool[])cols.Values.Last());
         Assert.Equal(new[] { "first", "second" }, (string[])cols.Values.First());
         var ds = r.ReadCompoundDataset("Tables/Columns");
         Assert.Equal(new[] { 7, 8, 9 }, ds.GetColumn<int>("ID"));
