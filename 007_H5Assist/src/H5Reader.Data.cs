@@ -329,5 +329,17 @@ public partial class H5Reader
         ReadChunkDirect(dset, chunkIdx, buffer.AsMemory());
     }
 
+    /// <summary>Reads one whole chunk of a 2-D dataset into a chunk-shaped 2-D array (rows x columns of the chunk).</summary>
+    public void ReadChunkDirectVB<T>(H5DatasetID dset, int[] chunkIdx, ref T[,] buffer) where T : unmanaged
+    {
+        var chunk = ChunkDims(dset.ID) ?? DatasetDims(dset.ID);
+        if (chunk.Length != 2) throw new IncorrectDimensionException(dset.DatasetName, 2);
+        if (buffer == null || buffer.GetLength(0) != (int)chunk[0] || buffer.GetLength(1) != (int)chunk[1])
+            buffer = new T[chunk[0], chunk[1]];
+        var flat = new T[buffer.Length];
+        ReadChunkDirect(dset, chunkIdx, flat.AsMemory());
+        MemoryMarshal.AsBytes(flat.AsSpan()).CopyTo(MemoryMarshal.CreateSpan(ref MemoryMarshal.GetArrayDataReference(buffer), buffer.Length * System.Runtime.CompilerServices.Unsafe.SizeOf<T>()));
+    }
+
     #endregion
 }
