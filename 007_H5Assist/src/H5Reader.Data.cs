@@ -137,6 +137,28 @@ public partial class H5Reader
         finally { H5.H5Dclose(d); }
     }
 
+    /// <summary>Reads numRows rows from startRow of an open dataset into a rows x columns array.</summary>
+    public void ReadRows<T>(H5DatasetID dset, int startRow, int numRows, ref T[,] data)
+    {
+        CheckOpen();
+        var dims = DatasetDims(dset.ID);
+        int cols = (int)RowLength(dims);
+        if (data == null || data.GetLength(0) != numRows || data.GetLength(1) != cols) data = new T[numRows, cols];
+        var (s, c) = RowBlock(dims, startRow, numRows);
+        ReadBlock(dset.ID, s, c, data);
+    }
+
+    /// <summary>Reads numRows rows from startRow of an open dataset, flattened row after row.</summary>
+    public void ReadRows<T>(H5DatasetID dset, int startRow, int numRows, ref T[] data)
+    {
+        CheckOpen();
+        var dims = DatasetDims(dset.ID);
+        long n = numRows * RowLength(dims);
+        if (data == null || data.Length != n) data = new T[n];
+        var (s, c) = RowBlock(dims, startRow, numRows);
+        ReadBlock(dset.ID, s, c, data);
+    }
+
     /// <summary>Returns numRows rows from startRow as a rows x columns array.</summary>
     public T[,] ReadRows<T>(string name, int startRow, int numRows)
     {

@@ -344,6 +344,19 @@ namespace H5Assist.VB
             WriteRowsAt(dset.ID, data, numRows, startRow);
         }
 
+        /// <summary>Writes data (all of its values, row-major) as numRows rows at startRow, growing the dataset when needed.</summary>
+        public void AddRows<T>(string name, T[,] data, int numRows, long startRow)
+        {
+            long d = OpenForAppend(name);
+            try { WriteRowsAt(d, data, numRows, startRow); } finally { H5.H5Dclose(d); }
+        }
+
+        public void AddRows<T>(H5DatasetID dset, T[,] data, int numRows, long startRow)
+        {
+            CheckOpen();
+            WriteRowsAt(dset.ID, data, numRows, startRow);
+        }
+
         /// <summary>Appends one column to a 2-D extendible dataset.</summary>
         public void AddColumn<T>(string name, T[] column)
         {
