@@ -37,7 +37,7 @@ public partial class H5Reader
             long n = H5.H5Sget_simple_extent_npoints(s);
             Type stored = H5Types.ToClr(t);
             bool direct = typeof(T) == typeof(string) || typeof(T) == typeof(object)
-                || (stored != typeof(string) && (H5Types.Native(typeof(T)) > 0));
+                || (stored != typeof(string) && (stored != typeof(bool) || typeof(T) == typeof(bool)) && H5Types.Native(typeof(T)) > 0);
             if (direct)
             {
                 var r = new T[n];

@@ -76,6 +76,13 @@ internal static unsafe class H5Types
         return names.Contains("FALSE") && names.Contains("TRUE");
     }
 
+    static bool StoredAsBool(long obj, bool attr)
+    {
+        long t = TypeOf(obj, attr);
+        try { return H5.H5Tget_class(t) == H5.T_ENUM && ToClr(t) == typeof(bool); }
+        finally { H5.H5Tclose(t); }
+    }
+
     static long TypeOf(long obj, bool attr) => attr ? H5.H5Aget_type(obj) : H5.H5Dget_type(obj);
 
     static int Io(long obj, bool attr, bool write, long memType, long memSpace, long fileSpace, void* buf)
@@ -100,7 +107,13 @@ internal static unsafe class H5Types
         if (et == typeof(bool))
         {
             var b = new byte[count];
-            ReadPrimitive(obj, attr, memSpace, fileSpace, b, typeof(byte));
+            if (StoredAsBool(obj, attr))
+            {
+                long bt = H5.CreateBoolType();
+                try { fixed (byte* p = b) H5.Check(Io(obj, attr, false, bt, memSpace, fileSpace, p), "read"); }
+                finally { H5.H5Tclose(bt); }
+            }
+            else ReadPrimitive(obj, attr, memSpace, fileSpace, b, typeof(byte));
             CopyFlat(b.Select(v => v != 0).ToArray(), dest);
             return;
         }
@@ -136,7 +149,7 @@ internal static unsafe class H5Types
             {
                 Type clr = ToClr(ft);
                 var tmp = Array.CreateInstance(clr, count);
-                ReadPrimitive(obj, attr, memSpace, fileSpace, tmp, clr);
+                Read(obj, attr, memSpace, fileSpace, tmp, count);
                 for (int i = 0; i < count; i++) result[i] = Convert.ToString(tmp.GetValue(i), System.Globalization.CultureInfo.InvariantCulture);
                 return result;
             }
@@ -218,7 +231,10 @@ internal static unsafe class H5Types
         if (et == typeof(bool))
         {
             var b = Flat<bool>(src).Select(v => v ? (byte)1 : (byte)0).ToArray();
-            Write(obj, attr, memSpace, fileSpace, b);
+            if (!StoredAsBool(obj, attr)) { Write(obj, attr, memSpace, fileSpace, b); return; }
+            long bt = H5.CreateBoolType();
+            try { fixed (byte* p = b) H5.Check(Io(obj, attr, true, bt, memSpace, fileSpace, p), "write"); }
+            finally { H5.H5Tclose(bt); }
             return;
         }
         long m = Native(et);
@@ -239,7 +255,10 @@ internal static unsafe class H5Types
         return bytes;
     }
 
-    /// <summary>The file type to create for values of element type et (strings: fixed length, null-terminated).</summary>
+    /// <summary>
+    /// The file type to create for values of element type et (strings: fixed length, null-terminated; booleans:
+    /// an 8-bit FALSE/TRUE enum).
+    /// </summary>
     internal static long FileType(Type et, Array data)
     {
         if (et == typeof(string))
@@ -251,6 +270,7 @@ internal static unsafe class H5Types
             H5.H5Tset_strpad(t, H5.T_STR_NULLTERM);
             return t;
         }
+        if (et == typeof(bool)) return H5.CreateBoolType();
         long n = Native(et);
         if (n < 0) throw new IncorrectTypeException(et.Name, typeof(double));
         return H5.H5Tcopy(n);

@@ -324,6 +324,13 @@ namespace H5Assist.VB
             try { WriteRowsAt(d, row, 1, (long)DatasetDims(d)[0]); } finally { H5.H5Dclose(d); }
         }
 
+        /// <summary>Appends one row to an open 2-D extendible dataset.</summary>
+        public void AddRow<T>(H5DatasetID dset, T[] row)
+        {
+            CheckOpen();
+            WriteRowsAt(dset.ID, row, 1, (long)DatasetDims(dset.ID)[0]);
+        }
+
         /// <summary>Appends rows to a 2-D extendible dataset.</summary>
         public void AddRows<T>(string name, T[,] rows)
         {

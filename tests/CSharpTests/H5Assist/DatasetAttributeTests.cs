@@ -74,6 +74,9 @@ public class DatasetAttributeTests
         Assert.Equal(new byte[] { 9, 8, 7 }, hash);
         bool enabled = false;
         Assert.True(r.TryReadAttributeScalar("/", "Enabled", ref enabled) && enabled);
+        Assert.Equal(typeof(bool), r.GetAttributeNamesAndTypes("/")["Enabled"]);
+        Assert.Equal(1, r.ReadAttributeScalar<int>("/", "Enabled"));
+        Assert.Equal(true, r.ReadAllAttributes("/")["Enabled"]);
         int missing = -1;
         Assert.False(r.TryReadAttributeScalar("G", "Gone", ref missing));
         Assert.Equal(new[] { "Columns", "Count", "Extents", "Hash", "Ratio", "Title" }, r.GetAttributeNames("G"));
