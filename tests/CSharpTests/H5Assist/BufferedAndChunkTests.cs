@@ -63,4 +63,23 @@ public class BufferedAndChunkTests
         w.ReadChunkDirect(big, new[] { 1 }, out float[] second);
         Assert.Equal((float)chunk[0], second[0]);
     }
+    [Fact]
+    public void TransposeStoresColumnChunksReadBackWhole()
+    {
+        using var tmp = new TempH5();
+        using var w = new H5Writer(tmp.File());
+        var grid = new float[4, 5];
+        for (int r = 0; r < 4; r++) for (int c = 0; c < 5; c++) grid[r, c] = r * 10 + c;
+        w.WriteArray("ByRow", grid);
+        w.TransposeToColumnChunkingVB<float>("ByRow", w, "ByCol", 2);
+        Assert.Equal(new long[] { 4, 2 }, w.GetChunkSize("ByCol"));
+        using var d = w.OpenDataset("ByCol");
+        float[,] chunk = null;
+        w.ReadChunkDirectVB(d, new[] { 0, 2 }, ref chunk);
+        Assert.Equal(new float[,] { { 4, 0 }, { 14, 0 }, { 24, 0 }, { 34, 0 } }, chunk);
+        w.Rechunk2D<float>("ByCol", 3);
+        Assert.Equal(new long[] { 3, 5 }, w.GetChunkSize("ByCol"));
+        float[,] back = null; w.ReadDataset("ByCol", ref back);
+        Assert.Equal(grid, back);
+    }
 }

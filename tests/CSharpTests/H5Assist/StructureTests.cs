@@ -32,6 +32,40 @@ public class StructureTests
     }
 
     [Fact]
+    public void ObjectsAreCopiedBetweenFilesAndFilesSqueezed()
+    {
+        using var tmp = new TempH5();
+        string a = tmp.File("a.h5"), b = tmp.File("b.h5");
+        using (var w = new global::H5Assist.H5Writer(a))
+        {
+            w.WriteArray("Geometry/Big", Enumerable.Range(0, 50000).Select(i => Math.Sin(i)).ToArray());
+            w.WriteArray("Geometry/Tail", new[] { 1 });
+            w.WriteArray("Geometry/Keep", new[] { 1, 2, 3 });
+            w.WriteAttribute("/", "File Type", "HEC-RAS Geometry");
+            w.WriteAttribute("Geometry", "Title", "g1");
+        }
+        using (var r = new global::H5Assist.H5Reader(a))
+        using (var w = new global::H5Assist.H5Writer(b))
+        {
+            r.CopyTo(w, "Geometry", "Copied/Geometry");
+            r.CopyAttributesTo(w, "/", "/");
+        }
+        using (var w = new global::H5Assist.H5Writer(a)) w.Delete("Geometry/Big");
+        long before = new FileInfo(a).Length;
+        global::H5Assist.VB.H5Writer.Squeeze(a);
+        Assert.True(new FileInfo(a).Length < before / 2);
+        foreach (var f in new[] { a, b })
+        {
+            using var r = new global::H5Assist.H5Reader(f);
+            string g = f == a ? "Geometry" : "Copied/Geometry";
+            int[] keep = null; r.ReadDataset(g + "/Keep", ref keep);
+            Assert.Equal(new[] { 1, 2, 3 }, keep);
+            Assert.Equal("g1", r.TryReadStringAttributeScalar(g, "Title"));
+            Assert.Equal("HEC-RAS Geometry", r.TryReadStringAttributeScalar("/", "File Type"));
+        }
+    }
+
+    [Fact]
     public void CompoundDatasetsRoundTripByElementAndByColumn()
     {
         using var tmp = new TempH5();
