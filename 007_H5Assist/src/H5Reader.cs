@@ -310,6 +310,11 @@ public partial class H5Reader : IDisposable
 
     #endregion
 
+    ~H5Reader()
+    {
+        if (_fid >= 0) H5.H5Fclose(_fid);
+    }
+
     public void Dispose()
     {
         if (_disposed) return;

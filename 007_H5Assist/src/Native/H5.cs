@@ -109,7 +109,7 @@ internal static unsafe class H5
     internal const int T_INTEGER = 0, T_FLOAT = 1, T_STRING = 3, T_BITFIELD = 4, T_OPAQUE = 5, T_COMPOUND = 6, T_ENUM = 8, T_VLEN = 9, T_ARRAY = 10;
     internal const int T_SGN_NONE = 0;
     internal const int T_STR_NULLTERM = 0, T_STR_NULLPAD = 1;
-    internal const int S_SCALAR = 0, S_SIMPLE = 1;
+    internal const int S_SCALAR = 0, S_SIMPLE = 1, S_NULL = 2;
     internal const int D_CHUNKED = 2;
     internal const int L_TYPE_EXTERNAL = 64;
 

@@ -100,11 +100,13 @@ namespace H5Assist.VB
                 if (H5.H5Aexists(obj, attributeName) > 0) H5.H5Adelete(obj, attributeName);
                 Type et = values.GetType().GetElementType();
                 long ft = H5Types.FileType(et, values);
-                long space = scalar ? H5.H5Screate(H5.S_SCALAR) : H5.H5Screate_simple(1, new[] { (ulong)values.Length }, null);
+                long space = scalar ? H5.H5Screate(H5.S_SCALAR)
+                    : values.Length == 0 ? H5.H5Screate(H5.S_NULL)
+                    : H5.H5Screate_simple(1, new[] { (ulong)values.Length }, null);
                 try
                 {
                     long a = H5.Check(H5.H5Acreate2(obj, attributeName, ft, space, H5.P_DEFAULT, H5.P_DEFAULT), "create attribute " + attributeName);
-                    try { H5Types.Write(a, true, H5.S_ALL, H5.S_ALL, values); }
+                    try { if (values.Length > 0) H5Types.Write(a, true, H5.S_ALL, H5.S_ALL, values); }
                     finally { H5.H5Aclose(a); }
                 }
                 finally { H5.H5Sclose(space); H5.H5Tclose(ft); }
