@@ -17,7 +17,6 @@ public partial class H5Reader : IDisposable
     public string Filename { get; }
     public bool IsDisposed => _disposed;
 
-    static bool _logging = true;
     static bool _safetyChecks = true;
 
     /// <summary>Opens an existing file for reading.</summary>
@@ -57,8 +56,8 @@ public partial class H5Reader : IDisposable
         return H5.H5Fis_hdf5(filename) > 0;
     }
 
-    /// <summary>Turns the library's error reporting to the log on or off.</summary>
-    public static void SetLogging(bool enabled) => _logging = enabled;
+    /// <summary>Turns the logging of failed HDF5 calls on or off.</summary>
+    public static void SetLogging(bool enabled) => H5.LogErrors = enabled;
 
     /// <summary>With safety checks off, reads skip the existence checks that give a clear error for a missing path.</summary>
     public static void SetSafetyChecks(bool enabled) => _safetyChecks = enabled;

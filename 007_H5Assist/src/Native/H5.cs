@@ -71,7 +71,7 @@ internal static unsafe class H5
         {
             if (_initialized) return;
             H5open();
-            if (Environment.GetEnvironmentVariable("H5DEBUG") == null) H5Eset_auto2(0, 0, 0);
+            H5Eset_auto2(0, 0, 0);
             var lib = Resolve(Lib, typeof(H5).Assembly, null);
             long G(string sym) => Marshal.ReadInt64(NativeLibrary.GetExport(lib, sym));
             T_NATIVE_SCHAR = G("H5T_NATIVE_SCHAR_g");
@@ -251,14 +251,25 @@ internal static unsafe class H5
         return t;
     }
 
+    static readonly Microsoft.Extensions.Logging.ILogger _logger = Utility.Logging.LogHelper.GetLogger("H5Assist");
+
+    /// <summary>Whether failed HDF5 calls are written to the log (besides the exception they raise).</summary>
+    internal static bool LogErrors = true;
+
+    static Exception Fail(string what)
+    {
+        if (LogErrors) Microsoft.Extensions.Logging.LoggerExtensions.LogError(_logger, "HDF5 call failed: {Operation}", what);
+        return new Exception("HDF5 error: " + what);
+    }
+
     internal static void Check(int status, string what)
     {
-        if (status < 0) throw new Exception("HDF5 error: " + what);
+        if (status < 0) throw Fail(what);
     }
 
     internal static long Check(long id, string what)
     {
-        if (id < 0) throw new Exception("HDF5 error: " + what);
+        if (id < 0) throw Fail(what);
         return id;
     }
 
