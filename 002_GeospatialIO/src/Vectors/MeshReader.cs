@@ -3,9 +3,8 @@ using System.Collections.Generic;
 using System.Linq;
 using Utility;
 using Utility.Extensions;
-using Utility.Constants;
+using static Utility.Constants;
 using Utility.Progress;
-using Utility.Feedback;
 using Geospatial.Vectors;
 using H5Assist;
 
