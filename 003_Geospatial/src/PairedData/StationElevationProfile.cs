@@ -24,6 +24,7 @@ namespace Geospatial.PairedData
         /// digits that a float cannot hold are lost.
         /// </summary>
         IArray<float> IProfile<float>.Values => Values.Select(d => (float)d).ToArray().Wrapped();
+        float IProfile<float>.Sample(double station) => (float)Sample(station);
 
         /// <summary>
         /// Accesses the x and y values as a Point.

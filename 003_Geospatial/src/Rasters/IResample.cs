@@ -1,4 +1,6 @@
+using System;
 using System.Collections.Generic;
+using System.Linq;
 using Geospatial.Vectors;
 
 namespace Geospatial.Rasters
@@ -13,10 +15,38 @@ namespace Geospatial.Rasters
         /// <summary>
         /// outData is by ref, so an implementation may allocate or resize it.
         /// </summary>
-        void Resample(ResampleArgs args, ref T[] outData);
+        void Resample(ResampleArgs args, ref T[] outData)
+        {
+            int n = args.Raster.CellCount;
+            if (outData == null || outData.Length < n) outData = new T[n];
+            Resample(args, outData.AsMemory(0, n));
+        }
+        /// <summary>
+        /// Fills outData, one value per cell of args.Raster. A resampler implements either this or
+        /// the array form; each is written in terms of the other.
+        /// </summary>
+        void Resample(ResampleArgs args, Memory<T> outData)
+        {
+            T[] buffer = new T[outData.Length];
+            Resample(args, ref buffer);
+            buffer.AsSpan(0, outData.Length).CopyTo(outData.Span);
+        }
         /// <summary>
         /// The result has one value per point, in input order.
         /// </summary>
-        T[] SamplePoints(IList<Point> points);
+        T[] SamplePoints(IList<Point> points)
+        {
+            var result = new T[points.Count];
+            SamplePoints(points.ToArray(), result);
+            return result;
+        }
+        /// <summary>
+        /// Writes one value per point into outData. A resampler implements either this or the list
+        /// form.
+        /// </summary>
+        void SamplePoints(Memory<Point> points, Memory<T> outData, SamplingParams sampleParams = default)
+        {
+            SamplePoints(points.ToArray().ToList()).CopyTo(outData);
+        }
     }
 }

@@ -169,7 +169,7 @@ namespace Geospatial.Vectors
         /// <param name="faceValues"></param>
         /// <param name="FaceLocations"></param>
         /// <returns></returns>
-        public float ComputeCellValue_FacePlanarZ(int c, float[] faceValues, Func<int, Geospatial.Point> FaceLocations)
+        public float ComputeCellValue_FacePlanarZ(int c, float[] faceValues, Func<int, Point> FaceLocations)
         {
             Cell cell = Cells[c];
             // The regression is centred on the cell point. SolveZ is read as the fitted value at
@@ -527,7 +527,7 @@ namespace Geospatial.Vectors
         /// without Clear, so each later local face also includes the samples added for earlier
         /// arcs.
         /// </summary>
-        public float[] ComputeFacePointDV_FacePerpLeastSquares_Weighted(int fp, float[] faceDVs, FaceValues[] faceWSs, Func<int, Geospatial.Point> getFaceApplicationPoint)
+        public float[] ComputeFacePointDV_FacePerpLeastSquares_Weighted(int fp, float[] faceDVs, FaceValues[] faceWSs, Func<int, Point> getFaceApplicationPoint)
         {
             FacePoint fPt = Mesh.FacePoints[fp];
             float[] psDVs = new float[fPt.Faces.Count];
@@ -1039,7 +1039,7 @@ namespace Geospatial.Vectors
                             // this indexing would then throw.
                             var fpAContribution = fpVels[face.fpA].Velocity[fpA.Faces.IndexOf(i)];
                             var fpBContribution = fpVels[face.fpB].Velocity[fpB.Faces.IndexOf(i)];
-                            var truVel = new Geospatial.Vector((fpAContribution.X + fpBContribution.X) / 2.0, (fpAContribution.Y + fpBContribution.Y) / 2.0);
+                            var truVel = new Vector((fpAContribution.X + fpBContribution.X) / 2.0, (fpAContribution.Y + fpBContribution.Y) / 2.0);
                             trueVels[i] = truVel;
                         }
                     }
@@ -1064,7 +1064,7 @@ namespace Geospatial.Vectors
 
                             var fpAContribution = fpVels[face.fpA].Velocity[fpA.Faces.IndexOf(i)];
                             var fpBContribution = fpVels[face.fpB].Velocity[fpB.Faces.IndexOf(i)];
-                            var truVel = new Geospatial.Vector((fpAContribution.X + fpBContribution.X) / 2.0, (fpAContribution.Y + fpBContribution.Y) / 2.0);
+                            var truVel = new Vector((fpAContribution.X + fpBContribution.X) / 2.0, (fpAContribution.Y + fpBContribution.Y) / 2.0);
                             trueVels[i] = truVel;
                         }
                     }
@@ -1225,7 +1225,7 @@ namespace Geospatial.Vectors
         /// Fits depth at each face point from the adjacent faces with non-zero depth. Zero depth
         /// counts as dry and is skipped, and a point with no samples gets 0.
         /// </summary>
-        public float[] ComputeAllFacepointHydrDepths(float[] faceHydrDepths, Func<int, Geospatial.Point> GetFaceLoc)
+        public float[] ComputeAllFacepointHydrDepths(float[] faceHydrDepths, Func<int, Point> GetFaceLoc)
         {
             float[] facepointHydDepths = new float[FacePointCount - 1 + 1];
             for (int fpIdx = 0; fpIdx <= FacePointCount - 1; fpIdx++)
@@ -1675,7 +1675,7 @@ namespace Geospatial.Vectors
                     }
                     if (face_ws != -9999d)
                     {
-                        Geospatial.Point faceMidPt = Mesh.FaceSegment(fIdx).Midpoint();
+                        Point faceMidPt = Mesh.FaceSegment(fIdx).Midpoint();
                         wsRegression.Add(faceMidPt, face_ws);
                     }
                     // The raw side value is written first, so the slot is marked as visited even
@@ -1700,7 +1700,7 @@ namespace Geospatial.Vectors
                     }
                     if (face_ws != -9999)
                     {
-                        Geospatial.Point faceMidPt = Mesh.FaceSegment(finalFIdx).Midpoint();
+                        Point faceMidPt = Mesh.FaceSegment(finalFIdx).Midpoint();
                         wsRegression.Add(faceMidPt, face_ws);
                     }
                 }
@@ -1734,7 +1734,7 @@ namespace Geospatial.Vectors
         /// Planar fit at the cell point of face values, skipping -9999. Returns -9999 when there
         /// are no samples.
         /// </summary>
-        public float GetCellValueFromFaces(int cIdx, float[] faceValues, Func<int, Geospatial.Point> GetFaceApplicationPoint)
+        public float GetCellValueFromFaces(int cIdx, float[] faceValues, Func<int, Point> GetFaceApplicationPoint)
         {
             var cell = Cells[cIdx];
             PlanarRegression regression = new PlanarRegression(cell.Point);
@@ -1757,7 +1757,7 @@ namespace Geospatial.Vectors
         /// Like the float overload, but reads each face's side value that belongs to this cell:
         /// ValueA when the cell is cellA.
         /// </summary>
-        public float GetCellValueFromFaces(int cidx, FaceValues[] faceValues, Func<int, Geospatial.Point> GetFaceApplicationPoint)
+        public float GetCellValueFromFaces(int cidx, FaceValues[] faceValues, Func<int, Point> GetFaceApplicationPoint)
         {
             var cell = Cells[cidx];
             PlanarRegression regression = new PlanarRegression(cell.Point);
@@ -1786,7 +1786,7 @@ namespace Geospatial.Vectors
             return System.Convert.ToSingle(regression.SolveZ());
         }
 
-        public float GetFacepointValueFromFaces(int fpIdx, float[] faceValues, Func<int, Geospatial.Point> GetFaceApplicationPoint)
+        public float GetFacepointValueFromFaces(int fpIdx, float[] faceValues, Func<int, Point> GetFaceApplicationPoint)
         {
             var fp = FacePoints[fpIdx];
             PlanarRegression regression = new PlanarRegression(fp.Point);
@@ -1823,7 +1823,7 @@ namespace Geospatial.Vectors
                 if (value != -9999d)
                 {
                     var fp = FacePoints[nextFP];
-                    regression.Add((Geospatial.Point)fp.Point, value);
+                    regression.Add((Point)fp.Point, value);
                 }
             }
             if (regression.Count == 0)

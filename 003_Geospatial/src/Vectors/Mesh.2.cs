@@ -16,7 +16,7 @@ using Parallel = Utility.Parallel;
 
 namespace Geospatial.Vectors {
     [DebuggerDisplay("{CellCount} Cells, ({MeshCompletionState})")]
-    public class Mesh {
+    public partial class Mesh {
         //Public layout
         public List<FacePoint> FacePoints = new List<FacePoint>();
         public List<Face> Faces = new List<Face>();

@@ -6,7 +6,7 @@ namespace Geospatial.Vectors
     /// <summary>
     /// A structure recording a point on a polyline and where the point is in relation to a segment.
     /// </summary>
-    public struct PointOnPolyline
+    public struct PointOnPolyline : System.IEquatable<PointOnPolyline>
     {
         /// <summary>
         /// SegmentIndex -1 and a NaN fraction make this value fail IsValid.

@@ -1,6 +1,5 @@
 using System.Collections.Generic;
 using Geospatial;
-using Geospatial.Utility;
 using Utility.Progress;
 
 

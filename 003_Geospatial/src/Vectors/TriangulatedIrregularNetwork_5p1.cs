@@ -28,6 +28,7 @@ namespace Geospatial.Vectors
                                      // say a chunk of breakline got flagged as perimeter...by natural design this means any adjacent tris have side 0 or 1 as perimeter flag
                                      // so then you don't need the cliffs and other natural breaklines flagged, since you would just look for 3 perim elevs there
     {
+        None = 0,
         E0Break = 1,                         // track if vertex opposite edge 0 contains a break
         E1Break = 2,                         // track if vertex opposite edge 1 contains a break
         E2Break = 4,                         // track if vertex opposite edge 2 contains a break

@@ -1,4 +1,3 @@
-using Geospatial.Utility;
 using System;
 
 namespace Geospatial.Vectors

@@ -6,7 +6,6 @@ using System.Text.Json;
 using System.Text.Json.Serialization;
 
 
-using Geospatial.Topology;
 
 
 namespace Geospatial.Vectors.MeshTopology {

@@ -2,7 +2,6 @@ using Geospatial.Trigonometry;
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using Geospatial.Topology;
 using Geospatial.Transformers;
 
 namespace Geospatial.Vectors.MeshTopology

@@ -17,7 +17,7 @@ namespace Geospatial.Vectors.Rasterizers;
 /// Mesh map whose cells are painted with values that slope across each cell, rather than one flat
 /// value per cell.
 /// </summary>
-public class SlopingMeshMap : Vectors.MeshMap
+public class SlopingMeshMap : MeshMap
 {
 	public List<SlopingCellMap> Cells;
 
