@@ -1,4 +1,3 @@
-Imports clipper2lib
 Imports Geospatial.GDALAssist
 Imports Utility.Extensions
 
@@ -116,7 +115,7 @@ Public Module GeoProcessing
     Public Function MergePolygons(polygons As IList(Of Polygon), Optional precisionShift As Double = 1000) As Polygon
         Dim intPolygon As List(Of IntPoint)
         intPolygon = New List(Of IntPoint)
-        Dim clipper As New clipper2lib.Clipper
+        Dim clipper As New Clipper
         ' polygons(0) is read before anything else, so the list must hold at least one polygon
         ' even though the offset is then set to zero.
         Dim polyOffsetX As Double = polygons(0).FirstPointM.X
@@ -143,7 +142,7 @@ Public Module GeoProcessing
     Public Function ClipPolygon(preservePgon As Polygon, trimPgon As Polygon, Optional precisionShift As Double = 1000) As Polygon
         Dim intPolygon As List(Of IntPoint)
         intPolygon = New List(Of IntPoint)
-        Dim clipper As New clipper2lib.Clipper
+        Dim clipper As New Clipper
 
         Dim polyOffsetX As Double = preservePgon.FirstPointM.X
         Dim polyOffsetY As Double = preservePgon.FirstPointM.Y
@@ -173,7 +172,7 @@ Public Module GeoProcessing
     Public Function XORPolygon(preservePgon As Polygon, trimPgon As Polygon, Optional precisionShift As Double = 1000) As Polygon
         Dim intPolygon As List(Of IntPoint)
         intPolygon = New List(Of IntPoint)
-        Dim clipper As New clipper2lib.Clipper
+        Dim clipper As New Clipper
 
         Dim polyOffsetX As Double = preservePgon.FirstPointM.X
         Dim polyOffsetY As Double = preservePgon.FirstPointM.Y
@@ -200,7 +199,7 @@ Public Module GeoProcessing
     Public Function ClipPolygon(preservePgons As List(Of Polygon), trimPgon As Polygon, Optional precisionShift As Double = 1000) As Polygon
         Dim intPolygon As List(Of IntPoint)
         intPolygon = New List(Of IntPoint)
-        Dim clipper As New clipper2lib.Clipper
+        Dim clipper As New Clipper
 
         Dim polyOffsetX As Double = trimPgon.FirstPointM.X
         Dim polyOffsetY As Double = trimPgon.FirstPointM.Y
@@ -353,7 +352,7 @@ Public Module GeoProcessing
 
         Dim intPolygon As List(Of IntPoint)
         intPolygon = New List(Of IntPoint)
-        Dim clipper As New clipper2lib.Clipper
+        Dim clipper As New Clipper
         Dim mergedClip As List(Of List(Of IntPoint))
         ConvertSimplePolygonToClipperPoints(a, intPolygon, precisionShift)
         clipper.AddPath(intPolygon, PolyType.ptSubject, True)
@@ -362,7 +361,7 @@ Public Module GeoProcessing
         ' The union result is re-added as subject on a fresh Clipper and unioned again on its own
         ' before conversion.
         mergedClip = MergeClipperPoints(clipper)
-        clipper = New clipper2lib.Clipper
+        clipper = New Clipper
         clipper.AddPaths(mergedClip, PolyType.ptSubject, True)
 
         Return GeoProcessing.ConvertClipperPointsToPolygon(GeoProcessing.MergeClipperPoints(clipper),, precisionShift)
@@ -390,7 +389,7 @@ Public Module GeoProcessing
     Public Function IntersectPolygon(preservePgon As Polygon, clippedPgon As Polygon, Optional precisionShift As Double = 1000) As Polygon
         Dim intPolygon As List(Of IntPoint)
         intPolygon = New List(Of IntPoint)
-        Dim clipper As New clipper2lib.Clipper
+        Dim clipper As New Clipper
 
         ' There is no Nothing check, so both polygons must be set.
         ConvertSimplePolygonToClipperPoints(preservePgon, intPolygon, precisionShift)

@@ -284,8 +284,8 @@ Public Class LinePreserverProfileInfo
 
 
             'Calculate our max Distance
-            Dim extentOldXsCutLine As Geospatial.Extent = _origXSPolyline.GetExtent
-            Dim extentNewXsCutLine As Geospatial.Extent = _xsLayer.GetPolyline(_xsid).GetExtent
+            Dim extentOldXsCutLine As Extent = _origXSPolyline.GetExtent
+            Dim extentNewXsCutLine As Extent = _xsLayer.GetPolyline(_xsid).GetExtent
 
             distToOldXsCutLine = extentOldXsCutLine.DistanceTo(extentNewXsCutLine.LowerMidside)
 
@@ -351,7 +351,7 @@ Public Class LinePreserverProfileInfo
         xsLayer.SetProfileProperties(xsid, infoBefore)
 
         'Compute over the near distance.
-        Dim nearDistExtent As Geometry.Extent = xsLine.ComputeExtent()
+        Dim nearDistExtent As Extent = xsLine.ComputeExtent()
 
         ' The query box is the line extent grown by twice nearDistance. Candidates are filtered
         ' again by their true distance to the line below.

@@ -175,7 +175,7 @@ Partial Public Class MeshFV2D
         Return True
     End Function
 
-    Private Function GetValidateMeshTIN(cellCenters As IPoints, ByRef meshTin As DevelopmentTin, MBR As Extent, reporter As Progress.ProgressReporter) As Boolean
+    Private Function GetValidateMeshTIN(cellCenters As IPoints, ByRef meshTin As DevelopmentTin, MBR As Extent, reporter As ProgressReporter) As Boolean
         Dim dupePointIndexes As New List(Of Integer)
         Dim reportDupePointIndexes = Sub(i As Integer) dupePointIndexes.Add(i)
 
@@ -194,7 +194,7 @@ Partial Public Class MeshFV2D
 
     End Function
 
-    Private Function GetValidateMeshTIN_NEW(cellCenters As IPoints, breakline As Polyline, perim As Polygon, ByRef meshTin As DevelopmentTin, MBR As Extent, reporter As Progress.ProgressReporter) As Boolean
+    Private Function GetValidateMeshTIN_NEW(cellCenters As IPoints, breakline As Polyline, perim As Polygon, ByRef meshTin As DevelopmentTin, MBR As Extent, reporter As ProgressReporter) As Boolean
 
         ' Both the base TIN and the final TIN report duplicates into this list, so an index can
         ' appear twice.

@@ -19,8 +19,8 @@ Public Class MetParser
     ''' Returns one entry per dataset name, with Nothing for a dataset that cannot be read. The
     ''' Source attribute selects the table, DSS or constant loader.
     ''' </summary>
-    Public Shared Function TryParsePointTimeSeries(hr As H5Assist.VB.H5Reader, datasets As List(Of String), Optional prog As Progress.ProgressReporter = Nothing) As List(Of MetTimeSeries)
-        If prog Is Nothing Then prog = Progress.ProgressReporter.None
+    Public Shared Function TryParsePointTimeSeries(hr As H5Assist.VB.H5Reader, datasets As List(Of String), Optional prog As ProgressReporter = Nothing) As List(Of MetTimeSeries)
+        If prog Is Nothing Then prog = ProgressReporter.None
         Dim lst As New List(Of MetTimeSeries)
 
         Dim dssHolder As New Dictionary(Of String, Garnemex.Dss.DssReader)
@@ -75,8 +75,8 @@ Public Class MetParser
     ''' <summary>
     ''' Same dispatch as for time series, except that a constant source is rejected for paired data.
     ''' </summary>
-    Public Shared Function TryParsePointPairedData(hr As H5Assist.VB.H5Reader, datasets As List(Of String), Optional prog As Progress.ProgressReporter = Nothing) As List(Of MetPairedData)
-        If prog Is Nothing Then prog = Progress.ProgressReporter.None
+    Public Shared Function TryParsePointPairedData(hr As H5Assist.VB.H5Reader, datasets As List(Of String), Optional prog As ProgressReporter = Nothing) As List(Of MetPairedData)
+        If prog Is Nothing Then prog = ProgressReporter.None
         Dim lst As New List(Of MetPairedData)
 
         Dim dssHolder As New Dictionary(Of String, Garnemex.Dss.DssReader)
@@ -123,7 +123,7 @@ Public Class MetParser
     ''' Reads a Date/Simulation Time/Value table. The unit and data-type attributes are both
     ''' required. The Time Series Mode attribute selects how the times are built.
     ''' </summary>
-    Private Shared Function PointLoadTimeSeriesFromTable(hr As H5Assist.VB.H5Reader, ds As String, prog As Progress.ProgressReporter) As MetTimeSeries
+    Private Shared Function PointLoadTimeSeriesFromTable(hr As H5Assist.VB.H5Reader, ds As String, prog As ProgressReporter) As MetTimeSeries
         Const q As String = """"
 
         Dim table As H5Assist.CompoundDataset = hr.ReadCompoundDataset(ds)
@@ -247,7 +247,7 @@ Public Class MetParser
     ''' <summary>
     ''' Reads a two-column table whose column names come from the Column Names attribute.
     ''' </summary>
-    Private Shared Function PointLoadPairedDataFromTable(hr As H5Assist.VB.H5Reader, ds As String, prog As Progress.ProgressReporter) As MetPairedData
+    Private Shared Function PointLoadPairedDataFromTable(hr As H5Assist.VB.H5Reader, ds As String, prog As ProgressReporter) As MetPairedData
 
         Dim table As H5Assist.CompoundDataset = hr.ReadCompoundDataset(ds)
         Dim source = $" from {ds.InDoubleQuotes}"
@@ -309,7 +309,7 @@ Public Class MetParser
     Private Shared Function PointLoadTimeSeriesFromDss(hr As H5Assist.VB.H5Reader, ds As String,
                                       ByRef dssReaders As Dictionary(Of String, Garnemex.Dss.DssReader),
                                       ByRef dssCats As Dictionary(Of String, Garnemex.Dss.DssPathCollection),
-                                      prog As Progress.ProgressReporter
+                                      prog As ProgressReporter
                                       ) As MetTimeSeries
 
 
@@ -411,7 +411,7 @@ Public Class MetParser
     Private Shared Function PointLoadPairedDataFromDss(hr As H5Assist.VB.H5Reader, ds As String,
                                       ByRef dssReaders As Dictionary(Of String, Garnemex.Dss.DssReader),
                                       ByRef dssCats As Dictionary(Of String, Garnemex.Dss.DssPathCollection),
-                                      prog As Progress.ProgressReporter
+                                      prog As ProgressReporter
                                       ) As MetPairedData
 
 
@@ -519,8 +519,8 @@ Public Class MetParser
     ''' Unlike the point table loader, this path ignores Time Series Mode and always parses the Date
     ''' column.
     ''' </summary>
-    Public Shared Function LoadProcessedTimeSeriesData(hr As H5Assist.VB.H5Reader, ds As String, Optional errorIfMissingMetadata As Boolean = True, Optional prog As Progress.ProgressReporter = Nothing) As MetTimeSeries
-        If prog Is Nothing Then prog = Progress.ProgressReporter.None
+    Public Shared Function LoadProcessedTimeSeriesData(hr As H5Assist.VB.H5Reader, ds As String, Optional errorIfMissingMetadata As Boolean = True, Optional prog As ProgressReporter = Nothing) As MetTimeSeries
+        If prog Is Nothing Then prog = ProgressReporter.None
         Dim table As H5Assist.CompoundDataset = hr.ReadCompoundDataset(ds)
         Dim source = $" from {ds.InDoubleQuotes}"
         Dim dateCol = table.GetColumn(Of String)("Date")
@@ -562,8 +562,8 @@ Public Class MetParser
 
     End Function
 
-    Public Shared Function LoadProcessedPairedData(hr As H5Assist.VB.H5Reader, ds As String, Optional errorIfMissingMetadata As Boolean = True, Optional prog As Progress.ProgressReporter = Nothing) As MetPairedData
-        If prog Is Nothing Then prog = Progress.ProgressReporter.None
+    Public Shared Function LoadProcessedPairedData(hr As H5Assist.VB.H5Reader, ds As String, Optional errorIfMissingMetadata As Boolean = True, Optional prog As ProgressReporter = Nothing) As MetPairedData
+        If prog Is Nothing Then prog = ProgressReporter.None
         Return PointLoadPairedDataFromTable(hr, ds, prog)
     End Function
 
@@ -571,8 +571,8 @@ Public Class MetParser
 
 #Region "Parsing from RasMap"
 
-    Public Shared Function TryParseRasterTimeSeries(h5r As H5Assist.VB.H5Reader, folder As String, Optional prog As Progress.ProgressReporter = Nothing) As MetRasterTimeSeries
-        If prog Is Nothing Then prog = Progress.ProgressReporter.None
+    Public Shared Function TryParseRasterTimeSeries(h5r As H5Assist.VB.H5Reader, folder As String, Optional prog As ProgressReporter = Nothing) As MetRasterTimeSeries
+        If prog Is Nothing Then prog = ProgressReporter.None
         Dim srcstr As String = h5r.TryReadStringAttributeScalar(folder, "Source")
         Dim source As MeteorologyGriddedSource = ParseMeteorologyGriddedSource(srcstr)
         If source = MeteorologyGriddedSource.Unknown Then
@@ -593,7 +593,7 @@ Public Class MetParser
         End If
     End Function
 
-    Private Shared Function RasterLoadFromDss(h5r As H5Assist.VB.H5Reader, folder As String, prog As Progress.ProgressReporter) As MetRasterTimeSeries
+    Private Shared Function RasterLoadFromDss(h5r As H5Assist.VB.H5Reader, folder As String, prog As ProgressReporter) As MetRasterTimeSeries
         Dim dssfile As String = h5r.TryReadStringAttributeScalar(folder, "DSS Filename")
         ' Relative DSS names are resolved against the RasMap file before the existence check.
         dssfile = Utilities.Path.MakeAbsolute(dssfile, SharedData.RasMapFilename)
@@ -616,7 +616,7 @@ Public Class MetParser
 
     End Function
 
-    Private Shared Function RasterLoadFromSingleFile(h5r As H5Assist.VB.H5Reader, folder As String, prog As Progress.ProgressReporter) As MetRasterTimeSeries
+    Private Shared Function RasterLoadFromSingleFile(h5r As H5Assist.VB.H5Reader, folder As String, prog As ProgressReporter) As MetRasterTimeSeries
         Dim gdfile As String = ""
         Dim gdset As String = ""
         If Not h5r.TryReadAttributeScalar(folder, "GDAL Filename", gdfile) Then
@@ -630,7 +630,7 @@ Public Class MetParser
         Throw New NotImplementedException()
     End Function
 
-    Private Shared Function RasterLoadFromMultipleFiles(h5r As H5Assist.VB.H5Reader, folder As String, prog As Progress.ProgressReporter) As MetRasterTimeSeries
+    Private Shared Function RasterLoadFromMultipleFiles(h5r As H5Assist.VB.H5Reader, folder As String, prog As ProgressReporter) As MetRasterTimeSeries
         Dim dir As String = h5r.TryReadStringAttributeScalar(folder, "GDAL Folder")
         Dim filt As String
         If String.IsNullOrEmpty(dir) Then
@@ -692,7 +692,7 @@ Public Class MetParser
                                                    ec As RASEventConditions,
                                                    metTypeName As String,
                                                    ByRef lyr As IMeteorologyLayer,
-                                                   prog As Progress.ProgressReporter
+                                                   prog As ProgressReporter
                                                    ) As Boolean
 
         Dim folder As String = RASEventConditions.GetMetFolderName(metTypeName)

@@ -925,8 +925,8 @@ Public Class PostProcessor
                     ' size of a Single.
                     Dim block As Integer = H5Assist.VB.H5Reader.ColumnChunkSize(numT, numST, 1 * 1024 * 1024, 4)
 
-                    Dim part1Reporter As Progress.ProgressReporter
-                    Dim part2Reporter As Progress.ProgressReporter = Nothing
+                    Dim part1Reporter As ProgressReporter
+                    Dim part2Reporter As ProgressReporter = Nothing
                     If storeLocalExtrema Then
                         ' With turning points, the transpose takes the first 70% of progress and
                         ' the scan the remaining 30%.

@@ -191,10 +191,10 @@ Public Class RASEventConditions
     End Sub
 
     Dim _hasLoaded As Boolean = False
-    Private Function LoadData(selectPlanTimeWindow As Boolean, Optional prog As Progress.ProgressReporter = Nothing) As Boolean
+    Private Function LoadData(selectPlanTimeWindow As Boolean, Optional prog As ProgressReporter = Nothing) As Boolean
         ' A silent reporter replaces Nothing, so the calls below need no null checks. The same
         ' pattern appears in CompleteForComputations.
-        prog = If(prog, Progress.ProgressReporter.None())
+        prog = If(prog, ProgressReporter.None())
         ' A missing file returns False without touching any layer fields.
         If Not System.IO.File.Exists(Me.SourceFilename) Then Return False
 
@@ -250,8 +250,8 @@ Public Class RASEventConditions
 
     '''<summary>Processes meteorological, observed and initial condition data and saves it for computations.</summary>
     ''' <returns>True for success, False for failure</returns>
-    Public Function CompleteForComputations(Optional prog As Progress.ProgressReporter = Nothing) As Boolean
-        prog = If(prog, Progress.ProgressReporter.None())
+    Public Function CompleteForComputations(Optional prog As ProgressReporter = Nothing) As Boolean
+        prog = If(prog, ProgressReporter.None())
         ' Only a file with results can be completed, because every step below reads from
         ' Results.
         If Me.Results Is Nothing Then

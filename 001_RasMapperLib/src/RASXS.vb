@@ -1606,7 +1606,7 @@ Public Class RASXS
     ''' Writes one unit vector per cross section (X, Y) to the geometry file, perpendicular to the
     ''' bank-to-bank line. Both exits return True; errors from the write propagate.
     ''' </summary>
-    Public Function CompleteForComputations(Optional prog As Progress.ProgressReporter = Nothing) As Boolean
+    Public Function CompleteForComputations(Optional prog As ProgressReporter = Nothing) As Boolean
         Dim ncs As Integer = FeatureCount()
 
         If ncs = 0 Then Return True

@@ -23,7 +23,7 @@ Public Class SpatialIndex(Of T)
         End Get
     End Property
 
-    Public ReadOnly Property Extent As Geospatial.IExtent
+    Public ReadOnly Property Extent As IExtent
         Get
             Return _raster
         End Get
@@ -48,10 +48,10 @@ Public Class SpatialIndex(Of T)
 
     Public Shared Function DefaultSpatialIndex(Of K)() As SpatialIndex(Of K)
         ' Asks ComputeRasterM for at most one bin.
-        Return New SpatialIndex(Of K)(New Geospatial.Extent(1, 0, 1, 0), 1)
+        Return New SpatialIndex(Of K)(New Extent(1, 0, 1, 0), 1)
     End Function
 
-    Public Sub New(ByVal extent As Geospatial.IExtent, Optional ByVal maxBinCount As Integer = 4096)
+    Public Sub New(ByVal extent As IExtent, Optional ByVal maxBinCount As Integer = 4096)
         Initialize(RasterM.ComputeRasterM(maxBinCount, extent))
     End Sub
 

@@ -202,7 +202,7 @@ Public Class WindLayerNew
         Return ratio
     End Function
 
-    Public Shared Function TryParseWindLayer(h5r As H5Reader, res As RASResults, metLayer As MeteorologicalStationLayer, ByRef lyr As IWindLayer, prog As Progress.ProgressReporter) As Boolean
+    Public Shared Function TryParseWindLayer(h5r As H5Reader, res As RASResults, metLayer As MeteorologicalStationLayer, ByRef lyr As IWindLayer, prog As ProgressReporter) As Boolean
         Return WindLayerNew.Parser.TryParseWindLayer(h5r, res, metLayer, lyr, prog)
     End Function
 
@@ -215,8 +215,8 @@ Public Class WindLayerNew
         Return dts
     End Function
 
-    Public Function RasterizeSaveData(hdfFilename As String, windFolder As String, res As RASResults, Optional prog As Progress.ProgressReporter = Nothing) As Boolean Implements IMeteorologyLayer.RasterizeSaveData
-        If prog Is Nothing Then prog = Progress.ProgressReporter.None
+    Public Function RasterizeSaveData(hdfFilename As String, windFolder As String, res As RASResults, Optional prog As ProgressReporter = Nothing) As Boolean Implements IMeteorologyLayer.RasterizeSaveData
+        If prog Is Nothing Then prog = ProgressReporter.None
 
         Dim geom As RASGeometry = Nothing
         If res IsNot Nothing Then geom = res.Geometry
@@ -269,9 +269,9 @@ Public Class WindLayerNew
 
         Private Const LoadConstantAsWindLayerNew As Boolean = True
 
-        Public Shared Function TryParseWindLayer(ByVal h5r As H5Reader, ByVal res As RASResults, ByVal metLayer As MeteorologicalStationLayer, ByRef lyr As IWindLayer, Optional ByVal prog As Progress.ProgressReporter = Nothing) As Boolean
+        Public Shared Function TryParseWindLayer(ByVal h5r As H5Reader, ByVal res As RASResults, ByVal metLayer As MeteorologicalStationLayer, ByRef lyr As IWindLayer, Optional ByVal prog As ProgressReporter = Nothing) As Boolean
 
-            If prog Is Nothing Then prog = Progress.ProgressReporter.None
+            If prog Is Nothing Then prog = ProgressReporter.None
 
             ' When the plan has already been run, the results supply the wind layer and the
             ' meteorology groups are not read at all.
@@ -301,7 +301,7 @@ Public Class WindLayerNew
 
         End Function
 
-        Private Shared Function TryParseWindLayer_VxVy(h5r As H5Reader, res As RASResults, metLayer As MeteorologicalStationLayer, ByRef lyr As IWindLayer, prog As Progress.ProgressReporter) As Boolean
+        Private Shared Function TryParseWindLayer_VxVy(h5r As H5Reader, res As RASResults, metLayer As MeteorologicalStationLayer, ByRef lyr As IWindLayer, prog As ProgressReporter) As Boolean
 
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Wind Vx/Vy data detected, parsing...")
 
@@ -329,7 +329,7 @@ Public Class WindLayerNew
 
         End Function
 
-        Private Shared Function TryParseWindLayer_MagDir(h5r As H5Reader, res As RASResults, metLayer As MeteorologicalStationLayer, ByRef lyr As IWindLayer, prog As Progress.ProgressReporter) As Boolean
+        Private Shared Function TryParseWindLayer_MagDir(h5r As H5Reader, res As RASResults, metLayer As MeteorologicalStationLayer, ByRef lyr As IWindLayer, prog As ProgressReporter) As Boolean
 
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Wind Speed/Direction data detected, parsing...")
 
@@ -355,7 +355,7 @@ Public Class WindLayerNew
 
         End Function
 
-        Private Shared Function TryParseWindLayer_VxVy_Constant(h5r As H5Reader, ratioVx As Single, ratioVy As Single, ByRef lyr As IWindLayer, prog As Progress.ProgressReporter) As Boolean
+        Private Shared Function TryParseWindLayer_VxVy_Constant(h5r As H5Reader, ratioVx As Single, ratioVy As Single, ByRef lyr As IWindLayer, prog As ProgressReporter) As Boolean
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Constant Vx/Vy Wind data detected.")
 
             Dim vx As Single
@@ -383,7 +383,7 @@ Public Class WindLayerNew
 
         End Function
 
-        Private Shared Function TryParseWindLayer_MagDir_Constant(h5r As H5Reader, ratioMag As Single, ByRef lyr As IWindLayer, prog As Progress.ProgressReporter) As Boolean
+        Private Shared Function TryParseWindLayer_MagDir_Constant(h5r As H5Reader, ratioMag As Single, ByRef lyr As IWindLayer, prog As ProgressReporter) As Boolean
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Constant Mag/Dir Wind data detected.")
 
             Dim mag As Single
@@ -406,7 +406,7 @@ Public Class WindLayerNew
 
         End Function
 
-        Private Shared Function TryParseWindLayer_VxVy_Gridded(h5r As H5Reader, ratioVx As Single, ratioVy As Single, ByRef lyr As IWindLayer, prog As Progress.ProgressReporter) As Boolean
+        Private Shared Function TryParseWindLayer_VxVy_Gridded(h5r As H5Reader, ratioVx As Single, ratioVy As Single, ByRef lyr As IWindLayer, prog As ProgressReporter) As Boolean
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Gridded Wind data detected")
 
             ' The Vx group is checked first. Vy is consulted only when Vx has no override.
@@ -433,7 +433,7 @@ Public Class WindLayerNew
 
         End Function
 
-        Private Shared Function TryParseWindLayer_MagDir_Gridded(h5r As H5Reader, magRatio As Single, ByRef lyr As IWindLayer, prog As Progress.ProgressReporter) As Boolean
+        Private Shared Function TryParseWindLayer_MagDir_Gridded(h5r As H5Reader, magRatio As Single, ByRef lyr As IWindLayer, prog As ProgressReporter) As Boolean
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Gridded Wind data detected")
 
             ' The speed group is checked first. Direction is consulted only when speed has no
@@ -459,17 +459,17 @@ Public Class WindLayerNew
 
         End Function
 
-        Private Shared Function TryParseWindLayer_VxVy_Point(h5r As H5Reader, res As RASResults, metLayer As MeteorologicalStationLayer, vxRatio As Single, vyRatio As Single, ByRef lyr As IWindLayer, prog As Progress.ProgressReporter) As Boolean
+        Private Shared Function TryParseWindLayer_VxVy_Point(h5r As H5Reader, res As RASResults, metLayer As MeteorologicalStationLayer, vxRatio As Single, vyRatio As Single, ByRef lyr As IWindLayer, prog As ProgressReporter) As Boolean
             Return TryParseWindLayer_VxVyMagDir_Point(h5r, res, metLayer, vxRatio, vyRatio, True, lyr, prog)
         End Function
 
-        Private Shared Function TryParseWindLayer_MagDir_Point(h5r As H5Reader, res As RASResults, metLayer As MeteorologicalStationLayer, magRatio As Single, ByRef lyr As IWindLayer, prog As Progress.ProgressReporter) As Boolean
+        Private Shared Function TryParseWindLayer_MagDir_Point(h5r As H5Reader, res As RASResults, metLayer As MeteorologicalStationLayer, magRatio As Single, ByRef lyr As IWindLayer, prog As ProgressReporter) As Boolean
             ' The direction ratio is fixed at 1, so direction values are never scaled in the
             ' gauged path.
             Return TryParseWindLayer_VxVyMagDir_Point(h5r, res, metLayer, magRatio, 1.0F, False, lyr, prog)
         End Function
 
-        Private Shared Function TryParseWindLayer_VxVyMagDir_Point(h5r As H5Reader, res As RASResults, metLayer As MeteorologicalStationLayer, aRatio As Single, bRatio As Single, isVxVy As Boolean, ByRef lyr As IWindLayer, prog As Progress.ProgressReporter) As Boolean
+        Private Shared Function TryParseWindLayer_VxVyMagDir_Point(h5r As H5Reader, res As RASResults, metLayer As MeteorologicalStationLayer, aRatio As Single, bRatio As Single, isVxVy As Boolean, ByRef lyr As IWindLayer, prog As ProgressReporter) As Boolean
 
             Dim metricName As String = If(isVxVy, "Vx/Vy", "Speed/Direction")
             Dim metricNameFirst As String = If(isVxVy, "Vx", "Speed")
@@ -592,7 +592,7 @@ Public Class WindLayerNew
 
         End Function
 
-        Private Shared Function TryParseWindLayer_VxVy_Gridded_Dss(h5r As H5Reader, ratioVx As Single, ratioVy As Single, ByRef lyr As IWindLayer, prog As Progress.ProgressReporter) As Boolean
+        Private Shared Function TryParseWindLayer_VxVy_Gridded_Dss(h5r As H5Reader, ratioVx As Single, ratioVy As Single, ByRef lyr As IWindLayer, prog As ProgressReporter) As Boolean
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Gridded Wind source is DSS.")
 
             Dim dssFilenameX As String = ""
@@ -624,17 +624,17 @@ Public Class WindLayerNew
 
         End Function
 
-        Private Shared Function TryParseWindLayer_VxVy_Gridded_Imported(h5r As H5Reader, ratioVx As Single, ratioVy As Single, ByRef lyr As IWindLayer, prog As Progress.ProgressReporter) As Boolean
+        Private Shared Function TryParseWindLayer_VxVy_Gridded_Imported(h5r As H5Reader, ratioVx As Single, ratioVy As Single, ByRef lyr As IWindLayer, prog As ProgressReporter) As Boolean
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Gridded Wind source is Imported/HDF5.")
 
-            Progress.ProgressReporter.DebugPrint()
+            ProgressReporter.DebugPrint()
 
             prog.ReportError("Error reading imported Wind Vx/Vy data. Code removed.")
             Return False
 
         End Function
 
-        Private Shared Function LoadProjection(h5r As H5Reader, folder As String, prog As Progress.ProgressReporter) As Geospatial.GDALAssist.Projection
+        Private Shared Function LoadProjection(h5r As H5Reader, folder As String, prog As ProgressReporter) As Geospatial.GDALAssist.Projection
 
             ' Returns the stored projection only when it parses and a RasMapper projection is
             ' set. In every other case Nothing is returned, meaning the data is treated as
@@ -664,7 +664,7 @@ Public Class WindLayerNew
 
         End Function
 
-        Private Shared Function TryParseWindLayer_MagDir_Gridded_Dss(h5r As H5Reader, magRatio As Single, ByRef lyr As IWindLayer, prog As Progress.ProgressReporter) As Boolean
+        Private Shared Function TryParseWindLayer_MagDir_Gridded_Dss(h5r As H5Reader, magRatio As Single, ByRef lyr As IWindLayer, prog As ProgressReporter) As Boolean
 
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Gridded Wind source is DSS.")
 
@@ -693,7 +693,7 @@ Public Class WindLayerNew
 
         End Function
 
-        Private Shared Function TryParseDssFilePath(h5r As H5Reader, groupname As String, ByRef dssFilename As String, ByRef dssPath As String, prog As Progress.ProgressReporter) As Boolean
+        Private Shared Function TryParseDssFilePath(h5r As H5Reader, groupname As String, ByRef dssFilename As String, ByRef dssPath As String, prog As ProgressReporter) As Boolean
             dssFilename = h5r.TryReadStringAttributeScalar(groupname, "DSS Filename", "")
             ' A relative DSS filename is resolved against the location of the RasMap file
             ' before the existence check.
@@ -707,14 +707,14 @@ Public Class WindLayerNew
             Return True
         End Function
 
-        Private Shared Function TryParseWindLayer_MagDir_Gridded_Imported(h5r As H5Reader, magRatio As Single, ByRef lyr As IWindLayer, prog As Progress.ProgressReporter) As Boolean
+        Private Shared Function TryParseWindLayer_MagDir_Gridded_Imported(h5r As H5Reader, magRatio As Single, ByRef lyr As IWindLayer, prog As ProgressReporter) As Boolean
             If SharedData.DebugMode Then prog.ReportMessage("(DEBUG) Gridded Wind source is Imported/HDF5.")
 
             prog.ReportError("Error reading imported Wind Speed/Direction data.")
             Return False
         End Function
 
-        Private Shared Function TryReadConstantAttributes(h5r As H5Reader, group As String, ByRef units As String, ByRef value As Single, prog As Progress.ProgressReporter) As Boolean
+        Private Shared Function TryReadConstantAttributes(h5r As H5Reader, group As String, ByRef units As String, ByRef value As Single, prog As ProgressReporter) As Boolean
             ' Both attributes are required. Because of the short-circuit, units are not read
             ' when the value is missing.
             If Not h5r.TryReadAttributeScalar(group, "Constant Value", value) OrElse
@@ -725,7 +725,7 @@ Public Class WindLayerNew
             Return True
         End Function
 
-        Private Shared Function ConvertToNative(vxUnits As String, ByVal vxValue As Single, prog As Progress.ProgressReporter) As Single
+        Private Shared Function ConvertToNative(vxUnits As String, ByVal vxValue As Single, prog As ProgressReporter) As Single
 
             ' An unparseable unit string returns the value unchanged, with a warning. Matching
             ' units also return it unchanged. Callers pass 1 to get a bare factor: if the
@@ -776,7 +776,7 @@ Public Class WindLayerNew
 
         End Function
 
-        Private Shared Function TryGetOverrideProjection(h5r As H5Reader, group As String, prog As Progress.ProgressReporter) As Geospatial.GDALAssist.Projection
+        Private Shared Function TryGetOverrideProjection(h5r As H5Reader, group As String, prog As ProgressReporter) As Geospatial.GDALAssist.Projection
 
             ' The override is a path to a projection file. A missing file or a failed load is
             ' reported, and Nothing is returned.

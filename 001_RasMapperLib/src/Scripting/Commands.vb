@@ -79,8 +79,8 @@ Namespace Scripting
         End Property
 #End Region
 
-        Public Overrides Sub Execute(Optional prog As Progress.ProgressReporter = Nothing)
-            If prog Is Nothing Then prog = Progress.ProgressReporter.None
+        Public Overrides Sub Execute(Optional prog As ProgressReporter = Nothing)
+            If prog Is Nothing Then prog = ProgressReporter.None
             ' Validation failures return without running. Exceptions during execution are reported
             ' through prog, not rethrown.
             If ValidateArguments(prog) Then
@@ -92,8 +92,8 @@ Namespace Scripting
             End If
         End Sub
 
-        Public Overrides Sub ExecuteWith(kvpArgs As Dictionary(Of String, String), otherArgs As List(Of String), Optional prog As Progress.ProgressReporter = Nothing)
-            If prog Is Nothing Then prog = Progress.ProgressReporter.None
+        Public Overrides Sub ExecuteWith(kvpArgs As Dictionary(Of String, String), otherArgs As List(Of String), Optional prog As ProgressReporter = Nothing)
+            If prog Is Nothing Then prog = ProgressReporter.None
             ' Arguments are parsed before validation, so validation sees values set from kvpArgs.
             ParseImportArgs(kvpArgs)
             If ValidateArguments(prog) Then
@@ -109,7 +109,7 @@ Namespace Scripting
         ''' Each optional file is applied on its own. An empty name leaves that association as it
         ''' is.
         ''' </summary>
-        Private Sub ExecuteInternal(prog As Progress.ProgressReporter)
+        Private Sub ExecuteInternal(prog As ProgressReporter)
 
             Dim rasGeo As New RASGeometry(_GeometryFilename)
 
@@ -175,8 +175,8 @@ Namespace Scripting
         ''' The geometry file is required and checked first. Checks stop at the first missing file.
         ''' Empty optional names pass.
         ''' </summary>
-        Public Overrides Function ValidateArguments(Optional prog As Progress.ProgressReporter = Nothing) As Boolean
-            If prog Is Nothing Then prog = Progress.ProgressReporter.None
+        Public Overrides Function ValidateArguments(Optional prog As ProgressReporter = Nothing) As Boolean
+            If prog Is Nothing Then prog = ProgressReporter.None
 
             If String.IsNullOrEmpty(GeometryFilename) Then
                 prog.ReportError($"{sGeometryFile.InSingleQuotes} not defined.")
@@ -241,8 +241,8 @@ Namespace Scripting
 
 #End Region
 
-        Public Overrides Sub Execute(Optional prog As Progress.ProgressReporter = Nothing)
-            If prog Is Nothing Then prog = Progress.ProgressReporter.None
+        Public Overrides Sub Execute(Optional prog As ProgressReporter = Nothing)
+            If prog Is Nothing Then prog = ProgressReporter.None
 
             If Not ValidateArguments(prog) Then
                 prog.ReportMessage($"Error executing: {CommandName}")
@@ -362,7 +362,7 @@ Namespace Scripting
 
         End Sub
 
-        Public Overrides Sub ExecuteWith(kvpArgs As Dictionary(Of String, String), otherArgs As List(Of String), Optional prog As Progress.ProgressReporter = Nothing)
+        Public Overrides Sub ExecuteWith(kvpArgs As Dictionary(Of String, String), otherArgs As List(Of String), Optional prog As ProgressReporter = Nothing)
 
             Dim setRM As String = ""
             Dim setRes As String = ""
@@ -411,7 +411,7 @@ Namespace Scripting
         ''' The rasmap file is required. Since it defaults to "", it fails the existence check when
         ''' never set.
         ''' </summary>
-        Public Overrides Function ValidateArguments(Optional prog As Progress.ProgressReporter = Nothing) As Boolean
+        Public Overrides Function ValidateArguments(Optional prog As ProgressReporter = Nothing) As Boolean
 
             Dim isRmValid As Boolean
             ' RasMapFilename

@@ -1,0 +1,211 @@
+''' <summary>
+''' An ordered, growable list of points: the vertex store of polylines, polygons and TINs, with
+''' the building and filtering helpers their callers use.
+''' </summary>
+Public Class PointMs
+    Inherits List(Of PointM)
+
+    Public Sub New()
+    End Sub
+
+    Public Sub New(capacity As Integer)
+        MyBase.New(capacity)
+    End Sub
+
+    Public Sub New(points As IEnumerable(Of PointM))
+        MyBase.New(points)
+    End Sub
+
+    Public Overloads Sub CopyTo(target As IList(Of PointM))
+        For Each p In Me
+            target.Add(p)
+        Next
+    End Sub
+
+    Public Overloads Sub Add(x As Double, y As Double)
+        Add(New PointM(x, y))
+    End Sub
+
+    ''' <summary>
+    ''' Adds points, leaving out the first and/or the last: used to join pieces that share their
+    ''' end points.
+    ''' </summary>
+    Public Overloads Sub AddRange(points As IList(Of PointM), skipFirst As Boolean, skipLast As Boolean)
+        If points Is Nothing Then Return
+        Dim first = If(skipFirst, 1, 0)
+        Dim last = points.Count - If(skipLast, 2, 1)
+        For i = first To last
+            Add(points(i))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Adds points, leaving out each one that lies within tolerance (XY) of the last point held.
+    ''' </summary>
+    Public Overloads Sub AddRange(points As IList(Of PointM), tolerance As Double)
+        If points Is Nothing Then Return
+        For Each p In points
+            If Count > 0 AndAlso Me(Count - 1).DistanceTo(p) <= tolerance Then Continue For
+            Add(p)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Adds the stretch of the polyline from one location on it to a later one: the start point,
+    ''' the vertices between and the end point.
+    ''' </summary>
+    Public Overloads Sub AddRange(pline As Polyline, fromPop As PointOnPolyline, toPop As PointOnPolyline)
+        Add(fromPop.PointM)
+        For i = fromPop.SegmentIndex + 1 To toPop.SegmentIndex
+            Add(pline.PointM(i))
+        Next
+        Add(toPop.PointM)
+    End Sub
+
+    Public Sub AddRangeReverse(points As IList(Of PointM))
+        If points Is Nothing Then Return
+        For i = points.Count - 1 To 0 Step -1
+            Add(points(i))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' As AddRange(pline, fromPop, toPop), walked from toPop back to fromPop.
+    ''' </summary>
+    Public Sub AddRangeReverse(pline As Polyline, fromPop As PointOnPolyline, toPop As PointOnPolyline)
+        Add(toPop.PointM)
+        For i = toPop.SegmentIndex To fromPop.SegmentIndex + 1 Step -1
+            Add(pline.PointM(i))
+        Next
+        Add(fromPop.PointM)
+    End Sub
+
+    ''' <summary>
+    ''' Drops points closer than tolerance (XY) to the previous point kept. The last point always
+    ''' stays, taking the place of the previous one kept if that one is too close.
+    ''' </summary>
+    Public Sub FilterXY(tolerance As Double)
+        If Count < 3 Then Return
+        Dim kept As New List(Of PointM)(Count) From {Me(0)}
+        For i = 1 To Count - 1
+            If kept(kept.Count - 1).DistanceTo(Me(i)) >= tolerance Then
+                kept.Add(Me(i))
+            ElseIf i = Count - 1 Then
+                If kept.Count > 1 Then kept(kept.Count - 1) = Me(i) Else kept.Add(Me(i))
+            End If
+        Next
+        Clear()
+        MyBase.AddRange(kept)
+    End Sub
+
+    ''' <summary>
+    ''' Inserts evenly spaced points (Z and M interpolated) so that no segment is longer than
+    ''' maxSegmentLength.
+    ''' </summary>
+    Public Sub Densify(maxSegmentLength As Double)
+        If Count < 2 OrElse Not maxSegmentLength > 0 Then Return
+        Dim pts As New List(Of PointM)(Count) From {Me(0)}
+        For i = 1 To Count - 1
+            Dim seg As New SegmentM(Me(i - 1), Me(i))
+            Dim n = CInt(Math.Ceiling(seg.Length / maxSegmentLength))
+            For k = 1 To n - 1
+                pts.Add(seg.PointAtFraction(k / n))
+            Next
+            pts.Add(Me(i))
+        Next
+        Clear()
+        MyBase.AddRange(pts)
+    End Sub
+
+    ''' <summary>
+    ''' Points every spacing along the line, starting at startDistance from its first point; the
+    ''' last point of the line ends the list.
+    ''' </summary>
+    Public Function DiscretizeLine(spacing As Double, startDistance As Double) As PointMs
+        Dim result As New PointMs
+        If Count = 0 Then Return result
+        If Count = 1 OrElse Not spacing > 0 Then Return New PointMs(Me)
+        Dim target = startDistance, walked = 0.0
+        For i = 1 To Count - 1
+            Dim seg As New SegmentM(Me(i - 1), Me(i))
+            Dim len = seg.Length
+            While target <= walked + len
+                result.Add(seg.PointAtFraction(If(len > 0, (target - walked) / len, 0)))
+                target += spacing
+            End While
+            walked += len
+        Next
+        If result.Count = 0 OrElse Not result(result.Count - 1).EqualXY(Me(Count - 1)) Then result.Add(Me(Count - 1))
+        Return result
+    End Function
+
+    Public Function ComputeLength() As Double
+        Dim len = 0.0
+        For i = 1 To Count - 1
+            len += Me(i - 1).DistanceTo(Me(i))
+        Next
+        Return len
+    End Function
+
+    ''' <summary>
+    ''' Signed area of the ring (shoelace): positive when counter-clockwise.
+    ''' </summary>
+    Public Function ComputeArea() As Double
+        Dim a = 0.0
+        For i = 0 To Count - 1
+            Dim p = Me(i), q = Me((i + 1) Mod Count)
+            a += p.X * q.Y - q.X * p.Y
+        Next
+        Return a / 2
+    End Function
+
+    Public Sub SetZ(z As Double)
+        SetZM(z, Double.NaN, True, False)
+    End Sub
+
+    Public Sub SetM(m As Double)
+        SetZM(Double.NaN, m, False, True)
+    End Sub
+
+    Public Sub SetZM(z As Double, m As Double)
+        SetZM(z, m, True, True)
+    End Sub
+
+    Private Sub SetZM(z As Double, m As Double, setZ As Boolean, setM As Boolean)
+        For i = 0 To Count - 1
+            Dim p = Me(i)
+            If setZ Then p.Z = z
+            If setM Then p.M = m
+            Me(i) = p
+        Next
+    End Sub
+
+    Public Sub RemoveZM()
+        SetZM(Double.NaN, Double.NaN)
+    End Sub
+
+    Public Sub SetLinearZ(zStart As Double, zEnd As Double)
+        SetLinear(zStart, zEnd, True, Double.NaN, Double.NaN, False)
+    End Sub
+
+    ''' <summary>
+    ''' Z and M run linearly with distance along the points, from the start values at the first
+    ''' point to the end values at the last.
+    ''' </summary>
+    Public Sub SetLinearZM(zStart As Double, zEnd As Double, mStart As Double, mEnd As Double)
+        SetLinear(zStart, zEnd, True, mStart, mEnd, True)
+    End Sub
+
+    Private Sub SetLinear(zStart As Double, zEnd As Double, setZ As Boolean, mStart As Double, mEnd As Double, setM As Boolean)
+        Dim total = ComputeLength(), walked = 0.0
+        For i = 0 To Count - 1
+            If i > 0 Then walked += Me(i - 1).DistanceTo(Me(i))
+            Dim f = If(total > 0, walked / total, If(Count > 1, i / (Count - 1), 0.0))
+            Dim p = Me(i)
+            If setZ Then p.Z = zStart + (zEnd - zStart) * f
+            If setM Then p.M = mStart + (mEnd - mStart) * f
+            Me(i) = p
+        Next
+    End Sub
+
+End Class

@@ -1,0 +1,37 @@
+''' <summary>
+''' A location on a polyline: the point, the index of the segment it lies on and the fraction
+''' (0 at the segment's first point, 1 at its second) along that segment.
+''' </summary>
+Public Structure PointOnPolyline
+    Public PointM As PointM
+    Public SegmentIndex As Integer
+    Public Fraction As Double
+
+    Public Sub New(pt As PointM, segmentIndex As Integer, fraction As Double)
+        PointM = pt
+        Me.SegmentIndex = segmentIndex
+        Me.Fraction = fraction
+    End Sub
+
+    Public Shared ReadOnly Property NullPointOnPolyline As PointOnPolyline
+        Get
+            Return New PointOnPolyline(PointM.NullPoint, -1, Double.NaN)
+        End Get
+    End Property
+
+    Public Function IsValid() As Boolean
+        Return SegmentIndex >= 0 AndAlso Not Double.IsNaN(Fraction)
+    End Function
+
+    ''' <summary>
+    ''' Orders by segment index, then by fraction.
+    ''' </summary>
+    Public Shared Function Compare(a As PointOnPolyline, b As PointOnPolyline) As Integer
+        If a.SegmentIndex <> b.SegmentIndex Then Return a.SegmentIndex.CompareTo(b.SegmentIndex)
+        Return a.Fraction.CompareTo(b.Fraction)
+    End Function
+
+    Public Overrides Function ToString() As String
+        Return $"{PointM} on segment {SegmentIndex} at {Fraction}"
+    End Function
+End Structure

@@ -1,0 +1,407 @@
+Imports System.Globalization
+Imports System.Security.Cryptography
+Imports System.Text
+
+''' <summary>
+''' Small shared helpers of the library: XML settings, file paths, DSS date strings, data-row
+''' reads, vector and number helpers, and an MD5 hash builder.
+''' </summary>
+Namespace Utilities
+
+    Public Class XML
+
+        Private Shared Function Attr(node As XmlNode, name As String) As String
+            Dim a = node?.Attributes?(name)
+            Return a?.Value
+        End Function
+
+        Public Shared Function StringAttribute(node As XmlNode, name As String, Optional defaultValue As String = "") As String
+            Return If(Attr(node, name), defaultValue)
+        End Function
+
+        Public Shared Function BooleanAttribute(node As XmlNode, name As String, Optional defaultValue As Boolean = False) As Boolean
+            Dim v As Boolean
+            Return If(Boolean.TryParse(Attr(node, name), v), v, defaultValue)
+        End Function
+
+        Public Shared Function IntegerAttribute(node As XmlNode, name As String, Optional defaultValue As Integer = 0) As Integer
+            Dim v As Integer
+            Return If(Integer.TryParse(Attr(node, name), NumberStyles.Integer, CultureInfo.InvariantCulture, v), v, defaultValue)
+        End Function
+
+        Public Shared Function SingleAttribute(node As XmlNode, name As String, Optional defaultValue As Single = Single.NaN) As Single
+            Dim v As Single
+            Return If(Single.TryParse(Attr(node, name), NumberStyles.Float, CultureInfo.InvariantCulture, v), v, defaultValue)
+        End Function
+
+        Public Shared Function DoubleAttribute(node As XmlNode, name As String, Optional defaultValue As Double = Double.NaN) As Double
+            Dim v As Double
+            Return If(Double.TryParse(Attr(node, name), NumberStyles.Float, CultureInfo.InvariantCulture, v), v, defaultValue)
+        End Function
+
+        ''' <summary>
+        ''' Appends &lt;name&gt;value&lt;/name&gt; to parent and returns the new element.
+        ''' </summary>
+        Public Shared Function AddTextElement(doc As XmlDocument, parent As XmlNode, name As String, value As String) As XmlElement
+            Dim el = doc.CreateElement(name)
+            el.InnerText = If(value, "")
+            parent.AppendChild(el)
+            Return el
+        End Function
+
+        ''' <summary>
+        ''' As AddTextElement, with characters XML cannot hold (control characters) left out.
+        ''' </summary>
+        Public Shared Function AddTextElementSanitized(doc As XmlDocument, parent As XmlNode, name As String, value As String) As XmlElement
+            Dim sb As New StringBuilder
+            For Each c In If(value, "")
+                If XmlConvert.IsXmlChar(c) Then sb.Append(c)
+            Next
+            Return AddTextElement(doc, parent, name, sb.ToString())
+        End Function
+
+        ''' <summary>
+        ''' Text of the child element at xpath, or Nothing when there is none.
+        ''' </summary>
+        Public Shared Function GetTextElementText(node As XmlNode, xpath As String) As String
+            Return node?.SelectSingleNode(xpath)?.InnerText
+        End Function
+
+        Public Shared Function StringTextElement(node As XmlNode, xpath As String, Optional defaultValue As String = "") As String
+            Return If(GetTextElementText(node, xpath), defaultValue)
+        End Function
+
+        Public Shared Function IntegerTextElement(node As XmlNode, xpath As String, Optional defaultValue As Integer = 0) As Integer
+            Dim v As Integer
+            Return If(Integer.TryParse(GetTextElementText(node, xpath), NumberStyles.Integer, CultureInfo.InvariantCulture, v), v, defaultValue)
+        End Function
+
+        Public Shared Function SingleTextElement(node As XmlNode, xpath As String, Optional defaultValue As Single = Single.NaN) As Single
+            Dim v As Single
+            Return If(Single.TryParse(GetTextElementText(node, xpath), NumberStyles.Float, CultureInfo.InvariantCulture, v), v, defaultValue)
+        End Function
+
+        Public Shared Function DoubleTextElement(node As XmlNode, xpath As String, Optional defaultValue As Double = Double.NaN) As Double
+            Dim v As Double
+            Return If(Double.TryParse(GetTextElementText(node, xpath), NumberStyles.Float, CultureInfo.InvariantCulture, v), v, defaultValue)
+        End Function
+
+        Public Shared Function BooleanTextElement(node As XmlNode, xpath As String, Optional defaultValue As Boolean = False) As Boolean
+            Dim v As Boolean
+            Return If(Boolean.TryParse(GetTextElementText(node, xpath), v), v, defaultValue)
+        End Function
+
+    End Class
+
+    Public Class DSS
+
+        Private Shared ReadOnly Formats As String() = {"ddMMMyyyy HH:mm:ss", "ddMMMyyyy HH:mm", "ddMMMyyyy HHmm", "ddMMMyyyyHHmm", "ddMMMyyyy HHmmss", "ddMMMyyyy"}
+
+        ''' <summary>
+        ''' Parses DSS date-times such as "01JAN2000 24:00:00" (hour 24 is midnight of the next
+        ''' day). Text that does not parse gives DateTime.MinValue.
+        ''' </summary>
+        Public Shared Function ConvertFromDSSDateTime(dssDateTime As String) As DateTime
+            If String.IsNullOrWhiteSpace(dssDateTime) Then Return DateTime.MinValue
+            Dim s = dssDateTime.Trim()
+            Dim addDay = False
+            Dim m = RegularExpressions.Regex.Match(s, "^(\d{2}[A-Za-z]{3}\d{4})\s*24(:?00(:?00)?)?$")
+            If m.Success Then
+                s = m.Groups(1).Value
+                addDay = True
+            End If
+            Dim d As DateTime
+            If DateTime.TryParseExact(s, Formats, CultureInfo.InvariantCulture, DateTimeStyles.AllowWhiteSpaces, d) Then
+                Return If(addDay, d.AddDays(1), d)
+            End If
+            Return DateTime.MinValue
+        End Function
+
+        Public Shared Function ConvertToDSSDateTime(d As DateTime) As String
+            Return d.ToString("ddMMMyyyy HH:mm:ss", CultureInfo.InvariantCulture).ToUpperInvariant()
+        End Function
+
+        ''' <summary>
+        ''' Index of the name equal to dateName, else of the name whose date is nearest to it; -1
+        ''' when none of them parses.
+        ''' </summary>
+        Public Shared Function NearestDSSDateIndex(names As IList(Of String), dateName As String) As Integer
+            Dim exact = names.IndexOf(dateName)
+            If exact >= 0 Then Return exact
+            Dim target = ConvertFromDSSDateTime(dateName)
+            Dim best = -1, bestDiff = Double.MaxValue
+            For i = 0 To names.Count - 1
+                Dim d = ConvertFromDSSDateTime(names(i))
+                If d = DateTime.MinValue Then Continue For
+                Dim diff = Math.Abs((d - target).TotalSeconds)
+                If diff < bestDiff Then
+                    best = i
+                    bestDiff = diff
+                End If
+            Next
+            Return best
+        End Function
+
+    End Class
+
+    Public Class General
+
+        Public Shared Sub ConsoleWriteLineToStdErr(message As String)
+            Console.Error.WriteLine(message)
+        End Sub
+
+        Public Shared Function BooleanToString(b As Boolean) As String
+            Return If(b, "True", "False")
+        End Function
+
+        ''' <summary>
+        ''' "True"/"False" in any case, "1"/"0", "Yes"/"No"; anything else is False.
+        ''' </summary>
+        Public Shared Function StringToBoolean(s As String) As Boolean
+            If s Is Nothing Then Return False
+            Select Case s.Trim().ToUpperInvariant()
+                Case "TRUE", "1", "YES", "Y", "T"
+                    Return True
+                Case Else
+                    Return False
+            End Select
+        End Function
+
+    End Class
+
+    Public Class Form
+
+        Private Shared Function Item(row As DataRow, col As Integer) As Object
+            If row Is Nothing OrElse col < 0 OrElse col >= row.Table.Columns.Count Then Return Nothing
+            Dim v = row(col)
+            Return If(TypeOf v Is DBNull, Nothing, v)
+        End Function
+
+        Public Shared Function DataRowItemToString(row As DataRow, col As Integer) As String
+            Dim v = Item(row, col)
+            Return If(v Is Nothing, "", v.ToString())
+        End Function
+
+        Public Shared Function DataRowItemToInteger(row As DataRow, col As Integer, defaultValue As Integer) As Integer
+            Dim v = Item(row, col)
+            Try
+                Return If(v Is Nothing, defaultValue, Convert.ToInt32(v, CultureInfo.InvariantCulture))
+            Catch ex As Exception
+                Return defaultValue
+            End Try
+        End Function
+
+        Public Shared Function DataRowItemToSingle(row As DataRow, col As Integer, defaultValue As Single) As Single
+            Dim v = Item(row, col)
+            Try
+                Return If(v Is Nothing, defaultValue, Convert.ToSingle(v, CultureInfo.InvariantCulture))
+            Catch ex As Exception
+                Return defaultValue
+            End Try
+        End Function
+
+        Public Shared Function DataRowItemToDouble(row As DataRow, col As Integer, defaultValue As Double) As Double
+            Dim v = Item(row, col)
+            Try
+                Return If(v Is Nothing, defaultValue, Convert.ToDouble(v, CultureInfo.InvariantCulture))
+            Catch ex As Exception
+                Return defaultValue
+            End Try
+        End Function
+
+        Public Shared Function MillisecondsToString(ms As Long) As String
+            Return TimeSpan.FromMilliseconds(ms).ToString("hh\:mm\:ss\.fff", CultureInfo.InvariantCulture)
+        End Function
+
+        Public Shared Function ElapsedTimeToString(sw As Stopwatch) As String
+            Return MillisecondsToString(sw.ElapsedMilliseconds)
+        End Function
+
+        ''' <summary>
+        ''' Comma-separated values, invariant culture; parts that do not parse are NaN.
+        ''' </summary>
+        Public Shared Function CSSToDoubleArray(css As String) As Double()
+            If String.IsNullOrWhiteSpace(css) Then Return Array.Empty(Of Double)()
+            Return css.Split(","c).Select(Function(s)
+                                              Dim v As Double
+                                              Return If(Double.TryParse(s, NumberStyles.Float, CultureInfo.InvariantCulture, v), v, Double.NaN)
+                                          End Function).ToArray()
+        End Function
+
+        Public Shared Function ArrayToCSS(values As IEnumerable(Of Double)) As String
+            If values Is Nothing Then Return ""
+            Return String.Join(",", values.Select(Function(v) v.ToString("R", CultureInfo.InvariantCulture)))
+        End Function
+
+    End Class
+
+    Public Class Vector
+
+        ''' <summary>
+        ''' The union of ext and other; either may be Nothing. With includeZM False only X and Y
+        ''' are kept.
+        ''' </summary>
+        Public Shared Function MaximumExtent(ext As Extent, other As IExtent, Optional includeZM As Boolean = True) As Extent
+            If other Is Nothing Then Return ext
+            If ext Is Nothing Then Return If(includeZM, New Extent(other), New Extent(other).UnionXY(Nothing))
+            Return If(includeZM, New Extent(ext, other), ext.UnionXY(other))
+        End Function
+
+        ''' <summary>
+        ''' Z of (b - a) x (c - a): positive when c lies left of the line from a to b.
+        ''' </summary>
+        Public Shared Function CrossProduct(a As PointM, b As PointM, c As PointM) As Double
+            Return (b.X - a.X) * (c.Y - a.Y) - (b.Y - a.Y) * (c.X - a.X)
+        End Function
+
+        Public Shared Function CrossProduct(a As Point2Double, b As Point2Double, c As Point2Double) As Double
+            Return (b.X - a.X) * (c.Y - a.Y) - (b.Y - a.Y) * (c.X - a.X)
+        End Function
+
+        ''' <summary>
+        ''' Angle in radians (0 to pi) at vertex between the directions to a and to b.
+        ''' </summary>
+        Public Shared Function AngleBetween(a As Point2Double, b As Point2Double, vertex As Point2Double) As Double
+            Dim ax = a.X - vertex.X, ay = a.Y - vertex.Y, bx = b.X - vertex.X, by = b.Y - vertex.Y
+            Return System.Math.Abs(System.Math.Atan2(ax * by - ay * bx, ax * bx + ay * by))
+        End Function
+
+    End Class
+
+    Partial Public Class Math
+
+        ''' <summary>
+        ''' Reads a big-endian 32-bit integer (as in shapefile headers) at offset.
+        ''' </summary>
+        Public Shared Function BitConverterSwapBytesToInteger(bytes As Byte(), offset As Integer) As Integer
+            Return System.Buffers.Binary.BinaryPrimitives.ReadInt32BigEndian(bytes.AsSpan(offset, 4))
+        End Function
+
+        Public Shared Function BitConverterSwapBytesGetBytes(value As Integer) As Byte()
+            Dim b(3) As Byte
+            System.Buffers.Binary.BinaryPrimitives.WriteInt32BigEndian(b, value)
+            Return b
+        End Function
+
+        ''' <summary>
+        ''' Copies bytes into buffer starting at offset.
+        ''' </summary>
+        Public Shared Sub AddBytes(offset As Integer, buffer As Byte(), bytes As Byte())
+            System.Array.Copy(bytes, 0, buffer, offset, bytes.Length)
+        End Sub
+
+        ''' <summary>
+        ''' Step between progress reports over count items: about one report per percent.
+        ''' </summary>
+        Public Shared Function ProgressMod(count As Integer) As Integer
+            Return System.Math.Max(1, count \ 100)
+        End Function
+
+        Public Shared Function IsInRange(value As Double, min As Double, max As Double) As Boolean
+            Return value >= min AndAlso value <= max
+        End Function
+
+        Public Shared Function GetInRange(value As Double, min As Double, max As Double) As Double
+            Return System.Math.Min(max, System.Math.Max(min, value))
+        End Function
+
+        Public Shared Sub ArrayMaxMin(values As Double(), ByRef max As Double, ByRef min As Double)
+            max = values.Max()
+            min = values.Min()
+        End Sub
+
+        Public Shared Function Max3(a As Double, b As Double, c As Double) As Double
+            Return System.Math.Max(a, System.Math.Max(b, c))
+        End Function
+
+        Public Shared Sub MaxMin3(a As Double, b As Double, c As Double, ByRef max As Double, ByRef min As Double)
+            max = Max3(a, b, c)
+            min = System.Math.Min(a, System.Math.Min(b, c))
+        End Sub
+
+        ''' <summary>
+        ''' Index (0, 1 or 2) of the smallest value; the first wins a tie.
+        ''' </summary>
+        Public Shared Function Min3Index(a As Double, b As Double, c As Double) As Integer
+            If a <= b AndAlso a <= c Then Return 0
+            Return If(b <= c, 1, 2)
+        End Function
+
+        ''' <summary>
+        ''' Sorts the three values ascending in place.
+        ''' </summary>
+        Public Shared Sub Sort3(ByRef a As Double, ByRef b As Double, ByRef c As Double)
+            If a > b Then Swap(a, b)
+            If b > c Then Swap(b, c)
+            If a > b Then Swap(a, b)
+        End Sub
+
+        Private Shared Sub Swap(ByRef a As Double, ByRef b As Double)
+            Dim t = a
+            a = b
+            b = t
+        End Sub
+
+        ''' <summary>
+        ''' Solves a*x + b*y = e, c*x + d*y = f; a singular system gives NaN.
+        ''' </summary>
+        Public Shared Sub Solve2x2(a As Double, b As Double, c As Double, d As Double, e As Double, f As Double, ByRef x As Double, ByRef y As Double)
+            Dim det = a * d - b * c
+            x = (e * d - b * f) / det
+            y = (a * f - e * c) / det
+        End Sub
+
+        Public Shared Function String2Integer(s As String) As Integer
+            Dim v As Integer
+            Integer.TryParse(s?.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, v)
+            Return v
+        End Function
+
+        Public Shared Function String2Double(s As String) As Double
+            Dim v As Double
+            If Double.TryParse(s?.Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, v) Then Return v
+            Return Double.NaN
+        End Function
+
+    End Class
+
+    ''' <summary>
+    ''' Builds an MD5 hash from the values added, in order.
+    ''' </summary>
+    Public Class Hash
+        Private ReadOnly _md5 As IncrementalHash = IncrementalHash.CreateHash(HashAlgorithmName.MD5)
+
+        Public Sub Add(s As String)
+            _md5.AppendData(Encoding.UTF8.GetBytes(If(s, "")))
+        End Sub
+
+        Public Sub Add(ParamArray values As Double())
+            _md5.AppendData(System.Runtime.InteropServices.MemoryMarshal.AsBytes(values.AsSpan()))
+        End Sub
+
+        Public Sub Add(values As Single())
+            _md5.AppendData(System.Runtime.InteropServices.MemoryMarshal.AsBytes(values.AsSpan()))
+        End Sub
+
+        Public Sub Add(values As Integer())
+            _md5.AppendData(System.Runtime.InteropServices.MemoryMarshal.AsBytes(values.AsSpan()))
+        End Sub
+
+        Public Sub Add(values As Byte())
+            _md5.AppendData(values)
+        End Sub
+
+        ''' <summary>
+        ''' The hash of everything added so far; adding may go on afterwards.
+        ''' </summary>
+        Public Function HashBytes() As Byte()
+            Return _md5.GetCurrentHash()
+        End Function
+
+        Public Shared Function HashEquals(a As Byte(), b As Byte()) As Boolean
+            If a Is Nothing OrElse b Is Nothing Then Return a Is b
+            Return a.AsSpan().SequenceEqual(b)
+        End Function
+    End Class
+
+End Namespace
