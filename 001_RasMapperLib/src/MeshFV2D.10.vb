@@ -15,7 +15,6 @@ Partial Public Class MeshFV2D
     '                            if it is connected to a boundary condition.
     'Cell-Facepoint CCW (counter clockwise) Index - list of facepoint ids ordered in the counter clockwise direction
 
-    Public Const DefaultMinFaceLengthRatio As Double = 0.05#
 
     ''' <summary>
     ''' Compute the water surface elevations on either side of a face

@@ -9,7 +9,6 @@ Imports Utility.Maybe
 Partial Public Class MeshFV2D
     Inherits Feature
 
-    Public Const DefaultMannN As Single = 0.06F
 
 #Region "Save to HDF"
 

@@ -5,7 +5,6 @@ Imports Utility.Extensions
 Partial Public Class MeshFV2D
     Inherits Feature
 
-    Private Const siGamma As Single = 9810.0!
 
 #Region "Cell Velocity"
 

@@ -275,7 +275,7 @@ Public Class Polyline
     ''' Removing a point from a two-point part drops that part. Results of two or fewer points come
     ''' back as Nothing.
     ''' </summary>
-    Public Function Remove(removeIndex As Integer) As Polyline
+    Public Overloads Function Remove(removeIndex As Integer) As Polyline
         Dim newPointMs As New PointMs
         Dim newPartStarts As New List(Of Integer)
         Remove(removeIndex, newPointMs, newPartStarts, 2)
@@ -1063,7 +1063,7 @@ Public Class Polyline
         Return spIndex
     End Function
 
-    Public Function Intersects(polyline As Polyline) As Boolean
+    Public Overloads Function Intersects(polyline As Polyline) As Boolean
         Return GetLineIntersection(polyline) IsNot Nothing
     End Function
 
@@ -1221,7 +1221,7 @@ Public Class Polyline
         Return _selfIntersections
     End Function
 
-    Public Function Intersects(seg As SegmentM) As Boolean
+    Public Overloads Function Intersects(seg As SegmentM) As Boolean
         Return GetLineIntersection(seg) IsNot Nothing
     End Function
 
@@ -1276,7 +1276,7 @@ Public Class Polyline
         Return pointIntersects
     End Function
 
-    Public Function Intersects(polyline As Polyline, nearDistance As Double) As Boolean
+    Public Overloads Function Intersects(polyline As Polyline, nearDistance As Double) As Boolean
         For i As Integer = 0 To polyline.SegmentCount() - 1
             If Intersects(polyline.Segment(i), nearDistance) Then
                 Return True

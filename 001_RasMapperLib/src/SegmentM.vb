@@ -1150,7 +1150,7 @@ Public Structure SegmentM
     ''' <summary>
     ''' Return if the segment is within nearDistance of the point
     ''' </summary>
-    Public Function Intersects(ByVal PointM As PointM, ByVal nearDistance As Double) As Boolean
+    Public Overloads Function Intersects(ByVal PointM As PointM, ByVal nearDistance As Double) As Boolean
         ' This test is inclusive: a point exactly nearDistance away counts, unlike CloseTo,
         ' which is strict.
         If Me.DistanceToPoint(PointM, Nothing) <= nearDistance Then
@@ -1163,7 +1163,7 @@ Public Structure SegmentM
     ''' <summary>
     ''' True if this segment overlaps or crosses the extent
     ''' </summary>
-    Public Function Intersects(ByVal extent As Extent) As Boolean
+    Public Overloads Function Intersects(ByVal extent As Extent) As Boolean
         If Me.MBROverlaps(extent) Then
             ' A copy is clipped because ClipToExtent moves the endpoints. This segment stays
             ' unchanged and only the True/False result is used.

@@ -285,6 +285,11 @@ Public Class SharedData
             If GDALSetup.IsInitialized = True Then Exit Sub
 
             GDALSetup.RAS_VERSION_NUMBER = "5.1"
+            If Not OperatingSystem.IsWindows() Then
+                ' Elsewhere GDAL is the system one: tools in /usr/bin, data from gdal-data.
+                GDALSetup.Initialize("/usr/bin", "/usr/share/gdal", "/usr/lib/gdalplugins", "")
+                Exit Sub
+            End If
             Dim gdalBaseFolder = Path.GetDirectoryName(Application.ExecutablePath)
 
             gdalBaseFolder = Path.Combine(gdalBaseFolder, "GDAL") ' Release version

@@ -32,7 +32,7 @@ Public Class GeneratePostProcess
         ' therefore carries on after a failed file.
         Try
             Dim rResults As New RASResults(ResultFilename)
-            Dim pp As PostProcess = rResults.GetPostProcessor
+            Dim pp As PostProcessor = rResults.GetPostProcessor
             pp.EnsurePostProcess(prog)
         Catch ex As Exception
             prog.ReportMessage("Error Generating Time Series Post Process file.")
