@@ -1,6 +1,6 @@
 using System.Diagnostics;
 using System.Diagnostics.CodeAnalysis;
-using Geospatial.GeometrySystem;
+using Geospatial.Rendering.TiledRenderingSystem;
 using Geospatial.Rasters;
 using Utility.Arrays;
 using Utility.DataStructures;

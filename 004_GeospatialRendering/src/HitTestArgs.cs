@@ -19,6 +19,11 @@ namespace Geospatial.Rendering
         public RasterDefinition MapWindow { get; set; }
 
         /// <summary>
+        /// The map window under the name the editing code reads.
+        /// </summary>
+        public RasterDefinition Window => MapWindow;
+
+        /// <summary>
         /// Create a new instance for the mouse event.
         /// </summary>
         /// <param name="pt">Mouse position</param>

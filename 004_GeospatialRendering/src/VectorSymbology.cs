@@ -238,6 +238,14 @@ namespace Geospatial.Rendering
             PointSymbol = pointsymbol;
         }
 
+        /// <summary>
+        /// Pen, width and fill with the default circle point symbol.
+        /// </summary>
+        public VectorSymbology(Color edgeColor, double edgeWeight, Color fillColor = default)
+            : this(edgeColor, edgeWeight, fillColor, PointSymbol.DefaultCircle)
+        {
+        }
+
         public static VectorSymbology DefaultSymbology()
         {
             return new VectorSymbology(DefaultPenColor, DefaultPenWidth, DefaultFillColor, PointSymbol.DefaultCircle);
@@ -304,6 +312,63 @@ namespace Geospatial.Rendering
 
                 NotifyPropertyChanged();
             }
+        }
+
+        /// <summary>
+        /// The text emphasis kinds, as the integers that the canvases take.
+        /// </summary>
+        public static class TextEmphasisType
+        {
+            public const int None = 0;
+            public const int Halo = 1;
+            public const int Shadow = 2;
+        }
+
+        public bool IsDotted { get; set; }
+
+        /// <summary>
+        /// Dash and gap lengths; used only while IsDotted is true.
+        /// </summary>
+        public float[] DottedStrokeStyle { get; set; }
+
+        public bool IsTranslated { get; set; }
+
+        /// <summary>
+        /// Offset of the drawing; used only while IsTranslated is true.
+        /// </summary>
+        public float[] Translation { get; set; }
+
+        public Color HaloColor { get; set; }
+
+        public float HaloThickness { get; set; }
+
+        public bool HasShadow { get; set; }
+
+        public string Font { get; set; }
+
+        public int TextEmphasis { get; set; }
+
+        public int TextMaxWidth { get; set; }
+
+        /// <summary>
+        /// A copy whose pen and fill colours are turned to grey of the same brightness; alpha and
+        /// every other setting are kept.
+        /// </summary>
+        public VectorSymbology CloneDesaturated()
+        {
+            var clone = (VectorSymbology)MemberwiseClone();
+            clone.PropertyChanged = null;
+            clone._penColor = Desaturate(PenColor);
+            clone._fillColor = Desaturate(FillColor);
+            return clone;
+        }
+
+        private static Color Desaturate(Color c)
+        {
+            var hsv = ConvertRgbToHsv(c.R, c.B, c.G);
+            var grey = ConvertHsvToRgb(hsv.H, 0, hsv.V);
+            grey.A = c.A;
+            return grey;
         }
 
         public VectorSymbology GetHighlightSymbology()

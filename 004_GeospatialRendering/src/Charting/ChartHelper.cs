@@ -1,4 +1,4 @@
-using System.Drawing;
+using Color = System.Windows.Media.Color;
 using Utility.Systems;
 
 namespace Geospatial.Rendering.Charting;
@@ -146,7 +146,7 @@ public static class ChartHelper
 		var r = br.ReadByte();
 		var g = br.ReadByte();
 		var b = br.ReadByte();
-		return Color.FromArgb(r, g, b);
+		return Color.FromRgb(r, g, b);
 	}
 }
 

@@ -1,4 +1,4 @@
-using System.Drawing;
+using System.Windows.Media;
 
 namespace Geospatial.Rendering.Editing;
 
@@ -119,8 +119,8 @@ public static class DefaultEditSymbology
 			PointSize = 3
 		};
 
-		InternalPointErrorSymbology = new VectorSymbology(Color.Red,
-			3, Color.Red)
+		InternalPointErrorSymbology = new VectorSymbology(Colors.Red,
+			3, Colors.Red)
 		{
 			PointSize = 5
 		};

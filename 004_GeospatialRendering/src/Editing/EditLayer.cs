@@ -319,7 +319,7 @@ namespace Geospatial.Rendering.Editing
 				() => _vectorManager != null && !HasOpenFeature && !IsInteracting){
 				PolygonSymbology = DefaultEditSymbology.SelectedPolygonSymbology
 			});
-			_annotations.AddAnnotation(new HoverHighlightAnnotation(_vectorManager!, new VectorSymbology(System.Drawing.Color.FromArgb(255, 0xFF, 0xF0, 0x47), 2, System.Drawing.Color.FromArgb(64, 0xFF, 0xF0, 0x47))
+			_annotations.AddAnnotation(new HoverHighlightAnnotation(_vectorManager!, new VectorSymbology(System.Windows.Media.Color.FromArgb(255, 0xFF, 0xF0, 0x47), 2, System.Windows.Media.Color.FromArgb(64, 0xFF, 0xF0, 0x47))
             { PointSize = 10 },
 				GetHitTestVectors,
 				() => _vectorManager != null && !HasOpenFeature && !IsInteracting));

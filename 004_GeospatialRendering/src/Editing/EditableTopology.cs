@@ -1,4 +1,4 @@
-using Color = System.Drawing.Color;
+using Color = System.Windows.Media.Color;
 using Geospatial.Helpers;
 using Geospatial.Rendering.Layers;
 using Geospatial.Rendering.Systems.Vector;
@@ -264,14 +264,14 @@ public class EditableTopology : EditableVector<Topology>
             }
         }
 
-        var fgSymbology = new VectorSymbology(Color.FromArgb(255, 255, 199, 145), 3, Color.Empty);
+        var fgSymbology = new VectorSymbology(Color.FromArgb(255, 255, 199, 145), 3, default);
         fgSymbology.DottedStrokeStyle = [2, 2];
         fgSymbology.IsDotted = true;
         // The dotted foreground and the solid background share one segment list, so the gaps in
         // the 2-on/2-off dash show the darker backing colour.
         VectorManager.AddOrUpdateVector(ref _previewSegmentVectorId, attachedArcSegments, fgSymbology, VectorType.Segment);
         VectorManager.SetVectorZIndex(_previewSegmentVectorId, 40);
-        VectorManager.AddOrUpdateVector(ref _previewSegmentBackgroundVectorId, attachedArcSegments, new VectorSymbology(Color.FromArgb(255, 227, 112, 2), 3, Color.Empty), VectorType.Segment);
+        VectorManager.AddOrUpdateVector(ref _previewSegmentBackgroundVectorId, attachedArcSegments, new VectorSymbology(Color.FromArgb(255, 227, 112, 2), 3, default), VectorType.Segment);
         VectorManager.SetVectorZIndex(_previewSegmentBackgroundVectorId, 39);
 
         if (removeUnusedPreviewVectors)

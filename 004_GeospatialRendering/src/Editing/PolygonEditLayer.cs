@@ -12,7 +12,7 @@ namespace Geospatial.Rendering.Editing
     public class PolygonEditLayer : GenericLineEditLayer<Polygon, IPolygonCollection>
     {
         private static VectorSymbology _symb = new VectorSymbology(
-         System.Drawing.Color.FromArgb(196, 32, 0, 64), 2, System.Drawing.Color.FromArgb(0, 255, 255, 255)
+         System.Windows.Media.Color.FromArgb(196, 32, 0, 64), 2, System.Windows.Media.Color.FromArgb(0, 255, 255, 255)
         );
         private VectorID _allFeaturesVectorID;
         /// <summary>

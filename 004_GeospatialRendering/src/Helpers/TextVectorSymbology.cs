@@ -1,4 +1,4 @@
-using System.Drawing;
+using System.Windows.Media;
 
 namespace Geospatial.Rendering.Helpers;
 
@@ -32,5 +32,5 @@ public class TextVectorSymbology : VectorSymbology
 		Font = font;
 	}
 
-	public static TextVectorSymbology JoshFavoriteSymbology = new TextVectorSymbology(Color.HotPink, 24, true, false, "Comic Sans MS");
+	public static TextVectorSymbology JoshFavoriteSymbology = new TextVectorSymbology(Colors.HotPink, 24, true, false, "Comic Sans MS");
 }

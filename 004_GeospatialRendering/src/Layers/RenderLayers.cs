@@ -1,4 +1,5 @@
-using System.Drawing;
+using Color = System.Windows.Media.Color;
+using Colors = System.Windows.Media.Colors;
 using Geospatial.Rasters;
 using Geospatial.Vectors; 
 
@@ -25,7 +26,7 @@ public static class RenderLayers
                         return mesh.FacePolyline(idx);
                     }));
         rl2.VectorSymbology.PenWidth = 1; 
-        rl2.VectorSymbology.PenColor = Color.Black;
+        rl2.VectorSymbology.PenColor = Colors.Black;
         var rlc = new RenderLayerCollection(rl1, rl2);
         return rlc;
     }
@@ -43,7 +44,7 @@ public static class RenderLayers
         rl.RenderPerimeter = true;
         rl.VectorSymbology.FillColor = Color.FromArgb(75,50,255,0);
         rl.VectorSymbology.PenWidth = 1; 
-        rl.VectorSymbology.PenColor = Color.Black;
+        rl.VectorSymbology.PenColor = Colors.Black;
         return rl; 
 
     }
@@ -58,7 +59,7 @@ public static class RenderLayers
 
         var rl = new PointRenderLayer(points);
         rl.VectorSymbology.PointSize = 5;
-        rl.VectorSymbology.FillColor = Color.Black;
+        rl.VectorSymbology.FillColor = Colors.Black;
         return rl;
     }
 
@@ -70,9 +71,9 @@ public static class RenderLayers
         if (tin == null)
             return null;
         var rl = new TinRenderLayer(tin);
-        rl.VectorSymbology.PenColor = Color.Red;
+        rl.VectorSymbology.PenColor = Colors.Red;
         rl.VectorSymbology.PointSize = 5;
-        rl.VectorSymbology.FillColor = Color.Black;
+        rl.VectorSymbology.FillColor = Colors.Black;
 
         return rl;
     }

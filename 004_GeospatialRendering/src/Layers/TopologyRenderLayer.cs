@@ -17,7 +17,7 @@ using Utility.DataStructures;
 using Utility.Interfaces;
 using Utility.Logging;
 using Utility.Memory;
-using Color = System.Drawing.Color;
+using Color = System.Windows.Media.Colors;
 
 namespace Geospatial.Rendering.Layers
 {
@@ -193,7 +193,7 @@ namespace Geospatial.Rendering.Layers
             // the pool when the method exits.
             using var _ = SharedMemoryPool<int>.Rent(cellCount, 0, out Memory<int> clrBuf);
             
-            var clrValue = VectorSymbology.PenColor.ToArgb();
+            var clrValue = VectorSymbology.PenColor.ToARGB();
 
             bool didPaint = false;
             

@@ -2,7 +2,7 @@ using Geospatial.Rendering.Systems;
 using Geospatial.Rendering.Systems.Vector;
 using Geospatial.Shapes;
 using System.Collections.Generic;
-using System.Drawing;
+using Color = System.Windows.Media.Color;
 
 namespace Geospatial.Rendering.TiledRenderingSystem
 {

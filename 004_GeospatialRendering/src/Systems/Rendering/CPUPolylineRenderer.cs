@@ -52,14 +52,14 @@ public class CPUPolylineRenderer : IPolylineRenderer
         //If the symbology says to draw a single-width line, just do it in a brute-force manner.
         if (symbology.PenWidth <= 1)
         {
-            return RenderSegments(request, getPolyline, model, candidates, symbology.PenColor.ToArgb());
+            return RenderSegments(request, getPolyline, model, candidates, symbology.PenColor.ToARGB());
         }
 
         int requestBufferSize = request.RasterQuery.CellCount;
         using var clrBufferOwner = SharedMemoryPool<int>.Rent(requestBufferSize, out Memory<int> clrBuf);
             bool write = false;
 
-            int pgonClr = symbology.PenColor.ToArgb();
+            int pgonClr = symbology.PenColor.ToARGB();
 
             //Get all our free scratch space.
             PoolHandle<Polygon> pgonDef = scratchSpacePolygons.Acquire();
@@ -207,7 +207,7 @@ public class CPUPolylineRenderer : IPolylineRenderer
         int requestBufferSize = request.RasterQuery.CellCount;
         bool write = false;
 
-        int clr = symbology.PenColor.ToArgb();
+        int clr = symbology.PenColor.ToARGB();
 
         using var clrBufferOwner = SharedMemoryPool<int>.Rent(requestBufferSize, out Memory<int> clrBuf);
 

@@ -27,6 +27,11 @@ public struct VectorID
     /// </summary>
     public const long NullVal = 0;
 
+    /// <summary>
+    /// The null identifier under the names callers use for "no vector yet".
+    /// </summary>
+    public static readonly VectorID Zero = new(NullVal), InvalidVectorID = Zero, UNASSIGNED = Zero;
+
     private long _id;
 
     public long ID => _id;

@@ -1,5 +1,5 @@
 using System;
-using System.Drawing;
+using Color = System.Windows.Media.Color;
 using Utility.VisualElements;
 
 namespace Geospatial.Systems.Shapes
