@@ -16,6 +16,17 @@ namespace Geospatial.Rendering.Layers
 
         bool Render(PlotRequest plot);
 
+        /// <summary>
+        /// Renders with a cache object that the caller keeps between renders of the same frame.
+        /// </summary>
+        bool Render(PlotRequest plot, ref object cache);
+
+        /// <summary>
+        /// Changes whenever what the layer would draw changes; a frame drawn at an equal state is
+        /// still valid.
+        /// </summary>
+        long GetRenderState();
+
         List<IContextBase> GetLayerContextActions();
         List<IContextBase> GetMapContextActions(HitTestArgs hitTest);
         List<IMapHover> MapHover(HitTestArgs hitTest, PlotRequest plot);

@@ -19,7 +19,31 @@ namespace Geospatial.Rendering.Layers
 
         public string Name { get; set; }
 
-        protected abstract bool RenderInternal(PlotRequest request);
+        protected virtual bool RenderInternal(PlotRequest request) => false;
+
+        /// <summary>
+        /// Layers that keep something between renders of a frame override this form; the others
+        /// draw through RenderInternal(request).
+        /// </summary>
+        protected virtual bool RenderInternal(PlotRequest request, ref object cache) => RenderInternal(request);
+
+        /// <summary>
+        /// Asks the tile system to draw this layer in a frame of its own.
+        /// </summary>
+        public bool RequestSeparateRenderFrame { get; set; }
+
+        private long _renderState;
+
+        /// <summary>
+        /// Marks everything this layer drew before as out of date.
+        /// </summary>
+        protected void IncrementRenderState() => Interlocked.Increment(ref _renderState);
+
+        public void DebugIncrementRenderState() => IncrementRenderState();
+
+        protected virtual long GetInternalRenderState() => Interlocked.Read(ref _renderState);
+
+        public long GetRenderState() => GetInternalRenderState();
 
         private readonly List<IRenderLayer> _preRenderStage = new List<IRenderLayer>();
         private readonly List<IRenderLayer> _postRenderStage = new List<IRenderLayer>();
@@ -40,7 +64,13 @@ namespace Geospatial.Rendering.Layers
         /// The non-short-circuit | makes every stage run. The result is true if any of them
         /// painted.
         /// </summary>
-        public virtual bool Render(PlotRequest request) => PreRender(request) | RenderInternal(request) | PostRender(request);
+        public virtual bool Render(PlotRequest request)
+        {
+            object cache = null;
+            return Render(request, ref cache);
+        }
+
+        public virtual bool Render(PlotRequest request, ref object cache) => PreRender(request) | RenderInternal(request, ref cache) | PostRender(request);
 
         protected virtual bool PreRender(PlotRequest request)
         {

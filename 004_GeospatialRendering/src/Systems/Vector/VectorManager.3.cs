@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Runtime.CompilerServices;
 using Geospatial.Rendering.Boundaries.Events;
-using Geospatial.Rendering.Extensions;
+using static Geospatial.Rendering.Extensions;
 using Geospatial.Rendering.Units;
 using Geospatial.Systems;
 using Geospatial.Systems.Shapes;
