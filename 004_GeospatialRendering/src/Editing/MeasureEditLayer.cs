@@ -2,7 +2,7 @@ using Geospatial.Helpers;
 using Geospatial.Rendering.Helpers;
 using Geospatial.Rendering.Layers;
 using Geospatial.Rendering.Systems;
-using Geospatial.Rendering.Systems.Utility;
+using Geospatial.Rendering.Systems;
 using Geospatial.Rendering.Systems.Vector;
 using Geospatial.Vectors;
 using System;

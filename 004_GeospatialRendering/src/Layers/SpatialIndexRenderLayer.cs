@@ -1,7 +1,7 @@
 using Geospatial.DataStructures;
 using Geospatial.Rasters;
 using Geospatial.Rendering;
-using Geospatial.Rendering.Layers.Colors;
+using Geospatial.Rendering.Layers;
 using Geospatial.Vectors;
 using Utility;
 

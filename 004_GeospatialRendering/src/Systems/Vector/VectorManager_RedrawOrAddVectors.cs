@@ -7,7 +7,7 @@ using Utility.Loops;
 using Utility.VisualElements;
 using Geospatial;
 using Geospatial.Rendering;
-using LabelDefinition = Geospatial.Systems.Classes.LabelDefinition;
+using LabelDefinition = Geospatial.Rendering.Systems.LabelDefinition;
 using GeospatialPoint = Geospatial.Vectors.Point;
 using UtilityPoint = Utility.PushPull.Point;
 

@@ -11,7 +11,7 @@ using Utility.Concurrency;
 using Utility.Metadata;
 using GeospatialPoint = Geospatial.Vectors.Point;
 using UtilityPoint = Utility.PushPull.Point;
-using LabelDefinition = Geospatial.Systems.Classes.LabelDefinition;
+using LabelDefinition = Geospatial.Rendering.Systems.LabelDefinition;
 using Utility.Memory;
 using Geospatial.Rendering.Systems.Vector;
 
