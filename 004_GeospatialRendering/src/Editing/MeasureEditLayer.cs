@@ -2,12 +2,12 @@ using Geospatial.Helpers;
 using Geospatial.Rendering.Helpers;
 using Geospatial.Rendering.Layers;
 using Geospatial.Rendering.Systems;
-using Geospatial.Rendering.Systems.Utility;
+using Geospatial.Rendering.Systems;
 using Geospatial.Rendering.Systems.Vector;
 using Geospatial.Vectors;
 using System;
 using System.Collections.Generic;
-using System.Drawing;
+using Color = System.Windows.Media.Color;
 using Utility;
 using Point = Geospatial.Vectors.Point;
 

@@ -100,11 +100,13 @@ namespace H5Assist.VB
                 if (H5.H5Aexists(obj, attributeName) > 0) H5.H5Adelete(obj, attributeName);
                 Type et = values.GetType().GetElementType();
                 long ft = H5Types.FileType(et, values);
-                long space = scalar ? H5.H5Screate(H5.S_SCALAR) : H5.H5Screate_simple(1, new[] { (ulong)values.Length }, null);
+                long space = scalar ? H5.H5Screate(H5.S_SCALAR)
+                    : values.Length == 0 ? H5.H5Screate(H5.S_NULL)
+                    : H5.H5Screate_simple(1, new[] { (ulong)values.Length }, null);
                 try
                 {
                     long a = H5.Check(H5.H5Acreate2(obj, attributeName, ft, space, H5.P_DEFAULT, H5.P_DEFAULT), "create attribute " + attributeName);
-                    try { H5Types.Write(a, true, H5.S_ALL, H5.S_ALL, values); }
+                    try { if (values.Length > 0) H5Types.Write(a, true, H5.S_ALL, H5.S_ALL, values); }
                     finally { H5.H5Aclose(a); }
                 }
                 finally { H5.H5Sclose(space); H5.H5Tclose(ft); }
@@ -285,6 +287,7 @@ namespace H5Assist.VB
 
         void WriteBlock(long d, ulong[] start, ulong[] count, Array data)
         {
+            if (count.Any(c => c == 0)) return;
             long fs = H5.H5Dget_space(d);
             long ms = H5.H5Screate_simple(count.Length, count, null);
             try
@@ -323,6 +326,13 @@ namespace H5Assist.VB
             try { WriteRowsAt(d, row, 1, (long)DatasetDims(d)[0]); } finally { H5.H5Dclose(d); }
         }
 
+        /// <summary>Appends one row to an open 2-D extendible dataset.</summary>
+        public void AddRow<T>(H5DatasetID dset, T[] row)
+        {
+            CheckOpen();
+            WriteRowsAt(dset.ID, row, 1, (long)DatasetDims(dset.ID)[0]);
+        }
+
         /// <summary>Appends rows to a 2-D extendible dataset.</summary>
         public void AddRows<T>(string name, T[,] rows)
         {
@@ -338,6 +348,19 @@ namespace H5Assist.VB
         }
 
         public void AddRows<T>(H5DatasetID dset, T[] data, int numRows, long startRow)
+        {
+            CheckOpen();
+            WriteRowsAt(dset.ID, data, numRows, startRow);
+        }
+
+        /// <summary>Writes data (all of its values, row-major) as numRows rows at startRow, growing the dataset when needed.</summary>
+        public void AddRows<T>(string name, T[,] data, int numRows, long startRow)
+        {
+            long d = OpenForAppend(name);
+            try { WriteRowsAt(d, data, numRows, startRow); } finally { H5.H5Dclose(d); }
+        }
+
+        public void AddRows<T>(H5DatasetID dset, T[,] data, int numRows, long startRow)
         {
             CheckOpen();
             WriteRowsAt(dset.ID, data, numRows, startRow);
@@ -472,6 +495,35 @@ namespace H5Assist.VB
         }
 
         #endregion
+
+        /// <summary>
+        /// Writes a jagged set as an info dataset (per item: start row and row count in the values dataset) and a
+        /// values dataset of cols columns; fill puts the values of one row of an item into its buffer.
+        /// </summary>
+        public void WriteJagged<TItem>(string infoDataset, string valuesDataset, IList<TItem> items, int cols,
+            Func<TItem, int> count, Action<TItem, int, double[]> fill)
+        {
+            var info = new int[items.Count, 2];
+            int total = 0;
+            for (int i = 0; i < items.Count; i++)
+            {
+                info[i, 0] = total;
+                info[i, 1] = count(items[i]);
+                total += info[i, 1];
+            }
+            var values = new double[total, cols];
+            var buf = new double[cols];
+            int row = 0;
+            for (int i = 0; i < items.Count; i++)
+                for (int k = 0; k < info[i, 1]; k++, row++)
+                {
+                    Array.Clear(buf);
+                    fill(items[i], k, buf);
+                    for (int c = 0; c < cols; c++) values[row, c] = buf[c];
+                }
+            WriteArray(infoDataset, info);
+            WriteArray(valuesDataset, values);
+        }
 
         #region Compound datasets
 
