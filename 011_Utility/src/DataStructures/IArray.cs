@@ -62,4 +62,10 @@ public class FuncArrayWrapper<T>(Func<T> value, Func<int> count) : IArray<T>
 public static class ArrayWrapperExtensions
 {
 	public static IArray<T> Wrapped<T>(this IList<T> list) => new ArrayWrapper<T>(list);
+
+	/// <summary>
+	/// The index of <paramref name="value"/> in the sorted array, or the complement of the index it
+	/// would be inserted at.
+	/// </summary>
+	public static int BinarySearch<T>(this IArray<T> array, T value) where T : IComparable<T> => MathHelpers.BinarySearch(array, value);
 }
