@@ -15,7 +15,7 @@ public enum ParallelizationIntent
 	Performance = Serial,
 	/// <summary>The caller may be waiting on other work; do not add threads.</summary>
 	Stalling = Serial,
-	YIELD = Serial,
+	YIELD_TO_PARENTS_PROCESSING = Serial,
 
 	/// <summary>Run over several threads where the operation supports it.</summary>
 	ParallelFor = 1,

@@ -181,4 +181,9 @@ public enum KeyCode
 	XButton2,
 	Y,
 	Z,
-};
+	// Names the map tools use for the same keys.
+	KEY_CTRL = Control,
+	LCONTROL = LeftControl,
+	LSHIFT = LeftShift,
+	MENU_ALT = Menu,
+}

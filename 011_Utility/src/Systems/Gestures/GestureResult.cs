@@ -9,4 +9,10 @@ public enum GestureResult
 	Double,
 	InterjectionIgnored,
 	InterjectionSucceeded,
+	// Names the map tools use for the same results.
+	Undetermined = Ignore,
+	Clicked = Single,
+	DoubleClicked = Double,
+	Stalemate = InterjectionIgnored,
+	ClickGestureCancelled = InterjectionSucceeded,
 }
