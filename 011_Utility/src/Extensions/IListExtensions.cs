@@ -29,4 +29,55 @@ public static class IListExtensions
 		foreach (T item in items)
 			collection.Add(item);
 	}
+
+	/// <summary>
+	/// The range that is left when the elements failing <paramref name="keep"/> are trimmed from both
+	/// ends: the first kept index and the count up to the last kept one. With none kept, start is -1
+	/// and count 0.
+	/// </summary>
+	public static void TrimIndexOf<T>(this IList<T> list, Predicate<T> keep, out int start, out int count)
+	{
+		start = -1;
+		count = 0;
+		for (int i = 0; i < list.Count; i++)
+		{
+			if (!keep(list[i]))
+				continue;
+			if (start < 0)
+				start = i;
+			count = i - start + 1;
+		}
+	}
+
+	/// <summary>
+	/// A read-only view of <paramref name="list"/> in reverse order; it follows changes to the list.
+	/// </summary>
+	public static IList<T> ReverseIndexing<T>(this IList<T> list) => new ReversedList<T>(list);
+
+	private sealed class ReversedList<T>(IList<T> list) : IList<T>
+	{
+		public T this[int index] { get => list[list.Count - 1 - index]; set => throw new NotSupportedException(); }
+		public int Count => list.Count;
+		public bool IsReadOnly => true;
+		public int IndexOf(T item)
+		{
+			int i = list.IndexOf(item);
+			return i < 0 ? -1 : list.Count - 1 - i;
+		}
+		public bool Contains(T item) => list.Contains(item);
+		public void CopyTo(T[] array, int arrayIndex)
+		{
+			for (int i = 0; i < Count; i++) array[arrayIndex + i] = this[i];
+		}
+		public IEnumerator<T> GetEnumerator()
+		{
+			for (int i = list.Count - 1; i >= 0; i--) yield return list[i];
+		}
+		System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator() => GetEnumerator();
+		public void Add(T item) => throw new NotSupportedException();
+		public void Insert(int index, T item) => throw new NotSupportedException();
+		public bool Remove(T item) => throw new NotSupportedException();
+		public void RemoveAt(int index) => throw new NotSupportedException();
+		public void Clear() => throw new NotSupportedException();
+	}
 }

@@ -110,3 +110,13 @@ public static class FileMessageCodes
 	public static Message GetFileNotFound(string filename) => FileNotFound.Create(filename);
 	public static Message GetFileTooSmall(string filename, int minimumBytes) => FileTooSmall.Create(filename, minimumBytes);
 }
+
+/// <summary>
+/// Messages any operation may give.
+/// </summary>
+public static class GeneralMessageCodes
+{
+	public static readonly MessageClass ExceptionOccurred = new("General_ExceptionOccurred", MessageSeverity.Error, "{Operation} failed: {Error}");
+
+	public static Message GetExceptionOccurred(string operation, Exception e) => ExceptionOccurred.Create(operation, e.Message);
+}

@@ -6,8 +6,6 @@ namespace Utility.Logging;
 /// </summary>
 public class OperationResult
 {
-	public static readonly MessageClass Exception = new("OperationResult_Exception", MessageSeverity.Error, "{Operation} failed: {Error}");
-
 	public bool Result { get; set; } = true;
 
 	public List<Message> Messages { get; private set; } = [];
@@ -29,7 +27,7 @@ public class OperationResult
 
 	public static OperationResult Fail(string message) => Fail(new Message(MessageClass.TextError, message, []));
 
-	public static OperationResult Fail(string operation, Exception e) => Fail(Exception.Create(operation, e.Message));
+	public static OperationResult Fail(string operation, Exception e) => Fail(GeneralMessageCodes.GetExceptionOccurred(operation, e));
 
 	public static implicit operator OperationResult(bool result) => new() { Result = result };
 
