@@ -317,7 +317,7 @@ namespace Geospatial.IO
             var orig = grid.Data;
             // The caller's buffer is sized to the source grid's length before any cell is written,
             // so the same buffer can be reused across profiles.
-            Utility.Math.EnsureArraySize(ref values, orig.Length);
+            Utility.Buffers.EnsureArraySize(ref values, orig.Length);
 
             for (int row = 0; row < grid.NumberOfCellsY; row++)
             {

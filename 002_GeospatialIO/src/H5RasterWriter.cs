@@ -130,7 +130,7 @@ namespace Geospatial.IO
 
 				    if (canReplace)
 				    {
-					    Utility.Math.ReplaceValue(tmp, raster.NoDataValue.Value, replaceNoDataValue.Value);
+					    Utility.Buffers.ReplaceValue(tmp, raster.NoDataValue.Value, replaceNoDataValue.Value);
 				    }
 
 				    hw.AddRow(dset, tmp);
@@ -211,7 +211,7 @@ namespace Geospatial.IO
 				{
 					if (canReplace)
 					{
-						Utility.Math.ArrayCopyAll(data, ref tmp, rasterizer.NoDataValue.Value, replaceNoDataValue.Value);
+						Utility.Buffers.ArrayCopyAll(data, ref tmp, rasterizer.NoDataValue.Value, replaceNoDataValue.Value);
 					}
 
 					// The row written is data itself; the copy in tmp is not what gets stored.

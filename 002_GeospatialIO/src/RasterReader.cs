@@ -32,7 +32,7 @@ namespace Geospatial.IO
                 var pixels = new float[rows * cols];
                 // Cells that no tile covers keep -9999, so a partial tile grid leaves that value
                 // in the gaps.
-                Utility.Math.ArraySetAll(pixels, -9999f);
+                Utility.Buffers.ArraySetAll(pixels, -9999f);
 
                 var cellsPerTile = dir.Metadata.NumberCellsPerTile;
                 var tileBuf = new float[cellsPerTile];

@@ -186,7 +186,7 @@ namespace Geospatial.IO
             var idx1D = tileIdx.To1D(TiledRasterDefinition.Cols);
 
             // The caller's buffer is resized to one full tile of TileSize squared cells.
-            Utility.Math.EnsureArraySize(ref data, TileSize * TileSize);
+            Utility.Buffers.EnsureArraySize(ref data, TileSize * TileSize);
 
             // A tile is read from the file only on a cache miss. Later calls reuse the cached
             // array, so callers get a copy and must not expect a shared reference.

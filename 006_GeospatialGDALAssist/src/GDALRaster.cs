@@ -646,7 +646,7 @@ namespace Geospatial.GDALAssist
             {
                 int xSize = b.XSize;
                 int ySize = b.YSize;
-                Utility.Math.EnsureArraySize(ref buffer, ySize * xSize);
+                Utility.Buffers.EnsureArraySize(ref buffer, ySize * xSize);
                 ReadBandInternal(b, 0, 0, xSize, ySize, xSize, ySize, buffer);
             }
         }
@@ -657,7 +657,7 @@ namespace Geospatial.GDALAssist
             {
                 int xSize = b.XSize;
                 int ySize = b.YSize;
-                Utility.Math.EnsureArraySize(ref buffer, ySize, xSize);
+                Utility.Buffers.EnsureArraySize(ref buffer, ySize, xSize);
                 var flat = new T[ySize * xSize];
                 ReadBandInternal(b, 0, 0, xSize, ySize, xSize, ySize, flat);
                 // The flat read is copied byte-for-byte into the 2D array. Row-major order makes
@@ -672,7 +672,7 @@ namespace Geospatial.GDALAssist
             using (Band b = _srcDs.GetRasterBand(band))
             {
                 ValidateBandReadArgs(b, readRange);
-                Utility.Math.EnsureArraySize(ref buffer, yOutSize * xOutSize);
+                Utility.Buffers.EnsureArraySize(ref buffer, yOutSize * xOutSize);
                 // The read goes into a temporary array and is then block-copied, so the caller's
                 // buffer may be larger than xOutSize * yOutSize.
                 int typeSize = System.Runtime.InteropServices.Marshal.SizeOf<T>();
@@ -700,7 +700,7 @@ namespace Geospatial.GDALAssist
             {
                 return;
             }
-            Utility.Math.EnsureArraySize(ref buffer, readRaster.Rows * readRaster.Cols);
+            Utility.Buffers.EnsureArraySize(ref buffer, readRaster.Rows * readRaster.Cols);
             PixelRange subRange = nativeDefinition.GetPixelRange(readRaster, PixelRangeOptions.BoundsContained);
             PixelRange bufferedRange = subRange.BufferConstrained(1, nativeDefinition);
             // A native grid coarser than the request means upsampling. The 1 px buffered native
@@ -749,13 +749,13 @@ namespace Geospatial.GDALAssist
             using (Band b = _srcDs.GetRasterBand(band))
             {
                 ValidateBandReadArgs(b, xOffset, yOffset, xLength, yLength);
-                Utility.Math.EnsureArraySize(ref buffer, xOutLength * yOutLength);
+                Utility.Buffers.EnsureArraySize(ref buffer, xOutLength * yOutLength);
                 // The buffer is prefilled only for a non-default fill value. A default fill leaves
                 // whatever EnsureArraySize provided, and the read then overwrites the requested
                 // cells.
                 if (!fillValue.Equals(default(T)))
                 {
-                    Utility.Math.ArraySetAll(buffer, fillValue);
+                    Utility.Buffers.ArraySetAll(buffer, fillValue);
                 }
                 ReadBandInternal(b, xOffset, yOffset, xLength, yLength, xOutLength, yOutLength, buffer);
             }
@@ -778,7 +778,7 @@ namespace Geospatial.GDALAssist
                 return;
             }
             int bands = GetBandCount();
-            Utility.Math.EnsureArraySize(ref buffer, bands, readRaster.CellCount);
+            Utility.Buffers.EnsureArraySize(ref buffer, bands, readRaster.CellCount);
             int typeSize = System.Runtime.InteropServices.Marshal.SizeOf<T>();
             int bandSize = readRaster.CellCount * typeSize;
             T[] singleband_buffer = new T[readRaster.CellCount];
@@ -841,11 +841,11 @@ namespace Geospatial.GDALAssist
                         if (TryGetNoData(band, out T ndv))
                         {
                             mr.NoDataValue = ndv;
-                            Utility.Math.ArraySetAll(singleband_buffer, ndv);
+                            Utility.Buffers.ArraySetAll(singleband_buffer, ndv);
                         }
                         else
                         {
-                            Utility.Math.ArraySetAll(singleband_buffer, default(T));
+                            Utility.Buffers.ArraySetAll(singleband_buffer, default(T));
                         }
                         mr.Resample(new ResampleArgs(readRaster), ref singleband_buffer);
                         Buffer.BlockCopy(singleband_buffer, 0, buffer, (band - 1) * bandSize, bandSize);

@@ -170,7 +170,7 @@ namespace Geospatial.GDALAssist
         private void ResampleInternal(GDALRaster gdr, ResampleArgs args, ref T[,] outData)
         {
             // The buffer is laid out as bands by cells.
-            Utility.Math.EnsureArraySize(ref outData, ProfileCount, args.Raster.CellCount);
+            Utility.Buffers.EnsureArraySize(ref outData, ProfileCount, args.Raster.CellCount);
             PixelRange pr;
             gdr.ReadBands(args.Raster, ref outData, out pr);
         }

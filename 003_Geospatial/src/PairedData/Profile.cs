@@ -163,7 +163,7 @@ namespace Geospatial.PairedData
 
             // The map gives the original index of each element in sorted order. Stations and
             // values are reordered by the same map so that each pair stays together.
-            var sortedIndexes = Utility.Math.GetQuickSortMap(this._stations);
+            var sortedIndexes = Utility.MathHelpers.GetQuickSortMap(this._stations);
 
             double[] sortedStations = new double[sortedIndexes.Length];
             T[] sortedValues = new T[sortedIndexes.Length];
@@ -261,7 +261,7 @@ namespace Geospatial.PairedData
             }
 
             // Stations must already be sorted, or the binary search gives a meaningless position.
-            int index = Utility.Math.BinarySearch(Stations, station);
+            int index = Utility.MathHelpers.BinarySearch(Stations, station);
 
             if (index >= 0) // station found
             {
@@ -379,7 +379,7 @@ namespace Geospatial.PairedData
             // Exact hit returns that station's value; with duplicate stations it may be any of the
             // equal entries, since the search only guarantees a match. Stations must be sorted
             // ascending for the search to mean anything.
-            int i = Utility.Math.BinarySearch(Stations, station);
+            int i = Utility.MathHelpers.BinarySearch(Stations, station);
 
             if (i < 0)
             {

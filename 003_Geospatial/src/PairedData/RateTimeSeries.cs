@@ -112,7 +112,7 @@ namespace Geospatial.PairedData
             }
 
             // A negative result is the bitwise complement of the index of the first later time.
-            int idx = Utility.Math.BinarySearch(_dtTicks, dtTicks);
+            int idx = Utility.MathHelpers.BinarySearch(_dtTicks, dtTicks);
 
             long start;
             long end;

@@ -991,7 +991,7 @@ namespace Geospatial.PairedData
         public override double Sample(double station)
         {
             //Search for an exact match 
-            int result = Utility.Math.BinarySearch(Stations, station);
+            int result = Utility.MathHelpers.BinarySearch(Stations, station);
             if (result >= 0)
             {
                 //A non-negative {result} is the station at which the curve matches the given station.

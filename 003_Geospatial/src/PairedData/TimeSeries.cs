@@ -5,7 +5,7 @@ using Geospatial.Transformers;
 using Utility;
 using Utility.DataStructures;
 using Utility.Extensions;
-using Math = Utility.Math;
+using Math = Utility.MathHelpers;
 
 namespace Geospatial.PairedData
 {

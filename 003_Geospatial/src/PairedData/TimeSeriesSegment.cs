@@ -1,6 +1,6 @@
 using System;
 using Utility;
-using Math = Utility.Math;
+using Math = Utility.MathHelpers;
 
 namespace Geospatial.PairedData
 {

@@ -4,7 +4,7 @@ using System.Linq;
 using Utility;
 using Utility.DataStructures;
 using Utility.Units;
-using Math = Utility.Math;
+using Math = Utility.MathHelpers;
 
 namespace Geospatial.PairedData
 {

@@ -51,7 +51,7 @@ namespace Geospatial.Rasterizers
         /// </summary>
         public static int BinarySearchNextLargerIndex(IList<DateTime> dates, DateTime search)
         {
-            int foundAt = Utility.Math.BinarySearch(dates, search);
+            int foundAt = Utility.MathHelpers.BinarySearch(dates, search);
             if (foundAt >= 0)
             {
                 return foundAt + 1;
@@ -66,7 +66,7 @@ namespace Geospatial.Rasterizers
         /// </summary>
         public static int BinarySearchNextSmallerIndex(IList<DateTime> dates, DateTime search)
         {
-            int foundAt = Utility.Math.BinarySearch(dates, search);
+            int foundAt = Utility.MathHelpers.BinarySearch(dates, search);
             if (foundAt >= 0)
             {
                 return foundAt - 1;
@@ -77,7 +77,7 @@ namespace Geospatial.Rasterizers
 
         public static int BinarySearchNextLargerIndex(IReadOnlyList<DateTime> dates, DateTime search)
         {
-            int foundAt = Utility.Math.BinarySearch(dates, search);
+            int foundAt = Utility.MathHelpers.BinarySearch(dates, search);
             if (foundAt >= 0)
             {
                 return foundAt + 1;
@@ -88,7 +88,7 @@ namespace Geospatial.Rasterizers
 
         public static int BinarySearchNextSmallerIndex(IReadOnlyList<DateTime> dates, DateTime search)
         {
-            int foundAt = Utility.Math.BinarySearch(dates, search);
+            int foundAt = Utility.MathHelpers.BinarySearch(dates, search);
             if (foundAt >= 0)
             {
                 return foundAt - 1;

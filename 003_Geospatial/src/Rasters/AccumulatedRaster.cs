@@ -60,7 +60,7 @@ namespace Geospatial.Rasters
             Lazy<float[]> lazyNoData = new Lazy<float[]>(() =>
             {
                 float[] retn = new float[raster.CellCount];
-                Utility.Math.ArraySetAll(retn, (float)-9999);
+                Utility.Buffers.ArraySetAll(retn, (float)-9999);
                 return retn;
             });
 
@@ -131,7 +131,7 @@ namespace Geospatial.Rasters
             float[] buf = _rasterSizedBuffer.Value;
             // The thread's buffer holds the previous call's sums, so it must be zeroed before
             // accumulating.
-            Utility.Math.ArraySetAll(buf, 0);
+            Utility.Buffers.ArraySetAll(buf, 0);
 
             //note: no need to fully dig into the timesteps here - this guy is for raster
             //result up-sampling

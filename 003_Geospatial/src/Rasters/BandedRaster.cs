@@ -94,7 +94,7 @@ namespace Geospatial.Rasters
             var band = _data[profileIndex].Value;
             // Grows or replaces outData when needed, so a caller can reuse one array across bands
             // without reallocating.
-            Utility.Math.EnsureArraySize(ref outData, band.Length);
+            Utility.Buffers.EnsureArraySize(ref outData, band.Length);
             Buffer.BlockCopy(band, 0, outData, 0, band.Length * sizeof(float));
         }
     }

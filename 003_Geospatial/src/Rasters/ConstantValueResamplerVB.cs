@@ -31,7 +31,7 @@ namespace Geospatial.Rasters
             // Fills the buffer with Value for every cell of the target raster and ignores the
             // extent entirely, so cells outside ValidExtent also get Value rather than
             // NoDataValue.
-            Utility.Math.ArraySetAllVB(ref outData, this.Value, args.Raster.CellCount);
+            Utility.Buffers.ArraySetAllVB(ref outData, this.Value, args.Raster.CellCount);
         }
         public T SamplePoint(Point query)
         {
@@ -42,7 +42,7 @@ namespace Geospatial.Rasters
             T[] data = null;
             // Starting from null lets the helper allocate an array of exactly points.Count
             // entries, one Value per point.
-            Utility.Math.ArraySetAllVB(ref data, this.Value, points.Count);
+            Utility.Buffers.ArraySetAllVB(ref data, this.Value, points.Count);
             return data;
         }
     }

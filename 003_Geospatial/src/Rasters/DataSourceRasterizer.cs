@@ -57,9 +57,9 @@ namespace Geospatial.Rasters
             //If we're completely outside of the defined extent, exit early
             if(!outExtent.Overlaps(this.ValidExtent))
             {
-                Utility.Math.EnsureArraySize(ref outData, args.Raster.CellCount);
+                Utility.Buffers.EnsureArraySize(ref outData, args.Raster.CellCount);
                 if (this.NoDataValue.HasValue)
-                    Utility.Math.ArraySetAll(outData, this.NoDataValue.Value);
+                    Utility.Buffers.ArraySetAll(outData, this.NoDataValue.Value);
                 return;
             }
             
@@ -70,10 +70,10 @@ namespace Geospatial.Rasters
             //No overlap, skip doing any extra work
             if(range.IsNull())
             {
-                Utility.Math.EnsureArraySize(ref outData, args.Raster.CellCount);
+                Utility.Buffers.EnsureArraySize(ref outData, args.Raster.CellCount);
                 
                 if (this.NoDataValue.HasValue)
-                    Utility.Math.ArraySetAll(outData, this.NoDataValue.Value);
+                    Utility.Buffers.ArraySetAll(outData, this.NoDataValue.Value);
 
                 return;
             }

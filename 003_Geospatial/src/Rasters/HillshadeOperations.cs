@@ -181,7 +181,7 @@ namespace Geospatial.Rasters
 
         /// <summary>
         /// Pointer version of ComputeHillShade with the same kernel, colours and border fill, using
-        /// Utility.Math.FastSqrt for both square roots. intent selects serial or Parallel.For row
+        /// Utility.MathHelpers.FastSqrt for both square roots. intent selects serial or Parallel.For row
         /// processing; any other value throws before a cell is written.
         /// </summary>
         public static unsafe void ComputeHillShadeUnsafe(RasterDefinition raster, float[] values, byte alpha, float altitude_deg, float azimuth_deg, float zfactor, int[] outputGreyscaleBuffer,
@@ -257,8 +257,8 @@ namespace Geospatial.Rasters
                                     nw_x *= invcellsize8;
                                     nw_y *= invcellsize8;
 
-                                    float norm_xy = zfactor * (float)Utility.Math.FastSqrt(nw_x * nw_x + nw_y * nw_y);
-                                    float norm_xyz = Utility.Math.FastSqrt(norm_xy * norm_xy + 1f);
+                                    float norm_xy = zfactor * (float)Utility.MathHelpers.FastSqrt(nw_x * nw_x + nw_y * nw_y);
+                                    float norm_xyz = Utility.MathHelpers.FastSqrt(norm_xy * norm_xy + 1f);
                                     float invNormXyz = 1.0f / norm_xyz;  // this value is already inverted.
 
                                     float cos_emerge_rad = invNormXyz;
@@ -404,7 +404,7 @@ namespace Geospatial.Rasters
         public static void ComputeRasterContours(RasterDefinition raster, float[] values, float[] bufferValues, float contourInterval, int contourColor, int[] outColors)
         {
             var cellContour = bufferValues;
-            Utility.Math.ArraySetAll(cellContour, RasterExtensionMethods.DefaultNoDataValue);
+            Utility.Buffers.ArraySetAll(cellContour, RasterExtensionMethods.DefaultNoDataValue);
 
             int rows = raster.Rows;
             int cols = raster.Cols;

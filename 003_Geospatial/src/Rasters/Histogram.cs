@@ -282,9 +282,9 @@ namespace Geospatial.Rasters
                 float max;
                 float min;
                 if (resampler.NoDataValue.HasValue)
-                    Utility.Math.ArrayMaxMin(buf, resampler.NoDataValue.Value, out max, out min);
+                    Utility.Buffers.MaxMin(buf, resampler.NoDataValue.Value, out max, out min);
                 else
-                    Utility.Math.ArrayMaxMin(buf, out max, out min);
+                    Utility.Buffers.MaxMin(buf, out max, out min);
 
                 runningMax = Math.Max(runningMax, max);
                 runningMin = Math.Min(runningMin, min);
@@ -479,7 +479,7 @@ namespace Geospatial.Rasters
             double lowest = v0;
             double miX = v1;
             double highest = v2;
-            Utility.Math.Sort3(ref lowest, ref miX, ref highest);
+            Utility.MathHelpers.Sort3(ref lowest, ref miX, ref highest);
 
             // Lowest and Highest define the valid domain of the triangle's
             // distribution density

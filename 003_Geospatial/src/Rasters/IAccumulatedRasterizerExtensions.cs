@@ -152,7 +152,7 @@ namespace Geospatial.Rasters
                     {
                         // Band 0 has an empty window, so its amount and delta are zero, sized to
                         // CellCount. A Rate at band 0 still goes to ResampleRates.
-                        Utility.Math.ArraySetAll(ref buf, default(T), rasterizer.RasterDefinition.CellCount);
+                        Utility.Buffers.ArraySetAll(ref buf, default(T), rasterizer.RasterDefinition.CellCount);
                         bandAction(0, buf);
                         continue; //done, move on!
                     }
@@ -204,7 +204,7 @@ namespace Geospatial.Rasters
                     // This overwrites the buffer that held the amount two bands back, which is no
                     // longer needed.
                     rasterizer.ResampleAccumulated(0, band, ref accum);
-                    Utility.Math.ArraySubtractAll(accum, prev, ref sub, noData, noData, noData); //delta param ignored because noData is provided
+                    Utility.Buffers.ArraySubtractAll(accum, prev, ref sub, noData, noData, noData); //delta param ignored because noData is provided
 
                     bandAction(band, sub);
 
@@ -239,7 +239,7 @@ namespace Geospatial.Rasters
                 else
                 {
                     rasterizer.ResampleAccumulated(0, band, ref accum);
-                    Utility.Math.ArraySubtractAll(accum, prev, ref sub, noData, noData, noData); //delta param ignored because noData is provided
+                    Utility.Buffers.ArraySubtractAll(accum, prev, ref sub, noData, noData, noData); //delta param ignored because noData is provided
 
                     bandAction(band, sub);
 
@@ -277,11 +277,11 @@ namespace Geospatial.Rasters
                     {
                         // NoData becomes 0 so a missing step adds nothing, rather than adding
                         // -9999 to the running total.
-                        Utility.Math.ReplaceValue<float>(buf, noData.Value, 0);
+                        Utility.Buffers.ReplaceValue<float>(buf, noData.Value, 0);
                     }
 
                     //add the band's values to the total accumulation and send it
-                    Utility.Math.ArrayAddAll(buf, accum, ref accum);
+                    Utility.Buffers.ArrayAddAll(buf, accum, ref accum);
                     bandAction(band, accum);
                 }
             }
@@ -313,11 +313,11 @@ namespace Geospatial.Rasters
 
                     if (noData.HasValue)
                     {
-                        Utility.Math.ReplaceValue<double>(buf, noData.Value, 0);
+                        Utility.Buffers.ReplaceValue<double>(buf, noData.Value, 0);
                     }
 
                     //add the band's values to the total accumulation and send it
-                    Utility.Math.ArrayAddAll(buf, accum, ref accum);
+                    Utility.Buffers.ArrayAddAll(buf, accum, ref accum);
                     bandAction(band, accum);
                 }
             }

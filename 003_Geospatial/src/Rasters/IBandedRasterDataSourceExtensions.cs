@@ -13,7 +13,7 @@ namespace Geospatial.Rasters
         /// <see cref="IBandedRasterDataSourceExtensions.ReadProfile"/>
         public static void ReadProfile<T>(this IBandedRasterDataSource<T> src, int profileIndex, ref T[] data) where T : struct, IEquatable<T>
         {
-            Utility.Math.EnsureArraySize(ref data, src.RasterDefinition.CellCount);
+            Utility.Buffers.EnsureArraySize(ref data, src.RasterDefinition.CellCount);
             BlockSize bs = src.BlockSize;
             RasterDefinition rasterDef = src.RasterDefinition;
             // Block columns times block rows gives the number of blocks, numbered row-major
@@ -58,7 +58,7 @@ namespace Geospatial.Rasters
             if (!rasterDef.InRange(pr))
                 throw new ArgumentOutOfRangeException("pr");
 
-            Utility.Math.EnsureArraySize(ref data, pr.CellCount);
+            Utility.Buffers.EnsureArraySize(ref data, pr.CellCount);
 
             rasterDef.GetBlockDimensions(bs, out int blockCols, out int blockRows);
             // The block rows and columns that touch the requested pixel range; only these are

@@ -22,7 +22,7 @@ namespace Geospatial.Rasters
             // per profile. ArrayCopyAll then flattens that into one value per profile.
             var tmp = ts.SamplePoints(point.ToEnumerable().ToList());
             T[] result = null;
-            Utility.Math.ArrayCopyAll(tmp, ref result);
+            Utility.Buffers.ArrayCopyAll(tmp, ref result);
             return result;
         }
         public static T SamplePoint<T>(this IBandedResampler<T> ts, Vectors.Point point, int profileIdx) where T : struct
@@ -93,7 +93,7 @@ namespace Geospatial.Rasters
             {
                 // outData is sized before the transform attempt. If the target cannot be mapped
                 // back, the method returns early and the array is left as sized and not refilled.
-                Utility.Math.EnsureArraySize(ref outData, args.Raster.CellCount);
+                Utility.Buffers.EnsureArraySize(ref outData, args.Raster.CellCount);
                 if (!args.TryTransform(_reversed, out var t)) return;
                 T[] tmp = null;
                 _baseRes.Resample(t, profileIndex, ref tmp);
@@ -104,7 +104,7 @@ namespace Geospatial.Rasters
             public void Resample(ResampleArgs args, ref T[,] outData)
             {
                 var pfCount = ProfileCount;
-                Utility.Math.EnsureArraySize(ref outData, pfCount, args.Raster.CellCount);
+                Utility.Buffers.EnsureArraySize(ref outData, pfCount, args.Raster.CellCount);
                 // outData is a ref parameter and cannot be captured by the lambda, so a local copy
                 // of the reference is used instead.
                 var tmpOutData = outData;

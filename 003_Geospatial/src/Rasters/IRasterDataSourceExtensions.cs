@@ -19,7 +19,7 @@ namespace Geospatial.Rasters
         {
             // The output is grown to hold every cell of the raster; blocks are then copied into it
             // one at a time.
-            Utility.Math.EnsureArraySize(ref data, src.RasterDefinition.CellCount);
+            Utility.Buffers.EnsureArraySize(ref data, src.RasterDefinition.CellCount);
             BlockSize bs = src.BlockSize;
             RasterDefinition rasterDef = src.RasterDefinition;
             rasterDef.GetBlockDimensions(bs, out int blockCols, out int blockRows);

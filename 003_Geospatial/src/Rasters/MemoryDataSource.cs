@@ -63,7 +63,7 @@ namespace Geospatial.Rasters
         #region Public Methods
         public void ReadBlock(int blockIndex, ref T[] block)
         {
-            Utility.Math.EnsureArraySize(ref block, this.BlockSize.PixelCount);
+            Utility.Buffers.EnsureArraySize(ref block, this.BlockSize.PixelCount);
             PixelRange pr = this.RasterDefinition.GetBlockPixelRange(this.BlockSize, blockIndex);
             // Blocks are whole rows, so a block's cells are contiguous in the row-major buffer and
             // start at its upper-left cell.

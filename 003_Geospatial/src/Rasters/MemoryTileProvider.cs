@@ -44,7 +44,7 @@ namespace Geospatial.Rasters
             _extendedTileBuffers = new BufferPool<float>((TileSize + 2) * (TileSize + 2));
 
             _noDataTile = null;
-            Utility.Math.ArraySetAll(ref _noDataTile, -9999f, TileSize * TileSize);
+            Utility.Buffers.ArraySetAll(ref _noDataTile, -9999f, TileSize * TileSize);
         }
 
         public void SetTile(int row, int col, float[] data)
@@ -75,7 +75,7 @@ namespace Geospatial.Rasters
         /// <param name="data">Receives the tiled data</param>
         public void ReadTile(Pixel tileIdx, ref float[] data)
         {
-            Utility.Math.EnsureArraySize(ref data, TileSize * TileSize);
+            Utility.Buffers.EnsureArraySize(ref data, TileSize * TileSize);
             // BlockCopy counts bytes, so the float count is multiplied by 4.
             System.Buffer.BlockCopy(_tiles[tileIdx.Row, tileIdx.Column], 0, data, 0, data.Length * 4);
         }

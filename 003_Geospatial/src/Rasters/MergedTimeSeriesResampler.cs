@@ -73,7 +73,7 @@ namespace Geospatial.Rasters
 		public void Resample(ResampleArgs args, DateTime time, ref T[] outData)
 		{
 			// Only exact time matches are accepted; a time between two profiles throws.
-			int idx = Utility.Math.BinarySearch(Times, time);
+			int idx = Utility.MathHelpers.BinarySearch(Times, time);
 			if(idx < 0)
 			{
 				throw new ArgumentException("No timestep interpolation allowed.");

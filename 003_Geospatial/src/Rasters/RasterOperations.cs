@@ -687,7 +687,7 @@ namespace Geospatial.Rasters
             {
                 throw new ArgumentException("all rasters must be non null and contain the same number of cells");
             }
-            Utility.Math.EnsureArraySize(ref outData, raster.CellCount);
+            Utility.Buffers.EnsureArraySize(ref outData, raster.CellCount);
 
             // A zero weight copies the other grid whole, no-data cells included. The byte count is
             // Length * 4 because floats take 4 bytes.
@@ -937,7 +937,7 @@ namespace Geospatial.Rasters
 
                 // This step does the source-target warp
                 // outputBuffer pre-set to noDataValue
-                Utility.Math.ArraySetAll(outputBuffer, noDataValue);
+                Utility.Buffers.ArraySetAll(outputBuffer, noDataValue);
                 WarpData(sourceTiled, sourceBuffer, targetRaster, ref outputBuffer, reverseTransformer);
                 // outputBuffer is reused for the next tile on this thread, so tileAction must copy
                 // anything it keeps.

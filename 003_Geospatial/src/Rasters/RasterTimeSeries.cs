@@ -116,7 +116,7 @@ namespace Geospatial.Rasters
                 return false;
             }
 
-            var iExact = Utility.Math.BinarySearch(Times, time);
+            var iExact = Utility.MathHelpers.BinarySearch(Times, time);
 
             //produce an exact match for index A, no second timestep to interpolate with
             if (iExact >= 0)

@@ -50,11 +50,11 @@ namespace Geospatial.Rasters
         {
             if (InitializeBufferToNoData)
             {
-                Utility.Math.ArraySetAll(ref outData, noData, Raster.CellCount);
+                Utility.Buffers.ArraySetAll(ref outData, noData, Raster.CellCount);
             }
             else
             {
-                Utility.Math.EnsureArraySize(ref outData, Raster.CellCount);
+                Utility.Buffers.EnsureArraySize(ref outData, Raster.CellCount);
             }
         }
 
@@ -63,10 +63,10 @@ namespace Geospatial.Rasters
         /// </summary>
         public void EnsureTimeSeriesBuffer<T>(ref T[,] outData, int profileCount, T noData) where T: struct
         {
-            Utility.Math.EnsureArraySize(ref outData, profileCount, Raster.CellCount);
+            Utility.Buffers.EnsureArraySize(ref outData, profileCount, Raster.CellCount);
 
             if (InitializeBufferToNoData)
-                Utility.Math.ArraySetAll(outData, noData);
+                Utility.Buffers.ArraySetAll(outData, noData);
         }
 
         public ResampleArgs Clone()

@@ -340,7 +340,7 @@ namespace Geospatial.Rasters
 
             // Grows data to at least the range's cell count. Cells no tile covers keep whatever
             // they held before.
-            Utility.Math.EnsureArraySize(ref data, range.CellCount);
+            Utility.Buffers.EnsureArraySize(ref data, range.CellCount);
 
             var requestRaster = itr.RasterDefinition.GetSubRaster(range);
             var requestExt = requestRaster.Extent;

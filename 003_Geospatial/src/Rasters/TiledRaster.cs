@@ -85,7 +85,7 @@ namespace Geospatial.Rasters
             var outData = new T[points.Count];
             if (NoDataValue.HasValue)
                 //default array is encoded as zero
-                Utility.Math.ArraySetAll(outData, NoDataValue.Value);
+                Utility.Buffers.ArraySetAll(outData, NoDataValue.Value);
 
             var ptExtent = Extent.Union(points);
             // Finds the tile-grid range covering every point, including tiles that are only partly

@@ -86,14 +86,14 @@ namespace Geospatial.Rasters
             var tws = _tsm.GetAccumulationWeights(start, end);
             if (tws.Count == 0)
             {
-                Utility.Math.ArraySetAll(ref outData, NoDataValue.GetValueOrDefault(), args.Raster.CellCount);
+                Utility.Buffers.ArraySetAll(ref outData, NoDataValue.GetValueOrDefault(), args.Raster.CellCount);
                 return;
             }
             else
             {
                 // Starts at zero because the weighted contributions of each timestep are summed in
                 // place.
-                Utility.Math.ArraySetAll(ref outData, 0, args.Raster.CellCount);
+                Utility.Buffers.ArraySetAll(ref outData, 0, args.Raster.CellCount);
                 var od = outData;
 
                 // Reused across timesteps so the source can write into the same buffer each pass.
@@ -133,24 +133,24 @@ namespace Geospatial.Rasters
 
             if (w1.IsNull() && w2.IsNull())
             {
-                Utility.Math.ArraySetAll(ref outData, NoDataValue.GetValueOrDefault(), args.Raster.CellCount);
+                Utility.Buffers.ArraySetAll(ref outData, NoDataValue.GetValueOrDefault(), args.Raster.CellCount);
                 return;
             }
             else if (!w1.IsNull() && w2.IsNull()) //just apply first.
             {
                 _ds.Resample(args, w1.Index, ref outData);
                 if (NoDataValue.HasValue)
-                { Utility.Math.ArrayMultiplyAll(outData, (float)w1.Weight, NoDataValue.Value); }
+                { Utility.Buffers.MultiplyConstant(outData, (float)w1.Weight, NoDataValue.Value); }
                 else
-                { Utility.Math.ArrayMultiplyAll(outData, (float)w1.Weight); }
+                { Utility.Buffers.MultiplyConstant(outData, (float)w1.Weight); }
             }
             else if (w1.IsNull() && !w2.IsNull()) //just apply second.
             {
                 _ds.Resample(args, w2.Index, ref outData);
                 if (NoDataValue.HasValue)
-                { Utility.Math.ArrayMultiplyAll(outData, (float)w2.Weight, NoDataValue.Value); }
+                { Utility.Buffers.MultiplyConstant(outData, (float)w2.Weight, NoDataValue.Value); }
                 else
-                { Utility.Math.ArrayMultiplyAll(outData, (float)w2.Weight); }
+                { Utility.Buffers.MultiplyConstant(outData, (float)w2.Weight); }
             }
             else //do the iterpolation
             {

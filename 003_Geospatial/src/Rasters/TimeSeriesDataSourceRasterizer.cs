@@ -29,7 +29,7 @@ namespace Geospatial.Rasters
 
             // Only an exact timestamp match selects a profile; a negative result means the time
             // falls between steps.
-            int index = Utility.Math.BinarySearch(Times, time);
+            int index = Utility.MathHelpers.BinarySearch(Times, time);
 
             if (index >= 0)
                 base.Resample(args, index, ref outData);

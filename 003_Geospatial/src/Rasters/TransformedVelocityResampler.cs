@@ -96,7 +96,7 @@ namespace Geospatial.Rasters
                 float[] direction = new float[outVelMag.Length];
                 if (NoDataValue.HasValue)
                 {
-                    Utility.Math.ArraySetAll(direction, this.NoDataValue.Value);
+                    Utility.Buffers.ArraySetAll(direction, this.NoDataValue.Value);
                 }
                 // Both conversions use clockwise-from-north, so the direction transformer receives
                 // and returns angles in that convention.

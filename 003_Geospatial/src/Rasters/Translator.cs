@@ -60,7 +60,7 @@ namespace Geospatial.Rasters
         {
             // The output is passed by ref so it can be replaced with an array matching the input
             // length.
-            Utility.Math.EnsureArraySize(ref outValues, inValues.Length);
+            Utility.Buffers.EnsureArraySize(ref outValues, inValues.Length);
             _translateMass(inValues.Wrapped(), outValues.Wrapped());
         }
 
@@ -72,7 +72,7 @@ namespace Geospatial.Rasters
         public void Translate(TIn[,] inValues, ref TOut[,] outValues)
         {
             // Same as the one-dimensional case, but sized along both dimensions.
-            Utility.Math.EnsureArraySize(ref outValues, inValues.GetLength(0), inValues.GetLength(1));
+            Utility.Buffers.EnsureArraySize(ref outValues, inValues.GetLength(0), inValues.GetLength(1));
             _translateMass(inValues.Wrapped(), outValues.Wrapped());
         }
     }

@@ -41,7 +41,7 @@ namespace Geospatial.Rasters
 		{
 			// Binary search needs timesteps in ascending order. Only exact matches are accepted,
 			// since CanInterpolateTimesteps is false.
-			int idx = Utility.Math.BinarySearch(this.Times, time);
+			int idx = Utility.MathHelpers.BinarySearch(this.Times, time);
 			if (idx < 0)
 			{
 				throw new Exception("Cannot interpolate timesteps on this object.");

@@ -88,7 +88,7 @@ namespace Geospatial.Transformers
                 matB[i, 0] = srcCols[i];
                 matB[i, 1] = srcRows[i];
             }
-            Utility.Math.GaussJordan(matA, matB, false);
+            Utility.MathHelpers.GaussJordan(matA, matB, false);
 
             // The coefficients are read from matB after the solve, so this step must come after
             // GaussJordan.
@@ -140,7 +140,7 @@ namespace Geospatial.Transformers
                 matB[i, 0] = srcCols[i];
                 matB[i, 1] = srcRows[i];
             }
-            Utility.Math.GaussJordan(matA, matB, false);
+            Utility.MathHelpers.GaussJordan(matA, matB, false);
 
             coefCol = new TransformCoefficient8x8(matB, 0);
             coefRow = new TransformCoefficient8x8(matB, 1);

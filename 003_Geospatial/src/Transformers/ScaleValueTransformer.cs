@@ -29,11 +29,11 @@ namespace Geospatial.Transformers
         {
             if (noDataValue.HasValue)
             {
-                Math.ArrayMultiplyAll(data, _f, noDataValue.Value);
+                Buffers.MultiplyConstant(data, _f, noDataValue.Value);
             }
             else
             {
-                Math.ArrayMultiplyAll(data, _f);
+                Buffers.MultiplyConstant(data, _f);
             }
         }
 
@@ -41,11 +41,11 @@ namespace Geospatial.Transformers
         {
             if (noDataValue.HasValue)
             {
-                Math.ArrayMultiplyAll(data, _d, noDataValue.Value);
+                Buffers.MultiplyConstant(data, _d, noDataValue.Value);
             }
             else
             {
-                Math.ArrayMultiplyAll(data, _d);
+                Buffers.MultiplyConstant(data, _d);
             }
         }
     }

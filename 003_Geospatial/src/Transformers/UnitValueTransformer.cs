@@ -22,11 +22,11 @@ namespace Geospatial.Transformers
             if (noDataValue.HasValue)
             {
                 // The factor is narrowed to float to match the data.
-                Utility.Math.ArrayMultiplyAll(data, (float)_scaleFactor, noDataValue.Value);
+                Utility.Buffers.MultiplyConstant(data, (float)_scaleFactor, noDataValue.Value);
             }
             else
             {
-                Utility.Math.ArrayMultiplyAll(data, (float)_scaleFactor);
+                Utility.Buffers.MultiplyConstant(data, (float)_scaleFactor);
             }
         }
 
@@ -34,11 +34,11 @@ namespace Geospatial.Transformers
         {
             if (noDataValue.HasValue)
             {
-                Utility.Math.ArrayMultiplyAll(data, _scaleFactor, noDataValue.Value);
+                Utility.Buffers.MultiplyConstant(data, _scaleFactor, noDataValue.Value);
             }
             else
             {
-                Utility.Math.ArrayMultiplyAll(data, _scaleFactor);
+                Utility.Buffers.MultiplyConstant(data, _scaleFactor);
             }
         }
     }

@@ -1405,8 +1405,8 @@ namespace Geospatial.Vectors {
                 pts.Add(FacePoints[fpidx[i]]);
             }
             double xMin, yMin;
-                Utility.Math.ArrayMaxMin(new[] { pts[0].Point.X, pts[1].Point.X, pts[2].Point.X, pts[3].Point.X }, out _, out xMin);
-                Utility.Math.ArrayMaxMin(new[] { pts[0].Point.Y, pts[1].Point.Y, pts[2].Point.Y, pts[3].Point.Y }, out _, out yMin);
+                Utility.Buffers.MaxMin(new[] { pts[0].Point.X, pts[1].Point.X, pts[2].Point.X, pts[3].Point.X }, out _, out xMin);
+                Utility.Buffers.MaxMin(new[] { pts[0].Point.Y, pts[1].Point.Y, pts[2].Point.Y, pts[3].Point.Y }, out _, out yMin);
                 double x1, x2, x3, x4, y1, y2, y3, y4, xSum, ySum, xyAv, layoutOffset, rightLength;
                 // Coordinates are shifted by the minimum X and Y so that the comparisons use small
                 // numbers.

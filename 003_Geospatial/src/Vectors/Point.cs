@@ -198,13 +198,13 @@ namespace Geospatial.Vectors
             // 132
             if (a.X <= c.X && c.X <= b.X)
             {
-                Utility.Math.Swap(ref b, ref c);
+                Utility.MathHelpers.Swap(ref b, ref c);
                 return;
             }
             // 213
             if (b.X <= a.X && a.X <= c.X)
             {
-                Utility.Math.Swap(ref a, ref b);
+                Utility.MathHelpers.Swap(ref a, ref b);
                 return;
             }
             // 231
@@ -212,8 +212,8 @@ namespace Geospatial.Vectors
             {
                 // Case b <= c <= a: swapping a with b gives (b,a,c), then swapping b with c gives
                 // (b,c,a).
-                Utility.Math.Swap(ref a, ref b);
-                Utility.Math.Swap(ref b, ref c);
+                Utility.MathHelpers.Swap(ref a, ref b);
+                Utility.MathHelpers.Swap(ref b, ref c);
                 return;
             }
             // 312
@@ -221,12 +221,12 @@ namespace Geospatial.Vectors
             {
                 // Case c <= a <= b: swapping a with b gives (b,a,c), then swapping a with c gives
                 // (c,a,b).
-                Utility.Math.Swap(ref a, ref b);
-                Utility.Math.Swap(ref a, ref c);
+                Utility.MathHelpers.Swap(ref a, ref b);
+                Utility.MathHelpers.Swap(ref a, ref c);
                 return;
             }
             // 321
-            Utility.Math.Swap(ref a, ref c);
+            Utility.MathHelpers.Swap(ref a, ref c);
             return;
         }
 
@@ -240,31 +240,31 @@ namespace Geospatial.Vectors
             // 132
             if (a.Y <= c.Y && c.Y <= b.Y)
             {
-                Utility.Math.Swap(ref b, ref c);
+                Utility.MathHelpers.Swap(ref b, ref c);
                 return;
             }
             // 213
             if (b.Y <= a.Y && a.Y <= c.Y)
             {
-                Utility.Math.Swap(ref a, ref b);
+                Utility.MathHelpers.Swap(ref a, ref b);
                 return;
             }
             // 231
             if (b.Y <= c.Y && c.Y <= a.Y)
             {
-                Utility.Math.Swap(ref a, ref b);
-                Utility.Math.Swap(ref b, ref c);
+                Utility.MathHelpers.Swap(ref a, ref b);
+                Utility.MathHelpers.Swap(ref b, ref c);
                 return;
             }
             // 312
             if (c.Y <= a.Y && a.Y <= b.Y)
             {
-                Utility.Math.Swap(ref a, ref b);
-                Utility.Math.Swap(ref a, ref c);
+                Utility.MathHelpers.Swap(ref a, ref b);
+                Utility.MathHelpers.Swap(ref a, ref c);
                 return;
             }
             // 321
-            Utility.Math.Swap(ref a, ref c);
+            Utility.MathHelpers.Swap(ref a, ref c);
             return;
         }
         //*********************************************************************
@@ -445,31 +445,31 @@ namespace Geospatial.Vectors
             // 132
             if (a.X <= c.X && c.X <= b.X)
             {
-                Utility.Math.Swap(ref b, ref c);
+                Utility.MathHelpers.Swap(ref b, ref c);
                 return;
             }
             // 213
             if (b.X <= a.X && a.X <= c.X)
             {
-                Utility.Math.Swap(ref a, ref b);
+                Utility.MathHelpers.Swap(ref a, ref b);
                 return;
             }
             // 231
             if (b.X <= c.X && c.X <= a.X)
             {
-                Utility.Math.Swap(ref a, ref b);
-                Utility.Math.Swap(ref b, ref c);
+                Utility.MathHelpers.Swap(ref a, ref b);
+                Utility.MathHelpers.Swap(ref b, ref c);
                 return;
             }
             // 312
             if (c.X <= a.X && a.X <= b.X)
             {
-                Utility.Math.Swap(ref a, ref b);
-                Utility.Math.Swap(ref a, ref c);
+                Utility.MathHelpers.Swap(ref a, ref b);
+                Utility.MathHelpers.Swap(ref a, ref c);
                 return;
             }
             // 321
-            Utility.Math.Swap(ref a, ref c);
+            Utility.MathHelpers.Swap(ref a, ref c);
             return;
         }
 
@@ -483,31 +483,31 @@ namespace Geospatial.Vectors
             // 132
             if (a.Y <= c.Y && c.Y <= b.Y)
             {
-                Utility.Math.Swap(ref b, ref c);
+                Utility.MathHelpers.Swap(ref b, ref c);
                 return;
             }
             // 213
             if (b.Y <= a.Y && a.Y <= c.Y)
             {
-                Utility.Math.Swap(ref a, ref b);
+                Utility.MathHelpers.Swap(ref a, ref b);
                 return;
             }
             // 231
             if (b.Y <= c.Y && c.Y <= a.Y)
             {
-                Utility.Math.Swap(ref a, ref b);
-                Utility.Math.Swap(ref b, ref c);
+                Utility.MathHelpers.Swap(ref a, ref b);
+                Utility.MathHelpers.Swap(ref b, ref c);
                 return;
             }
             // 312
             if (c.Y <= a.Y && a.Y <= b.Y)
             {
-                Utility.Math.Swap(ref a, ref b);
-                Utility.Math.Swap(ref a, ref c);
+                Utility.MathHelpers.Swap(ref a, ref b);
+                Utility.MathHelpers.Swap(ref a, ref c);
                 return;
             }
             // 321
-            Utility.Math.Swap(ref a, ref c);
+            Utility.MathHelpers.Swap(ref a, ref c);
             return;
         }
         public override string ToString()
@@ -625,31 +625,31 @@ namespace Geospatial.Vectors
             // 132
             if (a.X <= c.X && c.X <= b.X)
             {
-                Utility.Math.Swap(ref b, ref c);
+                Utility.MathHelpers.Swap(ref b, ref c);
                 return;
             }
             // 213
             if (b.X <= a.X && a.X <= c.X)
             {
-                Utility.Math.Swap(ref a, ref b);
+                Utility.MathHelpers.Swap(ref a, ref b);
                 return;
             }
             // 231
             if (b.X <= c.X && c.X <= a.X)
             {
-                Utility.Math.Swap(ref a, ref b);
-                Utility.Math.Swap(ref b, ref c);
+                Utility.MathHelpers.Swap(ref a, ref b);
+                Utility.MathHelpers.Swap(ref b, ref c);
                 return;
             }
             // 312
             if (c.X <= a.X && a.X <= b.X)
             {
-                Utility.Math.Swap(ref a, ref b);
-                Utility.Math.Swap(ref a, ref c);
+                Utility.MathHelpers.Swap(ref a, ref b);
+                Utility.MathHelpers.Swap(ref a, ref c);
                 return;
             }
             // 321
-            Utility.Math.Swap(ref a, ref c);
+            Utility.MathHelpers.Swap(ref a, ref c);
             return;
         }
 
@@ -663,31 +663,31 @@ namespace Geospatial.Vectors
             // 132
             if (a.Y <= c.Y && c.Y <= b.Y)
             {
-                Utility.Math.Swap(ref b, ref c);
+                Utility.MathHelpers.Swap(ref b, ref c);
                 return;
             }
             // 213
             if (b.Y <= a.Y && a.Y <= c.Y)
             {
-                Utility.Math.Swap(ref a, ref b);
+                Utility.MathHelpers.Swap(ref a, ref b);
                 return;
             }
             // 231
             if (b.Y <= c.Y && c.Y <= a.Y)
             {
-                Utility.Math.Swap(ref a, ref b);
-                Utility.Math.Swap(ref b, ref c);
+                Utility.MathHelpers.Swap(ref a, ref b);
+                Utility.MathHelpers.Swap(ref b, ref c);
                 return;
             }
             // 312
             if (c.Y <= a.Y && a.Y <= b.Y)
             {
-                Utility.Math.Swap(ref a, ref b);
-                Utility.Math.Swap(ref a, ref c);
+                Utility.MathHelpers.Swap(ref a, ref b);
+                Utility.MathHelpers.Swap(ref a, ref c);
                 return;
             }
             // 321
-            Utility.Math.Swap(ref a, ref c);
+            Utility.MathHelpers.Swap(ref a, ref c);
             return;
         }
         public override string ToString()

@@ -65,7 +65,7 @@ namespace Geospatial.Vectors
                 Jacobian(cx, cy, out JXsee, out JYsee, out JXeta, out JYeta);
 
                 // Solve the Newton-Raphson equations
-                Utility.Math.Solve2x2(JXsee, JXeta, JYsee, JYeta, p.X - px, p.Y - py, ref dcx, ref dcy);
+                Utility.MathHelpers.Solve2x2(JXsee, JXeta, JYsee, JYeta, p.X - px, p.Y - py, ref dcx, ref dcy);
 
                 cx = cx + dcx;
                 cy = cy + dcy;

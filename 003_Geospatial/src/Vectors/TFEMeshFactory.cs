@@ -539,8 +539,8 @@ namespace Geospatial.Vectors
                 Point p2pt = devTin.Points[p2];
 
                 double maxX, minX, maxY, minY;
-                Utility.Math.MaxMin3(p0pt.X, p1pt.X, p2pt.X, out maxX, out minX);
-                Utility.Math.MaxMin3(p0pt.Y, p1pt.Y, p2pt.Y, out maxY, out minY);
+                Utility.MathHelpers.MaxMin3(p0pt.X, p1pt.X, p2pt.X, out maxX, out minX);
+                Utility.MathHelpers.MaxMin3(p0pt.Y, p1pt.Y, p2pt.Y, out maxY, out minY);
 
                 // The search box is grown by the tolerance so that segments just outside the
                 // triangle's bounds can still claim its edges.

@@ -728,7 +728,7 @@ namespace Geospatial.Vectors {
 				o1 = Vector.CrossProduct(_points[curTri.p0], _points[curTri.p1], point);
 				o2 = Vector.CrossProduct(_points[curTri.p1], _points[curTri.p2], point);
 				double o3 = Vector.CrossProduct(_points[curTri.p2], _points[curTri.p0], point);
-				Utility.Math.Min3Index(o1, o2, o3, ref e012_minV, ref minV);
+				Utility.MathHelpers.Min3Index(o1, o2, o3, ref e012_minV, ref minV);
 				if (minV >= 0) {
 					_previousSearchTriangle = currentTriIdx;
 					return currentTriIdx;
@@ -764,7 +764,7 @@ namespace Geospatial.Vectors {
 				o1 = Vector.CrossProduct(_points[curTri.p0], _points[curTri.p1], point);
 				o2 = Vector.CrossProduct(_points[curTri.p1], _points[curTri.p2], point);
 				double o3 = Vector.CrossProduct(_points[curTri.p2], _points[curTri.p0], point);
-				Utility.Math.Min3Index(o1, o2, o3, ref e012_minV, ref minV);
+				Utility.MathHelpers.Min3Index(o1, o2, o3, ref e012_minV, ref minV);
 				if (minV >= 0) {
 					return;
 				}
@@ -1280,7 +1280,7 @@ namespace Geospatial.Vectors {
 				int iIdx = this.TriangleDefinition[t].EdgePointA(i);
 				int jIdx = this.TriangleDefinition[t].EdgePointB(i);
 				double fi = 0, fj = 0;
-				if (Utility.Math.ParametricFractions(Z[iIdx], Z[jIdx], maxZ, minZ, ref fi, ref fj)) {
+				if (Utility.MathHelpers.ParametricFractions(Z[iIdx], Z[jIdx], maxZ, minZ, out fi, out fj)) {
 					Segment seg = new Segment();
 					seg.A.X = Points[iIdx].X;
 					seg.A.Y = Points[iIdx].Y;
@@ -1330,7 +1330,7 @@ namespace Geospatial.Vectors {
 				int iIdx = this.TriangleDefinition[t].EdgePointA(i);
 				int jIdx = this.TriangleDefinition[t].EdgePointB(i);
 				double fi = 0, fj = 0;
-				if (Utility.Math.ParametricFractions(mod(iIdx), mod(jIdx), maxV, minV, ref fi, ref fj)) {
+				if (Utility.MathHelpers.ParametricFractions(mod(iIdx), mod(jIdx), maxV, minV, out fi, out fj)) {
 					Segment seg = new Segment();
 					seg.A.X = _points[iIdx].X;
 					seg.A.Y = _points[iIdx].Y;
@@ -1548,7 +1548,7 @@ namespace Geospatial.Vectors {
 			// -1 means a triangle has no area yet. Each fill gives one area number, starting at 0,
 			// to everything it reaches. Areas are numbered in the order of their lowest unassigned
 			// triangle.
-			Utility.Math.ArraySetAll(ref retn, -1, this.TriangleCount);
+			Utility.Buffers.ArraySetAll(ref retn, -1, this.TriangleCount);
 			int ct = 0;
 
 			while (true) {

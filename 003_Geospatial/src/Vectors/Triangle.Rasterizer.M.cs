@@ -1,6 +1,6 @@
 using System;
 using Geospatial.Rasters;
-using PM = Utility.Math;
+using PM = Utility.MathHelpers;
 
 namespace Geospatial.Vectors
 {

@@ -1,7 +1,7 @@
 using System;
 using System.Linq;
 using Geospatial.Rasters;
-using PM = Utility.Math;
+using PM = Utility.MathHelpers;
 
 namespace Geospatial.Vectors
 {

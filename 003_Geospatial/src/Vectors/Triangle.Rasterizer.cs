@@ -1,7 +1,7 @@
 using System;
 using Geospatial.Rasters;
 using Utility;
-using PM = Utility.Math;
+using PM = Utility.MathHelpers;
 
 namespace Geospatial.Vectors
 {

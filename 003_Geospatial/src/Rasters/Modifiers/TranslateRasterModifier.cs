@@ -76,14 +76,14 @@ namespace Geospatial.Rasters.Modifiers
 
         public void Translate(TIn[] inValues, ref TOut[] outValues)
         {
-            Utility.Math.EnsureArraySize(ref outValues, inValues.Length);
+            Utility.Buffers.EnsureArraySize(ref outValues, inValues.Length);
             _translateMass(inValues.Wrapped(), outValues.Wrapped());
         }
 
         public void Translate(TIn[,] inValues, ref TOut[,] outValues)
         {
             // The output is sized to the input's dimensions before translation.
-            Utility.Math.EnsureArraySize(ref outValues, inValues.GetLength(0), inValues.GetLength(1));
+            Utility.Buffers.EnsureArraySize(ref outValues, inValues.GetLength(0), inValues.GetLength(1));
             _translateMass(inValues.Wrapped(), outValues.Wrapped());
         }
     }

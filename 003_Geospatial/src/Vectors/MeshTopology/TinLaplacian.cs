@@ -1,7 +1,6 @@
 using Geospatial.Rasters;
 using Utility.Logging;
 using Microsoft.Extensions.Logging;
-using Utility.Math;
 using Utility.Matrices;
 using Utility.Systems;
 using System.Text.Json;
