@@ -26,3 +26,23 @@ namespace Geospatial.Vectors.GridCells { }
 namespace Geospatial.Vectors.PolygonProcessing { }
 namespace Geospatial.Vectors.Voronoi { }
 namespace Generic { }
+
+// Utility namespaces that files of this part only name in a using directive. An empty namespace
+// declared in 011 is not visible from here, so these placeholders stand in this part; they hold
+// no names.
+namespace Utility.Algorithms { }
+namespace Utility.Arithmetic { }
+namespace Utility.ByteOps { }
+namespace Utility.Concurrency { }
+namespace Utility.Constraints { }
+namespace Utility.CoreUtilGeo { }
+namespace Utility.ErrorHandling { }
+namespace Utility.Geometry { }
+namespace Utility.Mathematics { }
+namespace Utility.Miscellaneous { }
+namespace Utility.PortableText { }
+namespace Utility.RecordFieldAccess { }
+namespace Utility.Remoting { }
+namespace Utility.Scaling { }
+namespace Utility.Strings { }
+namespace Utility.Structures { }

@@ -5,6 +5,7 @@ namespace Geospatial {
     /// </summary>
     public enum SpatialCoverage {
         NoCoverage = 0,
+        None = NoCoverage,
         PartialCoverage = 1,
         CompleteCoverage = 2
     }

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 
 namespace Geospatial.PairedData
 {
-    public class ProfileBuilder
+    public partial class ProfileBuilder
     {
         private readonly List<StationElevationProfile> _inputs = new List<StationElevationProfile>();
 

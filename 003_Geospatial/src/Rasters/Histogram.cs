@@ -76,6 +76,14 @@ namespace Geospatial.Rasters
             return _bins.IsNullOrEmpty();
         }
 
+        /// <summary>
+        /// True when every value counted was the same: Minimum equals Maximum (bin width 0).
+        /// </summary>
+        public bool IsSingleValue()
+        {
+            return !IsNull() && _maximum == _minimum;
+        }
+
         public static Histogram NullHistogram()
         {
             // Zero bins with Minimum = Maximum = 0, so the bin width works out to 0/0 = NaN.

@@ -68,6 +68,11 @@ namespace Geospatial.Rasters
         public Point Center { get { return new Point(CenterX, CenterY); } }
 
         #region "--------------- Constructors -----------------------"
+        /// <summary>
+        /// The raster that is not there: a null reference, which IsNull() reports.
+        /// </summary>
+        public static readonly RasterDefinition NullRaster = null;
+
         public static RasterDefinition InfinitePlane(double cellSize)
         {
             return new RasterDefinition(Extent.EffectivelyInfinite, cellSize);

@@ -50,7 +50,7 @@ namespace Geospatial.Rasters
         {
             if (InitializeBufferToNoData)
             {
-                Utility.Buffers.ArraySetAll(ref outData, noData, Raster.CellCount);
+                Utility.Buffers.ArraySetAllVB(ref outData, noData, Raster.CellCount);
             }
             else
             {

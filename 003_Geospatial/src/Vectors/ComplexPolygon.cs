@@ -103,6 +103,8 @@ namespace Geospatial.Vectors
             return OuterRing?.Polygon.Extent ?? Extent.NullExtent;
         }
 
+        public Extent Extent => ComputeExtent();
+
         #region -------------- Static Methods --------------
         public static bool TryCreateComplexPolygon( IList< Polygon > polygons, out ComplexPolygon poly, ProgressReporter reporter = null )
         {

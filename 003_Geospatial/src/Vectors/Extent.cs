@@ -356,6 +356,14 @@ namespace Geospatial.Vectors
 			return true;
 		}
 
+		/// <summary>
+		/// True when other lies within this extent (edges may touch) or is the same extent.
+		/// </summary>
+		public bool ContainsOrEquals(Extent other)
+		{
+			return this == other || Contains(other);
+		}
+
 		public bool Contains(Point pt)
 		{
 			// Half-open test: a point on the right or bottom edge is not contained. Use

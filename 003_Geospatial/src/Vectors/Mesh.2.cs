@@ -1249,7 +1249,7 @@ namespace Geospatial.Vectors {
             return LazyThreadsafe<SpatialIndex<int>>.AllocateOnce(ref _cellSpatialIndex, _cellSpIdxLock, () => ComputeCellSpatialIndex(true));
         }
 
-        private SpatialIndex<int> ComputeCellSpatialIndex(bool skipVirtualCells) {
+        public SpatialIndex<int> ComputeCellSpatialIndex(bool skipVirtualCells) {
             if (!IsReadable) { return SpatialIndex<int>.DefaultSpatialIndex(); }
             var cellSpIdx = new SpatialIndex<int>(_extent, SpatialIndex.ReasonableBinCount(Cells.Length));
             if (skipVirtualCells) {
@@ -1302,7 +1302,7 @@ namespace Geospatial.Vectors {
             return LazyThreadsafe<SpatialIndex<int>>.AllocateOnce(ref _faceSpatialIndex, _faceSpIdxLock, ComputeFaceSpatialIndex);
         }
 
-        private SpatialIndex<int> ComputeFaceSpatialIndex() {
+        public SpatialIndex<int> ComputeFaceSpatialIndex() {
             if (Faces.Count == 0 || !_extent.IsValid()) { return SpatialIndex<int>.DefaultSpatialIndex(); }
             var faceSpIdx = new SpatialIndex<int>(_extent, SpatialIndex.ReasonableBinCount(Faces.Count));
             for (int i = 0; i < Faces.Count; i++) {

@@ -6,7 +6,7 @@ using System.Collections.Generic;
 using System.Linq;
 using Utility.Extensions;
 using Utility.Progress;
-using Point = Geospatial.Core.Point;
+using Point = Geospatial.Vectors.Point;
 
 namespace Geospatial.Vectors
 {

@@ -136,6 +136,13 @@ namespace Geospatial.Vectors
             return Math.Sqrt((xd * xd) + (yd * yd));
         }
 
+        /// <summary>The squared distance, e.g. (0,0) to (3,4) gives 25.</summary>
+        public double DistanceSquaredTo(Point otherPoint)
+        {
+            double xd = X - otherPoint.X, yd = Y - otherPoint.Y;
+            return (xd * xd) + (yd * yd);
+        }
+
         public double DistanceTo(IPoint otherPoint)
         {
             return DistanceTo(otherPoint.X, otherPoint.Y);

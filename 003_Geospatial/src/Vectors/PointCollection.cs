@@ -353,6 +353,31 @@ namespace Geospatial.Vectors
             AssignBuffers(pc._points, pc._z, pc._m);
         }
 
+        /// <summary>The given list becomes the point storage, with no Z or M.</summary>
+        protected void AssignBuffers(List<Point> pts)
+        {
+            AssignBuffers(pts, null, null);
+        }
+
+        /// <summary>
+        /// The point storage itself, not a copy. It is valid only until the collection next grows
+        /// or shrinks, and it cannot be pinned.
+        /// </summary>
+        public Memory<Point> GetPointBufferUnsafe()
+        {
+            return new ListMemory<Point>(_points).Memory;
+        }
+
+        private sealed class ListMemory<T> : System.Buffers.MemoryManager<T>
+        {
+            private readonly List<T> _list;
+            public ListMemory(List<T> list) { _list = list; }
+            public override Span<T> GetSpan() => System.Runtime.InteropServices.CollectionsMarshal.AsSpan(_list);
+            public override System.Buffers.MemoryHandle Pin(int elementIndex = 0) => throw new NotSupportedException();
+            public override void Unpin() { }
+            protected override void Dispose(bool disposing) { }
+        }
+
         public static PointCollection CreateWithBuffer(List<Point> points)
         {
             // The caller's list is used directly as the point storage, not copied.
@@ -405,6 +430,14 @@ namespace Geospatial.Vectors
 
             // With no points this is 0 / 0, so both coordinates come out NaN.
             return new Point(cx / Count, cy / Count);
+        }
+
+        /// <summary>Multiplies every X by factor, in place; Y, Z and M are kept.</summary>
+        public void RatioX(double factor)
+        {
+            for (int i = 0; i < _points.Count; i++)
+                _points[i] = new Point(_points[i].X * factor, _points[i].Y);
+            PointDataModified();
         }
 
         public static Extent ComputeExtent(IList<Point> points)

@@ -1441,12 +1441,12 @@ namespace Geospatial.Vectors
 			// Each parallel list is reversed along with the points, so Z and M stay paired with
 			// their vertices.
 			if (HasZ && HasM)
-				return CreateWithBuffer(_points.CloneReversed(), _z.CloneReversed(), _m.CloneReversed());
+				return CreateWithBuffer(_points.AsEnumerable().Reverse().ToList(), _z.AsEnumerable().Reverse().ToList(), _m.AsEnumerable().Reverse().ToList());
 			if (HasZ)
-				return CreateWithBuffer(_points.CloneReversed(), _z.CloneReversed(), null);
+				return CreateWithBuffer(_points.AsEnumerable().Reverse().ToList(), _z.AsEnumerable().Reverse().ToList(), null);
 			if (HasM)
-				return CreateWithBuffer(_points.CloneReversed(), null, _m.CloneReversed());
-			return CreateWithBuffer(_points.CloneReversed(), null, null);
+				return CreateWithBuffer(_points.AsEnumerable().Reverse().ToList(), null, _m.AsEnumerable().Reverse().ToList());
+			return CreateWithBuffer(_points.AsEnumerable().Reverse().ToList(), null, null);
 		}
 
 		#region Serialization

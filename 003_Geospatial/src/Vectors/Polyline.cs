@@ -203,7 +203,7 @@ namespace Geospatial.Vectors
       // Each worker appends only to its own thread-local list, so the bins are scanned in parallel
       // without locking. The lists are created with trackAllValues so they can all be read after
       // the loop.
-      Parallel.ForEach (spatialIndex.Bins, (bin) => {
+      System.Threading.Tasks.Parallel.ForEach (spatialIndex.Bins, (bin) => {
         var intersectionList = tlLineIntersectionList.Value;
         for (int i = 0; i <= bin.Count - 2; i++) {
           var segIdxI = bin [i];

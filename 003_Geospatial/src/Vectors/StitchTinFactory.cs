@@ -48,8 +48,8 @@ namespace Geospatial.Vectors {
             subReporter.ReportProgress(0);
             for (int i = 0; i < _stitches.Count; i++) {
                 Segment seg = _stitches[i];
-                DelaunayInsertPoint(seg.A, isSegmentPoint: true);
-                DelaunayInsertPoint(seg.B, isSegmentPoint: true);
+                DelaunayInsertPoint(seg.A, translatePoint: true);
+                DelaunayInsertPoint(seg.B, translatePoint: true);
                 if (i % 100 == 0) {
                     subReporter.ReportProgress((int)(100.0 * i / _stitches.Count));
                     // Cancellation is checked only every 100 stitches, so up to 99 further

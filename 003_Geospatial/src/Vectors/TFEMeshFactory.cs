@@ -86,7 +86,7 @@ namespace Geospatial.Vectors
             // No perimeter or constraints are passed here. The circumcentres of adjacent triangles
             // give the cell faces only while the TIN is still purely Delaunay. The perimeter is
             // inserted later by Burn.
-            Tin meshTin = meshTinFactory.ComputeTIN(perimeter: null, constraints: null, points: new PointCollection(cellCenters), reporter);
+            Tin meshTin = meshTinFactory.ComputeTIN(perimeter: null, breaklines: null, massPoints: new PointCollection(cellCenters), reporter);
             if (this.TrackDiagnostics)
             {
                 // This holds the live TIN, which the later steps keep changing. The entries in

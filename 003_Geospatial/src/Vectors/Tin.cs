@@ -597,7 +597,7 @@ namespace Geospatial.Vectors {
 			if (HasZ) { Z[p] = z; }
 			if (HasM) { M[p] = m; }
 		}
-		public void SetEdgeFlags(int triIdx, int pA, int pB, bool? isPerimeter, bool? isBreakline) {
+		public void SetEdgeFlags(int triIdx, int pA, int pB, bool? isPerimeter = null, bool? isBreakline = null) {
 			SetEdgeFlags(GetEdgeDefinition(triIdx, pA, pB), isPerimeter, isBreakline);
 		}
 		public void SetEdgeFlags(EdgeDefinition ed, bool? isPerimeter, bool? isBreakline) {
@@ -1007,7 +1007,7 @@ namespace Geospatial.Vectors {
 			if (e012 == -1) { return EdgeDefinition.NullEdgeDefinition(); }
 			return GetEdgeDefinition(triIdx, e012);
 		}
-		public EdgeDefinition TryGetEdgeDefinition(int pA, int pB, int[] triangleCandidates) {
+		public EdgeDefinition TryGetEdgeDefinition(int pA, int pB, params int[] triangleCandidates) {
 			foreach (int tri in triangleCandidates) {
 				if (tri < 0 || tri >= TriangleCount) { continue; }
 				var ed = TryGetEdgeDefinition(tri, pA, pB);

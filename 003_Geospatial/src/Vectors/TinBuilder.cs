@@ -728,7 +728,9 @@ public class TinBuilder
 			var s1s = Vector.CrossProduct(_points[td.p1], _points[td.p2], point);
 			var s2s = Vector.CrossProduct(_points[td.p2], _points[td.p0], point);
 
-			Utility.MathHelpers.Min3Index(s0s, s1s, s2s, out var lowestIdx, out var stest);
+			int lowestIdx = 0;
+			double stest = 0;
+			Utility.MathHelpers.Min3Index(s0s, s1s, s2s, ref lowestIdx, ref stest);
 			if (stest >= 0)
 				return;
 

@@ -45,6 +45,13 @@ namespace Geospatial.Vectors
             _flags = TriangleFlags.None;
         }
 
+        /// <summary>
+        /// A triangle on the given points with no neighbours yet (every atN is -1).
+        /// </summary>
+        public TriangleDefinition(int p0, int p1, int p2) : this(p0, p1, p2, -1, -1, -1)
+        {
+        }
+
         public TriangleDefinition(int p0, int p1, int p2, int at0, int at1, int at2, TriangleFlags flags)
         {
             this.p0 = p0;
@@ -307,6 +314,27 @@ namespace Geospatial.Vectors
             else if (ptIdx == p2)
                 return 0;
             else throw new Exception("Bad Point index parameter");
+        }
+
+        /// <summary>
+        /// The neighbour across the edge that does not touch the given vertex (a global point
+        /// index), e.g. p0 gives at1.
+        /// </summary>
+        public int AdjacentTriangleOppositePoint_GlobalIndex(int ptIdx)
+        {
+            return AdjacentTriangleIdx(OppositeE012FromPoint(ptIdx));
+        }
+
+        /// <summary>
+        /// The position (0, 1 or 2) of a global point index within this triangle, or -1 when the
+        /// point is not one of its vertices.
+        /// </summary>
+        public int Point012ByGlobalIdx(int ptIdx)
+        {
+            if (ptIdx == p0) return 0;
+            if (ptIdx == p1) return 1;
+            if (ptIdx == p2) return 2;
+            return -1;
         }
 
         public bool IsEdge0Breakline

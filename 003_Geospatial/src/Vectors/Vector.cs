@@ -150,6 +150,12 @@ namespace Geospatial.Vectors
             return new Vector(-DeltaX, -DeltaY);
         }
 
+        /// <summary>The opposite vector, as Negate.</summary>
+        public Vector Reverse()
+        {
+            return Negate();
+        }
+
         public double Dot(Vector other)
         {
             return (this.DeltaX * other.DeltaX) + (this.DeltaY * other.DeltaY);
@@ -221,6 +227,33 @@ namespace Geospatial.Vectors
             double cos = vector1.DeltaX * vector2.DeltaX + vector1.DeltaY * vector2.DeltaY;
 
             return Math.Atan2(sin, cos) * (180 / Math.PI);
+        }
+
+        /// <summary>
+        /// Signed angle in radians in (-π, π], positive when vector2 lies counter-clockwise of
+        /// vector1.
+        /// </summary>
+        public static double AngleBetweenRads(Vector vector1, Vector vector2)
+        {
+            double sin = vector1.DeltaX * vector2.DeltaY - vector2.DeltaX * vector1.DeltaY;
+            double cos = vector1.DeltaX * vector2.DeltaX + vector1.DeltaY * vector2.DeltaY;
+            return Math.Atan2(sin, cos);
+        }
+
+        /// <summary>Signed angle in radians from this vector to other, counter-clockwise positive.</summary>
+        public double AngleBetweenRads(Vector other) { return AngleBetweenRads(this, other); }
+
+        /// <summary>This vector turned counter-clockwise by the given angle in radians.</summary>
+        public Vector Rotate(double radians)
+        {
+            double cos = Math.Cos(radians), sin = Math.Sin(radians);
+            return new Vector(DeltaX * cos - DeltaY * sin, DeltaX * sin + DeltaY * cos);
+        }
+
+        /// <summary>A vector in the same direction with the given length (zero stays zero).</summary>
+        public Vector ScaleTo(double length)
+        {
+            return UnitVector().Ratio(length);
         }
 
         /// <summary>

@@ -9,7 +9,7 @@ using System.Text.Json;
 using System.Text.Json.Serialization;
 using Geospatial.Numerics;
 using Utility.Extensions;
-using Position = System.ValueTuple<Geospatial.Numerics.Segment, Geospatial.Numerics.Segment, Geospatial.Numerics.Segment>;
+using Position = System.ValueTuple<Geospatial.Vectors.Segment, Geospatial.Vectors.Segment, Geospatial.Vectors.Segment>;
 
 namespace Geospatial.Vectors.MeshTopology;
 

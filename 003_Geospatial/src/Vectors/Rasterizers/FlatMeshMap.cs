@@ -172,7 +172,7 @@ namespace Geospatial.Vectors.Rasterizers
 		public Mesh Mesh { get; set; }
 		public MeshPropertyTables Tables { get; set; }
 
-		public HydraulicMeshComputer HydraulicMesh => Mesh.MetadataCache;
+		public Meshes.HydraulicMeshComputer HydraulicMesh => Mesh.MetadataCache;
 		public int MeshIndex { get; }
 		public List<int> UniqueFaces { get; }
 		public List<int> UniqueFacePoints { get; }

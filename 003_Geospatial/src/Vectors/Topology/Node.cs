@@ -1,3 +1,4 @@
+using System.Diagnostics.CodeAnalysis;
 using Utility.DataStructures;
 using Utility.Geometry;
 using Utility.Hashing;

@@ -1,0 +1,26 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Runtime.InteropServices;
+
+namespace Geospatial.Vectors
+{
+    public static class ListSpanExtensions
+    {
+        extension(IList<int> list)
+        {
+            /// <summary>
+            /// The indices as a span, as the cell and face-point face lists are read in the
+            /// Memory-based mesh code. Arrays and lists are viewed in place; any other list is
+            /// copied, so writes then do not reach it.
+            /// </summary>
+            public Span<int> Span => list switch
+            {
+                null => Span<int>.Empty,
+                int[] array => array,
+                List<int> l => CollectionsMarshal.AsSpan(l),
+                _ => list.ToArray(),
+            };
+        }
+    }
+}
