@@ -121,6 +121,41 @@ namespace Geospatial.Rasters
             return histo;
         }
 
+        /// <summary>
+        /// Histogram of the cells of raster (values holds one value per cell) whose centres lie in
+        /// polygon; each such cell that is not noDataValue adds the raster's cell area. A null
+        /// polygon takes every cell.
+        /// </summary>
+        public static Histogram ComputeFrom(Memory<float> values, RasterDefinition raster, Polygon polygon, int binCt, float noDataValue = RasterExtensionMethods.DefaultNoDataValue)
+        {
+            var span = values.Span;
+            bool[] mask = null;
+            if (polygon != null)
+            {
+                mask = new bool[raster.CellCount];
+                polygon.Rasterize(raster, mask, PixelRangeOptions.CenterPixelCovered);
+            }
+
+            float rMin = float.MaxValue;
+            float rMax = float.MinValue;
+            for (int i = 0; i < raster.CellCount; i++)
+            {
+                if ((mask != null && !mask[i]) || span[i] == noDataValue) continue;
+                if (span[i] < rMin) rMin = span[i];
+                if (span[i] > rMax) rMax = span[i];
+            }
+            if (rMin > rMax)
+                return NullHistogram();
+
+            Histogram histo = new Histogram(rMin, rMax, binCt);
+            for (int i = 0; i < raster.CellCount; i++)
+            {
+                if ((mask != null && !mask[i]) || span[i] == noDataValue) continue;
+                histo.AddArea(span[i], raster.CellArea);
+            }
+            return histo;
+        }
+
         public static Histogram ComputeFrom(float[,] values, int binCt, double cellArea = 1, float noDataValue = RasterExtensionMethods.DefaultNoDataValue)
         {
             double min = double.MaxValue;

@@ -60,7 +60,7 @@ namespace Geospatial.Rasters
                 // Starts at -1 so the first Interlocked.Increment yields 0. Every iteration claims
                 // a distinct tile index no matter which loop index Parallel.For passes in.
                 int tIdx = -1;
-                Parallel.For(0, defs.Count, Utility.Parallel.GetReasonableParallelOptions(), threadIdx =>
+                System.Threading.Tasks.Parallel.For(0, defs.Count, Utility.Parallel.GetReasonableParallelOptions(), threadIdx =>
                 {
                     var squareDef = defs[Interlocked.Increment(ref tIdx)];
                     var buf = tlBuffers.Value;
@@ -104,7 +104,7 @@ namespace Geospatial.Rasters
                 // as any other tile.
                 var tlBuffers = new ThreadLocal<T[]>(() => new T[firstTile.CellCount]);
                 int tIdx = -1;
-                Parallel.For(0, tilesNeeded.Length, Utility.Parallel.GetReasonableParallelOptions(), threadIdx =>
+                System.Threading.Tasks.Parallel.For(0, tilesNeeded.Length, Utility.Parallel.GetReasonableParallelOptions(), threadIdx =>
                 {
                     var tileIdx = tilesNeeded[Interlocked.Increment(ref tIdx)];
                     var buf = tlBuffers.Value;
@@ -361,7 +361,7 @@ namespace Geospatial.Rasters
                 // A copy of the ref parameter so the lambda can capture it; ref parameters cannot
                 // be captured. Tiles write to disjoint cells of the same array.
                 var localData = data;
-                Parallel.For(0, tilesNeeded.Length, Utility.Parallel.GetReasonableParallelOptions(), threadIdx =>
+                System.Threading.Tasks.Parallel.For(0, tilesNeeded.Length, Utility.Parallel.GetReasonableParallelOptions(), threadIdx =>
                 {
                     var tileIdx = tilesNeeded[Interlocked.Increment(ref tIdx)];
                     var buf = tlBuffers.Value;

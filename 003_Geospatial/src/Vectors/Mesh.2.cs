@@ -462,7 +462,7 @@ namespace Geospatial.Vectors {
                 retn.Add(new Point(FacePoints[face.fpA].Point));
                 if (face.InternalPoints != null) { retn.AddRange(face.InternalPoints); }
                 retn.Add(new Point(FacePoints[face.fpB].Point));
-                if (face.InternalPoints != null) { retn.AddRangeReverse(face.InternalPoints); }
+                if (face.InternalPoints != null) { retn.AddRange(Enumerable.Reverse(face.InternalPoints)); }
                 return retn;
             }
             // Faces are walked in the cell's stored order. A face is followed fpA to fpB when the
@@ -479,7 +479,7 @@ namespace Geospatial.Vectors {
                         if (face.fpB == -1) { continue; }
                         retn.Add(new Point(FacePoints[face.fpB].Point));
                     }
-                    if (face.InternalPoints != null) { retn.AddRangeReverse(face.InternalPoints); }
+                    if (face.InternalPoints != null) { retn.AddRange(Enumerable.Reverse(face.InternalPoints)); }
                     if (face.fpA != -1) { retn.Add(new Point(FacePoints[face.fpA].Point)); }
                 }
             }
@@ -495,7 +495,7 @@ namespace Geospatial.Vectors {
                 retn.Add(new Point(FacePoints[face.fpA].Point));
                 if (face.InternalPoints != null) { retn.AddRange(face.InternalPoints); }
                 retn.Add(new Point(FacePoints[face.fpB].Point));
-                if (face.InternalPoints != null) { retn.AddRangeReverse(face.InternalPoints); }
+                if (face.InternalPoints != null) { retn.AddRange(Enumerable.Reverse(face.InternalPoints)); }
                 return retn;
             }
             // Unlike CellPolygonPoints, internal points are added only for faces where the cell is

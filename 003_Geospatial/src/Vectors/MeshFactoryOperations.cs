@@ -85,7 +85,7 @@ namespace Geospatial.Vectors
         return MinFaceLenSI;
       }
 
-      if (SharedData.Units == UnitSystem.USC)
+      if (SharedData.Units == UnitSystem.USCustomary)
       {
         return MinFaceLenUS;
       }

@@ -6,11 +6,9 @@ using System.IO;
 using System.Linq;
 using System.Text;
 using Utility;
-using Utility.Fortran;
 using Utility.Logging;
+using Utility.Extensions;
 using static Geospatial.Vectors.Mesh;
-using static Utility.Fortran.FortranAlgos;
-using static Utility.Fortran.FortranLinearAlgebra;
 using static Geospatial.Vectors.Mesh.ErrorCodes;
 using Utility.Systems;
 using Utility.Progress;
@@ -452,40 +450,40 @@ namespace Geospatial.Vectors.Meshes {
         public void Stream(BinaryWriter bw) {
             // The reader below must take the arrays in exactly this order. The derived face tables
             // and calc flags are not written.
-            bw.WriteArray(CellTableStart);
-            bw.WriteArray(CellTableCount);
-            bw.WriteArray(CellVolumeTable);
-            bw.WriteArray(CellElevationTable);
-            bw.WriteArray(CellMinimumElevations);
-            bw.WriteArray(FaceMinimumElevations);
-            bw.WriteArray(CellWettedAreaTable);
-            bw.WriteArray(FaceTableStart);
-            bw.WriteArray(FaceTableCount);
-            bw.WriteArray(FaceAreaTable);
-            bw.WriteArray(FaceElevationTable);
-            bw.WriteArray(FaceWettedPerimeterTable);
-            bw.WriteArray(FaceHydraulicRadiusTable);
-            bw.WriteArray(FaceMeanElevation);
-            bw.WriteArray(FaceManningsTable);
+            bw.WriteBuffer(CellTableStart.AsMemory());
+            bw.WriteBuffer(CellTableCount.AsMemory());
+            bw.WriteBuffer(CellVolumeTable.AsMemory());
+            bw.WriteBuffer(CellElevationTable.AsMemory());
+            bw.WriteBuffer(CellMinimumElevations.AsMemory());
+            bw.WriteBuffer(FaceMinimumElevations.AsMemory());
+            bw.WriteBuffer(CellWettedAreaTable.AsMemory());
+            bw.WriteBuffer(FaceTableStart.AsMemory());
+            bw.WriteBuffer(FaceTableCount.AsMemory());
+            bw.WriteBuffer(FaceAreaTable.AsMemory());
+            bw.WriteBuffer(FaceElevationTable.AsMemory());
+            bw.WriteBuffer(FaceWettedPerimeterTable.AsMemory());
+            bw.WriteBuffer(FaceHydraulicRadiusTable.AsMemory());
+            bw.WriteBuffer(FaceMeanElevation.AsMemory());
+            bw.WriteBuffer(FaceManningsTable.AsMemory());
         }
         public static MeshPropertyTables Stream(BinaryReader br, Mesh m) {
             MeshPropertyTables tables = new MeshPropertyTables(m);
-            tables.CellTableStart = br.ReadArray<int>();
-            tables.CellTableCount = br.ReadArray<short>();
-            tables.CellVolumeTable = br.ReadArray<float>();
-            tables.CellElevationTable = br.ReadArray<float>();
-            tables.CellMinimumElevations = br.ReadArray<float>();
-            tables.FaceMinimumElevations = br.ReadArray<float>();
-            tables.CellWettedAreaTable = br.ReadArray<float>();
+            tables.CellTableStart = br.ReadBuffer<int>();
+            tables.CellTableCount = br.ReadBuffer<short>();
+            tables.CellVolumeTable = br.ReadBuffer<float>();
+            tables.CellElevationTable = br.ReadBuffer<float>();
+            tables.CellMinimumElevations = br.ReadBuffer<float>();
+            tables.FaceMinimumElevations = br.ReadBuffer<float>();
+            tables.CellWettedAreaTable = br.ReadBuffer<float>();
 
-            tables.FaceTableStart = br.ReadArray<int>();
-            tables.FaceTableCount = br.ReadArray<short>();
-            tables.FaceAreaTable = br.ReadArray<float>();
-            tables.FaceElevationTable = br.ReadArray<float>();
-            tables.FaceWettedPerimeterTable = br.ReadArray<float>();
-            tables.FaceHydraulicRadiusTable = br.ReadArray<float>();
-            tables.FaceMeanElevation = br.ReadArray<float>();
-            tables.FaceManningsTable = br.ReadArray<float>();
+            tables.FaceTableStart = br.ReadBuffer<int>();
+            tables.FaceTableCount = br.ReadBuffer<short>();
+            tables.FaceAreaTable = br.ReadBuffer<float>();
+            tables.FaceElevationTable = br.ReadBuffer<float>();
+            tables.FaceWettedPerimeterTable = br.ReadBuffer<float>();
+            tables.FaceHydraulicRadiusTable = br.ReadBuffer<float>();
+            tables.FaceMeanElevation = br.ReadBuffer<float>();
+            tables.FaceManningsTable = br.ReadBuffer<float>();
             return tables;
         }
         #endregion
