@@ -1,0 +1,115 @@
+using Geospatial;
+using Geospatial.DataStructures;
+using Geospatial.PairedData;
+using Geospatial.Rasters;
+using Geospatial.Transformers;
+using Geospatial.Vectors;
+using Geospatial.VelocityFields;
+
+namespace CSharpTests.Geospatial;
+
+public class RasterSeriesIndexTests
+{
+	[Fact]
+	public void ResampleAFunctionOntoAGrid()
+	{
+		// 4 x 4 cells of size 1 over (0..4, 0..4); each cell gets x + y at its centre.
+		var raster = new RasterDefinition(new Extent(0, 4, 0, 4), 1.0);
+		var surface = new FunctionalResampler<float>(new Extent(0, 4, 0, 4), -9999f, p => (float)(p.X + p.Y));
+		float[] data = null;
+		surface.Resample(new ResampleArgs(raster), ref data);
+
+		Assert.Equal(16, data.Length);
+		// Row 0 is the top row (y centre 3.5); column 2 has x centre 2.5.
+		Assert.Equal(6f, data[raster.CellIndex(0, 2)], 5);
+	}
+
+	[Fact]
+	public void HillshadeDarkensTheSlopeFacingAwayFromTheSun()
+	{
+		var raster = new RasterDefinition(new Extent(0, 5, 0, 5), 1.0);
+		var flat = new float[25];
+		var tilted = new float[25];
+		for (int r = 0; r < 5; r++)
+			for (int c = 0; c < 5; c++)
+				tilted[r * 5 + c] = -c; // falls to the east, so it faces an eastern sun
+		var shadeFlat = new int[25];
+		var shadeEast = new int[25];
+		var shadeWest = new int[25];
+		HillshadeOperations.ComputeHillShade(raster, flat, 255, 45, 90, 1, shadeFlat);
+		HillshadeOperations.ComputeHillShade(raster, tilted, 255, 45, 90, 1, shadeEast);
+		HillshadeOperations.ComputeHillShade(raster, tilted, 255, 45, 270, 1, shadeWest);
+
+		// The top byte is the opacity of a black shade: less on the lit slope, more in its lee.
+		int centre = 2 * 5 + 2;
+		uint Shade(int v) => (uint)v >> 24;
+		Assert.True(Shade(shadeEast[centre]) < Shade(shadeFlat[centre]));
+		Assert.True(Shade(shadeWest[centre]) > Shade(shadeFlat[centre]));
+	}
+
+	[Fact]
+	public void FloodFillStopsAtARidge()
+	{
+		var raster = new RasterDefinition(new Extent(0, 5, 0, 5), 1.0);
+		var ground = new float[25];
+		for (int r = 0; r < 5; r++) ground[r * 5 + 2] = 10; // a wall down column 2
+		var mask = new byte[25];
+		FloodFillOperations.FloodFillOn(raster, ground, new Point(0.5, 2.5), (from, to) => to < 5, mask, 1);
+
+		for (int r = 0; r < 5; r++)
+		{
+			Assert.Equal(1, mask[r * 5 + 0]);
+			Assert.Equal(1, mask[r * 5 + 1]);
+			Assert.Equal(0, mask[r * 5 + 2]);
+			Assert.Equal(0, mask[r * 5 + 4]);
+		}
+	}
+
+	[Fact]
+	public void TimeSeriesInterpolatesBetweenSteps()
+	{
+		var t0 = new DateTime(2020, 1, 1);
+		var ts = new TimeSeries(new[] { t0, t0.AddHours(1), t0.AddHours(2) }, new[] { 0.0, 10.0, 30.0 });
+		Assert.Equal(5.0, ts.Sample(t0.AddMinutes(30)), 6);
+		Assert.Equal(20.0, ts.Sample(t0.AddMinutes(90)), 6);
+		Assert.Equal(-9999.0, ts.Sample(t0.AddHours(5)), 6);
+	}
+
+	[Fact]
+	public void SpatialIndexAndQuadTreeFindNearbyItems()
+	{
+		var pts = new List<Point> { new(1, 1), new(9, 9), new(5, 5) };
+		var index = new SpatialIndex<int>(new Extent(0, 10, 0, 10), 4096);
+		index.AddRange(pts);
+		Assert.Contains(2, index.GetElements(new Point(5.2, 4.9), 1.0));
+		Assert.DoesNotContain(1, index.GetElements(new Point(5.2, 4.9), 1.0));
+
+		var tree = new QuadTree<int>(0, 0, 10, 10);
+		for (int i = 0; i < pts.Count; i++) tree.Insert(pts[i].X, pts[i].Y, i);
+		Assert.Equal(1, tree.QueryRectangleValueCount(4, 4, 6, 6));
+	}
+
+	[Fact]
+	public void RotateTransformRoundTrips()
+	{
+		var rot = new RotateTransformer(new Point(0, 0), 90, RotationUnits.Degrees, Orientation.CounterClockwise);
+		var moved = rot.Transform(new List<Point> { new(1, 0) });
+		Assert.Equal(0, moved[0].X, 9);
+		Assert.Equal(1, moved[0].Y, 9);
+		var back = rot.ReverseTransform(moved);
+		Assert.Equal(1, back[0].X, 9);
+		Assert.Equal(0, back[0].Y, 9);
+	}
+
+	[Fact]
+	public void RungeKuttaFollowsACircularField()
+	{
+		// Rigid rotation about the origin: a particle keeps its distance from the centre.
+		var field = new CircularStaticVelocityField(new Point(0, 0));
+		var rk = new VectorRungeKutta(RungeKuttaOrder.RK4, field, 0.01f);
+		var p = new Point(1, 0);
+		for (int i = 0; i < 100; i++) p = rk.Step(p);
+		Assert.Equal(1.0, Math.Sqrt(p.X * p.X + p.Y * p.Y), 3);
+		Assert.NotEqual(0.0, p.Y, 3);
+	}
+}
