@@ -54,7 +54,7 @@ namespace Geospatial.Rasters
         private void InitializePixelTimeSeries()
         {
             CellTimeSeriesRates = new RateTimeSeries[RasterDefinition.CellCount];
-            Parallel.SmartFor(RasterDefinition.CellCount, (start, end) =>
+            Utility.Parallel.SmartFor(RasterDefinition.CellCount, (start, end) =>
             {
                 for (int i = start; i <= end; i++)
                 {
@@ -76,7 +76,7 @@ namespace Geospatial.Rasters
         protected void ResampleAccumulatedInternal(ResampleArgs args, DateTime startDt, DateTime endDt, float[] outData)
         {
             float[] buf = _rasterSizedBuffer.Value;
-            Parallel.SmartFor(RasterDefinition.CellCount, (start, end) =>
+            Utility.Parallel.SmartFor(RasterDefinition.CellCount, (start, end) =>
             {
                 for (int i = start; i <= end; i++)
                 {
@@ -101,7 +101,7 @@ namespace Geospatial.Rasters
         {
             float[] buf = _rasterSizedBuffer.Value;
 
-            Parallel.SmartFor(RasterDefinition.CellCount, (start, end) =>
+            Utility.Parallel.SmartFor(RasterDefinition.CellCount, (start, end) =>
             {
                 for (int i = start; i <= end; i++)
                 {

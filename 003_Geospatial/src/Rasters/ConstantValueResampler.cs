@@ -31,7 +31,7 @@ namespace Geospatial.Rasters
         {
             // Every cell of the target grid is set, including cells outside ValidExtent, and
             // NoDataValue is never written.
-            Math.ArraySetAll(ref outData, Value, args.Raster.CellCount);
+            Utility.Buffers.ArraySetAllVB(ref outData, Value, args.Raster.CellCount);
         }
 
         public T SamplePoint(Point query)
@@ -42,7 +42,7 @@ namespace Geospatial.Rasters
         public T[] SamplePoints(IList<Point> points)
         {
             T[] retn = null;
-            Math.ArraySetAll(ref retn, this.Value, points.Count);
+            Utility.Buffers.ArraySetAllVB(ref retn, this.Value, points.Count);
             return retn;
         }
     }

@@ -46,6 +46,16 @@ namespace Geospatial.Rasters
         /// <summary>
         /// The buffer is sized to Raster.CellCount.
         /// </summary>
+        /// <summary>
+        /// The same for a caller-sized buffer: with InitializeBufferToNoData and a no-data value,
+        /// every cell is set to it; otherwise the buffer is left as it is.
+        /// </summary>
+        public void EnsureBuffer<T>(Memory<T> outData, T? noData) where T : struct
+        {
+            if (InitializeBufferToNoData && noData.HasValue)
+                outData.Span.Fill(noData.Value);
+        }
+
         public void EnsureBuffer<T>(ref T[] outData, T noData) where T : struct
         {
             if (InitializeBufferToNoData)

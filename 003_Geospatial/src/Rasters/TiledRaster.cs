@@ -116,7 +116,7 @@ namespace Geospatial.Rasters
                     {
                         //load tile and all subsequent points inside of the extent...
                         ReadTile(absPixel, ref lastTile);
-                        var tilePts = points.ElementsAt(ptIndices);
+                        var tilePts = ptIndices.Select(i => points[i]).ToList();
                         var fromCurrentTile = RasterOperations.SamplePoints(
                             GetTileRasterDefinition(absPixel), lastTile, tilePts, NoDataValue);
                         for (var i = 0; i < ptIndices.Count; i++)

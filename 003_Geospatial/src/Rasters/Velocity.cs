@@ -224,8 +224,8 @@ namespace Geospatial.Rasters
                 // Without a NoData value, the arrays start as zeros.
                 if (NoDataValue.HasValue)
                 {
-                    outVx.ArraySetAll(NoDataValue.Value);
-                    outVy.ArraySetAll(NoDataValue.Value);
+                    Utility.Buffers.ArraySetAll(outVx, NoDataValue.Value);
+                    Utility.Buffers.ArraySetAll(outVy, NoDataValue.Value);
                 }
                 VelocityMath.ConvertToVxVy(dir, mag, outVx, outVy, NoDataValue, _dirConvention);
             }

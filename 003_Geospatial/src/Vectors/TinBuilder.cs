@@ -679,7 +679,7 @@ public class TinBuilder
 			var d0 = isCloseTo0 ? pt.DistanceSquaredTo(cSeg0) : double.MaxValue;
 			var d1 = isCloseTo1 ? pt.DistanceSquaredTo(cSeg1) : double.MaxValue;
 			var d2 = isCloseTo2 ? pt.DistanceSquaredTo(cSeg2) : double.MaxValue;
-			magnetizeCase = Utility.MathHelpers.Min3Index(d0, d1, d2);
+			magnetizeCase = d0 <= d1 ? (d0 <= d2 ? 0 : 2) : (d1 <= d2 ? 1 : 2);
 			if (magnetizeCase == 0)
 				magnetizationTarget = cSeg0;
 			else if (magnetizeCase == 1)

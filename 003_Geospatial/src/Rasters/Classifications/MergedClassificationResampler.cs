@@ -94,7 +94,7 @@ namespace Geospatial.Rasters.Classifications
         /// </summary>
         private void ConvertValues(int[] v1, int[] v2, int[] output)
         {
-            Parallel.SmartFor(v1.Length,
+            Utility.Parallel.SmartFor(v1.Length,
                 (int start, int fin) =>
                 {
                     // fin is inclusive.

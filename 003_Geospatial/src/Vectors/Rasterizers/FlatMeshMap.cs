@@ -45,7 +45,7 @@ namespace Geospatial.Vectors.Rasterizers
 			var minElevs = Tables.CellMinimumElevations;
 			// Cells write into the shared output in parallel, so no two cells may share a pixel,
 			// or the result depends on thread timing.
-			Parallel.ForEach(Cells, flatCell => 
+			System.Threading.Tasks.Parallel.ForEach(Cells, flatCell => 
 			{
 				// With no water surfaces, as in MeshClip.Empty, every cell is painted. A cell
 				// whose surface is at or below its minimum elevation plus the tolerance counts as
@@ -70,7 +70,7 @@ namespace Geospatial.Vectors.Rasterizers
 			}
 
 			var minElevs = Tables.CellMinimumElevations;
-			Parallel.ForEach(Cells, flatCell =>
+			System.Threading.Tasks.Parallel.ForEach(Cells, flatCell =>
 			{
 				if (!clip.CellWaterSurfaces.IsEmpty)
 				{
@@ -87,7 +87,7 @@ namespace Geospatial.Vectors.Rasterizers
 			if (Cells.Count == 0) { return; }
 
 			var minElevs = Tables.CellMinimumElevations;
-			Parallel.ForEach(Cells, flatCell =>
+			System.Threading.Tasks.Parallel.ForEach(Cells, flatCell =>
 			{
 				var cellIdx = flatCell.Index;
 				if (!clip.CellWaterSurfaces.IsEmpty)

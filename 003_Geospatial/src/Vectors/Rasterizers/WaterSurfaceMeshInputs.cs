@@ -50,7 +50,7 @@ public class WaterSurfaceMeshInputs
    /// </summary>
    public void Build()
    {
-      Parallel.SmartFor(Mesh.FaceCount, (start, finish) =>
+      Utility.Parallel.SmartFor(Mesh.FaceCount, (start, finish) =>
       {
          Span<FaceValues> faces = FaceWaterSurfaces.Span;
          Span<float> cells = CellWaterSurfaces.Span;
@@ -60,7 +60,7 @@ public class WaterSurfaceMeshInputs
          }
       }
       );
-      Parallel.SmartFor(Mesh.FacePointCount, (start, finish) =>
+      Utility.Parallel.SmartFor(Mesh.FacePointCount, (start, finish) =>
       {
          ReadOnlySpan<FaceValues> faceWSs = FaceWaterSurfaces.Span;
          for (int i = start; i <= finish; i++)
