@@ -26,10 +26,8 @@ public partial class H5Reader
     /// <summary>Copies every attribute of one object to an object of another file (or this one), replacing same-named ones.</summary>
     public void CopyAttributesTo(VB.H5Writer destination, string sourceObject, string destinationObject)
     {
-        foreach (var name in GetAttributeNames(sourceObject))
+        foreach (var (name, v) in ReadAllAttributes(sourceObject))
         {
-            var all = ReadAllAttributes(sourceObject);
-            if (!all.TryGetValue(name, out var v)) continue;
             if (v is Array arr) destination.WriteAttribute(destinationObject, name, arr.Cast<object>().ToArray(), arr.GetType().GetElementType());
             else destination.WriteAttribute(destinationObject, name, new[] { v }, v.GetType(), true);
         }
