@@ -56,6 +56,21 @@ public partial class H5Reader
     /// <summary>Reads all values of an attribute.</summary>
     public void ReadAttribute<T>(string objectName, string attributeName, ref T[] values) => values = ReadAttributeArray<T>(objectName, attributeName);
 
+    /// <summary>Reads a 2-D attribute (a 1-D one becomes one column), e.g. a table of names and units.</summary>
+    public void ReadAttribute<T>(string objectName, string attributeName, ref T[,] values)
+    {
+        long a = OpenAttribute(objectName, attributeName, out long obj);
+        ulong[] dims;
+        long s = H5.H5Aget_space(a);
+        try { dims = SpaceDims(s); }
+        finally { H5.H5Sclose(s); H5.H5Aclose(a); H5.H5Oclose(obj); }
+        var flat = ReadAttributeArray<T>(objectName, attributeName);
+        int rows = dims.Length > 0 ? (int)dims[0] : 1;
+        int cols = rows == 0 ? 0 : flat.Length / rows;
+        values = new T[rows, cols];
+        H5Types.CopyFlat(flat, values);
+    }
+
     /// <summary>Reads the first (usually only) value of an attribute.</summary>
     public void ReadAttribute<T>(string objectName, string attributeName, ref T value) => value = ReadAttributeScalar<T>(objectName, attributeName);
 

@@ -173,12 +173,12 @@ public partial class H5Reader
     public void ReadRowVB<T>(string name, int row, ref T[] data) => ReadRows(name, row, 1, ref data);
 
     /// <summary>Reads one row of an open dataset into buffer (buffer.Length values from column 0).</summary>
-    public void ReadRow<T>(H5DatasetID dset, int row, Memory<T> buffer) where T : unmanaged => ReadPartialRow(dset, row, 0, buffer);
+    public void ReadRow<T>(H5DatasetID dset, int row, Memory<T> buffer) where T : struct => ReadPartialRow(dset, row, 0, buffer);
 
-    public void ReadRow<T>(H5DatasetID dset, int row, T[] buffer) where T : unmanaged => ReadPartialRow(dset, row, 0, buffer.AsMemory());
+    public void ReadRow<T>(H5DatasetID dset, int row, T[] buffer) where T : struct => ReadPartialRow(dset, row, 0, buffer.AsMemory());
 
     /// <summary>Reads one whole row of an open 2-D dataset into a new array.</summary>
-    public void ReadRow<T>(H5DatasetID dset, int row, out T[] buffer) where T : unmanaged
+    public void ReadRow<T>(H5DatasetID dset, int row, out T[] buffer) where T : struct
     {
         var dims = DatasetDims(dset.ID);
         buffer = new T[dims.Length > 1 ? (long)dims[^1] : 1];
@@ -186,7 +186,7 @@ public partial class H5Reader
     }
 
     /// <summary>Reads buffer.Length values of one row, starting at column offset.</summary>
-    public unsafe void ReadPartialRow<T>(H5DatasetID dset, int row, int offset, Memory<T> buffer) where T : unmanaged
+    public unsafe void ReadPartialRow<T>(H5DatasetID dset, int row, int offset, Memory<T> buffer) where T : struct
     {
         CheckOpen();
         var dims = DatasetDims(dset.ID);
@@ -208,7 +208,7 @@ public partial class H5Reader
         finally { H5.H5Sclose(ms); H5.H5Sclose(fs); }
     }
 
-    public void ReadPartialRow<T>(H5DatasetID dset, int row, int offset, T[] buffer) where T : unmanaged => ReadPartialRow(dset, row, offset, buffer.AsMemory());
+    public void ReadPartialRow<T>(H5DatasetID dset, int row, int offset, T[] buffer) where T : struct => ReadPartialRow(dset, row, offset, buffer.AsMemory());
 
     /// <summary>Reads numCols columns from startCol of a 2-D dataset into a rows x numCols array.</summary>
     public void ReadColumns<T>(string name, int startCol, int numCols, ref T[,] data)
@@ -290,7 +290,7 @@ public partial class H5Reader
     /// one whole chunk in row-major order. Unfiltered chunks are read as stored; filtered or unwritten chunks
     /// are read through the dataset (values beyond the dataset's extent stay default).
     /// </summary>
-    public unsafe void ReadChunkDirect<T>(H5DatasetID dset, int[] chunkIdx, Memory<T> buffer) where T : unmanaged
+    public unsafe void ReadChunkDirect<T>(H5DatasetID dset, int[] chunkIdx, Memory<T> buffer) where T : struct
     {
         CheckOpen();
         var chunk = ChunkDims(dset.ID) ?? DatasetDims(dset.ID);
@@ -304,7 +304,7 @@ public partial class H5Reader
         int nfilters = H5.H5Pget_nfilters(dcpl);
         H5.H5Pclose(dcpl);
         long ft = H5.H5Dget_type(dset.ID);
-        bool sameType = H5Types.Native(typeof(T)) is long nt && nt > 0 && (int)H5.H5Tget_size(ft) == sizeof(T) && H5Types.ToClr(ft) == (typeof(T).IsEnum ? Enum.GetUnderlyingType(typeof(T)) : typeof(T));
+        bool sameType = H5Types.Native(typeof(T)) is long nt && nt > 0 && (int)H5.H5Tget_size(ft) == System.Runtime.CompilerServices.Unsafe.SizeOf<T>() && H5Types.ToClr(ft) == (typeof(T).IsEnum ? Enum.GetUnderlyingType(typeof(T)) : typeof(T));
         H5.H5Tclose(ft);
         if (nfilters == 0 && sameType && ChunkDims(dset.ID) != null)
         {
@@ -332,10 +332,10 @@ public partial class H5Reader
         finally { H5.H5Sclose(ms); H5.H5Sclose(fs); }
     }
 
-    public void ReadChunkDirect<T>(H5DatasetID dset, int[] chunkIdx, T[] buffer) where T : unmanaged => ReadChunkDirect(dset, chunkIdx, buffer.AsMemory());
+    public void ReadChunkDirect<T>(H5DatasetID dset, int[] chunkIdx, T[] buffer) where T : struct => ReadChunkDirect(dset, chunkIdx, buffer.AsMemory());
 
     /// <summary>Reads one whole chunk into a new array.</summary>
-    public void ReadChunkDirect<T>(H5DatasetID dset, int[] chunkIdx, out T[] buffer) where T : unmanaged
+    public void ReadChunkDirect<T>(H5DatasetID dset, int[] chunkIdx, out T[] buffer) where T : struct
     {
         var chunk = ChunkDims(dset.ID) ?? DatasetDims(dset.ID);
         buffer = new T[chunk.Aggregate(1L, (a, b) => a * (long)b)];
@@ -343,7 +343,7 @@ public partial class H5Reader
     }
 
     /// <summary>The ByRef array form of ReadChunkDirect for Visual Basic callers.</summary>
-    public void ReadChunkDirectVB<T>(H5DatasetID dset, int[] chunkIdx, ref T[] buffer) where T : unmanaged
+    public void ReadChunkDirectVB<T>(H5DatasetID dset, int[] chunkIdx, ref T[] buffer) where T : struct
     {
         var chunk = ChunkDims(dset.ID) ?? DatasetDims(dset.ID);
         long n = chunk.Aggregate(1L, (a, b) => a * (long)b);
@@ -352,7 +352,7 @@ public partial class H5Reader
     }
 
     /// <summary>Reads one whole chunk of a 2-D dataset into a chunk-shaped 2-D array (rows x columns of the chunk).</summary>
-    public void ReadChunkDirectVB<T>(H5DatasetID dset, int[] chunkIdx, ref T[,] buffer) where T : unmanaged
+    public void ReadChunkDirectVB<T>(H5DatasetID dset, int[] chunkIdx, ref T[,] buffer) where T : struct
     {
         var chunk = ChunkDims(dset.ID) ?? DatasetDims(dset.ID);
         if (chunk.Length != 2) throw new IncorrectDimensionException(dset.DatasetName, 2);

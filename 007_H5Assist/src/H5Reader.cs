@@ -245,6 +245,12 @@ public partial class H5Reader : IDisposable
         try { return DatasetDims(d).Select(v => (long)v).ToArray(); } finally { H5.H5Dclose(d); }
     }
 
+    public long[] GetDatasetDimensions(H5DatasetID dset)
+    {
+        CheckOpen();
+        return DatasetDims(dset.ID).Select(v => (long)v).ToArray();
+    }
+
     public int GetDatasetNDims(string name) => GetDatasetDimensions(name).Length;
 
     /// <summary>The chunk dimensions of a chunked dataset, or null for other layouts.</summary>

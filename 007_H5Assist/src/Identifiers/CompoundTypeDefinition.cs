@@ -44,6 +44,12 @@ public class CompoundTypeDefinition
         Fields.Add(new CompoundFieldDefinition(name, type, Size, size));
     }
 
+    /// <summary>Adds a field like an existing one (name, type and size), placed after the fields already added.</summary>
+    public void AddField(CompoundFieldDefinition field)
+    {
+        Fields.Add(new CompoundFieldDefinition(field.Name, field.Type, Size, field.Size));
+    }
+
     /// <summary>Adds a fixed-length string field of the given length in bytes.</summary>
     public void AddStringField(string name, int length)
     {

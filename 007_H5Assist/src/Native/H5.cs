@@ -179,6 +179,7 @@ internal static unsafe class H5
     [DllImport(Lib)] internal static extern int H5Pget_chunk(long plist, int maxNdims, ulong[] dims);
     [DllImport(Lib)] internal static extern int H5Pget_layout(long plist);
     [DllImport(Lib)] internal static extern int H5Pset_deflate(long plist, uint level);
+    [DllImport(Lib)] internal static extern int H5Pset_fill_value(long plist, long type, void* value);
     [DllImport(Lib)] internal static extern int H5Pget_nfilters(long plist);
     [DllImport(Lib)] internal static extern int H5Pget_filter2(long plist, uint idx, uint* flags, nuint* cdNelmts, uint* cdValues, nuint nameLen, byte* name, uint* config);
     [DllImport(Lib)] internal static extern int H5Pset_chunk_cache(long dapl, nuint slots, nuint bytes, double w0);

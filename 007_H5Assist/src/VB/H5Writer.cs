@@ -14,7 +14,7 @@ namespace H5Assist.VB
     /// Reads and writes an HDF5 file: the file is created when it does not exist. Datasets written as a whole
     /// replace an existing dataset of the same name; missing parent groups are created.
     /// </summary>
-    public partial class H5Writer : H5Reader
+    public unsafe partial class H5Writer : H5Reader
     {
         /// <summary>Datasets at least this large in bytes are stored chunked and gzip-compressed.</summary>
         const long CompressAboveBytes = 64 * 1024;
@@ -152,7 +152,8 @@ namespace H5Assist.VB
         /// Creates a dataset. chunk null: contiguous (or chunked and compressed when large); maxDims with
         /// ulong.MaxValue entries make it extendible.
         /// </summary>
-        internal long CreateDataset(string name, long fileType, ulong[] dims, ulong[] maxDims, ulong[] chunk, bool compress)
+        internal unsafe long CreateDataset(string name, long fileType, ulong[] dims, ulong[] maxDims, ulong[] chunk, bool compress,
+            long fillType = -1, void* fillValue = null)
         {
             CheckOpen();
             name = Norm(name);
@@ -162,6 +163,7 @@ namespace H5Assist.VB
             long lcpl = LinkCreatePlist();
             try
             {
+                if (fillValue != null) H5.Check(H5.H5Pset_fill_value(dcpl, fillType, fillValue), "fill value " + name);
                 if (chunk != null)
                 {
                     H5.Check(H5.H5Pset_chunk(dcpl, chunk.Length, chunk.Select(c => Math.Max(1UL, c)).ToArray()), "chunk " + name);
@@ -254,8 +256,22 @@ namespace H5Assist.VB
 
         public void Create2dExtendibleDataset<T>(string name, int rowsPerChunk, int colsPerChunk) => Create2dExtendibleDataset(name, typeof(T), rowsPerChunk, colsPerChunk);
 
+        /// <summary>As Create2dExtendibleDataset, with the value that unwritten cells read as.</summary>
+        public unsafe void Create2dExtendibleDataset<T>(string name, int rowsPerChunk, int colsPerChunk, T fillValue) where T : struct
+        {
+            long ft = FileTypeOf(typeof(T));
+            try
+            {
+                var fill = new[] { fillValue };
+                fixed (byte* p = &System.Runtime.InteropServices.MemoryMarshal.GetArrayDataReference((Array)fill))
+                    H5.H5Dclose(CreateDataset(name, ft, new ulong[] { 0, 0 }, new[] { H5.S_UNLIMITED, H5.S_UNLIMITED },
+                        new[] { (ulong)rowsPerChunk, (ulong)colsPerChunk }, true, H5Types.Native(typeof(T)), p));
+            }
+            finally { H5.H5Tclose(ft); }
+        }
+
         /// <summary>Creates a 2-D extendible dataset with nColumns columns and 0 rows, and keeps it open.</summary>
-        public H5DatasetID CreateAndOpen2dExtendibleDataset<T>(string name, int rowsPerChunk, int nColumns) where T : unmanaged
+        public H5DatasetID CreateAndOpen2dExtendibleDataset<T>(string name, int rowsPerChunk, int nColumns) where T : struct
         {
             long ft = FileTypeOf(typeof(T));
             try
@@ -279,10 +295,12 @@ namespace H5Assist.VB
         }
 
         /// <summary>Sets the extent of an open dataset.</summary>
-        public void SetExtent(H5DatasetID dset, params long[] dims)
+        public void SetExtent(H5DatasetID dset, params long[] dims) => SetExtent(dset, dims.Select(v => (ulong)v).ToArray());
+
+        public void SetExtent(H5DatasetID dset, params ulong[] dims)
         {
             CheckOpen();
-            H5.Check(H5.H5Dset_extent(dset.ID, dims.Select(v => (ulong)v).ToArray()), "set extent " + dset.DatasetName);
+            H5.Check(H5.H5Dset_extent(dset.ID, dims), "set extent " + dset.DatasetName);
         }
 
         void WriteBlock(long d, ulong[] start, ulong[] count, Array data)
@@ -324,6 +342,13 @@ namespace H5Assist.VB
         {
             long d = OpenForAppend(name);
             try { WriteRowsAt(d, row, 1, (long)DatasetDims(d)[0]); } finally { H5.H5Dclose(d); }
+        }
+
+        /// <summary>Writes one row of a 2-D extendible dataset at row index rowIndex, growing it when needed.</summary>
+        public void AddRow<T>(string name, T[] row, int rowIndex)
+        {
+            long d = OpenForAppend(name);
+            try { WriteRowsAt(d, row, 1, rowIndex); } finally { H5.H5Dclose(d); }
         }
 
         /// <summary>Appends one row to an open 2-D extendible dataset.</summary>
@@ -401,7 +426,7 @@ namespace H5Assist.VB
         /// directly (compressed here when the dataset is gzipped); other filters, or another element type, go
         /// through the dataset.
         /// </summary>
-        public unsafe void WriteChunkDirect<T>(H5DatasetID dset, int[] chunkIdx, Memory<T> data) where T : unmanaged
+        public unsafe void WriteChunkDirect<T>(H5DatasetID dset, int[] chunkIdx, Memory<T> data) where T : struct
         {
             CheckOpen();
             var chunk = ChunkDims(dset.ID) ?? throw new InvalidOperationException(dset.DatasetName + " is not chunked.");
@@ -412,13 +437,13 @@ namespace H5Assist.VB
             var filters = H5.Filters(dcpl);
             H5.H5Pclose(dcpl);
             long ft = H5.H5Dget_type(dset.ID);
-            bool same = (int)H5.H5Tget_size(ft) == sizeof(T) && H5Types.ToClr(ft) == typeof(T);
+            bool same = (int)H5.H5Tget_size(ft) == System.Runtime.CompilerServices.Unsafe.SizeOf<T>() && H5Types.ToClr(ft) == typeof(T);
             H5.H5Tclose(ft);
             using var pin = data.Pin();
             if (same && data.Length >= n && filters.All(f => f == H5.Z_FILTER_DEFLATE))
             {
                 // The chunk is stored as the filter pipeline would store it: zlib-compressed when the dataset is gzipped.
-                var raw = new ReadOnlySpan<byte>(pin.Pointer, (int)(n * sizeof(T)));
+                var raw = new ReadOnlySpan<byte>(pin.Pointer, (int)(n * System.Runtime.CompilerServices.Unsafe.SizeOf<T>()));
                 if (filters.Length == 0)
                 {
                     H5.Check(H5.H5Dwrite_chunk(dset.ID, H5.P_DEFAULT, 0, offset, (nuint)raw.Length, pin.Pointer), "write chunk");
@@ -452,7 +477,7 @@ namespace H5Assist.VB
             return ms.ToArray();
         }
 
-        public void WriteChunkDirect<T>(H5DatasetID dset, int[] chunkIdx, T[] data) where T : unmanaged => WriteChunkDirect(dset, chunkIdx, data.AsMemory());
+        public void WriteChunkDirect<T>(H5DatasetID dset, int[] chunkIdx, T[] data) where T : struct => WriteChunkDirect(dset, chunkIdx, data.AsMemory());
 
         /// <summary>
         /// Fills the rows of an open 2-D dataset (its extent already set): the rows are produced in parallel by
@@ -584,7 +609,7 @@ namespace H5Assist
 
 namespace H5Assist.VB
 {
-    public partial class H5Writer
+    public unsafe partial class H5Writer
     {
         /// <summary>Writes attribute values of a run-time element type (used when copying attributes).</summary>
         internal void WriteAttribute(string objectName, string attributeName, object[] values, Type elementType, bool scalar = false)

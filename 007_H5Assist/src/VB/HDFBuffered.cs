@@ -202,6 +202,14 @@ public class CompoundWriter : IDisposable
             CompoundTypeDefinition.Put(f, _records, i * DataType.Size, values[i]);
     }
 
+    /// <summary>Sets a column from an array of any element type (converted to the field's type).</summary>
+    public void WriteColumn(int columnIndex, Array values)
+    {
+        var f = DataType.Fields[columnIndex];
+        for (int i = 0; i < Math.Min(_rows, values.Length); i++)
+            CompoundTypeDefinition.Put(f, _records, i * DataType.Size, values.GetValue(i));
+    }
+
     public void Dispose()
     {
         if (_hw.IsDisposed) return;

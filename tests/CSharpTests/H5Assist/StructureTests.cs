@@ -123,6 +123,11 @@ public class StructureTests
         int[,] two = null; w.ReadColumns("Cols", new List<int> { 2, 0 }, ref two);
         Assert.Equal(1, two[0, 1]);
 
+        w.Create2dExtendibleDataset("Filled", 1, 4, -9999f);
+        using (var d = w.OpenDataset("Filled")) w.SetExtent(d, 2UL, 4UL);
+        float[,] filled = null; w.ReadDataset("Filled", ref filled);
+        Assert.Equal(-9999f, filled[1, 3]);
+
         w.Create1dExtendibleDataset<double>("Values", 5);
         w.AddElements("Values", new[] { 1.0, 2.0 });
         w.AddElements("Values", new[] { 3.0 }, int.MinValue);
