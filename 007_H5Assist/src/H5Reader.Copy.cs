@@ -1,3 +1,4 @@
+using System.Runtime.InteropServices;
 using H5Assist.Native;
 
 namespace H5Assist;
@@ -6,6 +7,33 @@ public partial class H5Reader
 {
     /// <summary>Names of all direct children (groups, datasets and other links) of a group.</summary>
     internal List<string> ChildNames(string group) => Children(group).Select(c => c.Name).ToList();
+
+    /// <summary>
+    /// Copies a direct child of the root to another file as it is linked here: objects are copied, soft and
+    /// external links are made again as links (so a link whose target is missing is kept, not followed).
+    /// </summary>
+    internal unsafe void CopyRootLinkTo(VB.H5Writer destination, string name)
+    {
+        string path = "/" + name;
+        byte* info = stackalloc byte[64];
+        H5.Check(H5.H5Lget_info(_fid, path, info, H5.P_DEFAULT), "link " + path);
+        int type = *(int*)info;
+        if (type == H5.L_TYPE_HARD) { CopyTo(destination, path, path); return; }
+        nuint size = *(nuint*)(info + 24);
+        var buf = new byte[(int)size + 1];
+        fixed (byte* b = buf)
+        {
+            H5.Check(H5.H5Lget_val(_fid, path, b, size, H5.P_DEFAULT), "link value " + path);
+            if (type == H5.L_TYPE_SOFT)
+                H5.Check(H5.H5Lcreate_soft(Marshal.PtrToStringUTF8((nint)b), destination._fid, path, H5.P_DEFAULT, H5.P_DEFAULT), "soft link " + path);
+            else if (type == H5.L_TYPE_EXTERNAL)
+            {
+                uint flags; byte* f; byte* o;
+                H5.Check(H5.H5Lunpack_elink_val(b, size, &flags, &f, &o), "external link " + path);
+                H5.Check(H5.H5Lcreate_external(Marshal.PtrToStringUTF8((nint)f), Marshal.PtrToStringUTF8((nint)o), destination._fid, path, H5.P_DEFAULT, H5.P_DEFAULT), "external link " + path);
+            }
+        }
+    }
 
     /// <summary>
     /// Copies a group (with everything below it) or a dataset, with its attributes, to a path in another file

@@ -111,7 +111,7 @@ internal static unsafe class H5
     internal const int T_STR_NULLTERM = 0, T_STR_NULLPAD = 1;
     internal const int S_SCALAR = 0, S_SIMPLE = 1, S_NULL = 2;
     internal const int D_CHUNKED = 2;
-    internal const int L_TYPE_EXTERNAL = 64;
+    internal const int L_TYPE_HARD = 0, L_TYPE_SOFT = 1, L_TYPE_EXTERNAL = 64;
 
     #endregion
 
@@ -142,6 +142,8 @@ internal static unsafe class H5
     [DllImport(Lib)] internal static extern int H5Lget_info(long loc, string name, byte* info, long lapl);
     [DllImport(Lib)] internal static extern int H5Lget_val(long loc, string name, byte* buf, nuint size, long lapl);
     [DllImport(Lib)] internal static extern int H5Lunpack_elink_val(byte* buf, nuint size, uint* flags, byte** file, byte** path);
+    [DllImport(Lib)] internal static extern int H5Lcreate_soft(string target, long loc, string name, long lcpl, long lapl);
+    [DllImport(Lib)] internal static extern int H5Lcreate_external(string file, string objName, long loc, string name, long lcpl, long lapl);
     [DllImport(Lib)] internal static extern int H5Literate(long grp, int idxType, int order, ulong* idx, nint op, nint data);
     [DllImport(Lib)] internal static extern long H5Oopen(long loc, string name, long lapl);
     [DllImport(Lib)] internal static extern int H5Oclose(long id);

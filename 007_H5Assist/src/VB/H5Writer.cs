@@ -70,8 +70,8 @@ namespace H5Assist.VB
         }
 
         /// <summary>
-        /// Rewrites a file without the space left by deleted objects: every object and the root attributes are
-        /// copied to a new file, which then replaces the original.
+        /// Rewrites a file without the space left by deleted objects: every object, link and the root attributes
+        /// are copied to a new file, which then replaces the original.
         /// </summary>
         public static void Squeeze(string filename)
         {
@@ -81,7 +81,7 @@ namespace H5Assist.VB
             using (var src = new H5Assist.H5Reader(filename))
             using (var dst = new H5Writer(tmp))
             {
-                foreach (var c in src.ChildNames("/")) src.CopyTo(dst, "/" + c, "/" + c);
+                foreach (var c in src.ChildNames("/")) src.CopyRootLinkTo(dst, c);
                 src.CopyAttributesTo(dst, "/", "/");
             }
             File.Copy(tmp, filename, true);
