@@ -52,6 +52,7 @@ internal static unsafe class H5
             candidates.Add($"/usr/lib/{arch}/hdf5/serial/lib{name}.so");
             candidates.Add($"/usr/lib/{arch}/{serial}.so");
             candidates.Add($"{serial}.so");
+            candidates.Add(name == "hdf5" ? "libhdf5_serial.so.103" : "libhdf5_serial_hl.so.100");
             candidates.Add($"lib{name}.so");
             if (OperatingSystem.IsMacOS()) candidates.Add($"lib{name}.dylib");
         }
