@@ -105,20 +105,29 @@ public partial class H5Reader : IDisposable
         if (_disposed) throw new ObjectDisposedException(nameof(H5Reader), Filename);
     }
 
-    /// <summary>The HDF5 object kind at path (H5I type), or -1 when nothing is there.</summary>
-    protected int ObjectType(string path)
+    /// <summary>True when every link along the path exists (the last one may point nowhere).</summary>
+    protected bool LinkExists(string path)
     {
         CheckOpen();
         path = Norm(path);
-        if (path == "/") return H5.I_GROUP;
+        if (path == "/") return true;
         var parts = path.Trim('/').Split('/');
         var sb = new StringBuilder(path.StartsWith('/') ? "/" : "");
         for (int i = 0; i < parts.Length; i++)
         {
             if (i > 0) sb.Append('/');
             sb.Append(parts[i]);
-            if (H5.H5Lexists(_fid, sb.ToString(), H5.P_DEFAULT) <= 0) return -1;
+            if (H5.H5Lexists(_fid, sb.ToString(), H5.P_DEFAULT) <= 0) return false;
         }
+        return true;
+    }
+
+    /// <summary>The HDF5 object kind at path (H5I type), or -1 when nothing is there.</summary>
+    protected int ObjectType(string path)
+    {
+        path = Norm(path);
+        if (!LinkExists(path)) return -1;
+        if (path == "/") return H5.I_GROUP;
         long id = H5.H5Oopen(_fid, path, H5.P_DEFAULT);
         if (id < 0) return -1;
         int t = H5.H5Iget_type(id);

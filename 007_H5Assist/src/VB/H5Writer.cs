@@ -47,7 +47,7 @@ namespace H5Assist.VB
         {
             CheckOpen();
             path = Norm(path);
-            if (path == "/" || H5.H5Lexists(_fid, path, H5.P_DEFAULT) <= 0 && ObjectType(path) < 0) return;
+            if (path == "/" || !LinkExists(path)) return;
             H5.H5Ldelete(_fid, path, H5.P_DEFAULT);
         }
 
