@@ -170,6 +170,9 @@ public partial class H5Reader
     /// <summary>Reads one row of a 2-D dataset (or one value of a 1-D dataset).</summary>
     public void ReadRow<T>(string name, int row, ref T[] data) => ReadRows(name, row, 1, ref data);
 
+    /// <summary>Reads one row of a dataset into a 1 x columns array.</summary>
+    public void ReadRow<T>(string name, int row, ref T[,] data) => ReadRows(name, row, 1, ref data);
+
     public void ReadRowVB<T>(string name, int row, ref T[] data) => ReadRows(name, row, 1, ref data);
 
     /// <summary>Reads one row of an open dataset into buffer (buffer.Length values from column 0).</summary>
@@ -259,6 +262,9 @@ public partial class H5Reader
         }
         finally { H5.H5Dclose(d); }
     }
+
+    /// <summary>Reads one column of a 2-D dataset into a rows x 1 array.</summary>
+    public void ReadColumn<T>(string name, int col, ref T[,] data) => ReadColumns(name, col, 1, ref data);
 
     /// <summary>
     /// Reads a jagged set stored as an info dataset (rows of start row and row count) and a values dataset
