@@ -5,6 +5,8 @@ Imports H5Assist
 Imports H5Assist.Identifiers
 Imports Geospatial.GDALAssist
 Imports H5Assist.VB
+Imports H5Reader = H5Assist.VB.H5Reader
+Imports H5Writer = H5Assist.VB.H5Writer
 Imports Utility
 Imports Utility.Extensions
 

@@ -3,6 +3,8 @@ Imports System.IO
 Imports System.Runtime.InteropServices
 Imports H5Assist
 Imports H5Assist.VB
+Imports H5Reader = H5Assist.VB.H5Reader
+Imports H5Writer = H5Assist.VB.H5Writer
 Imports RasMapperLib.Utilities
 #End Region
 

@@ -1,6 +1,8 @@
 Imports Geospatial.GDALAssist
 Imports H5Assist
 Imports H5Assist.VB
+Imports H5Reader = H5Assist.VB.H5Reader
+Imports H5Writer = H5Assist.VB.H5Writer
 Imports System.IO
 ''' <summary>
 ''' Base for obstruction polygon layers. They are stored in a shapefile or under HDFGroupName in an

@@ -1,6 +1,8 @@
 Imports Geospatial.GDALAssist
 Imports H5Assist
 Imports H5Assist.VB
+Imports H5Reader = H5Assist.VB.H5Reader
+Imports H5Writer = H5Assist.VB.H5Writer
 Imports Mapping = RasMapperLib.Mapping
 Imports Utility.Extensions
 

@@ -5,6 +5,8 @@ Imports Geospatial
 Imports Geospatial.GDALAssist
 Imports H5Assist
 Imports H5Assist.VB
+Imports H5Reader = H5Assist.VB.H5Reader
+Imports H5Writer = H5Assist.VB.H5Writer
 Imports H5Assist.Identifiers
 Imports Utility
 Imports Utility.Console

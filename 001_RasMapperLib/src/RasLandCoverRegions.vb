@@ -5,6 +5,8 @@ Imports Geospatial.Vectors
 Imports H5Assist
 Imports H5Assist.Identifiers
 Imports H5Assist.VB
+Imports H5Reader = H5Assist.VB.H5Reader
+Imports H5Writer = H5Assist.VB.H5Writer
 Imports Utility.Buffers
 Imports Utility.Extensions
 

@@ -2,6 +2,8 @@ Imports System.ComponentModel
 Imports System.IO
 Imports H5Assist
 Imports H5Assist.VB
+Imports H5Reader = H5Assist.VB.H5Reader
+Imports H5Writer = H5Assist.VB.H5Writer
 Imports Utility.Extensions
 Imports Utility.Extensions.DataRowExtensions
 Imports Utility.Systems

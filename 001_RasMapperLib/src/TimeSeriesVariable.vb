@@ -1,5 +1,7 @@
 Imports H5Assist
 Imports H5Assist.VB
+Imports H5Reader = H5Assist.VB.H5Reader
+Imports H5Writer = H5Assist.VB.H5Writer
 
 ''' <summary>
 ''' Describes a variable result name and its units

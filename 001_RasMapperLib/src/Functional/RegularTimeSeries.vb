@@ -1,5 +1,7 @@
 Imports H5Assist
 Imports H5Assist.VB
+Imports H5Reader = H5Assist.VB.H5Reader
+Imports H5Writer = H5Assist.VB.H5Writer
 Imports Utility.Extensions
 Imports Utility.Extensions.ListExtensions
 
