@@ -16,7 +16,7 @@ namespace Geospatial
             {
                 if (Units == UnitSystem.SI)
                     return "m";
-                if (Units == UnitSystem.EN)
+                if (Units == UnitSystem.USCustomary)
                     return "ft";
                 return "";
             }
@@ -28,7 +28,7 @@ namespace Geospatial
             {
                 if (Units == UnitSystem.SI)
                     return "mm";
-                if (Units == UnitSystem.EN)
+                if (Units == UnitSystem.USCustomary)
                     return "in";
                 return "";
             }

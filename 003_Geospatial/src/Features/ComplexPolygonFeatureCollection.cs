@@ -9,5 +9,6 @@ namespace Geospatial.Features {
     /// </summary>
     public class ComplexPolygonFeatureCollection : FeatureCollection<ComplexPolygon> {
         public ComplexPolygonFeatureCollection(ComplexPolygonCollection pc, Table table) : base(pc, table) { }
+        protected override ComplexPolygon NullFeature() => new ComplexPolygon();
     }
 }

@@ -11,6 +11,7 @@ namespace Geospatial.Features
         {
             Features = mpc;
         }
+        protected override PolygonCollection NullFeature() => new PolygonCollection();
         /// <summary>
         /// Built once and cached, so later changes to Features are not seen. Indices refer to
         /// individual parts, not features.

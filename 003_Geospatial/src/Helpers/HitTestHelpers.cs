@@ -50,7 +50,7 @@ namespace Geospatial.Helpers
             }
             else
             {
-                IEnumerable<T> sp = spIdx.GetElements(pt, hitDistance, returnPartialOverlaps: true);
+                IEnumerable<T> sp = spIdx.GetElements(pt, hitDistance);
                 if (sortOrder == HitTestSortOrder.Index)
                     sp = sp.OrderBy((i) => i);
                 foreach (T candidateIdx in sp)
@@ -77,7 +77,7 @@ namespace Geospatial.Helpers
             if (spIdx is null)
                 return [];
 
-            IEnumerable<T> sp = spIdx.GetElements(pt, hitDistance, returnPartialOverlaps: true);
+            IEnumerable<T> sp = spIdx.GetElements(pt, hitDistance);
             if (!sp.Any())
                 return [];
 
@@ -142,7 +142,7 @@ namespace Geospatial.Helpers
             if (spIdx is null)
                 return [];
 
-            IEnumerable<T> sp = spIdx.GetElements(pt, hitDistance, returnPartialOverlaps: true);
+            IEnumerable<T> sp = spIdx.GetElements(pt, hitDistance);
             if (!sp.Any())
                 return [];
 

@@ -147,7 +147,7 @@ namespace Geospatial.PairedData
                 rates.Add((currVal - lastVal) / denominator);
             }
             // Each rate describes the interval that ends at its own time.
-            return new RateTimeSeries(this.Times, rates, rateTimeDenominator, interpolationMethod: InterpolationMethod.ApplyPointToPreviousSegment);
+            return new RateTimeSeries(this.Times, rates, rateTimeDenominator, method: InterpolationMethod.ApplyPointToPreviousSegment);
         }
 
         /// <summary>

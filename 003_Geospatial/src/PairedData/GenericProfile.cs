@@ -109,7 +109,7 @@ public class GenericProfile<T> : IProfile<T>, IDataHash
         var ss = _stations;
         // Sorting goes through an index map so each value moves with its station; the temp arrays
         // keep entries from being overwritten before they are read.
-        var sortMap = ss.GetQuickSortMap();
+        var sortMap = MathHelpers.GetQuickSortMap(ss);
 
         //Allocate a Temp Array
         var tS = new double[sortMap.Length];
@@ -325,7 +325,7 @@ public class GenericProfile<T> : IProfile<T>, IDataHash
                 result = Count - 1;
 
             //Default
-            if (this.ExtrapolationBehavior == ExtrapolationBehavior.Undefined)
+            if (this.ExtrapolationBehavior == default(ExtrapolationBehavior))
                 return default;
 
             //Zero

@@ -104,7 +104,7 @@ namespace Geospatial.PairedData
                 weight2 = new TsWeight(idx, 1 / denominator);
             }
             // Stage or Flow = "Value"
-            else if (this.TimeSeriesDataType == TimeSeriesDataType.Value)
+            else if (this.TimeSeriesDataType == TimeSeriesDataType.Rate)
             {
                 if (this.InterpolationMethod != InterpolationMethod.ApplyPointToPreviousSegment)
                     throw new NotImplementedException();
@@ -283,7 +283,7 @@ namespace Geospatial.PairedData
             }
 
             // Stage or Flow-based approach uses a previous-value approach.
-            else if (this.TimeSeriesDataType == TimeSeriesDataType.Value)
+            else if (this.TimeSeriesDataType == TimeSeriesDataType.Rate)
             {
                 if (this.InterpolationMethod != InterpolationMethod.ApplyPointToPreviousSegment)
                     throw new NotImplementedException();

@@ -39,7 +39,7 @@ namespace Geospatial.Rasterizers
             var raster = args.Raster;
             // for accumulated data we could use a Kaplan & Janda algorithm
             // Although that still requires computing for every point.
-            Parallel.SmartFor(raster.CellCount, (startIdx, endIdx) =>
+            Utility.Parallel.SmartFor(raster.CellCount, (startIdx, endIdx) =>
             {
                 // The range passed to each worker includes endIdx.
                 for (int i = startIdx; i <= endIdx; i++)
@@ -54,7 +54,7 @@ namespace Geospatial.Rasterizers
 
         protected override void ResampleInternal(RasterDefinition raster, DateTime time, float[] outData)
         {
-            Parallel.SmartFor(raster.CellCount, (start, end) =>
+            Utility.Parallel.SmartFor(raster.CellCount, (start, end) =>
             {
                 for (int i = start; i <= end; i++)
                 {

@@ -109,7 +109,7 @@ namespace Geospatial.Rasterizers
             var cacheY = new double[this.GaugeCount];
             var isCached = new bool[this.GaugeCount];
 
-            Parallel.SmartFor(rdef.CellCount, (start, end) =>
+            Utility.Parallel.SmartFor(rdef.CellCount, (start, end) =>
             {
                 for (int a = start; a <= end; a++)
                 {

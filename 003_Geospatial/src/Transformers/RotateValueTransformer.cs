@@ -65,7 +65,7 @@ namespace Geospatial.Transformers
                 max = (float) (2*System.Math.PI);
             }
 
-            Parallel.SmartFor(data.Length, (start, end) =>
+            Utility.Parallel.SmartFor(data.Length, (start, end) =>
             {
                 // The loop treats end as inclusive.
                 for (int i = start; i <= end; i++)
@@ -118,7 +118,7 @@ namespace Geospatial.Transformers
                 max = (2*System.Math.PI);
             }
 
-            Parallel.SmartFor(data.Length, (start, end) =>
+            Utility.Parallel.SmartFor(data.Length, (start, end) =>
             {
                 for (int i = start; i <= end; i++)
                 {

@@ -94,7 +94,7 @@ namespace Geospatial.Rasters.Classifications
         /// </summary>
         private void ConvertValues(int[] v1, int[] v2, int[] output)
         {
-            Parallel.SmartFor(v1.Length,
+            Utility.Parallel.SmartFor(v1.Length,
                 (int start, int fin) =>
                 {
                     // fin is inclusive.
@@ -113,11 +113,11 @@ namespace Geospatial.Rasters.Classifications
             // label.
             if (_res1 is IBlame b1)
             {
-                b1.Blame(pt, reporter.WithMessageModifier("   (Input A) "));
+                b1.Blame(pt, reporter.WithMessageModifier("   (Input A) ", ""));
             }
             if (_res2 is IBlame b2)
             {
-                b2.Blame(pt, reporter.WithMessageModifier("   (Input B) "));
+                b2.Blame(pt, reporter.WithMessageModifier("   (Input B) ", ""));
             }
 
             var val1 = _res1.SamplePoint(pt);

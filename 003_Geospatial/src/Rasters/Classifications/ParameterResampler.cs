@@ -259,7 +259,7 @@ namespace Geospatial.Rasters.Classifications
         {
             reporter.ReportMessage($"{nameof(ParameterResampler)}: Querying {pt}");
 
-            (_baseRasterizer as IBlame)?.Blame(pt, reporter.WithMessageModifier("   "));
+            (_baseRasterizer as IBlame)?.Blame(pt, reporter.WithMessageModifier("   ", ""));
 
             var cls = _baseRasterizer.SamplePoint(pt);
 
@@ -366,7 +366,7 @@ namespace Geospatial.Rasters.Classifications
             // A ref parameter cannot be captured by a lambda, so the buffer is reached through
             // this local.
             var outData2 = outData;
-            Parallel.SmartFor(rasterCount, (start, end) =>
+            Utility.Parallel.SmartFor(rasterCount, (start, end) =>
             {
                 // The loop treats end as inclusive.
                 for (int i = start; i <= end; i++)
@@ -521,7 +521,7 @@ namespace Geospatial.Rasters.Classifications
                 var lookup = _baseVariableIntMap.Value[pfIdx];
                 // Same capture rule as clsTmp, for the ref buffer.
                 var outData2 = outData;
-                Parallel.SmartFor(rasterCount, (start, end) =>
+                Utility.Parallel.SmartFor(rasterCount, (start, end) =>
                 {
                     for (int i = start; i <= end; i++)
                     {
