@@ -80,7 +80,7 @@ namespace Geospatial.Rasters.Classifications
 
             if (_resampler is IRaster<int> raster)
             {
-                raster.ProcessTiled(ext, true, (tileRD, tileData) =>
+                TileOperations.ProcessTiled(raster, ext, true, (tileRD, tileData) =>
                 {
                     var hash = tlHS.Value;
                     var unique = HashHelpers.ComputeHashSet(tileData);
@@ -92,7 +92,7 @@ namespace Geospatial.Rasters.Classifications
                 // A resampler that is not already a raster is first resampled onto a grid chosen
                 // by RasterSelector.
                 var mem = RasterSelector.GetAppropriateResampleRaster(ext);
-                _resampler.AsRaster(mem).ProcessTiled(ext, true, (tileRD, tileData) =>
+                TileOperations.ProcessTiled(_resampler.AsRaster(mem), ext, true, (tileRD, tileData) =>
                 {
                     var hash = tlHS.Value;
                     var unique = HashHelpers.ComputeHashSet(tileData);
@@ -131,7 +131,7 @@ namespace Geospatial.Rasters.Classifications
 
         public Dictionary<int, double> SampleClassifications(Polygon polygon)
         {
-            return this.SampleClassifications(polygon, RasterSelector.GetAppropriateResampleRaster(polygon));
+            return ClassificationRasterOperations.SampleClassifications(this, polygon, RasterSelector.GetAppropriateResampleRaster(polygon));
         }
 
         public List<Dictionary<int, double>> SampleClassifications(IList<Polygon> polygons)

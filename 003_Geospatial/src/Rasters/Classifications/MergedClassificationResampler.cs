@@ -74,7 +74,7 @@ namespace Geospatial.Rasters.Classifications
 
         public Dictionary<int, double> SampleClassifications(Polygon polygon)
         {
-            return this.SampleClassifications(polygon, RasterSelector.GetAppropriateResampleRaster(polygon));
+            return ClassificationRasterOperations.SampleClassifications(this, polygon, RasterSelector.GetAppropriateResampleRaster(polygon));
         }
 
         public List<Dictionary<int, double>> SampleClassifications(IList<Polygon> polygons)

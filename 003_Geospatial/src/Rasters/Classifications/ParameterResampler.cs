@@ -420,7 +420,7 @@ namespace Geospatial.Rasters.Classifications
             var mask = new Boolean[rastDef.CellCount];
             // A cell counts as inside only when its centre is covered. Failure to rasterize
             // returns false with both outputs null.
-            if (!pgon.Rasterize(gridDef: rastDef, results: mask, rangeOption: PixelRangeOptions.CenterPixelCovered))
+            if (!pgon.Rasterize(rastDef, mask, rangeOption: PixelRangeOptions.CenterPixelCovered))
             {
                 classifierFractions = null;
                 perProfileWeightedAverage = null;
@@ -601,7 +601,7 @@ namespace Geospatial.Rasters.Classifications
                 var baseVar = _baseVariables[v];
                 for (int p = 0; p < polys.Count; p++)
                 {
-                    varMap[v, p] = polys[p].Variables.IndexOf(cv => cv.VariableName.Equals(baseVar.VariableName, StringComparison.OrdinalIgnoreCase));
+                    varMap[v, p] = polys[p].Variables.FirstIndexOf(cv => cv.VariableName.Equals(baseVar.VariableName, StringComparison.OrdinalIgnoreCase));
                 }
             }
 
