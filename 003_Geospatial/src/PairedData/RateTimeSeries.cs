@@ -234,14 +234,19 @@ namespace Geospatial.PairedData
             // Partial pre segment
             if (startSegIdx < 0)
             {
-                total += IntegratePartialPreSegmentInternal(startSegIdx, tickStart);
+                total += IntegratePartialPreSegmentInternal(startIdx, tickStart);
             }
 
             // Partial post segment
             if (endSegIdx < 0)
             {
-                total += IntegratePartialPostSegmentInternal(endSegIdx, tickEnd);
+                total += IntegratePartialPostSegmentInternal(endIdx, tickEnd);
             }
+
+            // A window inside one segment got that segment's two partial pieces, which overlap by
+            // the whole segment.
+            if (startIdx > endIdx)
+                total -= IntegrateSegment(endIdx);
 
             return total;
         }

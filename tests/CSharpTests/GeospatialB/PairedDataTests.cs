@@ -1,0 +1,53 @@
+using Geospatial.PairedData;
+using Utility.Units;
+
+namespace CSharpTests.GeospatialB;
+
+public class PairedDataTests
+{
+	static readonly DateTime T0 = new(2024, 1, 1);
+	static DateTime H(double hours) => T0.AddHours(hours);
+
+	[Fact]
+	public void RateSeriesIntegratesAndFindsTheTimeOfAnAccumulation()
+	{
+		// Each rate holds over the step that ends at its time: 4/h for the first hour, 2/h for the next two.
+		var ts = new RateTimeSeries(new[] { H(0), H(1), H(3) }, new[] { 0d, 4, 2 }, Time.Hours, InterpolationMethod.ApplyPointToPreviousSegment);
+
+		Assert.Equal(new[] { 0d, 4, 8 }, ts.AccumulatedValues);
+		Assert.Equal(4, ts.Integrate(H(0.5), H(2)), 9);
+		Assert.Equal(1.2, ts.Integrate(H(0.5), H(0.8)), 6);
+		Assert.Equal(6, ts.SampleAccumulated(H(2)), 9);
+		Assert.Equal(H(2), ts.TimeToAccumulate(6));
+		Assert.Equal(H(2), ts.TimeToAccumulateRatio(0.75));
+		Assert.Equal(-9999, ts.Integrate(H(4), H(5)));
+	}
+
+	[Fact]
+	public void CumulativeSeriesGivesRatesOverItsSteps()
+	{
+		var ts = new CumulativeTimeSeries(new[] { H(0), H(1), H(3) }, new[] { 10d, 14, 18 });
+
+		Assert.Equal(2, ts.SampleRate(H(2), Time.Hours), 9);
+		Assert.Equal(4, ts.SampleRate(H(0), Time.Hours), 9);
+		Assert.Equal(-9999, ts.SampleRate(H(4), Time.Hours));
+
+		var avg = ts.ResampleToPeriodAverage(new[] { H(0), H(1.5), H(3) }, Time.Hours);
+		Assert.Equal(0, avg.Values[0], 9);
+		Assert.Equal(5 / 1.5, avg.Values[1], 9);
+		Assert.Equal(2, avg.Values[2], 9);
+	}
+
+	[Fact]
+	public void VelocitySeriesTakesTheValueAtTheEndOfTheStep()
+	{
+		var vs = VelocityTimeSeries.FromMagnitudeDirection(new[] { H(0), H(1), H(2) }, new[] { 1d, 2, 3 }, new[] { 90d, 90, 90 }, DirectionConvention.FromNorth);
+
+		vs.Sample(H(1.5), out var vx, out var vy);
+		Assert.Equal(3, vx, 9);
+		Assert.Equal(0, vy, 9);
+
+		vs.Sample(new[] { H(1), H(5) }, out var xs, out _);
+		Assert.Equal(new[] { 2d, 0 }, xs);
+	}
+}

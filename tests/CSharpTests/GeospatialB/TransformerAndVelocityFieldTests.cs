@@ -1,0 +1,63 @@
+using Geospatial;
+using Geospatial.Rasters;
+using Geospatial.Transformers;
+using Geospatial.Vectors;
+using Geospatial.VelocityFields;
+
+namespace CSharpTests.GeospatialB;
+
+public class TransformerAndVelocityFieldTests
+{
+	[Fact]
+	public void ChainedTransformIsUndoneByItsInverse()
+	{
+		ISpatialTransformer xf = new MultiTransformer(new ISpatialTransformer[]
+		{
+			new RotateTransformer(new Point(1, 1), 90, RotationUnits.Degrees, Orientation.CounterClockwise),
+			new TranslateTransformer(10, 0),
+			new ScaleTransformer(new Point(0, 0), 3, 2),
+		});
+
+		// (2,1) turns a quarter about (1,1) to (1,2), moves to (11,2), then scales to (22,6).
+		var moved = xf.Transform(new Point(2, 1));
+		Assert.Equal(22, moved.X, 9);
+		Assert.Equal(6, moved.Y, 9);
+
+		var back = xf.GetInvertedTransformer().Transform(moved);
+		Assert.Equal(2, back.X, 9);
+		Assert.Equal(1, back.Y, 9);
+	}
+
+	[Fact]
+	public void RoundingKeepsNoDataAndRoundsToTheChosenStep()
+	{
+		var data = new[] { 1.03f, -9999f, 2.2f };
+		RoundValueTransformer<float>.FromRoundTo(RoundTo.Sixteenths).Transform(data.AsMemory(), -9999f);
+		Assert.Equal(new[] { 1f, -9999f, 2.1875f }, data);
+
+		var d = new[] { 1.2345, 2.0 };
+		RoundValueTransformer<double>.FromRoundTo(RoundTo.Hundredths).Transform(d.AsMemory(), null);
+		Assert.Equal(new[] { 1.23, 2.0 }, d);
+	}
+
+	[Fact]
+	public void ParticleFollowsTheCircularField()
+	{
+		var field = new CircularStaticVelocityField(new Point(0, 0));
+		var start = new Point(1, 0);
+		const float dt = 0.01f;
+		float time = 157 * dt;
+
+		var rk4 = VectorRungeKutta.Follow(RungeKuttaOrder.RK4, field, start, time, dt);
+		var exact = field.GetPosition(start, time);
+		Assert.Equal(exact.X, rk4.X, 4);
+		Assert.Equal(exact.Y, rk4.Y, 4);
+		Assert.Equal(-1, rk4.Y, 3);
+
+		// A single-sample step drifts off the circle; the midpoint and four-stage steps stay close.
+		var euler = VectorRungeKutta.Follow(RungeKuttaOrder.RK1, field, start, time, dt);
+		var rk2 = VectorRungeKutta.Follow(RungeKuttaOrder.RK2, field, start, time, dt);
+		Assert.True(euler.DistanceTo(new Point(0, 0)) > 1.005);
+		Assert.Equal(1, rk2.DistanceTo(new Point(0, 0)), 3);
+	}
+}
