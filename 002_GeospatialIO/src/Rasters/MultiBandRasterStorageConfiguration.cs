@@ -9,6 +9,7 @@ using Geospatial.Rasters;
 using GeoTiffReading;
 using GeoTiffWriting;
 using Utility.Logging;
+using static H5Assist.H5WriteRequests;
 using XmlReader = System.Xml.XmlReader;
 
 namespace Geospatial.IO.Rasters

@@ -1,6 +1,5 @@
 namespace Geospatial.IO.TileMapService;
 
-using Geospatial.Core;
 using Geospatial.Vectors;
 using Geospatial.Rasters;
 using System;

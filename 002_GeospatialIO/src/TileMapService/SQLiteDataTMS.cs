@@ -1,7 +1,6 @@
 namespace Geospatial.IO.TileMapService;
 
 using GDALAssist;
-using Geospatial.Core;
 using Geospatial.Rasters;
 using Geospatial.Vectors;
 using System.Collections.Generic;
