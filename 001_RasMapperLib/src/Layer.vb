@@ -41,7 +41,7 @@ Public MustInherit Class Layer
     ''' <summary>
     ''' Setting a different name calls OnSourceFilenameChanged with the old one.
     ''' </summary>
-    Public Property SourceFilename As String
+    Public Overridable Property SourceFilename As String
         Get
             Return _sourceFilename
         End Get
@@ -196,11 +196,47 @@ Public MustInherit Class Layer
         End Get
     End Property
 
-    Public ReadOnly Property IsEditingData As Boolean
+    Public Overridable ReadOnly Property IsEditingData As Boolean
         Get
             Return IsEditing
         End Get
     End Property
+
+    Public Overridable ReadOnly Property CanChangeCheck As Boolean
+        Get
+            Return True
+        End Get
+    End Property
+    Public Overridable ReadOnly Property CanRenderWithSiblings As Boolean
+        Get
+            Return True
+        End Get
+    End Property
+    Public Overridable ReadOnly Property CanZoomToLayer As Boolean
+        Get
+            Return Extent IsNot Nothing
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Title of the edit entry of the layer's context menu.
+    ''' </summary>
+    Protected Overridable Function GetEditContextMenuTitle() As String
+        Return "Edit Layer"
+    End Function
+
+    ''' <summary>
+    ''' Names of the ancestors, nearest first, joined by "|".
+    ''' </summary>
+    Public Overridable Function GetParentIdentifiers() As String
+        Dim names As New List(Of String)
+        Dim p = Parent
+        While p IsNot Nothing
+            names.Add(p.Name)
+            p = p.Parent
+        End While
+        Return String.Join("|", names)
+    End Function
 
     Public Overridable Function SetSelection(pointM As PointM, nearDistance As Double, selectionMode As SelectionMode, ByRef layerNeedsRedraw As Boolean) As Boolean
         Return False
@@ -210,7 +246,7 @@ Public MustInherit Class Layer
         Return False
     End Function
 
-    Public Overridable Sub OnLayerCheckChanged()
+    Protected Overridable Sub OnLayerCheckChanged()
     End Sub
 
     ''' <summary>

@@ -258,7 +258,7 @@ Public Class MultiBandInterpolatedLayer
     ''' A function to build the intepolated <paramref name="values" /> array at each coordinate in the passed <paramref name="raster" /> object.
     ''' </summary>
     ''' <returns>A single precision array of the same length in Cell Center sorted order.  A missing value should be set to -1E9.</returns>
-    Public Overridable Function Resample(profileIndex As Integer, raster As RasterM, ByRef values() As Single) As Boolean
+    Public Overridable Overloads Function Resample(profileIndex As Integer, raster As RasterM, ByRef values() As Single) As Boolean
         ' An out-of-range index returns False before any file is opened. ProfileCount loads the
         ' metadata itself.
         If profileIndex < 0 OrElse profileIndex >= ProfileCount Then

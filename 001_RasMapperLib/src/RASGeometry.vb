@@ -32,6 +32,7 @@ Partial Public Class RASGeometry
     ''' </summary>
     Public Const sXSGroup = "Cross Sections"
     Public Const sXSLayerName = "Cross Sections"
+    Public Const HDFGroupCrossSections As String = sGeometry & "/" & sXSGroup
     Public Const sEdgeLine = "Edge Lines"
     Public Const sXSInterpolationSurface = "Interpolation Surface"
 

@@ -653,11 +653,11 @@ Public Class TerrainLayer
     Public Overrides Function Resample(raster As RasterM, ByRef values() As Single) As Boolean
         Return ResampleInternal(raster, values, _stitches, _stitchTIN, 0, True, Nothing, -1)
     End Function
-    Public Function Resample(raster As RasterM, ByRef values() As Single, overrideLevel As Integer) As Boolean
+    Public Overloads Function Resample(raster As RasterM, ByRef values() As Single, overrideLevel As Integer) As Boolean
         Return ResampleInternal(raster, values, _stitches, _stitchTIN, 0, True, Nothing, overrideLevel)
     End Function
 
-    Public Sub Resample(raster As RasterM, ByRef values() As Single, useTerrainLayerStitches As Boolean, Optional tiffFiles As Dictionary(Of String, TiffBinaryReader.TiffFile) = Nothing, Optional overrideLevel As Integer = -1)
+    Public Overloads Sub Resample(raster As RasterM, ByRef values() As Single, useTerrainLayerStitches As Boolean, Optional tiffFiles As Dictionary(Of String, TiffBinaryReader.TiffFile) = Nothing, Optional overrideLevel As Integer = -1)
         If useTerrainLayerStitches Then
             ResampleInternal(raster, values, _stitches, _stitchTIN, 0, True, tiffFiles, overrideLevel)
         Else
@@ -674,7 +674,7 @@ Public Class TerrainLayer
     ''' stored as Nothing. Here a TIN is built from two or more stitches and rasterized directly,
     ''' with tolerance 0.01 and no extent.
     ''' </summary>
-    Public Sub Resample(raster As RasterM, ByRef values() As Single, ByRef stitches As List(Of SegmentM), hdf5FileName As String, readers As Dictionary(Of String, TiffBinaryReader.TiffFile))
+    Public Overloads Sub Resample(raster As RasterM, ByRef values() As Single, ByRef stitches As List(Of SegmentM), hdf5FileName As String, readers As Dictionary(Of String, TiffBinaryReader.TiffFile))
 
         ArraySetAllVB(values, NoData, raster.Cols * raster.Rows)
 

@@ -18,7 +18,7 @@ Namespace Render
         ''' Each call builds a new renderer. Pixels never inundated from startSimTime onward stay at
         ''' -9999, not 0.
         ''' </summary>
-        Public Shared Sub Compute(res As RASResults, mps As RASGeometryMapPoints, terrain As Single(), startSimTime As Double, _
+        Public Overloads Shared Sub Compute(res As RASResults, mps As RASGeometryMapPoints, terrain As Single(), startSimTime As Double, _
                                   depthThreshold As Single, ByRef fracInundated As Single(), Optional cache As CacheCollection = Nothing)
             Dim rndr As New FractionInundatedRenderer(res, cache)
             rndr.Compute(mps, terrain, startSimTime, depthThreshold, fracInundated)

@@ -29,7 +29,7 @@ Public Class LaplaceRenderer : Inherits Renderer
     ''' <summary>
     ''' Both U and V are computed on every call. isLPU only chooses which one is returned.
     ''' </summary>
-    Public Shared Sub Compute(res As RASResults, ByVal profile As Integer, mps As RASGeometryMapPoints, terrain As Single(), ByRef laplacianValues As Single(), isLPU As Boolean, Optional cache As CacheCollection = Nothing)
+    Public Overloads Shared Sub Compute(res As RASResults, ByVal profile As Integer, mps As RASGeometryMapPoints, terrain As Single(), ByRef laplacianValues As Single(), isLPU As Boolean, Optional cache As CacheCollection = Nothing)
         Dim rndr As New LaplaceRenderer(res, cache)
         Dim outLPU As Single() = Nothing
         Dim outLPV As Single() = Nothing
