@@ -35,3 +35,13 @@ Public Interface IAnimatingLayer2
     ReadOnly Property AnimationContext As AnimationContext
 
 End Interface
+
+''' <summary>
+''' An animating layer that can also give velocities (result maps of velocity).
+''' </summary>
+Public Interface IVelocityLayer
+    Inherits IAnimatingLayer
+
+    ReadOnly Property CanProvideVelocity As Boolean
+
+End Interface

@@ -13,7 +13,7 @@ Public Class LinePreserverProfileInfo
     Private _xsid As Integer
     Private _xsSubset As XSSubSet
     Private _origXSProfile As Mapping.Profile
-    Private _origXSPolyline As Geospatial.GDALAssist.Polyline
+    Private _origXSPolyline As Polyline
     ''' <summary>
     ''' Item1 is the left bank station and Item2 the right bank station, both taken at construction
     ''' and measured along the original line.
@@ -36,7 +36,7 @@ Public Class LinePreserverProfileInfo
         _xsSubset = xsSubset
 
         _origXSBankPointStaElev = New Tuple(Of Single, Single)(_xsLayer.GetLeftBankStation(xsid), _xsLayer.GetRightBankStation(xsid))
-        _origXSPolyline = New Geospatial.GDALAssist.Polyline(_xsLayer(xsid).CopyPoints())
+        _origXSPolyline = New Polyline(_xsLayer(xsid).CopyPoints())
 
         Dim prof As Profile = _xsLayer.GetProfile(_xsid)
         ' A new Profile is filled instead of keeping prof, so adding to or removing from prof
@@ -340,7 +340,7 @@ Public Class LinePreserverProfileInfo
 
         Dim layer = elevationPtLayer
 
-        Dim xsLine As Geospatial.GDALAssist.Polyline = xsLayer.GetPolyline(xsid)
+        Dim xsLine As Polyline = xsLayer.GetPolyline(xsid)
         Dim crossSectionPoints As List(Of Geometry.PointM) = New List(Of Geometry.PointM)
 
         Dim infoBefore = xsLayer.GetProfileProperties(xsid)

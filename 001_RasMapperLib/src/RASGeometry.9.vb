@@ -112,7 +112,7 @@ Partial Public Class RASGeometry
                 ' projection, so the raster is sampled without being warped. Only X and Y are
                 ' carried through, and M values are not kept.
                 GDALAssist.Projector.TransformPoints(projectingTo, readFromProj, arrForPoints)
-                PointLocOfXS = arrForPoints.Select(Function(gdrpt) New Geospatial.Vectors.PointM(gdrpt.X, gdrpt.Y)).ToList
+                PointLocOfXS = arrForPoints.Select(Function(gdrpt) New PointM(gdrpt.X, gdrpt.Y)).ToList
 
             End If
             Dim OOBStart As Integer = 0
@@ -216,7 +216,7 @@ Partial Public Class RASGeometry
                     Dim RiverLine = Me.River.GetPolyline(RiverLineI)
                     ' An invalid river polyline cannot be measured along, so the straight midpoint
                     ' is used instead.
-                    If Not Geospatial.Vectors.Polyline.IsValidPolyline(RiverLine) Then
+                    If Not Polyline.IsValidPolyline(RiverLine) Then
                         Dim ptA = UpstrIntersect.Point
                         Dim ptB = DnstrIntersect.Point
                         'Just assume they're on a straight line.
@@ -243,7 +243,7 @@ Partial Public Class RASGeometry
                 ' works on an array of Point.
                 Dim arrForPoints = PointLocOfSurface.Select(Function(ptm) New Geospatial.Vectors.Point(ptm.X, ptm.Y)).ToArray()
                 GDALAssist.Projector.TransformPoints(projectingTo, readFromProj, arrForPoints)
-                PointLocOfSurface = arrForPoints.Select(Function(gdrpt) New Geospatial.Vectors.PointM(gdrpt.X, gdrpt.Y)).ToArray
+                PointLocOfSurface = arrForPoints.Select(Function(gdrpt) New PointM(gdrpt.X, gdrpt.Y)).ToArray
 
             End If
 
@@ -307,7 +307,7 @@ Partial Public Class RASGeometry
                     Dim arrForPoints = PointsArr(i).Select(Function(ptm) New Geospatial.Vectors.Point(ptm.X, ptm.Y)).ToArray()
                     GDALAssist.Projector.TransformPoints(projectingTo, readFromProj, arrForPoints)
 
-                    PointsArr(i) = arrForPoints.Select(Function(gdrpt) New Geospatial.Vectors.PointM(gdrpt.X, gdrpt.Y)).ToList
+                    PointsArr(i) = arrForPoints.Select(Function(gdrpt) New PointM(gdrpt.X, gdrpt.Y)).ToList
 
                 Next
             End If
@@ -386,7 +386,7 @@ Partial Public Class RASGeometry
                 If readFromProj IsNot Nothing AndAlso projectingTo IsNot Nothing Then
                     Dim arrForCellMidPoints = cellMidPointList.Select(Function(ptm) New Geospatial.Vectors.Point(ptm.X, ptm.Y)).ToArray
                     GDALAssist.Projector.TransformPoints(projectingTo, readFromProj, arrForCellMidPoints)
-                    cellMidPointList = arrForCellMidPoints.Select(Function(gdrpt) New Geospatial.Vectors.PointM(gdrpt.X, gdrpt.Y)).ToList
+                    cellMidPointList = arrForCellMidPoints.Select(Function(gdrpt) New PointM(gdrpt.X, gdrpt.Y)).ToList
                 End If
 
                 Dim OOBStart4 As Integer = 0
@@ -450,7 +450,7 @@ Partial Public Class RASGeometry
                 If readFromProj IsNot Nothing AndAlso projectingTo IsNot Nothing Then
                     Dim arrForFaceMidPoints = faceMidPointList.Select(Function(ptm) New Geospatial.Vectors.Point(ptm.X, ptm.Y)).ToArray
                     GDALAssist.Projector.TransformPoints(projectingTo, readFromProj, arrForFaceMidPoints)
-                    faceMidPointList = arrForFaceMidPoints.Select(Function(gdrpt) New Geospatial.Vectors.PointM(gdrpt.X, gdrpt.Y)).ToList
+                    faceMidPointList = arrForFaceMidPoints.Select(Function(gdrpt) New PointM(gdrpt.X, gdrpt.Y)).ToList
                 End If
 
                 Dim OOBStart5 As Integer = 0

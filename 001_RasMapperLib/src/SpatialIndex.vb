@@ -239,7 +239,7 @@ Public Class SpatialIndex(Of T)
         For i = 0 To polygon.PointMCount() - 2
             diminished_pts.Add(New Geospatial.Vectors.Point(polygon.PointM(i).X, polygon.PointM(i).Y))
         Next
-        Dim pol As New Geospatial.Vectors.Polygon(diminished_pts)
+        Dim pol As New Polygon(diminished_pts)
 
         Dim cellsCoveredOrNot(_raster.Cols * _raster.Rows - 1) As Boolean
         Dim rastDef As New Geospatial.Rasters.RasterDefinition(New Geospatial.Vectors.Point(_raster.Left, _raster.Top), _raster.CellSize, _raster.Rows, _raster.Cols)
@@ -259,7 +259,7 @@ Public Class SpatialIndex(Of T)
         End If
     End Sub
 
-    Public Sub Add(ByVal feature As Geospatial.Vectors.Feature, ByVal key As T)
+    Public Sub Add(ByVal feature As Feature, ByVal key As T)
         ' The first matching branch wins, so the specific types are tested before IPoints.
         If TypeOf feature Is Extent Then
             Add(CType(feature, Extent), key)
@@ -276,15 +276,15 @@ Public Class SpatialIndex(Of T)
         End If
     End Sub
 
-    Public Sub Add(ByVal feature As Geospatial.Vectors.Feature, ByVal key As T, overrideType As Type)
+    Public Sub Add(ByVal feature As Feature, ByVal key As T, overrideType As Type)
         ' The type is matched exactly, so a subclass type falls through to the exception.
         If overrideType Is GetType(Extent) Then
             Add(CType(feature, Extent), key)
         ElseIf overrideType Is GetType(Geospatial.Vectors.Point) Then
             Add(CType(feature, Point), key)
-        ElseIf overrideType Is GetType(Geospatial.Vectors.Polygon) Then
+        ElseIf overrideType Is GetType(Polygon) Then
             Add(CType(feature, Polygon), key)
-        ElseIf overrideType Is GetType(Geospatial.Vectors.Polyline) Then
+        ElseIf overrideType Is GetType(Polyline) Then
             Add(CType(feature, Polyline), key)
         ElseIf overrideType Is GetType(IPoints) Then
             Add(CType(feature, IPoints), key)
@@ -384,7 +384,7 @@ Public Class SpatialIndex(Of T)
     End Function
 
 
-    Public Function GetElements(ByVal pline As Geospatial.Vectors.Polyline) As List(Of T)
+    Public Function GetElements(ByVal pline As Polyline) As List(Of T)
         Dim binList As New List(Of Integer)
         Dim uniqueBins As New List(Of T)
         For Each seg As SegmentM In pline.Segments(0)
@@ -403,7 +403,7 @@ Public Class SpatialIndex(Of T)
 
     End Function
 
-    Public Function GetElements(ByVal pgon As Geospatial.Vectors.Polygon) As List(Of T)
+    Public Function GetElements(ByVal pgon As Polygon) As List(Of T)
         ' A Polygon argument binds to this overload rather than the Polyline one and always
         ' throws.
         Throw New Exception("Don't call this. It doesn't work. It's here to make sure you don't accidentally call the polyline version.")
