@@ -52,6 +52,7 @@ internal static unsafe class H5
             candidates.Add($"/usr/lib/{arch}/hdf5/serial/lib{name}.so");
             candidates.Add($"/usr/lib/{arch}/{serial}.so");
             candidates.Add($"{serial}.so");
+            candidates.Add(name == "hdf5" ? "libhdf5_serial.so.103" : "libhdf5_serial_hl.so.100");
             candidates.Add($"lib{name}.so");
             if (OperatingSystem.IsMacOS()) candidates.Add($"lib{name}.dylib");
         }
@@ -111,7 +112,7 @@ internal static unsafe class H5
     internal const int T_STR_NULLTERM = 0, T_STR_NULLPAD = 1;
     internal const int S_SCALAR = 0, S_SIMPLE = 1, S_NULL = 2;
     internal const int D_CHUNKED = 2;
-    internal const int L_TYPE_EXTERNAL = 64;
+    internal const int L_TYPE_HARD = 0, L_TYPE_SOFT = 1, L_TYPE_EXTERNAL = 64;
 
     #endregion
 
@@ -142,6 +143,8 @@ internal static unsafe class H5
     [DllImport(Lib)] internal static extern int H5Lget_info(long loc, string name, byte* info, long lapl);
     [DllImport(Lib)] internal static extern int H5Lget_val(long loc, string name, byte* buf, nuint size, long lapl);
     [DllImport(Lib)] internal static extern int H5Lunpack_elink_val(byte* buf, nuint size, uint* flags, byte** file, byte** path);
+    [DllImport(Lib)] internal static extern int H5Lcreate_soft(string target, long loc, string name, long lcpl, long lapl);
+    [DllImport(Lib)] internal static extern int H5Lcreate_external(string file, string objName, long loc, string name, long lcpl, long lapl);
     [DllImport(Lib)] internal static extern int H5Literate(long grp, int idxType, int order, ulong* idx, nint op, nint data);
     [DllImport(Lib)] internal static extern long H5Oopen(long loc, string name, long lapl);
     [DllImport(Lib)] internal static extern int H5Oclose(long id);
@@ -179,6 +182,7 @@ internal static unsafe class H5
     [DllImport(Lib)] internal static extern int H5Pget_chunk(long plist, int maxNdims, ulong[] dims);
     [DllImport(Lib)] internal static extern int H5Pget_layout(long plist);
     [DllImport(Lib)] internal static extern int H5Pset_deflate(long plist, uint level);
+    [DllImport(Lib)] internal static extern int H5Pset_fill_value(long plist, long type, void* value);
     [DllImport(Lib)] internal static extern int H5Pget_nfilters(long plist);
     [DllImport(Lib)] internal static extern int H5Pget_filter2(long plist, uint idx, uint* flags, nuint* cdNelmts, uint* cdValues, nuint nameLen, byte* name, uint* config);
     [DllImport(Lib)] internal static extern int H5Pset_chunk_cache(long dapl, nuint slots, nuint bytes, double w0);
