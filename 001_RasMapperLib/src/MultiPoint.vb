@@ -95,6 +95,31 @@ Public Class MultiPoint
     Public Function CopyPoints() As PointMs
         Return New PointMs(_pointM)
     End Function
+
+    ''' <summary>
+    ''' A copy of the points that editable views change in place.
+    ''' </summary>
+    Public Function CopyPointList() As PointMs
+        Return CopyPoints()
+    End Function
+
+    ''' <summary>
+    ''' Inserts the points, in order, starting at startIdx (editable views only).
+    ''' </summary>
+    Protected Sub InsertPoints_InternalMutable(startIdx As Integer, points As IList(Of PointM))
+        For i = 0 To points.Count - 1
+            _pointM.Insert(startIdx + i, points(i))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Inserts points(k) so that it ends up at sortedIndexes(k), the indexes ascending.
+    ''' </summary>
+    Protected Sub InsertPoints_InternalMutable(sortedIndexes As IList(Of Integer), points As IList(Of PointM))
+        For k = 0 To sortedIndexes.Count - 1
+            _pointM.Insert(sortedIndexes(k), points(k))
+        Next
+    End Sub
 #End Region
 
 #Region "Extent"
