@@ -9,6 +9,10 @@ Public MustInherit Class Layer
     Inherits TreeNode
 
     Protected _extent As Extent
+    ''' <summary>
+    ''' HDF group under which geometry layers store their features.
+    ''' </summary>
+    Public Const GeospatialGroupName As String = "Geometry"
     Private _sourceFilename As String = ""
     Private ReadOnly _forwardEditRequestsToParent As Boolean
 

@@ -112,14 +112,14 @@ Public Class ResultProfile
         End If
     End Sub
 
-    Public Sub XMLSave(parametersNode As Xml.XmlElement)
+    Public Sub XMLSave(parametersNode As XmlElement)
         ' The name is saved with the index so loading can re-match it when the profile list
         ' changes.
         parametersNode.SetAttribute("ProfileIndex", ProfileIndex.ToString)
         parametersNode.SetAttribute("ProfileName", ProfileName)
     End Sub
 
-    Public Sub XMLLoad(parametersNode As Xml.XmlElement)
+    Public Sub XMLLoad(parametersNode As XmlElement)
         ' MaxDepth and MinDepth flags take precedence over any saved index. A missing ProfileIndex
         ' defaults to 0, the first profile, not None.
         If XML.BooleanAttribute(parametersNode, "MaxDepth", False) Then

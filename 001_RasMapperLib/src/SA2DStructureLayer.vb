@@ -99,6 +99,16 @@ Public Class SA2DStructureLayer
         End Get
     End Property
 
+    ''' <summary>
+    ''' Column of the child rows (culvert and gate groups, barrels, openings ...) that holds the
+    ''' index of their structure.
+    ''' </summary>
+    Public ReadOnly Property LinkIdxAttributeName As String
+        Get
+            Return "Structure ID"
+        End Get
+    End Property
+
     Public ReadOnly Property CountAttributeName As String Implements IVirtualFeatureLayer.CountAttributeName
         Get
             Return "Connection Count"

@@ -110,7 +110,7 @@ Public Class MapTypes
     Return found
   End Function
 
-  Public Shared Function LoadFromXML(node As Xml.XmlNode) As MapTypes
+  Public Shared Function LoadFromXML(node As XmlNode) As MapTypes
     Dim mName As String = StringAttribute(node, "MapType", "")
     ' "Generic2D" is checked before the shared list. A missing attribute reads as "", which
     ' matches no XML name and gives Unknown.
@@ -121,7 +121,7 @@ Public Class MapTypes
   ''' <summary>
   ''' Only the XML name is written. LoadFromXML restores the shared instance from that name.
   ''' </summary>
-  Public Overridable Sub XMLSave(node As Xml.XmlElement)
+  Public Overridable Sub XMLSave(node As XmlElement)
     node.SetAttribute("MapType", Me.XMLName)
   End Sub
 

@@ -1,0 +1,48 @@
+Imports RasMapperLib.Functional
+Imports Xunit
+
+Namespace Functional
+
+    Public Class TimeSeriesTests
+
+        Private Shared ReadOnly T0 As New Date(2020, 1, 1, 0, 0, 0)
+
+        <Fact>
+        Public Sub RegularSeriesSamplesAndSurvivesAnHdfRoundTrip()
+            Dim ts As New RegularTimeSeries(T0, New Double() {10, 20, 40}, TimeSpan.FromHours(1), "Flow", "cfs")
+            Assert.Equal(15.0, ts.Sample(T0.AddMinutes(30)), 6)
+            Assert.Equal(30.0, ts.Sample(T0.AddMinutes(90)), 6)
+
+            Dim file = IO.Path.Combine(IO.Path.GetTempPath(), $"ts_{Guid.NewGuid():N}.hdf")
+            Try
+                Using hw As New H5Assist.VB.H5Writer(file)
+                    ts.Save(hw, "/Series/Inflow")
+                End Using
+                Dim loaded As List(Of TimeSeries)
+                Using hr As New H5Assist.VB.H5Reader(file)
+                    loaded = TimeSeries.LoadAll(hr, "/Series")
+                End Using
+                Dim back = Assert.IsType(Of RegularTimeSeries)(Assert.Single(loaded))
+                Assert.Equal("Flow", back.Variable)
+                Assert.Equal("cfs", back.Units)
+                Assert.Equal(ts.CopyData(), back.CopyData())
+                Assert.Equal(TimeSpan.FromHours(1), back.Timestep)
+                Assert.Equal(30.0, back.Sample(T0.AddMinutes(90)), 6)
+            Finally
+                IO.File.Delete(file)
+            End Try
+        End Sub
+
+        <Fact>
+        Public Sub IrregularSeriesInterpolatesAndOnlyExtrapolatesWhenAsked()
+            Dim ts As New IrregularTimeSeries(New Double() {10, 20, 50}, New Date() {T0, T0.AddHours(1), T0.AddHours(4)})
+            Assert.Equal(12.5, ts.Sample(T0.AddMinutes(15)), 6)
+            Assert.Equal(30.0, ts.Sample(T0.AddHours(2)), 6)
+            Assert.True(Double.IsNaN(ts.Sample(T0.AddHours(5))))
+            Assert.Equal(50.0, ts.Sample(T0.AddHours(5), canExtrapolate:=True))
+            Assert.Equal(10.0, ts.Sample(T0.AddHours(-1), canExtrapolate:=True))
+        End Sub
+
+    End Class
+
+End Namespace
