@@ -22,6 +22,13 @@ Public Class PointMs
         Next
     End Sub
 
+    ''' <summary>
+    ''' Appends all the points of a polyline, polygon or point set.
+    ''' </summary>
+    Public Overloads Sub AddRange(points As MultiPoint)
+        MyBase.AddRange(points.Points())
+    End Sub
+
     Public Overloads Sub Add(x As Double, y As Double)
         Add(New PointM(x, y))
     End Sub
