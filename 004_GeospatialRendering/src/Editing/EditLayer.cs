@@ -421,6 +421,35 @@ namespace Geospatial.Rendering.Editing
             }, false);
 			return true;
 		}
+		/// <summary>
+		/// Opens the clicked feature for editing. A click on empty space adds a new feature that
+		/// starts at the clicked point and opens it, as one undoable step.
+		/// </summary>
+		protected override bool ExecuteOpenFeature(EditCommand cmd)
+		{
+			if (TryHitTestFeature(cmd.Location, out int fid))
+				return _editStack.Execute(new OpenFeatureOperation(this, fid), false);
+
+			var addFeature = new NewFeatureOperation<Line>(_lyr, SelectedFeatures, cmd.Location, pt =>
+			{
+				var line = new Line();
+				line.Add(pt);
+				return line;
+			});
+			return _editStack.Execute(new MultiOperationEditOperation(addFeature, new OpenFeatureOperation(this, _lyr.Count)), false);
+		}
+
+		/// <summary>
+		/// Selects, by the mode, the features that lie in or cross the extent.
+		/// </summary>
+		protected override void SelectExtent(Extent ext, SelectMode mode)
+		{
+			var box = ext.IsInfinite() ? null : Polygon.FromExtent(ext);
+			VectorRenderLayer.SelectHelper(ext, SelectedFeatures, _lyr.Count, mode, _lyr, box,
+				(fid, lyr, rect) => rect.ContainsOrIntersects(lyr[fid]), lyr => lyr.GetSpatialIndex());
+			Invalidate();
+		}
+
 		protected override bool ExecuteDelete(EditCommand cmd)
 		{
 			//delete control points

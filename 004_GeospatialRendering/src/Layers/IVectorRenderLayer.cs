@@ -1,3 +1,5 @@
+using Geospatial.Vectors;
+
 namespace Geospatial.Rendering.Layers
 {
 	/// <summary>
@@ -6,5 +8,26 @@ namespace Geospatial.Rendering.Layers
 	public interface IVectorRenderLayer : IRenderLayer
 	{
 		VectorSymbology VectorSymbology { get; set; }
+
+		/// <summary>
+		/// The selected features; a layer that selects nothing gives an empty set.
+		/// </summary>
+		SelectedSet SelectedSet => new SelectedSet();
+
+		/// <summary>
+		/// The select forms the map tools call. A layer without selection changes nothing and
+		/// returns false.
+		/// </summary>
+		bool Select(Extent selectExt, SelectMode mode) => false;
+
+		bool Select(Polyline intersectionLine, SelectMode mode) => false;
+
+		bool Select(HitTestArgs selectArgs, SelectMode mode) => false;
+
+		/// <summary>
+		/// The geometry version that the tile system freezes while it renders; null when the layer
+		/// has none.
+		/// </summary>
+		ISpatialVersion GetSpatialVersionContext() => null;
 	}
 }

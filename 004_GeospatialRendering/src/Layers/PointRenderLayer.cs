@@ -99,6 +99,12 @@ namespace Geospatial.Rendering.Layers
            // window's cell size.
            return _points[candidateIdx].CloseToXY(args.QueryPoint, args.MapWindow.CellSize * HitTestPixelCount);
         }
+
+        /// <summary>
+        /// True when point fid of the points lies in or on the extent.
+        /// </summary>
+        public static bool HitTest<T>(T points, int fid, Extent extent) where T : IReadOnlyList<Point>
+            => extent.ContainsOrTouches(points[fid]);
     }
 
     /// <summary>
