@@ -82,13 +82,14 @@ public partial class H5Reader
     /// <summary>Reads a block of a dataset into dest, with start and count per dimension.</summary>
     internal static void ReadBlock(long d, ulong[] start, ulong[] count, Array dest)
     {
+        long n = count.Aggregate(1L, (a, b) => a * (long)b);
+        if (n == 0) return;
         long fs = H5.H5Dget_space(d);
         long ms = H5.H5Screate_simple(count.Length, count, null);
         try
         {
             H5.Check(H5.H5Sselect_hyperslab(fs, 0, start, null, count, null), "select");
-            long n = count.Aggregate(1L, (a, b) => a * (long)b);
-            if (n > 0) H5Types.Read(d, false, ms, fs, dest, n);
+            H5Types.Read(d, false, ms, fs, dest, n);
         }
         finally { H5.H5Sclose(ms); H5.H5Sclose(fs); }
     }
@@ -136,6 +137,28 @@ public partial class H5Reader
         finally { H5.H5Dclose(d); }
     }
 
+    /// <summary>Reads numRows rows from startRow of an open dataset into a rows x columns array.</summary>
+    public void ReadRows<T>(H5DatasetID dset, int startRow, int numRows, ref T[,] data)
+    {
+        CheckOpen();
+        var dims = DatasetDims(dset.ID);
+        int cols = (int)RowLength(dims);
+        if (data == null || data.GetLength(0) != numRows || data.GetLength(1) != cols) data = new T[numRows, cols];
+        var (s, c) = RowBlock(dims, startRow, numRows);
+        ReadBlock(dset.ID, s, c, data);
+    }
+
+    /// <summary>Reads numRows rows from startRow of an open dataset, flattened row after row.</summary>
+    public void ReadRows<T>(H5DatasetID dset, int startRow, int numRows, ref T[] data)
+    {
+        CheckOpen();
+        var dims = DatasetDims(dset.ID);
+        long n = numRows * RowLength(dims);
+        if (data == null || data.Length != n) data = new T[n];
+        var (s, c) = RowBlock(dims, startRow, numRows);
+        ReadBlock(dset.ID, s, c, data);
+    }
+
     /// <summary>Returns numRows rows from startRow as a rows x columns array.</summary>
     public T[,] ReadRows<T>(string name, int startRow, int numRows)
     {
@@ -153,6 +176,14 @@ public partial class H5Reader
     public void ReadRow<T>(H5DatasetID dset, int row, Memory<T> buffer) where T : unmanaged => ReadPartialRow(dset, row, 0, buffer);
 
     public void ReadRow<T>(H5DatasetID dset, int row, T[] buffer) where T : unmanaged => ReadPartialRow(dset, row, 0, buffer.AsMemory());
+
+    /// <summary>Reads one whole row of an open 2-D dataset into a new array.</summary>
+    public void ReadRow<T>(H5DatasetID dset, int row, out T[] buffer) where T : unmanaged
+    {
+        var dims = DatasetDims(dset.ID);
+        buffer = new T[dims.Length > 1 ? (long)dims[^1] : 1];
+        ReadPartialRow(dset, row, 0, buffer.AsMemory());
+    }
 
     /// <summary>Reads buffer.Length values of one row, starting at column offset.</summary>
     public unsafe void ReadPartialRow<T>(H5DatasetID dset, int row, int offset, Memory<T> buffer) where T : unmanaged
@@ -230,26 +261,24 @@ public partial class H5Reader
     }
 
     /// <summary>
-    /// Reads a jagged set stored as an info dataset (rows of start index and count) and a values dataset
-    /// (rows of values), handing the values rows of each item to build.
+    /// Reads a jagged set stored as an info dataset (rows of start row and row count) and a values dataset
+    /// (rows of values), handing each item's block of values rows to each, in order.
     /// </summary>
-    public List<TOut> ReadJagged<T, TOut>(string infoDataset, string valuesDataset, Func<T[,], TOut> build)
+    public void ReadJagged(string infoDataset, string valuesDataset, Action<double[,]> each)
     {
         int[,] info = null;
         ReadDataset(infoDataset, ref info);
-        T[,] values = null;
+        double[,] values = null;
         ReadDataset(valuesDataset, ref values);
         int cols = values.GetLength(1);
-        var result = new List<TOut>(info.GetLength(0));
         for (int i = 0; i < info.GetLength(0); i++)
         {
             int start = info[i, 0], count = info[i, 1];
-            var item = new T[count, cols];
+            var item = new double[count, cols];
             for (int r = 0; r < count; r++)
                 for (int c = 0; c < cols; c++) item[r, c] = values[start + r, c];
-            result.Add(build(item));
+            each(item);
         }
-        return result;
     }
 
     #endregion
@@ -320,6 +349,18 @@ public partial class H5Reader
         long n = chunk.Aggregate(1L, (a, b) => a * (long)b);
         if (buffer == null || buffer.Length < n) buffer = new T[n];
         ReadChunkDirect(dset, chunkIdx, buffer.AsMemory());
+    }
+
+    /// <summary>Reads one whole chunk of a 2-D dataset into a chunk-shaped 2-D array (rows x columns of the chunk).</summary>
+    public void ReadChunkDirectVB<T>(H5DatasetID dset, int[] chunkIdx, ref T[,] buffer) where T : unmanaged
+    {
+        var chunk = ChunkDims(dset.ID) ?? DatasetDims(dset.ID);
+        if (chunk.Length != 2) throw new IncorrectDimensionException(dset.DatasetName, 2);
+        if (buffer == null || buffer.GetLength(0) != (int)chunk[0] || buffer.GetLength(1) != (int)chunk[1])
+            buffer = new T[chunk[0], chunk[1]];
+        var flat = new T[buffer.Length];
+        ReadChunkDirect(dset, chunkIdx, flat.AsMemory());
+        MemoryMarshal.AsBytes(flat.AsSpan()).CopyTo(MemoryMarshal.CreateSpan(ref MemoryMarshal.GetArrayDataReference(buffer), buffer.Length * System.Runtime.CompilerServices.Unsafe.SizeOf<T>()));
     }
 
     #endregion

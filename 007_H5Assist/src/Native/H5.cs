@@ -71,7 +71,7 @@ internal static unsafe class H5
         {
             if (_initialized) return;
             H5open();
-            if (Environment.GetEnvironmentVariable("H5DEBUG") == null) H5Eset_auto2(0, 0, 0);
+            H5Eset_auto2(0, 0, 0);
             var lib = Resolve(Lib, typeof(H5).Assembly, null);
             long G(string sym) => Marshal.ReadInt64(NativeLibrary.GetExport(lib, sym));
             T_NATIVE_SCHAR = G("H5T_NATIVE_SCHAR_g");
@@ -109,7 +109,7 @@ internal static unsafe class H5
     internal const int T_INTEGER = 0, T_FLOAT = 1, T_STRING = 3, T_BITFIELD = 4, T_OPAQUE = 5, T_COMPOUND = 6, T_ENUM = 8, T_VLEN = 9, T_ARRAY = 10;
     internal const int T_SGN_NONE = 0;
     internal const int T_STR_NULLTERM = 0, T_STR_NULLPAD = 1;
-    internal const int S_SCALAR = 0, S_SIMPLE = 1;
+    internal const int S_SCALAR = 0, S_SIMPLE = 1, S_NULL = 2;
     internal const int D_CHUNKED = 2;
     internal const int L_TYPE_EXTERNAL = 64;
 
@@ -202,6 +202,8 @@ internal static unsafe class H5
     [DllImport(Lib)] internal static extern nint H5Tget_member_name(long type, uint idx);
     [DllImport(Lib)] internal static extern nuint H5Tget_member_offset(long type, uint idx);
     [DllImport(Lib)] internal static extern long H5Tget_member_type(long type, uint idx);
+    [DllImport(Lib)] internal static extern long H5Tenum_create(long baseType);
+    [DllImport(Lib)] internal static extern int H5Tenum_insert(long type, string name, void* value);
     [DllImport(Lib)] internal static extern int H5Tget_array_ndims(long type);
     [DllImport(Lib)] internal static extern int H5Tget_array_dims2(long type, ulong[] dims);
 
@@ -239,14 +241,35 @@ internal static unsafe class H5
 
     internal const int Z_FILTER_DEFLATE = 1;
 
+    /// <summary>The boolean type of compound fields: an 8-bit enum FALSE = 0, TRUE = 1 (the caller closes it).</summary>
+    internal static long CreateBoolType()
+    {
+        long t = H5Tenum_create(T_NATIVE_SCHAR);
+        sbyte f = 0, tr = 1;
+        H5Tenum_insert(t, "FALSE", &f);
+        H5Tenum_insert(t, "TRUE", &tr);
+        return t;
+    }
+
+    static readonly Microsoft.Extensions.Logging.ILogger _logger = Utility.Logging.LogHelper.GetLogger("H5Assist");
+
+    /// <summary>Whether failed HDF5 calls are written to the log (besides the exception they raise).</summary>
+    internal static bool LogErrors = true;
+
+    static Exception Fail(string what)
+    {
+        if (LogErrors) Microsoft.Extensions.Logging.LoggerExtensions.LogError(_logger, "HDF5 call failed: {Operation}", what);
+        return new Exception("HDF5 error: " + what);
+    }
+
     internal static void Check(int status, string what)
     {
-        if (status < 0) throw new Exception("HDF5 error: " + what);
+        if (status < 0) throw Fail(what);
     }
 
     internal static long Check(long id, string what)
     {
-        if (id < 0) throw new Exception("HDF5 error: " + what);
+        if (id < 0) throw Fail(what);
         return id;
     }
 

@@ -40,6 +40,7 @@ internal static unsafe class H5Types
             case H5.T_ENUM:
             case H5.T_BITFIELD:
                 bool unsigned = cls != H5.T_ENUM && H5.H5Tget_sign(type) == H5.T_SGN_NONE;
+                if (cls == H5.T_ENUM && size == 1 && IsBoolEnum(type)) return typeof(bool);
                 if (cls == H5.T_ENUM)
                 {
                     long sup = H5.H5Tget_super(type);
@@ -59,6 +60,27 @@ internal static unsafe class H5Types
             case H5.T_OPAQUE: return typeof(byte);
             default: return typeof(object);
         }
+    }
+
+    /// <summary>True for a two-member enum named FALSE and TRUE, the way booleans are stored in compound fields.</summary>
+    static bool IsBoolEnum(long type)
+    {
+        if (H5.H5Tget_nmembers(type) != 2) return false;
+        var names = new string[2];
+        for (uint i = 0; i < 2; i++)
+        {
+            nint p = H5.H5Tget_member_name(type, i);
+            names[i] = Marshal.PtrToStringUTF8(p)?.ToUpperInvariant();
+            H5.H5free_memory(p);
+        }
+        return names.Contains("FALSE") && names.Contains("TRUE");
+    }
+
+    static bool StoredAsBool(long obj, bool attr)
+    {
+        long t = TypeOf(obj, attr);
+        try { return H5.H5Tget_class(t) == H5.T_ENUM && ToClr(t) == typeof(bool); }
+        finally { H5.H5Tclose(t); }
     }
 
     static long TypeOf(long obj, bool attr) => attr ? H5.H5Aget_type(obj) : H5.H5Dget_type(obj);
@@ -85,7 +107,13 @@ internal static unsafe class H5Types
         if (et == typeof(bool))
         {
             var b = new byte[count];
-            ReadPrimitive(obj, attr, memSpace, fileSpace, b, typeof(byte));
+            if (StoredAsBool(obj, attr))
+            {
+                long bt = H5.CreateBoolType();
+                try { fixed (byte* p = b) H5.Check(Io(obj, attr, false, bt, memSpace, fileSpace, p), "read"); }
+                finally { H5.H5Tclose(bt); }
+            }
+            else ReadPrimitive(obj, attr, memSpace, fileSpace, b, typeof(byte));
             CopyFlat(b.Select(v => v != 0).ToArray(), dest);
             return;
         }
@@ -121,7 +149,7 @@ internal static unsafe class H5Types
             {
                 Type clr = ToClr(ft);
                 var tmp = Array.CreateInstance(clr, count);
-                ReadPrimitive(obj, attr, memSpace, fileSpace, tmp, clr);
+                Read(obj, attr, memSpace, fileSpace, tmp, count);
                 for (int i = 0; i < count; i++) result[i] = Convert.ToString(tmp.GetValue(i), System.Globalization.CultureInfo.InvariantCulture);
                 return result;
             }
@@ -203,7 +231,10 @@ internal static unsafe class H5Types
         if (et == typeof(bool))
         {
             var b = Flat<bool>(src).Select(v => v ? (byte)1 : (byte)0).ToArray();
-            Write(obj, attr, memSpace, fileSpace, b);
+            if (!StoredAsBool(obj, attr)) { Write(obj, attr, memSpace, fileSpace, b); return; }
+            long bt = H5.CreateBoolType();
+            try { fixed (byte* p = b) H5.Check(Io(obj, attr, true, bt, memSpace, fileSpace, p), "write"); }
+            finally { H5.H5Tclose(bt); }
             return;
         }
         long m = Native(et);
@@ -224,7 +255,10 @@ internal static unsafe class H5Types
         return bytes;
     }
 
-    /// <summary>The file type to create for values of element type et (strings: fixed length, null-terminated).</summary>
+    /// <summary>
+    /// The file type to create for values of element type et (strings: fixed length, null-terminated; booleans:
+    /// an 8-bit FALSE/TRUE enum).
+    /// </summary>
     internal static long FileType(Type et, Array data)
     {
         if (et == typeof(string))
@@ -236,6 +270,7 @@ internal static unsafe class H5Types
             H5.H5Tset_strpad(t, H5.T_STR_NULLTERM);
             return t;
         }
+        if (et == typeof(bool)) return H5.CreateBoolType();
         long n = Native(et);
         if (n < 0) throw new IncorrectTypeException(et.Name, typeof(double));
         return H5.H5Tcopy(n);

@@ -172,11 +172,24 @@ public class ProgressReporter : IProgress<int>
 
 	private void RaiseProg(int scaledProg)
 	{
+		OnProgressReported(scaledProg);
 		ProgressReported?.Invoke(this, scaledProg);
 		// Events bubble to every ancestor with the already fully scaled value, while the target
 		// only receives it once.
 		Parent?.RaiseProg(scaledProg);
 	}
+
+	/// <summary>
+	/// Called with every progress value this reporter or one of its sub-tasks reports, fully
+	/// scaled, before the event is raised.
+	/// </summary>
+	protected virtual void OnProgressReported(int prog) { }
+
+	/// <summary>
+	/// Called with every message this reporter or one of its sub-tasks reports, before the event is
+	/// raised.
+	/// </summary>
+	protected virtual void OnMessageReported(Message msg) { }
 
 	public void ReportProgressFraction(float prog)
 	{
@@ -206,8 +219,22 @@ public class ProgressReporter : IProgress<int>
 
 		// The Message overload checks the level again; for this path both checks use the same
 		// level.
-		ReportMessage(new Message(msg, data), level);
+		ReportMessage(new Message(MessageClass.ForLevel(level), msg, data), level);
 	}
+	/// <summary>
+	/// Reports at the log level of the message kind: errors, warnings, debug output, or information.
+	/// </summary>
+	public void ReportMessage(string msg, MessageType type)
+	{
+		ReportMessage(msg, type switch
+		{
+			MessageType.FatalError => LogLevel.Error,
+			MessageType.Warning => LogLevel.Warning,
+			MessageType.Debug => LogLevel.Debug,
+			_ => LogLevel.Information
+		});
+	}
+
 	public void ReportMessage(Message msg, LogLevel level = LogLevel.Information)
 	{
 		if (!_allowMutation)
@@ -221,6 +248,7 @@ public class ProgressReporter : IProgress<int>
 
 	private void RaiseMessage(Message msg)
 	{
+		OnMessageReported(msg);
 		MessageReported?.Invoke(this, msg);
 		Parent?.RaiseMessage(msg);
 	}
