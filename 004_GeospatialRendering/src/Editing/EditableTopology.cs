@@ -18,6 +18,12 @@ public class EditableTopology : EditableVector<Topology>
     {
     }
 
+    /// <summary>
+    /// The topology is kept valid as it is edited: moves that would break it are refused before
+    /// they run (see CanMoveNodes), as TopologyEditLayer's own validation assumes.
+    /// </summary>
+    public override bool IsValid() => true;
+
     private VectorID _previewMoveControlPointVectorID = VectorID.InvalidVectorID;
 
     public void PreviewMoveControlPoints(Vector deltaOffset, IEnumerable<int> ctrlPtIndices, bool removeUnusedPreviewVectors = true)

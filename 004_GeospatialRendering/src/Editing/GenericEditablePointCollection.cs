@@ -67,14 +67,31 @@ public abstract class GenericEditablePointCollection<T> : EditableVector<T>, IEd
 	protected void AttachCallbacksAndExecute(EditOperation op, bool silent = false)
 	{
 		op.OnApplyingCallback = () => OnOperationApplying();
-		op.OnAppliedCallback = () => OnOperationApplied();
+		op.OnAppliedCallback = () => { Interlocked.Increment(ref _versionXY); return OnOperationApplied(); };
 		op.OnUndoingCallback = () => OnOperationUndoing();
-		op.OnUndoneCallback = () => OnOperationUndone();
+		op.OnUndoneCallback = () => { Interlocked.Increment(ref _versionXY); return OnOperationUndone(); };
 		op.OnRedoingCallback = () => OnOperationRedoing();
-		op.OnRedoneCallback = () => OnOperationRedone();
+		op.OnRedoneCallback = () => { Interlocked.Increment(ref _versionXY); return OnOperationRedone(); };
 
 		EditStack.Execute(op, silent);
 	}
+
+	private long _versionXY;
+
+	/// <summary>
+	/// Rises with every edit applied, undone or redone through this editable, so redraws and the
+	/// selection preview know when the points changed.
+	/// </summary>
+	protected virtual long VersionXY => Interlocked.Read(ref _versionXY);
+
+	/// <summary>
+	/// Whether a point may be appended or prepended now; the base always allows it.
+	/// </summary>
+	public virtual bool TryPreviewAppendPoint() => true;
+
+	public virtual bool TryPreviewPrependPoint() => true;
+
+	public virtual bool TryPrependPoint() => true;
 
 	protected virtual bool OnOperationApplying() => true;
 	protected virtual bool OnOperationApplied() => true;
