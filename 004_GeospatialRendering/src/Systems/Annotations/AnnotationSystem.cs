@@ -4,7 +4,7 @@ using Microsoft.Extensions.Logging;
 using Utility;
 using Utility.DataStructures;
 using Utility.Logging;
-using Utility.Types.DataStructures;
+using Utility.DataStructures;
 
 namespace Geospatial.Rendering.Systems.Annotations;
 
