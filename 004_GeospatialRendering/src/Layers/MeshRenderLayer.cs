@@ -5,6 +5,7 @@ using Geospatial.Vectors;
 using Utility;
 using Utility.Extensions;
 using Utility.Memory;
+using DistinctSpatialIndex = RasMapperLib.DistinctSpatialIndex;
 
 namespace Geospatial.Rendering.Layers
 {
