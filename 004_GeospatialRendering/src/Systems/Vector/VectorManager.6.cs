@@ -153,7 +153,7 @@ namespace Geospatial.Rendering.Systems.Vector
 
                 // Holding the vector's SyncRoot keeps disposal, shape return and removal from the
                 // map together as one step for this vector.
-                lock (data.SyncRoot)
+                lock (data)
                 {
                     if (data.IsDisposed)
                         return;
@@ -162,14 +162,21 @@ namespace Geospatial.Rendering.Systems.Vector
 
                     // Shapes are returned to their pools only if they were built; a vector deleted
                     // before its first render has none.
-                    if (cachedRenderState.ShapesReady)
-                    {
-                        var shapes = cachedRenderState.Shapes;
-                        for (int i = 0; i < shapes.Length; i++)
-                            mgr.ReturnShapeToPool(data.Type, shapes[i]);
-                    }
+                    var shapes = data.CurrentlyUsedShapeCache.Span;
+                    for (int i = 0; i < shapes.Length; i++)
+                        mgr.ReturnShapeToPool(data.Type, shapes[i]);
+                    mgr._onscreenShapeCount -= shapes.Length;
+                    data.CurrentlyUsedShapeCache = Memory<Shape>.Empty;
 
-                    data.Delete();
+                    // The group leaves the canvas before it is emptied and pooled, so the canvas
+                    // never holds a pooled group.
+                    mgr._canvas.RemoveChild_NoQueue(data.Group);
+                    data.IsDisposed = true;
+                    data.Symbology = null;
+                    data.QueueSymbology = null;
+                    data.Group.DisposeInternalResources();
+                    data.Group.Clear();
+                    _vectorGroupPool.Return(data.Group);
 
                     // The map is locked separately, because other vectors may be added or removed
                     // from it at the same moment.
