@@ -1,4 +1,5 @@
 using Geospatial.Rasters;
+using Geospatial.Rendering.Layers;
 using Microsoft.Extensions.Logging;
 using Utility;
 using Utility.Logging;

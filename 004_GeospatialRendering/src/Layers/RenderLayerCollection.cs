@@ -44,6 +44,12 @@ namespace Geospatial.Rendering.Layers
             Name = "RenderLayerCollection";
         }
 
+        /// <summary>
+        /// The collection draws its children, so a change in any of them changes its state too.
+        /// </summary>
+        protected override long GetInternalRenderState()
+            => base.GetInternalRenderState() + Layers.Sum(l => l?.GetRenderState() ?? 0);
+
         protected override bool RenderInternal(PlotRequest plot)
         {
             // When nothing overlaps, every child is skipped at once. Any pre and post stages still
