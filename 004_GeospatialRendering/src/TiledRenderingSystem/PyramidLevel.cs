@@ -42,6 +42,22 @@ namespace Geospatial.Rendering.TiledRenderingSystem
 
         public readonly RasterDefinition WorldTileRaster;
 
+        /// <summary>
+        /// World units per screen pixel at this level.
+        /// </summary>
+        public double CellSize => WorldRaster.CellSize;
+
+        /// <summary>
+        /// World units per tile at this level.
+        /// </summary>
+        public double TileCellSize => WorldTileRaster.CellSize;
+
+        /// <summary>
+        /// A level can place tiles while it has not been shifted out of range and both of its
+        /// rasters are valid; the Dynamic sentinel never can.
+        /// </summary>
+        public bool IsValid() => !IsInvalidated && WorldRaster.IsValid() && WorldTileRaster.IsValid();
+
         #endregion
 
         #region Construction Logic

@@ -307,6 +307,19 @@ namespace Geospatial.Rendering.TiledRenderingSystem
         public void CommitZoom() { }
 
         /// <summary>
+        /// Places the canvas on a new window: its world raster starts at upperLeft with one
+        /// canvas pixel per cell of the given size, and any partial zoom or pan is dropped, since
+        /// the tiles are then placed again for the new window.
+        /// </summary>
+        public void SetWindow(Point upperLeft, double screenRasterCellSize)
+        {
+            CanvasWorldRaster = new RasterDefinition(upperLeft, screenRasterCellSize,
+                (int)Math.Round(Canvas.ActualHeight), (int)Math.Round(Canvas.ActualWidth));
+            _transform = new TransformationMatrix3x3D();
+            Canvas.Transformation = _transform.AsMatrix3x3();
+        }
+
+        /// <summary>
         /// Only the world raster moves. Screen deltas become world units as cellSize / scale, and Y
         /// is negated because the world Y axis points up.
         /// </summary>

@@ -1599,13 +1599,20 @@ namespace Geospatial.Rendering.TiledRenderingSystem
 			tile.RenderTile.TryDisposeAndReturnToPool(false, RenderTile.SharedPool);
 		}
 
+		/// <summary>
+		/// The outlines of the tiles on screen, drawn by the debug tile-outline vector.
+		/// </summary>
+		private object DebugTileOutlinesInternal()
+			=> _activeTiles.Where(t => t.RenderTask is not null)
+				.Select(t => Polygon.FromExtent(t.RenderTask!.TileRaster.Extent)).ToList();
+
 		public void DebugToggleTileOutlines()
 		{
 			if (_tileBackgroundVec.IsNull())
 			{
 				_tileBackgroundVec = VectorManager.AddLineVector(
 					new Point(0, 0),
-					new VectorSymbology(System.Drawing.Color.FromArgb(255, 255, 115, 0), 2, default(System.Drawing.Color))
+					new VectorSymbology(System.Windows.Media.Color.FromArgb(255, 255, 115, 0), 2, default(System.Windows.Media.Color))
 				);
 				VectorManager.SetVectorDynamicDataSource(_tileBackgroundVec, DebugTileOutlinesInternal);
 			}
@@ -1794,6 +1801,17 @@ namespace Geospatial.Rendering.TiledRenderingSystem
 			handle.Data.Reset(tileIndex.Row, tileIndex.Column, pyramidLevel, handle);
 
 			return handle.Data;
+		}
+
+		/// <summary>
+		/// The raster of one tile: 256 by 256 cells of the level's cell size, whose upper-left
+		/// corner is that of cell (row, column) of the level's tile raster.
+		/// </summary>
+		private static RasterDefinition GetTileRaster(PyramidLevel pyramidLevel, Pixel tileIndex)
+		{
+			var tiles = pyramidLevel.WorldTileRaster;
+			var upperLeft = new Point(tiles.Left + tileIndex.Column * tiles.CellSize, tiles.Top - tileIndex.Row * tiles.CellSize);
+			return new RasterDefinition(upperLeft, pyramidLevel.CellSize, 256, 256);
 		}
 
 		/// <summary>

@@ -1,5 +1,5 @@
 using Geospatial.Systems.Shapes;
-using System.Drawing;
+using Color = System.Windows.Media.Colors;
 using Geospatial.Vectors;
 using System.Collections.Generic;
 using Point = Geospatial.Vectors.Point;

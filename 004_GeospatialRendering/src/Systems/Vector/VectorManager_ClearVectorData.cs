@@ -71,18 +71,18 @@ namespace Geospatial.Rendering.Systems.Vector
                 {
 
 
-                    // A vector is rejected before any work is queued if its render state differs
-                    // from the manager's or it is already disposed.
-                    if (vd.RenderState != RenderState || vd.IsDisposed)
+                    // A vector is rejected before any work is queued if it is queued for deletion
+                    // or already disposed.
+                    if (vd.QueuedForDelete || vd.IsDisposed)
                         throw new InvalidOperationException("Failed to clear vector data because none exists with the given ID.");
 
                     var package = ClearVectorDataPackage.Pool.Rent();
 
                     package.VectorManager = this;
                     package.Data = vd;
-                    package.CachedRenderState = RenderState;
+                    package.CachedRenderState = vd.RenderState;
 
-                    ExecuteNodeAsync(
+                    QueueChange(
                         static model =>
                         {
                             if (!(model is ClearVectorDataPackage package))
@@ -102,25 +102,15 @@ namespace Geospatial.Rendering.Systems.Vector
                             // Only the drawn data and its settings are dropped. The entry stays in
                             // _vectorData and its group stays on the canvas, unlike DeleteVector.
                             vd.CurrentlyUsedShapeCache = null;
-                            vd.ResourceKey = null;
                             vd.Symbology = null;
                             vd.QueueSymbology = null;
-                            vd.Metadata = null;
-                            if (vd.Stratics != null)
-                            {
-                                // The cancel token goes back to the manager's pool before the
-                                // reference is dropped, so it can be reused.
-                                manager.CancellationTokenPool.Return(vd.Stratics.CancelToken);
-                                vd.Stratics = null;
-                            }
-                            StrongBridge.GlobalAssociatedDataBridge.DisassociateAll(vd);
                             vd.Group.Clear();
 
                             // The package is returned last, after every field has been read,
                             // because the next renter overwrites them.
                             ClearVectorDataPackage.Pool.Return(package);
 
-                        }, package
+                        }, package, vd.Group, vd.Type
                     );
                 }
                 else
@@ -138,6 +128,11 @@ namespace Geospatial.Rendering.Systems.Vector
             public VectorIDData<Shape, VectorGroup> Data;
             public VectorID ID;
             public long CachedRenderState;
+
+            public void Clear()
+            {
+                Data = null;
+            }
 
             public DeleteVectorDataPackage() { }
 
