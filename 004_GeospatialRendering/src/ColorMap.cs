@@ -4,6 +4,7 @@ using System.Linq;
 using System.Windows.Media;
 using Geospatial.Rasters;
 using Utility;
+using Parallel = Utility.Parallel;
 using Utility.Extensions;
 
 namespace Geospatial.Rendering

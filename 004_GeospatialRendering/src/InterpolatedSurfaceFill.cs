@@ -5,6 +5,7 @@ using System.Windows.Media;
 using Geospatial.Rasters;
 using Geospatial.Vectors;
 using Utility;
+using Parallel = Utility.Parallel;
 using Utility.Extensions;
 
 namespace Geospatial.Rendering

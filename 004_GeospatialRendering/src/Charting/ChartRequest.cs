@@ -12,12 +12,12 @@ namespace Geospatial.Rendering.Charting
 		public string Title { get; }
 
 		// Data
-		public IList<ISeriesRequest> Series { get; }
+		public IList<IList<ISeriesRequest>> Series { get; }
 
 		public ChartRequest(string title)
 		{
 			this.Title = title;
-			this.Series = new List<ISeriesRequest>();
+			this.Series = new List<IList<ISeriesRequest>>();
 		}
 
 		/// <summary>
@@ -26,7 +26,8 @@ namespace Geospatial.Rendering.Charting
 		public ChartRequest(string title, IList<ISeriesRequest> series)
 		{
 			this.Title = title;
-			this.Series = series;
+			// The series make the chart's one row.
+			this.Series = new List<IList<ISeriesRequest>> { series };
 		}
 	}
 

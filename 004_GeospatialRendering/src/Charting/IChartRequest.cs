@@ -12,6 +12,7 @@ namespace Geospatial.Rendering.Charting
 
 		// Data
 
-		IList<ISeriesRequest> Series { get; }
+		// One list of series per row of the chart.
+		IList<IList<ISeriesRequest>> Series { get; }
 	}
 }

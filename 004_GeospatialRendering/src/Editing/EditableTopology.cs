@@ -154,7 +154,7 @@ public class EditableTopology : EditableVector<Topology>
 
     public bool TryPreviewSelectArc(HitTestArgs args, bool removeUnusedPreviewVectors = true)
     {
-        if (!TopologyRenderLayer.HitTestArc(Vector, args, HitTestSortOrder.MostSpecificToMostGeneral, out _,  out var arcIdx,out _)) return false;
+        if (!TopologyRenderLayer.HitTestArc(Vector, args, HitTestSortOrder.Distance, out _,  out var arcIdx,out _)) return false;
         PreviewSelectArc( arcIdx, removeUnusedPreviewVectors);
         return true;
     }
@@ -189,7 +189,7 @@ public class EditableTopology : EditableVector<Topology>
         var snapRes = SnapHelpers.TrySnap(args, arcIndices, Vector.GetArcPolyline);
         // On a failed snap nothing new is drawn, but the clearing below still runs and keeps only
         // IDs that may be left from earlier previews.
-        if (snapRes.Result != SnapResult.ResultType.Failure)
+        if (snapRes.Success)
         {
             EditFunctions.RenderLineSplitOperation(VectorManager, ref _previewAddArcVectorID,
                 ref _previewSplitArcHalfForegroundVectorID, ref _previewSplitArcHalfBackgroundVectorID, Vector, snapRes.SplitLines);

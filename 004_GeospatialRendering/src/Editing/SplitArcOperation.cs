@@ -129,7 +129,7 @@ namespace Geospatial.Rendering.Editing
             var trySnapRes = SnapHelpers.TrySnap(location, arcs, topology.GetArcPolyline);
             var mode = trySnapRes.Result;
 
-            if (mode == SnapMode.Fail)
+            if (mode == SnapMode.NoSnap)
             {
                 return false;
             }

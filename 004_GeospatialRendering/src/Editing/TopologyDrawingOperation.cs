@@ -25,7 +25,7 @@ namespace Geospatial.Rendering.Editing
         public IReadOnlyCollection<SavedNode> DeletedNodes => _deletedNodes;
         public IReadOnlyCollection<SavedArc> DeletedArcs => _deletedArcs;
 
-        public TopologyEditOperation(TopologyEditLayer editLayer, HitTestArgs args) : base(args)
+        public TopologyEditOperation(TopologyEditLayer editLayer, HitTestArgs args = null) : base(args)
         {
             _layer = editLayer;
             // The location may be null for operations built without a hit test. These operations

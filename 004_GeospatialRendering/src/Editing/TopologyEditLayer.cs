@@ -933,7 +933,7 @@ public class TopologyEditLayer : EditLayer
         // control points is on top of the stack, that delete is undone first.
         if(OpenFeature.Arc.InternalPointCount == 0)
         {
-            if(EditStack.TryPeekUndoStack(out EditOperation? previousOp, raiseEvent: false))
+            if(EditStack.TryPeekUndoStack(out EditOperation? previousOp))
             {
                 if(previousOp is DeleteControlPointsOperation)
                 {
@@ -949,7 +949,7 @@ public class TopologyEditLayer : EditLayer
         }
         if (location is null)
         {
-            if (!EditStack.TryPeekUndoStack(out EditOperation? previousOp, raiseEvent: true))
+            if (!EditStack.TryPeekUndoStack(out EditOperation? previousOp))
             {
                 return true;
             }
@@ -1091,8 +1091,8 @@ public class TopologyEditLayer : EditLayer
             case TopologyElementType.Node:
                 RenderLayer.NodeSelectedSet.Add(fid);
                 break;
-            case TopologyElementType.Arc:
-            case TopologyElementType.ArcEndPoint:
+            case TopologyElementType.ArcSegment:
+            case TopologyElementType.ArcInternalPoint:
                 // Ctrl+click on an arc splits it at the click instead of selecting it.
                 if (cmd.Modifiers.IsCtrlDown())
                 {
@@ -1214,7 +1214,7 @@ public class TopologyEditLayer : EditLayer
         Point queryPoint = loc.QueryPoint;
         bool didHitNode = RenderLayer.HitTestNode(loc, out int ni);
         TopologyElementType type;
-        bool didHitArc = RenderLayer.HitTestArc(loc, Helpers.HitTestSortOrder.Closest, out type, out int ai, out _);
+        bool didHitArc = RenderLayer.HitTestArc(loc, HitTestSortOrder.Distance, out type, out int ai, out _);
 
         if (mode == CompleteArcMode.SplitArcOrExistingNode && !didHitNode && !didHitArc)
         {
@@ -1277,8 +1277,8 @@ public class TopologyEditLayer : EditLayer
             case TopologyElementType.Region: // We need to first merge with a new edit type that lets us edit a region - then we just start adding from there.
                 AttachListenersAndExecute(new NewArcOperation(this, args, -1));
                 break;
-            case TopologyElementType.Arc:
-            case TopologyElementType.ArcEndPoint:
+            case TopologyElementType.ArcSegment:
+            case TopologyElementType.ArcInternalPoint:
                 AttachListenersAndExecute(new OpenFeatureOperation(this, ai));
                 break;
             case TopologyElementType.ControlPoint:

@@ -93,7 +93,7 @@ public class BandedRenderLayer : RenderLayer, IBandedRenderLayer
 
     public void AddDefaultMapHover(string name)
     {
-        this.AddMapHover((PlotRequest plotReq, HitTestArgs hta) =>
+        this.AddMapHover((HitTestArgs hta, PlotRequest plotReq) =>
         {
             float val = _resampler.SamplePoint(hta.QueryPoint, ProfileState.CurrentProfileIndex);
             return new MapHover(hta.QueryPoint, $"{name}: {val}");

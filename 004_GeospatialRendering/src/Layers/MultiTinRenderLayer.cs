@@ -52,7 +52,7 @@ namespace Geospatial.Rendering.Layers
             if (!ValidExtent.Overlaps(plot.RasterQuery.Extent))
                 return false;
             var painted = false;
-            if (SurfaceFillMode != TinSurfaceFillMode.NoSurface) painted |= RenderSurface(plot);
+            if (SurfaceFillMode != TinSurfaceFillMode.None) painted |= RenderSurface(plot);
             if (RenderEdges) painted |= RenderSegments(plot);
             if (RenderPoints) painted |= RenderPointSymbols(plot);
             return painted;
@@ -162,7 +162,7 @@ namespace Geospatial.Rendering.Layers
 
         private bool RenderSurface(PlotRequest plot)
         {
-            if (SurfaceFillMode == TinSurfaceFillMode.NoSurface)
+            if (SurfaceFillMode == TinSurfaceFillMode.None)
                 return false;
             if (SurfaceFillMode == TinSurfaceFillMode.Constant)
                 return RenderSurface_Constant(plot);

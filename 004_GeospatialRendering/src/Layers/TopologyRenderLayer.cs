@@ -381,7 +381,7 @@ namespace Geospatial.Rendering.Layers
             return new RasterSymbology(
                 new InterpolatedSurfaceFill(
                     ColorPalettes.SedimentConcentration,
-                    cutPoints: [minZ, maxZ]
+                    values: [minZ, maxZ]
                     )
             );
         }
@@ -448,10 +448,10 @@ namespace Geospatial.Rendering.Layers
                 
                 var newRenderer = SizeFunctionRasterSymbology(tin);
                 RasterRenderHelper.Render(
-                    rasterData: rasterData,
-                    request: request,
+                    values: rasterData,
+                    plot: request,
                     symbology: newRenderer,
-                    nodataValue: -9999f
+                    NDV: -9999f
                 );
             }
 
@@ -572,7 +572,7 @@ namespace Geospatial.Rendering.Layers
         {
             var result = topology.HitTestArc(
                 args.QueryPoint,
-                mode,
+                (Geospatial.Helpers.HitTestSortOrder)mode,
                 ArcInternalPointPixelHitDistance * args.Window.CellSize,
                 ArcSegmentPixelHitDistance * args.Window.CellSize,
                 out element,
@@ -865,7 +865,7 @@ namespace Geospatial.Rendering.Layers
             
             switch (element)
             {
-                case TopologyElementType.RegionControlPoint:
+                case TopologyElementType.ControlPoint:
                     SelectHelper(ControlPointSelectedSet, elementIndex, mode);
                     break;
                 case TopologyElementType.ArcSegment:
@@ -875,7 +875,7 @@ namespace Geospatial.Rendering.Layers
                 case TopologyElementType.Node:
                     SelectHelper(NodeSelectedSet, elementIndex, mode);
                     break;
-                case TopologyElementType.RegionPolygon:
+                case TopologyElementType.Region:
                     var reg = Topology.CompletedRegions[elementIndex];
                     // A region polygon hit only selects when the region has exactly one control
                     // point; otherwise nothing changes yet true is returned.
@@ -954,7 +954,7 @@ namespace Geospatial.Rendering.Layers
             _hitTestedIdx = (int)element + elementIndex + subElementIndex;
             switch (element)
             {
-                case TopologyElementType.RegionControlPoint:
+                case TopologyElementType.ControlPoint:
                 {
                     if (Topology.TryGetControlPointContainingRegion(elementIndex, out var regIdx))
                     {
@@ -979,7 +979,7 @@ namespace Geospatial.Rendering.Layers
                 case TopologyElementType.ArcSegment:
                 case TopologyElementType.ArcInternalPoint:
                     return new CompactList<object>(Topology.GetArcPolyline(elementIndex));
-                case TopologyElementType.RegionPolygon:
+                case TopologyElementType.Region:
                 {
                     if (Topology.CompletedRegions[elementIndex].ControlPointIndices.Count > 1)
                     {

@@ -32,11 +32,11 @@ public class SelectionHighlightAnnotation : IMapAnnotation
         _getSelectionVersion = getSelectionVersion;
     }
 
-    private VectorID _selectedPointsVectorsVectorID = null;
-    private VectorID _selectedSegmentsVectorsVectorID = null;
-    private VectorID _selectedPolylinesVectorsVectorID = null;
-    private VectorID _selectedPolygonsVectorsVectorID = null;
-    private VectorID _selectedComplexPolygonsVectorsVectorID = null;
+    private VectorID _selectedPointsVectorsVectorID = default;
+    private VectorID _selectedSegmentsVectorsVectorID = default;
+    private VectorID _selectedPolylinesVectorsVectorID = default;
+    private VectorID _selectedPolygonsVectorsVectorID = default;
+    private VectorID _selectedComplexPolygonsVectorsVectorID = default;
     public void Update(HitTestArgs mousePt) //unused parameter
     {
         ((IMapAnnotation)this).ValidateNotDisposed();

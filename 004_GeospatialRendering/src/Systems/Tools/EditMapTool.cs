@@ -175,9 +175,9 @@ public class EditMapTool : MapTool
    protected virtual EditModifiers GetEditModifiers(bool isRightClick)
    {
       return new EditModifiers(
-         alt: IsKeyPressed(KeyCode.MENU_ALT),
-         shift: IsKeyPressed(KeyCode.LSHIFT),
-         ctrl: IsKeyPressed(KeyCode.LCONTROL),
+         isAltDown: IsKeyPressed(KeyCode.Menu),
+         isShiftDown: IsKeyPressed(KeyCode.LeftShift),
+         isCtrlDown: IsKeyPressed(KeyCode.LeftControl),
          isRightClick: isRightClick);
    }
 

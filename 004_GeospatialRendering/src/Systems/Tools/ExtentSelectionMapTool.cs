@@ -24,7 +24,7 @@ public class ExtentSelectionMapTool : MapTool
    /// Holding this key when a drag starts keeps the existing selection; otherwise the drag clears
    /// it first.
    /// </summary>
-   public KeyCode MultiSelectKey { get; set; } = KeyCode.MENU_ALT;
+   public KeyCode MultiSelectKey { get; set; } = KeyCode.Menu;
 
    #endregion
 
@@ -96,7 +96,7 @@ public class ExtentSelectionMapTool : MapTool
       {
          // This is fixed to Alt rather than MultiSelectKey: with Alt a click appends, otherwise it
          // toggles.
-         selectMode = IsKeyPressed(KeyCode.MENU_ALT) ? SelectMode.Append : SelectMode.Toggle;
+         selectMode = IsKeyPressed(KeyCode.Menu) ? SelectMode.Append : SelectMode.Toggle;
       }
 
       vectorRl.Select(Map.GetHitTestArgs(position), selectMode);

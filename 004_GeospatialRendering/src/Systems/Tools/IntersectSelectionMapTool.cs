@@ -25,7 +25,7 @@ public class IntersectSelectionMapTool : MapTool
 
    #region  Properties
 
-   public KeyCode MultiSelectKey { get; set; } = KeyCode.MENU_ALT;
+   public KeyCode MultiSelectKey { get; set; } = KeyCode.Menu;
 
    #endregion
 
@@ -75,7 +75,7 @@ public class IntersectSelectionMapTool : MapTool
 
       // The whole traced path is used, and it is cleared once the selection is made.
       vectorRl.Select(_line,
-                      IsKeyPressed(KeyCode.MENU_ALT) ? SelectMode.Append : SelectMode.Toggle);
+                      IsKeyPressed(KeyCode.Menu) ? SelectMode.Append : SelectMode.Toggle);
 
       ClearLine();
    }
@@ -104,7 +104,7 @@ public class IntersectSelectionMapTool : MapTool
       }
 
       vectorRl.Select(Map.GetHitTestArgs(position),
-                      IsKeyPressed(KeyCode.MENU_ALT) ? SelectMode.Append : SelectMode.Toggle);
+                      IsKeyPressed(KeyCode.Menu) ? SelectMode.Append : SelectMode.Toggle);
    }
 
    protected override void MouseDoubleClicked(Point position, bool isRightClick)

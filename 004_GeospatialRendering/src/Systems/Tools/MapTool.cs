@@ -108,27 +108,27 @@ public abstract class MapTool
     }
 
     /// <summary>
-    /// Maps a gesture result onto exactly one hook; Stalemate and Undetermined call nothing.
+    /// Maps a gesture result onto exactly one hook; an ignored interjection and Ignore call nothing.
     /// </summary>
     private void HandleRestureResult(GestureResult result, Point position, bool isRightClick)
     {
-        if (result != GestureResult.Undetermined)
+        if (result != GestureResult.Ignore)
         {
             _logger.LogDebug("Handled map tool gesture result {res}", result);
         }
         switch (result)
         {
-            case GestureResult.Clicked: MouseClicked(position, isRightClick);
+            case GestureResult.Single: MouseClicked(position, isRightClick);
                 break;
-            case GestureResult.DoubleClicked: MouseDoubleClicked(position, isRightClick);
+            case GestureResult.Double: MouseDoubleClicked(position, isRightClick);
                 break;
             case GestureResult.HoldStart: MouseHoldStarted(position, isRightClick);
                 break;
             case GestureResult.HoldEnd: MouseHoldEnded(position, isRightClick);
                 break;
-            case GestureResult.Stalemate:
+            case GestureResult.InterjectionIgnored:
                 break;
-            case GestureResult.Undetermined:
+            case GestureResult.Ignore:
                 break;
         }
     }
@@ -246,7 +246,7 @@ public abstract class MapTool
     {
         // Too much action has passed without a mouse up/down, switch out of click mode.
         GestureResult interject = _clickGestures.InteractionInterjection();
-        if (interject == GestureResult.ClickGestureCancelled)
+        if (interject == GestureResult.InterjectionSucceeded)
         {
             // This lets the tool know that the click is no longer occurring, and the user is now in drag mode.
             HandleRestureResult(IsMouseDown ? GestureResult.HoldStart : GestureResult.HoldEnd, position, false);

@@ -28,7 +28,7 @@ public class PanMapTool : MapTool
         else
         {
             // Ctrl toggles the hit feature; without it, the selection is replaced.
-            selectable.Select(Map.GetHitTestArgs(position), IsKeyPressed(KeyCode.KEY_CTRL) ? SelectMode.Toggle : SelectMode.Replace);
+            selectable.Select(Map.GetHitTestArgs(position), IsKeyPressed(KeyCode.Control) ? SelectMode.Toggle : SelectMode.Replace);
         }
     }
 
