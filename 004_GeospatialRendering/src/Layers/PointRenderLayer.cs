@@ -101,6 +101,63 @@ namespace Geospatial.Rendering.Layers
         }
 
         /// <summary>
+        /// Paints each point as a marker of the symbology's point size and fill colour.
+        /// </summary>
+        public static bool Paint(IReadOnlyList<Point> points, VectorSymbology symbology, PlotRequest request, bool antiAliasPixels = false)
+            => PaintDynamicSizing(Enumerable.Range(0, points.Count).ToList(), symbology, _ => symbology.PointSize,
+                idx => points[idx], request, antiAliasPixels);
+
+        /// <summary>
+        /// Paints the points at the given indices in the symbology's fill colour, each as a marker
+        /// of the size in pixels that getPixelSize gives it (0 or less skips it). Markers are
+        /// squares, or with antiAliasPixels discs whose edge pixels are partly transparent.
+        /// </summary>
+        public static bool PaintDynamicSizing(IList<int> indices, VectorSymbology symbology, Func<int, int> getPixelSize,
+            Func<int, Point> getPoint, PlotRequest request, bool antiAliasPixels = false)
+        {
+            var raster = request.RasterQuery;
+            using var handle = request.IntegerScratchSpace.Acquire();
+            var buf = handle.Buffer;
+            uint clr = (uint)symbology.FillColor.ToARGB();
+            bool anyPaint = false;
+            foreach (var idx in indices)
+            {
+                int size = getPixelSize(idx);
+                if (size <= 0)
+                    continue;
+                int radius = (int)System.Math.Round(size / 2f, MidpointRounding.AwayFromZero);
+                var p = getPoint(idx);
+                if (!raster.Extent.Extend(radius * raster.CellSize).Contains(p))
+                    continue;
+                var px = raster.CellIndex2D(p);
+                for (int y = px.Y - radius; y <= px.Y + radius; y++)
+                {
+                    if (y < 0 || y >= raster.Rows)
+                        continue;
+                    for (int x = px.X - radius; x <= px.X + radius; x++)
+                    {
+                        if (x < 0 || x >= raster.Cols)
+                            continue;
+                        uint c = clr;
+                        if (antiAliasPixels)
+                        {
+                            double d = System.Math.Sqrt((x - px.X) * (x - px.X) + (y - px.Y) * (y - px.Y));
+                            double cover = System.Math.Clamp(size / 2d + 0.5 - d, 0, 1);
+                            if (cover <= 0)
+                                continue;
+                            c = (clr & 0x00FFFFFF) | ((uint)System.Math.Round((clr >> 24) * cover) << 24);
+                        }
+                        buf[raster.CellIndex(y, x)] = (int)c;
+                        anyPaint = true;
+                    }
+                }
+            }
+            if (anyPaint)
+                request.Splat(buf);
+            return anyPaint;
+        }
+
+        /// <summary>
         /// True when point fid of the points lies in or on the extent.
         /// </summary>
         public static bool HitTest<T>(T points, int fid, Extent extent) where T : IReadOnlyList<Point>

@@ -12,6 +12,11 @@ namespace Geospatial.Rendering.Layers
 {
     public class PolylineRenderLayer : VectorRenderLayer
     {
+        /// <summary>
+        /// Draws polylines held by other layers (such as topology arcs) into a plot request.
+        /// </summary>
+        public static Systems.IPolylineRenderer Renderer { get; set; } = new Systems.Rendering.CPUPolylineRenderer();
+
         private Extent _ext = Extent.NullExtent;
         private readonly IReadOnlyList<Polyline> _polylines;
         private SpatialIndex<Tuple<int, int>> _segSpIdx;

@@ -217,11 +217,11 @@ namespace Geospatial.Rendering.Layers
                 // allowed; duplicates are removed so each arc is drawn once.
                 FeatureSegmentSubsetHelpers.Dedupe(arcs);
                 
-                didPaint |= PolylineRenderLayer.Renderer.Render(
+                didPaint |= PolylineRenderLayer.Renderer.Render<Polyline, Topology>(
                     request: request,
-                    targetOutputDataset: Topology,
+                    model: Topology,
                     getPolyline: (idx, topo) => topo.GetArcPolyline(idx),
-                    indices: arcs,
+                    candidates: arcs,
                     symbology: VectorSymbology
                 );
                 

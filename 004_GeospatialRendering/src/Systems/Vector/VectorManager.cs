@@ -569,7 +569,7 @@ namespace Geospatial.Rendering.Systems.Vector {
 
                     // The shape cache is rebuilt from the cleared vector data, and the result
                     // becomes the set of shapes counted by VectorCount.
-                    var shapeCache = vm.UpdateShapeCache(vectorData);
+                    var shapeCache = vm.UpdateShapeCache(vectorData, 0, null);
 
                     vectorData.CurrentlyUsedShapeCache = shapeCache;
 
