@@ -8,7 +8,7 @@ using System.Runtime.CompilerServices;
 
 namespace Geospatial.Rendering
 {
-    public static class Convolution
+    public static partial class Convolution
     {
 
         /// <summary>

@@ -110,15 +110,21 @@ namespace Geospatial.Rendering
             }
         }
 
-        public Rasters.ResampleArgs AsResampleArgs(RasterDefinition query)
+        public Rasters.ResampleArgs AsResampleArgs(RasterDefinition query, bool initializeBufferToNoData = true)
         {
             // The current interpolation mode and ratio are copied into the args, so later changes
             // here do not affect them.
             return new Rasters.ResampleArgs(query, InterpolationMode)
             {
-                ResampleCellSizeRatio = ResampleCellSizeRatio
+                ResampleCellSizeRatio = ResampleCellSizeRatio,
+                InitializeBufferToNoData = initializeBufferToNoData
             };
         }
+
+        /// <summary>
+        /// The surface fill is painted unless the hillshade is on and set to replace it.
+        /// </summary>
+        public bool IsSurfaceFillEnabled => !HillshadeProperties.IsEnabled || !HillshadeProperties.OverrideSurfaceFillPaint;
 
         public HillshadeProperties HillshadeProperties
         {
