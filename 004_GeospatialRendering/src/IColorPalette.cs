@@ -1,4 +1,4 @@
-using System.Drawing;
+using System.Windows.Media;
 
 namespace Geospatial.Rendering;
 /// <summary>
