@@ -531,6 +531,14 @@ namespace Geospatial.Rendering
         /// <param name="nodata">Values to ignore.</param>
         /// <param name="values">Values to plot.</param>
         /// <param name="outputColorBuf">Color output in ARGB format.</param>
+        public void ParallelPaint(float nodata, Memory<float> values, Memory<int> outputColorBuf)
+        {
+            // The painting works on whole arrays, so pooled slices are copied in and back out.
+            var outArray = outputColorBuf.ToArray();
+            ParallelPaint(nodata, values.ToArray(), outArray);
+            outArray.CopyTo(outputColorBuf);
+        }
+
         public void ParallelPaint(float nodata, float[] values, int[] outputColorBuf)
         {
             // Breaks come only from the values in this buffer, one per colour. The inner fill is

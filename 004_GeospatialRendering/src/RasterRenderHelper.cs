@@ -60,7 +60,8 @@ public static class RasterRenderHelper
 
       if (symbology.IsSurfaceFillEnabled)
       {
-         var argb_own = SharedMemoryPool<int>.RentNoFill(totalCt, out var argb_mem);
+         // Zero-filled, since the fill leaves nodata cells as they are.
+         var argb_own = SharedMemoryPool<int>.Rent(totalCt, out var argb_mem);
          try
          {
             rs.SurfaceFill.ParallelPaint(NDV, values, argb_mem);

@@ -30,6 +30,16 @@ namespace Geospatial.Rendering.Layers
         List<IContextBase> GetLayerContextActions();
         List<IContextBase> GetMapContextActions(HitTestArgs hitTest);
         List<IMapHover> MapHover(HitTestArgs hitTest, PlotRequest plot);
+
+        /// <summary>
+        /// The hovers for a tooltip, which draws nothing: the hover actions get a one-cell request
+        /// at the query point to highlight into. The cache is not used.
+        /// </summary>
+        List<MapHover> MapHover(HitTestArgs hitTest, ref object cache)
+        {
+            using var plot = new PlotRequest(new Rasters.RasterDefinition(hitTest.QueryPoint, hitTest.Window.CellSize, 1, 1));
+            return MapHover(hitTest, plot).OfType<MapHover>().ToList();
+        }
     }
 
     public interface IRenderLayerCollection : IRenderLayer, IEnumerable<IRenderLayer>
