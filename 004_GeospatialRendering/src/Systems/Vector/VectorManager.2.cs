@@ -389,6 +389,24 @@ namespace Geospatial.Rendering.Systems.Vector
             RedrawPointVector(id, points);
         }
 
+        /// <summary>
+        /// A segment shown as points is its two end points; they are cached as points, since a
+        /// point vector is redrawn from points.
+        /// </summary>
+        public void UpdatePointVector(VectorID id, Segment seg)
+        {
+            var pts = new[] { seg.A, seg.B };
+            UpdateCachedData(id, pts);
+            RedrawPointVector(id, pts);
+        }
+
+        public void UpdatePointVector(VectorID id, IReadOnlyList<Segment> segments)
+        {
+            var pts = segments.SelectMany(s => new[] { s.A, s.B }).ToList();
+            UpdateCachedData(id, pts);
+            RedrawPointVector(id, pts);
+        }
+
         public void UpdatePointVector(VectorID id, Polyline line)
         {
             UpdateCachedData(id, line);
