@@ -591,7 +591,7 @@ namespace Geospatial.Rendering.Editing
         public override void PreviewInsertPoint(Point queryPt, int index, bool isOpenEnded = true)
         {
             // Polygon insertion always previews as open-ended, whatever value the caller passes.
-            PreviewInsertPointInternal(queryPt, index, false, isOpenEnded: true);
+            PreviewInsertPointInternal(queryPt, index, removeUnusedPreviewVectors: false, isOpenEnded: true);
         }
 
         public static implicit operator Polygon(EditablePolygon ep) => ep.Polygon;

@@ -491,7 +491,7 @@ public abstract class GenericEditablePointCollection<T> : EditableVector<T>, IEd
 			}
 
 			Point potentialDuplicate = ptCollection[ptIdx];
-			if (pt.EqualXY(ref potentialDuplicate))
+			if (pt.EqualXY(potentialDuplicate))
 			{
 				return true;
 			}

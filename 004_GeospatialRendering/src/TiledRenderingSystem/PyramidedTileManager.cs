@@ -1145,10 +1145,10 @@ namespace Geospatial.Rendering.TiledRenderingSystem
 		private PixelRange GetBufferedOnscreenTiles(RasterDefinition raster, PyramidLevel pyramidLevel, int buffer = 2)
 		{
 			// Rows grow downward, so MaxY gives the smallest row and MinY the largest.
-			int minRow = pyramidLevel.WorldTileRaster.Row(in raster.Extent.MaxY);
-			int maxRow = pyramidLevel.WorldTileRaster.Row(in raster.Extent.MinY);
-			int minCol = pyramidLevel.WorldTileRaster.Col(in raster.Extent.MinX);
-			int maxCol = pyramidLevel.WorldTileRaster.Col(in raster.Extent.MaxX);
+			int minRow = pyramidLevel.WorldTileRaster.Row(raster.Extent.MaxY);
+			int maxRow = pyramidLevel.WorldTileRaster.Row(raster.Extent.MinY);
+			int minCol = pyramidLevel.WorldTileRaster.Col(raster.Extent.MinX);
+			int maxCol = pyramidLevel.WorldTileRaster.Col(raster.Extent.MaxX);
 
 			// Happens sometimes during big leaps of scale during pinch-zooming
 			if (minRow == int.MinValue || minRow == int.MaxValue
@@ -1874,14 +1874,14 @@ namespace Geospatial.Rendering.TiledRenderingSystem
 			// Screen X and Y are floored to a column and row, and the center of that screen cell
 			// is returned. Sub-pixel positions within a pixel all map to the same world point.
 			Pixel screenCoord = new Pixel((int)Math.Floor(screenPoint.Y), (int)Math.Floor(screenPoint.X));
-			return this.LiveScreenRaster.CellCenter(in screenCoord);
+			return this.LiveScreenRaster.CellCenter(screenCoord);
 		}
 
 		public Pixel ConvertWorldCoordinateToScreenPixel(Point worldCoord)
 		{
 			if (!this.IsValid()) return Pixel.NullPixel;
 
-			return this.LiveScreenRaster.CellIndex2D(in worldCoord);
+			return this.LiveScreenRaster.CellIndex2D(worldCoord);
 		}
 
 		public Point ConvertWorldCoordinateToScreenPoint(Point worldCoord)

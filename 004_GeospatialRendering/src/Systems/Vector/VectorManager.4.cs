@@ -29,6 +29,12 @@ public partial class VectorManager<
     }
 
     /// <summary>
+    /// Lists of lines are drawn as the segments of all of them.
+    /// </summary>
+    private void RedrawSegmentVector<T>(VectorID id, IReadOnlyList<T> lines) where T : IReadOnlyList<Segment>
+        => RedrawSegmentVector(id, lines.SelectMany(l => l).ToList());
+
+    /// <summary>
     /// Throws if the shape created for this vector is not a SegmentShape; both endpoints are mapped
     /// before the segment is assigned, so the shape never holds a half-transformed segment.
     /// </summary>
@@ -51,7 +57,7 @@ public partial class VectorManager<
     private void RedrawLineVector<T>(VectorID id, IReadOnlyList<T> lines) where T : IReadOnlyList<Point>
     {
         
-        InternalRedrawVector(id,
+        InternalRedrawVector<T>(id,
             lines,
             InitializePolylineCollection,
             UpdatePolylineCollection,
@@ -61,7 +67,7 @@ public partial class VectorManager<
     private void RedrawLineVector(VectorID id, IReadOnlyList<Memory<Point>> lines)
     {
         
-        InternalRedrawVector(id,
+        InternalRedrawVector<Memory<Point>>(id,
             lines,
             InitializePolylineCollection,
             UpdatePolylineCollection,
@@ -140,7 +146,7 @@ public partial class VectorManager<
 
     private void RedrawPolygonVector(VectorID id, IReadOnlyList<Memory<Point>> polygons)
     {
-        InternalRedrawVector(id,
+        InternalRedrawVector<Memory<Point>>(id,
             polygons,
             InitializePolygonCollection,
             UpdatePolylineCollection,
@@ -159,7 +165,7 @@ public partial class VectorManager<
 
     private void RedrawComplexPolygonVector<T>(VectorID id, IReadOnlyList<T> polygons) where T : ComplexPolygon
     {
-        InternalRedrawVector(id,
+        InternalRedrawVector<T>(id,
             polygons,
             InitializeComplexPolygonCollection,
             UpdateComplexPolygons,

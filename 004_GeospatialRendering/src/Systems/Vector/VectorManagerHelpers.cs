@@ -1,5 +1,6 @@
 using Geospatial.Systems.Shapes;
 using Geospatial.Vectors;
+using IPolygon = Geospatial.Systems.Shapes.IPolygon;
 using Microsoft.Extensions.Logging;
 using Utility.Logging;
 
