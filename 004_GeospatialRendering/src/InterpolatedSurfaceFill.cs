@@ -155,7 +155,7 @@ namespace Geospatial.Rendering
             // sqrt(1e6) = 1000.
             var approxCells = Math.Sqrt(topoExtent.Area / (1000d * 1000d / 100)); // 0.1 mile cell size
             const int bins = 1024;
-            var interpModeUsed = InterpolationMode.NearestNeighbors;
+            var interpModeUsed = InterpolationMode.Nearest;
             const float noDataEstimate = -9999;  // could be problem - eh. 
 
             var histogram = Histogram.ComputeFrom(raster.Resample(new ResampleArgs(new RasterDefinition(topoExtent, approxCells), interpModeUsed)), bins, approxCells, noDataEstimate);
@@ -176,7 +176,7 @@ namespace Geospatial.Rendering
             
             var approxCells = Math.Sqrt(topoExtent.Area / (1000d * 1000d / 100)); // 0.1 mile cell size
             const int bins = 1024;
-            var interpModeUsed = InterpolationMode.NearestNeighbors;
+            var interpModeUsed = InterpolationMode.Nearest;
             const float noDataEstimate = -9999;  // could be problem - eh. 
 
             var histogram = Histogram.ComputeFrom(raster.Resample(new ResampleArgs(new RasterDefinition(topoExtent, approxCells), interpModeUsed)), bins, approxCells, noDataEstimate);
@@ -228,7 +228,7 @@ namespace Geospatial.Rendering
 
             var approxCells = Math.Sqrt(topoExtent.Area / (1000d * 1000d / 100)); // 0.1 mile cell size
             const int bins = 1024;
-            var interpModeUsed = InterpolationMode.NearestNeighbors;
+            var interpModeUsed = InterpolationMode.Nearest;
             const float noDataEstimate = -9999;  // could be problem - eh. 
             var resampleArgs = new RasterDefinition(topoExtent, approxCells);
             var resampledData = new List<IList<float>>();

@@ -37,7 +37,7 @@ namespace Geospatial.Rendering
         /// Defaults are a smoothing radius of 15, bilinear interpolation and a resample ratio of 1.
         /// </summary>
         public const float DefaultSmoothingRadius = 15;
-        public const Rasters.InterpolationMode DefaultInterpolationMode = Rasters.InterpolationMode.Bilinear;
+        public const Rasters.InterpolationMode DefaultInterpolationMode = Rasters.InterpolationMode.Linear;
         public const float DefaultRenderRatio = 1f;
 
         private HillshadeProperties _hillshadeProps = new HillshadeProperties();

@@ -42,7 +42,7 @@ namespace Geospatial.Rendering.Layers
 
 				// Nearest-neighbour sampling keeps category codes intact; interpolating would mix
 				// classes into codes that do not exist.
-				var args = new ResampleArgs(plot.RasterQuery, InterpolationMode.NearestNeighbor);
+				var args = new ResampleArgs(plot.RasterQuery, InterpolationMode.Nearest);
 				_raster.Resample(args, ref buffer);
 
 				// A second buffer is needed because the color map reads from the values buffer

@@ -42,7 +42,7 @@ namespace Geospatial.Rendering.Layers
             // its place is what gets stored and painted afterwards.
             using var scratch = plot.DataScratchSpace.Acquire();
             float[] paintData = scratch.Buffer;
-            if(RasterSymbology.InterpolationMode == InterpolationMode.SmoothingSpline)
+            if(RasterSymbology.InterpolationMode == InterpolationMode.Smooth)
             {
                 // The smoothing radius is turned into whole pixels. For example, a radius of 25 at
                 // a cell size of 10 rounds to 3. A value of 0 falls back to plain bilinear.
@@ -58,14 +58,14 @@ namespace Geospatial.Rendering.Layers
                     // neighbours at the edges. Only the inner range, shrunk by r, is copied back.
                     RasterDefinition bigger = rd.ExtendRaster(r);
                     PixelRange pr = bigger.FullRange().Buffer(-r);
-                    _raster.Resample(new ResampleArgs(bigger, InterpolationMode.Bilinear), ref scratchRaster);
+                    _raster.Resample(new ResampleArgs(bigger, InterpolationMode.Linear), ref scratchRaster);
                     scratchRaster = Convolution.ConvolveBoxSAT_NoDataAware(scratchRaster, bigger, r, 1, 0);
 
                     RasterOperations.CopyTo(bigger, scratchRaster, pr, rd, paintData);
                 }
                 else
                 {
-                    _raster.Resample(new ResampleArgs(rd, InterpolationMode.Bilinear), ref paintData);
+                    _raster.Resample(new ResampleArgs(rd, InterpolationMode.Linear), ref paintData);
                 }
             }
             else
