@@ -55,6 +55,7 @@ namespace Geospatial.Rendering.Layers
             if (SurfaceFillMode != TinSurfaceFillMode.None) painted |= RenderSurface(plot);
             if (RenderEdges) painted |= RenderSegments(plot);
             if (RenderPoints) painted |= RenderPointSymbols(plot);
+            if (LabelTris || LabelEdges || LabelPoints) AddIndexLabels(plot);
             return painted;
         }
 
@@ -367,5 +368,123 @@ namespace Geospatial.Rendering.Layers
         {
             return triIdx * 3 + edgeIdx;
         }
+
+        #region Index labels and point selection
+
+        /// <summary>
+        /// Label each triangle (at its centroid), edge (at its middle) or point in view with its
+        /// index in its TIN.
+        /// </summary>
+        public bool LabelTris { get; set; }
+        public bool LabelEdges { get; set; }
+        public bool LabelPoints { get; set; }
+
+        private void AddIndexLabels(PlotRequest plot)
+        {
+            var ext = plot.RasterQuery.Extent;
+            if (LabelPoints)
+                foreach (var tp in EnsureGetPointSpatialIndex().GetElements(ext, true))
+                    plot.AddLabel(new Systems.LazyLabelDefinition<int>(i => $"Point {i}", tp.Item2, _tins[tp.Item1].Points[tp.Item2]));
+            if (LabelEdges)
+                foreach (var tp in EnsureGetSegmentSpatialIndex().GetElements(ext, true))
+                {
+                    var seg = GetSegment(_tins[tp.Item1], tp.Item2);
+                    plot.AddLabel(new Systems.LazyLabelDefinition<int>(i => $"Edge {i}", tp.Item2,
+                        new Point((seg.A.X + seg.B.X) / 2, (seg.A.Y + seg.B.Y) / 2)));
+                }
+            if (LabelTris)
+                foreach (var tp in EnsureGetTriangleSpatialIndex().GetElements(ext, true))
+                    plot.AddLabel(new Systems.LazyLabelDefinition<int>(i => $"Triangle {i}", tp.Item2, _tins[tp.Item1].Triangles[tp.Item2].Centroid()));
+        }
+
+        /// <summary>
+        /// The selected TIN points, numbered through the TINs in order: the points of the second
+        /// TIN follow those of the first.
+        /// </summary>
+        public SelectedSet SelectedSet { get; } = new();
+
+        private int PointOffset(int tinIdx)
+        {
+            int offset = 0;
+            for (int i = 0; i < tinIdx; i++)
+                offset += _tins[i].Count;
+            return offset;
+        }
+
+        private Point SelectablePoint(int index)
+        {
+            foreach (var tin in _tins)
+            {
+                if (index < tin.Count)
+                    return tin[index];
+                index -= tin.Count;
+            }
+            throw new ArgumentOutOfRangeException(nameof(index));
+        }
+
+        /// <summary>
+        /// The nearest point within the hit distance of the query, or -1.
+        /// </summary>
+        private int HitTestPoint(HitTestArgs args)
+        {
+            double tol = VectorRenderLayer.HitTestPixelCount * args.Window.CellSize;
+            int best = -1;
+            double bestDist = double.MaxValue;
+            foreach (var tp in EnsureGetPointSpatialIndex().GetElements(args.QueryPoint, tol, true))
+            {
+                double d = _tins[tp.Item1][tp.Item2].DistanceTo(args.QueryPoint);
+                if (d <= tol && d < bestDist)
+                {
+                    bestDist = d;
+                    best = PointOffset(tp.Item1) + tp.Item2;
+                }
+            }
+            return best;
+        }
+
+        public bool Select(Extent selectExt, SelectMode mode)
+        {
+            if (selectExt.IsInfinite())
+                return VectorRenderLayer.InfiniteExtentSelectHelper(SelectedSet, mode, _tins.Sum(t => t.Count));
+            var hits = EnsureGetPointSpatialIndex().GetElements(selectExt, true)
+                .Where(tp => selectExt.ContainsOrTouches(_tins[tp.Item1][tp.Item2]))
+                .Select(tp => PointOffset(tp.Item1) + tp.Item2).ToList();
+            return VectorRenderLayer.SelectHelperPoint(hits, null, mode, SelectedSet);
+        }
+
+        /// <summary>
+        /// Points are not selected by a line, as topology nodes are not.
+        /// </summary>
+        public bool Select(Polyline intersectionLine, SelectMode mode) => false;
+
+        /// <summary>
+        /// Selects the point under the query by the mode; a miss clears the selection.
+        /// </summary>
+        public bool Select(HitTestArgs selectArgs, SelectMode mode)
+        {
+            int hit = HitTestPoint(selectArgs);
+            if (hit < 0)
+            {
+                SelectedSet.Clear();
+                return false;
+            }
+            VectorRenderLayer.SelectHelperPoint(new[] { hit }, selectArgs, mode, SelectedSet);
+            return true;
+        }
+
+        public IList<object> GetSelectedVectors() => SelectedSet.Elements.Select(i => (object)SelectablePoint(i)).ToList();
+
+        public IList<object> GetHitTestVectors(HitTestArgs args, out int hitTestedIdx)
+        {
+            hitTestedIdx = HitTestPoint(args);
+            return hitTestedIdx < 0 ? new List<object>() : new List<object> { SelectablePoint(hitTestedIdx) };
+        }
+
+        /// <summary>
+        /// TINs carry no geometry version, so there is nothing to freeze while rendering.
+        /// </summary>
+        public ISpatialVersion GetSpatialVersionContext() => null;
+
+        #endregion
     }
 }
