@@ -1,3 +1,4 @@
+using Geospatial.Rasters.Convolution;
 using Geospatial.Systems.Shapes;
 using Geospatial.Vectors;
 using IPolygon = Geospatial.Systems.Shapes.IPolygon;
