@@ -9,7 +9,6 @@ using Geospatial;
 using Geospatial.Rendering;
 using LabelDefinition = Geospatial.Rendering.Systems.LabelDefinition;
 using GeospatialPoint = Geospatial.Vectors.Point;
-using UtilityPoint = Utility.PushPull.Point;
 
 namespace Geospatial.Rendering.Systems.Vector
 {
