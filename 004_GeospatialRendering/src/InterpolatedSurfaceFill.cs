@@ -5,6 +5,7 @@ using System.Windows.Media;
 using Geospatial.Rasters;
 using Geospatial.Vectors;
 using Utility;
+using Parallel = Utility.Parallel;
 using Utility.Extensions;
 
 namespace Geospatial.Rendering
@@ -154,7 +155,7 @@ namespace Geospatial.Rendering
             // sqrt(1e6) = 1000.
             var approxCells = Math.Sqrt(topoExtent.Area / (1000d * 1000d / 100)); // 0.1 mile cell size
             const int bins = 1024;
-            var interpModeUsed = InterpolationMode.NearestNeighbors;
+            var interpModeUsed = InterpolationMode.Nearest;
             const float noDataEstimate = -9999;  // could be problem - eh. 
 
             var histogram = Histogram.ComputeFrom(raster.Resample(new ResampleArgs(new RasterDefinition(topoExtent, approxCells), interpModeUsed)), bins, approxCells, noDataEstimate);
@@ -175,7 +176,7 @@ namespace Geospatial.Rendering
             
             var approxCells = Math.Sqrt(topoExtent.Area / (1000d * 1000d / 100)); // 0.1 mile cell size
             const int bins = 1024;
-            var interpModeUsed = InterpolationMode.NearestNeighbors;
+            var interpModeUsed = InterpolationMode.Nearest;
             const float noDataEstimate = -9999;  // could be problem - eh. 
 
             var histogram = Histogram.ComputeFrom(raster.Resample(new ResampleArgs(new RasterDefinition(topoExtent, approxCells), interpModeUsed)), bins, approxCells, noDataEstimate);
@@ -227,7 +228,7 @@ namespace Geospatial.Rendering
 
             var approxCells = Math.Sqrt(topoExtent.Area / (1000d * 1000d / 100)); // 0.1 mile cell size
             const int bins = 1024;
-            var interpModeUsed = InterpolationMode.NearestNeighbors;
+            var interpModeUsed = InterpolationMode.Nearest;
             const float noDataEstimate = -9999;  // could be problem - eh. 
             var resampleArgs = new RasterDefinition(topoExtent, approxCells);
             var resampledData = new List<IList<float>>();
@@ -530,6 +531,14 @@ namespace Geospatial.Rendering
         /// <param name="nodata">Values to ignore.</param>
         /// <param name="values">Values to plot.</param>
         /// <param name="outputColorBuf">Color output in ARGB format.</param>
+        public void ParallelPaint(float nodata, Memory<float> values, Memory<int> outputColorBuf)
+        {
+            // The painting works on whole arrays, so pooled slices are copied in and back out.
+            var outArray = outputColorBuf.ToArray();
+            ParallelPaint(nodata, values.ToArray(), outArray);
+            outArray.CopyTo(outputColorBuf);
+        }
+
         public void ParallelPaint(float nodata, float[] values, int[] outputColorBuf)
         {
             // Breaks come only from the values in this buffer, one per colour. The inner fill is

@@ -1,5 +1,7 @@
+using Geospatial.Rasters.Convolution;
 using Geospatial.Systems.Shapes;
 using Geospatial.Vectors;
+using IPolygon = Geospatial.Systems.Shapes.IPolygon;
 using Microsoft.Extensions.Logging;
 using Utility.Logging;
 
