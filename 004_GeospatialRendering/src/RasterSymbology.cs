@@ -37,7 +37,7 @@ namespace Geospatial.Rendering
         /// Defaults are a smoothing radius of 15, bilinear interpolation and a resample ratio of 1.
         /// </summary>
         public const float DefaultSmoothingRadius = 15;
-        public const Rasters.InterpolationMode DefaultInterpolationMode = Rasters.InterpolationMode.Bilinear;
+        public const Rasters.InterpolationMode DefaultInterpolationMode = Rasters.InterpolationMode.Linear;
         public const float DefaultRenderRatio = 1f;
 
         private HillshadeProperties _hillshadeProps = new HillshadeProperties();
@@ -110,15 +110,21 @@ namespace Geospatial.Rendering
             }
         }
 
-        public Rasters.ResampleArgs AsResampleArgs(RasterDefinition query)
+        public Rasters.ResampleArgs AsResampleArgs(RasterDefinition query, bool initializeBufferToNoData = true)
         {
             // The current interpolation mode and ratio are copied into the args, so later changes
             // here do not affect them.
             return new Rasters.ResampleArgs(query, InterpolationMode)
             {
-                ResampleCellSizeRatio = ResampleCellSizeRatio
+                ResampleCellSizeRatio = ResampleCellSizeRatio,
+                InitializeBufferToNoData = initializeBufferToNoData
             };
         }
+
+        /// <summary>
+        /// The surface fill is painted unless the hillshade is on and set to replace it.
+        /// </summary>
+        public bool IsSurfaceFillEnabled => !HillshadeProperties.IsEnabled || !HillshadeProperties.OverrideSurfaceFillPaint;
 
         public HillshadeProperties HillshadeProperties
         {
