@@ -18,7 +18,7 @@ namespace Geospatial.Rasters
         /// <value>
         /// The total count of tiles.
         /// </value>
-        int TileCount { get; }
+        int TileCount => TiledRasterDefinition.CellCount;
 
         /// <summary>
         /// Gets the size of any square tile in this data source.
@@ -29,7 +29,7 @@ namespace Geospatial.Rasters
         int TileSize { get; }
 
         // note that it is up to the user to supply multithreaded function calls/responses.
-        bool CanReadTilesInParallel { get; }
+        bool CanReadTilesInParallel => true;
 
         /// <summary>
         /// Gets the raster definition based on the tile count size, and the tile size. this represents a tiled representation so
@@ -45,7 +45,28 @@ namespace Geospatial.Rasters
         /// </summary>
         /// <param name="tileIdx">Index of the tile.</param>
         /// <param name="data">The data.</param>
-        void ReadTile(Pixel tileIdx, ref T[] data);
+        void ReadTile(Pixel tileIdx, ref T[] data)
+        {
+            int n = TileSize * TileSize;
+            if (data == null || data.Length < n) data = new T[n];
+            ReadBlock(tileIdx.To1D(TiledRasterDefinition.Cols), data.AsMemory(0, n));
+        }
+
+        /// <summary>
+        /// Reads one tile (block) by its row-major index into block, TileSize * TileSize values.
+        /// A provider implements either this or ReadTile; each is written in terms of the other.
+        /// The default returns true once the tile is read.
+        /// </summary>
+        bool ReadBlock(long blockIndex, Memory<T> block)
+        {
+            T[] data = null;
+            ReadTile(TiledRasterDefinition.CellIndex2D(blockIndex), ref data);
+            data.AsSpan(0, block.Length).CopyTo(block.Span);
+            return true;
+        }
+
+        /// <summary>A tile is one square block of TileSize cells per side.</summary>
+        BlockSize BlockSize => new BlockSize(TileSize, TileSize);
     }
 
     /// <summary>

@@ -251,6 +251,8 @@ namespace Geospatial.Rasters
             CellIndex2D(idx1D, out int r, out int c);
             return new Pixel(r, c);
         }
+        /// <summary>The same for a 64-bit index, as block and tile indices are passed.</summary>
+        public Pixel CellIndex2D(long idx1D) => CellIndex2D(checked((int)idx1D));
         public Pixel CellIndex2D(Point pt)
         {
             return new Pixel(Row(pt.Y), Col(pt.X));
@@ -873,6 +875,7 @@ namespace Geospatial.Rasters
         {
             return CellExtent(px.Row, px.Column);
         }
+        public Extent CellExtent(long cellIdx) => CellExtent(checked((int)cellIdx));
         public Extent CellExtent(int cellIdx)
         {
             // Integer division and remainder here; for non-negative indexes this matches
@@ -905,6 +908,7 @@ namespace Geospatial.Rasters
         }
         #endregion
         #region "--------------- Constructors based on cells --------"
+        public RasterDefinition GetCellRasterDefinition(long cellIdx, int cellsPerSide) => GetCellRasterDefinition(checked((int)cellIdx), cellsPerSide);
         public RasterDefinition GetCellRasterDefinition(int cellIdx, int cellsPerSide)
         {
             //Compute the cell extent and then make a raster from that with the given number of cells
