@@ -236,8 +236,9 @@ namespace Geospatial.Vectors
         }
 
         /// <summary>
-        /// True when pt lies within tolerance of the line through A and B, ahead of A. isMatch tells
-        /// whether the segment itself reaches pt (it lies between A and B, within tolerance).
+        /// True when pt lies within tolerance of the infinite line through A and B. isMatch tells
+        /// whether it lies ahead of A, in the direction of B (a point the segment, extended, runs
+        /// into rather than one behind its start).
         /// </summary>
         public bool IsColinear(Point pt, double tolerance, out bool isMatch)
         {
@@ -245,9 +246,7 @@ namespace Geospatial.Vectors
             double len = Length;
             if (len == 0) return false;
             if (Math.Abs(PerpendicularSignedDistance(pt)) > tolerance) return false;
-            double along = (DeltaX * (pt.X - A.X) + DeltaY * (pt.Y - A.Y)) / len;
-            if (along <= 0) return false;
-            isMatch = along <= len + tolerance;
+            isMatch = DeltaX * (pt.X - A.X) + DeltaY * (pt.Y - A.Y) > 0;
             return true;
         }
         #endregion

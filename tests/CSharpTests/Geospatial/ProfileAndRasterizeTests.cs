@@ -1,0 +1,53 @@
+using Geospatial.PairedData;
+using Geospatial.Rasters;
+using Geospatial.Vectors;
+using Geospatial.Vectors.Rasterizers;
+
+namespace CSharpTests.Geospatial;
+
+public class ProfileAndRasterizeTests
+{
+	private static Polygon Square(double min, double max) =>
+		new Polygon(new[] { new Point(min, min), new Point(max, min), new Point(max, max), new Point(min, max) });
+
+	[Fact]
+	public void TinProfileAlongALineFollowsThePlane()
+	{
+		// z = x + 2y; the cut runs along y = 5 from x = 1 to x = 9.
+		var corners = new[] { new Point(0, 0), new Point(10, 0), new Point(10, 10), new Point(0, 10) };
+		var perimeter = new Polygon(corners, corners.Select(p => p.X + 2 * p.Y).ToList());
+		var mass = new PointCollection(new[] { new Point(3, 7), new Point(6, 2) }, new[] { 17.0, 10.0 });
+		Tin tin = new DelaunayTinFactory().ComputeTIN(perimeter, null, mass);
+
+		var line = new Polyline(new[] { new Point(1, 5), new Point(9, 5) });
+		var profiles = new StationElevationProfile[1];
+		tin.ComputeProfiles(new List<Polyline> { line }, profiles);
+
+		var profile = profiles[0];
+		Assert.True(profile.Count >= 2);
+		Assert.Equal(0, profile.Stations[0], 6);
+		Assert.Equal(8, profile.Stations[profile.Count - 1], 6);
+		for (int i = 0; i < profile.Count; i++)
+			Assert.Equal(1 + profile.Stations[i] + 10, profile.Values[i], 6);
+	}
+
+	[Fact]
+	public void PolygonRasterizerTakesCentresInsideAndEdgesWhenPartial()
+	{
+		var raster = new RasterDefinition(new Extent(0, 10, 0, 10), 1.0);
+		var rasterizer = new PolygonRasterizer(raster);
+		var square = Square(2, 5);
+
+		var inside = new HashSet<int>();
+		rasterizer.Rasterize(square, i => inside.Add(i));
+		Assert.Equal(9, inside.Count);
+		Assert.Contains(raster.CellIndex(new Point(3.5, 3.5)), inside);
+
+		// The partial pass adds the cells the polygon's edges run through.
+		var partial = new HashSet<int>();
+		rasterizer.RasterizePartialPixel(square, i => partial.Add(i));
+		Assert.Superset(inside, partial);
+		Assert.Contains(raster.CellIndex(new Point(5.5, 3.5)), partial);
+		Assert.DoesNotContain(raster.CellIndex(new Point(7.5, 3.5)), partial);
+	}
+}
