@@ -545,6 +545,15 @@ namespace Geospatial.Rasters
                 destRaster, destData);
         }
 
+        /// <summary>The same copy into a block of memory; destination cells outside the overlap keep their values.</summary>
+        public static void CopyTo<T>(RasterDefinition sourceRaster, T[] sourceData,
+            RasterDefinition destRaster, Memory<T> destData) where T : struct
+        {
+            T[] dest = destData.ToArray();
+            CopyTo(sourceRaster, sourceData, destRaster, dest);
+            dest.CopyTo(destData);
+        }
+
         public static void CopyTo(RasterDefinition sourceRaster, float[] sourceData, PixelRange sourceMask,
             RasterDefinition destRaster, float[] destData)
         {

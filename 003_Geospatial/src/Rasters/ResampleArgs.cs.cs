@@ -79,6 +79,14 @@ namespace Geospatial.Rasters
                 Utility.Buffers.ArraySetAll(outData, noData);
         }
 
+        /// <summary>A clone that leaves the caller's buffer as it is instead of filling it with no data.</summary>
+        public ResampleArgs CloneWithoutBufferClear()
+        {
+            var dup = Clone();
+            dup.InitializeBufferToNoData = false;
+            return dup;
+        }
+
         public ResampleArgs Clone()
         {
             // Copies every settable property. A new property must be added here, or Transform and
