@@ -52,7 +52,7 @@ namespace Geospatial.Rasterizers
 
         public GaugedTimeSeriesResampler(IList<TimeSeriesGauge> gauges, ISpatialInterpolator interpolator)
         {
-            gauges.ThrowIfNullOrEmpty(nameof(gauges));
+            if (gauges == null || gauges.Count == 0) throw new ArgumentException("Value cannot be null or empty.", nameof(gauges));
             if (interpolator == null) throw new ArgumentNullException(nameof(interpolator));
             this.Gauges = gauges.ToList();
             // evaluation points:

@@ -53,7 +53,7 @@ namespace Geospatial.Rasters.Classifications
         {
             // NaN needs IsNaN because NaN never equals itself. Float.MaxValue and -9999 are also
             // treated as no-data.
-            Values.RemoveWhere(kvp => kvp.Value == float.MaxValue || kvp.Value == -9999f || float.IsNaN(kvp.Value));
+            foreach (var key in Values.Where(kvp => kvp.Value == float.MaxValue || kvp.Value == -9999f || float.IsNaN(kvp.Value)).Select(kvp => kvp.Key).ToList()) Values.Remove(key);
         }
 
         private static Dictionary<string, float> MakeDictionary()
