@@ -113,3 +113,49 @@ public class RasterSeriesIndexTests
 		Assert.NotEqual(0.0, p.Y, 3);
 	}
 }
+
+public class GaugeInterpolationTests
+{
+	[Fact]
+	public void GaugesAreInterpolatedOntoTheGridAtEachTime()
+	{
+		// Two gauges, west (x = 0.5) and east (x = 3.5), on a 4 x 1 grid; nearest-gauge interpolation.
+		var t0 = new DateTime(2021, 6, 1);
+		var west = new TimeSeriesGauge(new TimeSeries(new[] { t0, t0.AddHours(1) }, new[] { 1.0, 3.0 }), new Point(0.5, 0.5));
+		var east = new TimeSeriesGauge(new TimeSeries(new[] { t0, t0.AddHours(1) }, new[] { 10.0, 30.0 }), new Point(3.5, 0.5));
+		var resampler = new global::Geospatial.Rasterizers.SimpleTimeSeriesResampler(new List<TimeSeriesGauge> { west, east }, new TakeNearestInterpolator());
+
+		var raster = new RasterDefinition(new Extent(0, 4, 0, 1), 1.0);
+		float[] data = null;
+		resampler.Resample(new ResampleArgs(raster), t0.AddMinutes(30), ref data);
+
+		Assert.Equal(2f, data[0], 4);   // west gauge half way from 1 to 3
+		Assert.Equal(20f, data[3], 4);  // east gauge half way from 10 to 30
+	}
+}
+
+public class LandCoverParameterTests
+{
+	[Fact]
+	public void ManningsNFromLandCoverWithAPolygonOverride()
+	{
+		// Land cover: class 1 (Forest) for x < 2, class 2 (Water) beyond; a polygon marks cell
+		// (0.5, 0.5) as Water too.
+		var ext = new Extent(0, 4, 0, 1);
+		var cover = new FunctionalResampler<int>(ext, 0, p => p.X < 2 ? 1 : 2);
+		var classes = new global::Geospatial.Rasters.Classifications.Classification(new Dictionary<int, string> { { 1, "Forest" }, { 2, "Water" } });
+		var overrides = new List<Tuple<Polygon, int>>
+		{
+			Tuple.Create(new Polygon(new[] { new Point(0, 0), new Point(1, 0), new Point(1, 1), new Point(0, 1) }), 2)
+		};
+		var landCover = new global::Geospatial.Rasters.Classifications.ClassificationResampler(cover, overrides, classes);
+		var n = new global::Geospatial.Rasters.Classifications.Parameter("Manning's n", new Dictionary<string, float> { { "Forest", 0.1f }, { "Water", 0.03f } });
+		var nRaster = new global::Geospatial.Rasters.Classifications.ParameterResampler(landCover, n);
+
+		var raster = new RasterDefinition(ext, 1.0);
+		float[] data = null;
+		nRaster.Resample(new ResampleArgs(raster), 0, ref data);
+
+		Assert.Equal(new[] { 0.03f, 0.1f, 0.03f, 0.03f }, data);
+	}
+}
