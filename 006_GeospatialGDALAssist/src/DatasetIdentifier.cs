@@ -83,7 +83,7 @@ namespace Geospatial.GDALAssist
         {
             // Only the filename is made relative; the driver and subdataset parts are copied as
             // they are.
-            var relFile = FileHelpers.MakeRelative(Filename, pathRelativeBase);
+            var relFile = FileHelpers.MakeRelativeOLD(Filename, pathRelativeBase);
             if (HasDriver && HasSubdataset)
                 return Driver + ":" + relFile.InDoubleQuotes() + ":" + Subdataset;
             else

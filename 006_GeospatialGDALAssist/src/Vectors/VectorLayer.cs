@@ -168,6 +168,8 @@ namespace Geospatial.GDALAssist.Vectors
             // With the filter set, this count includes only the features that intersect the
             // extent.
             int total = (int)GetFeatureCount();
+            // Counting may move some drivers' read cursor (OpenFileGDB does), so reading restarts.
+            _lyr.ResetReading();
             var intersectedPolys = new List<ComplexPolygonCollection>();
             int blankPolys = 0;
             int fNumber = 0;
