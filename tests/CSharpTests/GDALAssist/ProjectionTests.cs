@@ -2,6 +2,7 @@ using Geospatial.GDALAssist;
 
 namespace CSharpTests.GDALAssist;
 
+[Collection("GDAL")]
 public class ProjectionTests
 {
 	[Fact]

@@ -1,0 +1,34 @@
+using Geospatial.GDALAssist;
+
+namespace CSharpTests.GDALAssist;
+
+[Collection("GDAL")]
+public class ExecutablesTests
+{
+	public ExecutablesTests() => GDALSetup.InitializeMultiplatform();
+
+	[Fact]
+	public void TheCommandLineToolsRun()
+	{
+		string dir = GdalInputs.NewFolder();
+		string tif = GdalInputs.WriteGeoTiff(dir);
+		string Q(string name) => "\"" + Path.Combine(dir, name) + "\"";
+
+		Executables.GdalWarp("-t_srs EPSG:4326 \"" + tif + "\" " + Q("wgs.tif"), out _, out _);
+		Executables.GdalBuildVRT(new[] { tif, Path.Combine(dir, "wgs.tif") }, Path.Combine(dir, "all.vrt"), out _, out _);
+		Executables.GdalAddo(tif, new[] { 2 }, false, out _, out _);
+		Executables.GdalInfo("\"" + tif + "\"", out string info, out _);
+		Assert.Contains("Overviews: 2x2", info);
+
+		string so = "", se = "";
+		Executables.GdalContour(tif, Path.Combine(dir, "contours.shp"), 2f, ref so, ref se);
+		Executables.OgrInfo("-so " + Q("contours.shp") + " contours", out string ogrInfo, out _);
+		Assert.Contains("Geometry: Line String", ogrInfo);
+		Executables.Ogr2ogr("-f GPKG " + Q("contours.gpkg") + " " + Q("contours.shp"), out _, out _);
+		Executables.GdalRasterize("-burn 1 -ot Byte -tr 10 10 " + Q("contours.gpkg") + " " + Q("burnt.tif"), out _, out _);
+
+		foreach (var f in new[] { "wgs.tif", "all.vrt", "contours.gpkg", "burnt.tif" })
+			Assert.True(File.Exists(Path.Combine(dir, f)), f);
+		Directory.Delete(dir, true);
+	}
+}
