@@ -462,7 +462,7 @@ namespace Geospatial.Vectors {
                 retn.Add(new Point(FacePoints[face.fpA].Point));
                 if (face.InternalPoints != null) { retn.AddRange(face.InternalPoints); }
                 retn.Add(new Point(FacePoints[face.fpB].Point));
-                if (face.InternalPoints != null) { retn.AddRangeReverse(face.InternalPoints); }
+                if (face.InternalPoints != null) { retn.AddRange(Enumerable.Reverse(face.InternalPoints)); }
                 return retn;
             }
             // Faces are walked in the cell's stored order. A face is followed fpA to fpB when the
@@ -479,7 +479,7 @@ namespace Geospatial.Vectors {
                         if (face.fpB == -1) { continue; }
                         retn.Add(new Point(FacePoints[face.fpB].Point));
                     }
-                    if (face.InternalPoints != null) { retn.AddRangeReverse(face.InternalPoints); }
+                    if (face.InternalPoints != null) { retn.AddRange(Enumerable.Reverse(face.InternalPoints)); }
                     if (face.fpA != -1) { retn.Add(new Point(FacePoints[face.fpA].Point)); }
                 }
             }
@@ -495,7 +495,7 @@ namespace Geospatial.Vectors {
                 retn.Add(new Point(FacePoints[face.fpA].Point));
                 if (face.InternalPoints != null) { retn.AddRange(face.InternalPoints); }
                 retn.Add(new Point(FacePoints[face.fpB].Point));
-                if (face.InternalPoints != null) { retn.AddRangeReverse(face.InternalPoints); }
+                if (face.InternalPoints != null) { retn.AddRange(Enumerable.Reverse(face.InternalPoints)); }
                 return retn;
             }
             // Unlike CellPolygonPoints, internal points are added only for faces where the cell is
@@ -1249,7 +1249,7 @@ namespace Geospatial.Vectors {
             return LazyThreadsafe<SpatialIndex<int>>.AllocateOnce(ref _cellSpatialIndex, _cellSpIdxLock, () => ComputeCellSpatialIndex(true));
         }
 
-        private SpatialIndex<int> ComputeCellSpatialIndex(bool skipVirtualCells) {
+        public SpatialIndex<int> ComputeCellSpatialIndex(bool skipVirtualCells) {
             if (!IsReadable) { return SpatialIndex<int>.DefaultSpatialIndex(); }
             var cellSpIdx = new SpatialIndex<int>(_extent, SpatialIndex.ReasonableBinCount(Cells.Length));
             if (skipVirtualCells) {
@@ -1302,7 +1302,7 @@ namespace Geospatial.Vectors {
             return LazyThreadsafe<SpatialIndex<int>>.AllocateOnce(ref _faceSpatialIndex, _faceSpIdxLock, ComputeFaceSpatialIndex);
         }
 
-        private SpatialIndex<int> ComputeFaceSpatialIndex() {
+        public SpatialIndex<int> ComputeFaceSpatialIndex() {
             if (Faces.Count == 0 || !_extent.IsValid()) { return SpatialIndex<int>.DefaultSpatialIndex(); }
             var faceSpIdx = new SpatialIndex<int>(_extent, SpatialIndex.ReasonableBinCount(Faces.Count));
             for (int i = 0; i < Faces.Count; i++) {
