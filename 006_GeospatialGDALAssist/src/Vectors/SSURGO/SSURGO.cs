@@ -64,8 +64,8 @@ namespace Geospatial.GDALAssist.Vectors.SSURGO
             if (prog == null) { prog = ProgressReporter.None(); }
             // Reading takes the first 80 percent of progress and the reprojection the remaining
             // 20, so the two sub-reporters cover 0 to 100 without overlap.
-            ActionProgressReporter subProg = prog.WithProgressModifier(0, 0.8f);
-            ActionProgressReporter tfProg = prog.WithProgressModifier(80, 0.2f);
+            var subProg = prog.WithProgressModifier(0, 0.8f);
+            var tfProg = prog.WithProgressModifier(80, 0.2f);
 
             using (VectorLayer sourcelayer = GetPolygonLayer())
             {
