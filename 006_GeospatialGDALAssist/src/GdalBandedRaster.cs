@@ -247,7 +247,7 @@ namespace Geospatial.GDALAssist
             var pNdx = points.Filter(pt => rDef.Contains(pt), out var mtx);
             var idxs = pNdx.Select(pt => rDef.CellIndex(pt)).ToList();
 
-            var data = gdr.ReadPixels<T>(profileIndex, idxs);
+            var data = gdr.ReadPixels<T>(profileIndex + 1, idxs);
 
             //If last is not found, then they all were found.
             if (mtx[points.Count - 1] == points.Count - 1)
