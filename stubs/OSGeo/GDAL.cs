@@ -10,12 +10,12 @@ public enum Access { GA_ReadOnly = 0, GA_Update = 1 }
 /// <summary>GDALDataType values of gdal.h.</summary>
 public enum DataType
 {
-    GDT_Unknown = 0, GDT_Byte = 1, GDT_UInt16 = 2, GDT_Int16 = 3, GDT_UInt32 = 4, GDT_Int32 = 5,
+    GDT_Byte = 1, GDT_UInt16 = 2, GDT_Int16 = 3, GDT_UInt32 = 4, GDT_Int32 = 5,
     GDT_Float32 = 6, GDT_Float64 = 7
 }
 
 /// <summary>GDALResampleAlg values of gdalwarper.h.</summary>
-public enum ResampleAlg { GRA_NearestNeighbour = 0, GRA_Bilinear = 1, GRA_Cubic = 2, GRA_CubicSpline = 3, GRA_Lanczos = 4, GRA_Average = 5 }
+public enum ResampleAlg { GRA_NearestNeighbour = 0 }
 
 public static class Gdal
 {

@@ -10,8 +10,8 @@ namespace OSGeo.OGR;
 /// <summary>OGRwkbGeometryType values of ogr_core.h.</summary>
 public enum wkbGeometryType : uint
 {
-    wkbUnknown = 0, wkbPoint = 1, wkbLineString = 2, wkbPolygon = 3, wkbMultiPoint = 4, wkbMultiLineString = 5,
-    wkbMultiPolygon = 6, wkbGeometryCollection = 7, wkbNone = 100, wkbLinearRing = 101,
+    wkbPoint = 1, wkbLineString = 2, wkbPolygon = 3, wkbMultiPoint = 4, wkbMultiLineString = 5,
+    wkbMultiPolygon = 6, wkbNone = 100, wkbLinearRing = 101,
     wkbPointM = 2001, wkbLineStringM = 2002, wkbPolygonM = 2003, wkbMultiPointM = 2004, wkbMultiLineStringM = 2005, wkbMultiPolygonM = 2006,
     wkbPointZM = 3001, wkbLineStringZM = 3002, wkbPolygonZM = 3003, wkbMultiPointZM = 3004, wkbMultiLineStringZM = 3005, wkbMultiPolygonZM = 3006,
     wkbPoint25D = 0x80000001, wkbLineString25D = 0x80000002, wkbPolygon25D = 0x80000003, wkbMultiPoint25D = 0x80000004,
@@ -20,7 +20,6 @@ public enum wkbGeometryType : uint
 
 public static class Ogr
 {
-    public const int OGRERR_NONE = 0;
     public const int OGRERR_CORRUPT_DATA = 5;
     public const int OGRERR_UNSUPPORTED_SRS = 7;
 
@@ -40,11 +39,10 @@ public sealed class Driver : IDisposable
     Driver(IntPtr h) => Handle = h;
     internal static Driver Wrap(IntPtr h) => h == IntPtr.Zero ? null : new Driver(h);
 
-    public string GetName() => Str(GDALGetDriverShortName(Handle));
-
     public DataSource CreateDataSource(string name, string[] options)
     {
         using var opts = new Csl(options);
+        // A vector data source has no raster size, bands or pixel type (GDT_Unknown).
         return DataSource.Wrap(CheckHandle(GDALCreate(Handle, name, 0, 0, 0, 0, opts.Ptr)));
     }
 

@@ -7,7 +7,7 @@ using static OSGeo.Native;
 namespace OSGeo.OSR;
 
 /// <summary>OSRAxisMappingStrategy values of ogr_srs_api.h.</summary>
-public enum AxisMappingStrategy { OAMS_TRADITIONAL_GIS_ORDER = 0, OAMS_AUTHORITY_COMPLIANT = 1, OAMS_CUSTOM = 2 }
+public enum AxisMappingStrategy { OAMS_TRADITIONAL_GIS_ORDER = 0 }
 
 public static class Osr
 {
