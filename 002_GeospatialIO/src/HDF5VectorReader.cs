@@ -350,6 +350,29 @@ namespace Geospatial.IO
             return new RasterDefinition(new Point(left, top), cellsize, rows, cols);
         }
 
+        public static void WriteAttribute(H5Writer hw, string objectName, Extent extent, string attributePrefix = "Extent")
+        {
+            hw.WriteAttribute(objectName, $"{attributePrefix} Left", extent.MinX);
+            hw.WriteAttribute(objectName, $"{attributePrefix} Right", extent.MaxX);
+            hw.WriteAttribute(objectName, $"{attributePrefix} Bottom", extent.MinY);
+            hw.WriteAttribute(objectName, $"{attributePrefix} Top", extent.MaxY);
+        }
+
+        /// <summary>
+        /// Returns null if any of the four attributes is missing.
+        /// </summary>
+        public static Extent? TryReadExtent(H5Reader hr, string objectName, string attributePrefix = "Extent")
+        {
+            double left = 0, right = 0, bottom = 0, top = 0;
+            if (!hr.TryReadAttributeScalar(objectName, $"{attributePrefix} Left", ref left) ||
+                !hr.TryReadAttributeScalar(objectName, $"{attributePrefix} Right", ref right) ||
+                !hr.TryReadAttributeScalar(objectName, $"{attributePrefix} Bottom", ref bottom) ||
+                !hr.TryReadAttributeScalar(objectName, $"{attributePrefix} Top", ref top))
+                return null;
+
+            return new Extent(left, right, bottom, top);
+        }
+
         /// <summary>
         /// Points go to "&lt;prefix&gt; Points" and triangles to "&lt;prefix&gt; Connectivity".
         /// TryReadTin reads back from the same names.

@@ -27,7 +27,11 @@ namespace Geospatial.Vectors
         /// <summary>
         /// TargetMissing means the file does not hold the mesh, or a part of it, that was asked for.
         /// </summary>
-        TargetMissing
+        TargetMissing,
+        /// <summary>
+        /// CompleteWithGeometry means the mesh was read back whole, geometry included.
+        /// </summary>
+        CompleteWithGeometry
     }
 
     /// <summary>
