@@ -76,6 +76,14 @@ namespace Geospatial.Rasters
             return _bins.IsNullOrEmpty();
         }
 
+        /// <summary>
+        /// True when every value counted was the same: Minimum equals Maximum (bin width 0).
+        /// </summary>
+        public bool IsSingleValue()
+        {
+            return !IsNull() && _maximum == _minimum;
+        }
+
         public static Histogram NullHistogram()
         {
             // Zero bins with Minimum = Maximum = 0, so the bin width works out to 0/0 = NaN.
@@ -110,6 +118,41 @@ namespace Geospatial.Rasters
                 }
             }
 
+            return histo;
+        }
+
+        /// <summary>
+        /// Histogram of the cells of raster (values holds one value per cell) whose centres lie in
+        /// polygon; each such cell that is not noDataValue adds the raster's cell area. A null
+        /// polygon takes every cell.
+        /// </summary>
+        public static Histogram ComputeFrom(Memory<float> values, RasterDefinition raster, Polygon polygon, int binCt, float noDataValue = RasterExtensionMethods.DefaultNoDataValue)
+        {
+            var span = values.Span;
+            bool[] mask = null;
+            if (polygon != null)
+            {
+                mask = new bool[raster.CellCount];
+                polygon.Rasterize(raster, mask, PixelRangeOptions.CenterPixelCovered);
+            }
+
+            float rMin = float.MaxValue;
+            float rMax = float.MinValue;
+            for (int i = 0; i < raster.CellCount; i++)
+            {
+                if ((mask != null && !mask[i]) || span[i] == noDataValue) continue;
+                if (span[i] < rMin) rMin = span[i];
+                if (span[i] > rMax) rMax = span[i];
+            }
+            if (rMin > rMax)
+                return NullHistogram();
+
+            Histogram histo = new Histogram(rMin, rMax, binCt);
+            for (int i = 0; i < raster.CellCount; i++)
+            {
+                if ((mask != null && !mask[i]) || span[i] == noDataValue) continue;
+                histo.AddArea(span[i], raster.CellArea);
+            }
             return histo;
         }
 

@@ -1145,10 +1145,10 @@ namespace Geospatial.Rendering.TiledRenderingSystem
 		private PixelRange GetBufferedOnscreenTiles(RasterDefinition raster, PyramidLevel pyramidLevel, int buffer = 2)
 		{
 			// Rows grow downward, so MaxY gives the smallest row and MinY the largest.
-			int minRow = pyramidLevel.WorldTileRaster.Row(in raster.Extent.MaxY);
-			int maxRow = pyramidLevel.WorldTileRaster.Row(in raster.Extent.MinY);
-			int minCol = pyramidLevel.WorldTileRaster.Col(in raster.Extent.MinX);
-			int maxCol = pyramidLevel.WorldTileRaster.Col(in raster.Extent.MaxX);
+			int minRow = pyramidLevel.WorldTileRaster.Row(raster.Extent.MaxY);
+			int maxRow = pyramidLevel.WorldTileRaster.Row(raster.Extent.MinY);
+			int minCol = pyramidLevel.WorldTileRaster.Col(raster.Extent.MinX);
+			int maxCol = pyramidLevel.WorldTileRaster.Col(raster.Extent.MaxX);
 
 			// Happens sometimes during big leaps of scale during pinch-zooming
 			if (minRow == int.MinValue || minRow == int.MaxValue
@@ -1599,13 +1599,20 @@ namespace Geospatial.Rendering.TiledRenderingSystem
 			tile.RenderTile.TryDisposeAndReturnToPool(false, RenderTile.SharedPool);
 		}
 
+		/// <summary>
+		/// The outlines of the tiles on screen, drawn by the debug tile-outline vector.
+		/// </summary>
+		private object DebugTileOutlinesInternal()
+			=> _activeTiles.Where(t => t.RenderTask is not null)
+				.Select(t => Polygon.FromExtent(t.RenderTask!.TileRaster.Extent)).ToList();
+
 		public void DebugToggleTileOutlines()
 		{
 			if (_tileBackgroundVec.IsNull())
 			{
 				_tileBackgroundVec = VectorManager.AddLineVector(
 					new Point(0, 0),
-					new VectorSymbology(System.Drawing.Color.FromArgb(255, 255, 115, 0), 2, default(System.Drawing.Color))
+					new VectorSymbology(System.Windows.Media.Color.FromArgb(255, 255, 115, 0), 2, default(System.Windows.Media.Color))
 				);
 				VectorManager.SetVectorDynamicDataSource(_tileBackgroundVec, DebugTileOutlinesInternal);
 			}
@@ -1797,6 +1804,17 @@ namespace Geospatial.Rendering.TiledRenderingSystem
 		}
 
 		/// <summary>
+		/// The raster of one tile: 256 by 256 cells of the level's cell size, whose upper-left
+		/// corner is that of cell (row, column) of the level's tile raster.
+		/// </summary>
+		private static RasterDefinition GetTileRaster(PyramidLevel pyramidLevel, Pixel tileIndex)
+		{
+			var tiles = pyramidLevel.WorldTileRaster;
+			var upperLeft = new Point(tiles.Left + tileIndex.Column * tiles.CellSize, tiles.Top - tileIndex.Row * tiles.CellSize);
+			return new RasterDefinition(upperLeft, pyramidLevel.CellSize, 256, 256);
+		}
+
+		/// <summary>
 		/// Creates an entirely new render task.
 		/// </summary>
 		private RenderTask GetNewRenderTask(PyramidLevel pyramidLevel, Pixel tileIndex)
@@ -1856,14 +1874,14 @@ namespace Geospatial.Rendering.TiledRenderingSystem
 			// Screen X and Y are floored to a column and row, and the center of that screen cell
 			// is returned. Sub-pixel positions within a pixel all map to the same world point.
 			Pixel screenCoord = new Pixel((int)Math.Floor(screenPoint.Y), (int)Math.Floor(screenPoint.X));
-			return this.LiveScreenRaster.CellCenter(in screenCoord);
+			return this.LiveScreenRaster.CellCenter(screenCoord);
 		}
 
 		public Pixel ConvertWorldCoordinateToScreenPixel(Point worldCoord)
 		{
 			if (!this.IsValid()) return Pixel.NullPixel;
 
-			return this.LiveScreenRaster.CellIndex2D(in worldCoord);
+			return this.LiveScreenRaster.CellIndex2D(worldCoord);
 		}
 
 		public Point ConvertWorldCoordinateToScreenPoint(Point worldCoord)
