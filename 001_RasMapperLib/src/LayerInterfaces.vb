@@ -44,3 +44,12 @@ Public Interface IHasRRRSLayer
     Property RiverStationDecimalPlaces As Integer
     Property UnitsRiverStation As SharedData.EnumRSUnits
 End Interface
+
+''' <summary>
+''' A layer of land cover classification polygons: each feature's class name, and a hash of the
+''' polygons and names (to see whether tables built from them are out of date).
+''' </summary>
+Public Interface ILandCoverClassificationLayer
+    Function GetClassificationName(fid As Integer) As String
+    Sub HashAppend(hash As Utilities.Hash)
+End Interface

@@ -1792,7 +1792,7 @@ Public Class RASD2FlowArea
 		For meshIDX As Integer = 0 To FeatureCount() - 1
 			Dim meshName As String = GetFeatureName(meshIDX)
 			Dim mesh As MeshFV2D = Me.Mesh(meshIDX)
-			Dim pointms As New Geospatial.Vectors.PointMs
+			Dim pointms As New PointMs
 			pointms.Capacity = mesh.NonVirtualCellCount
 			For cellIndex As Integer = 0 To mesh.NonVirtualCellCount - 1
 				Dim cell = mesh.Cell(cellIndex)
@@ -2452,12 +2452,12 @@ Public Class RASD2FlowArea
 			SetPartialMesh(fid, Nothing)
 		End If
 	End Sub
-	Public Sub NotifyMeshInputsChanged(pgon As Geospatial.Vectors.Polygon)
+	Public Sub NotifyMeshInputsChanged(pgon As Polygon)
 		' A polygon is tested through the polyline overload.
-		NotifyMeshInputsChanged(CType(pgon, Geospatial.Vectors.Polyline))
+		NotifyMeshInputsChanged(CType(pgon, Polyline))
 	End Sub
 
-	Public Sub NotifyMeshInputsChanged(pline As Geospatial.Vectors.Polyline)
+	Public Sub NotifyMeshInputsChanged(pline As Polyline)
 		If Not Me.IsEditingData Then
 			Return
 		End If
@@ -2469,13 +2469,13 @@ Public Class RASD2FlowArea
 				Continue For
 			End If
 			Dim pg = Mesh(fid).Perimeter
-			If Not Geospatial.Vectors.Polygon.IsValidPolygon(pg) Then Continue For
-			If Not Geospatial.Vectors.Polyline.IsValidPolyline(pline) Then Continue For
+			If Not Polygon.IsValidPolygon(pg) Then Continue For
+			If Not Polyline.IsValidPolyline(pline) Then Continue For
 			If pg.ContainsOrIntersects(pline) Then NotifyMeshInputsChanged(fid)
 		Next
 	End Sub
 
-	Public Sub NotifyMeshInputsChanged(pt As Geospatial.Vectors.PointM)
+	Public Sub NotifyMeshInputsChanged(pt As PointM)
 		If Not Me.IsEditingData Then
 			Return
 		End If
@@ -2485,13 +2485,13 @@ Public Class RASD2FlowArea
 				Continue For
 			End If
 			Dim pg = Mesh(fid).Perimeter
-			If Not Geospatial.Vectors.Polygon.IsValidPolygon(pg) Then Continue For
+			If Not Polygon.IsValidPolygon(pg) Then Continue For
 			If pg.Contains(pt) Then NotifyMeshInputsChanged(fid)
 
 		Next
 	End Sub
 
-	Public Sub NotifyMeshInputsChanged(pts As IEnumerable(Of Geospatial.Vectors.PointM))
+	Public Sub NotifyMeshInputsChanged(pts As IEnumerable(Of PointM))
 		If Not Me.IsEditingData Then
 			Return
 		End If
