@@ -164,12 +164,12 @@ namespace Geospatial.Rendering
         }
 
         /// <summary>
-        /// Drops what was drawn before and splats the buffer onto the cleared request.
+        /// Drops what the request held from an earlier render (see <see cref="Clear"/>) and
+        /// splats the buffer onto it.
         /// </summary>
         public void ClearAndSplat(Memory<int> bufARGB)
         {
-            Array.Clear(_argb);
-            SplatCount = 0;
+            Clear();
             Splat(bufARGB);
         }
 
