@@ -61,8 +61,7 @@ namespace Geospatial.Rendering.Layers
 
 
         /// <summary>
-        /// The non-short-circuit | makes every stage run. The result is true if any of them
-        /// painted.
+        /// Renders with no cache kept between renders.
         /// </summary>
         public virtual bool Render(PlotRequest request)
         {
@@ -70,6 +69,10 @@ namespace Geospatial.Rendering.Layers
             return Render(request, ref cache);
         }
 
+        /// <summary>
+        /// The non-short-circuit | makes every stage run. The result is true if any of them
+        /// painted.
+        /// </summary>
         public virtual bool Render(PlotRequest request, ref object cache) => PreRender(request) | RenderInternal(request, ref cache) | PostRender(request);
 
         protected virtual bool PreRender(PlotRequest request)
