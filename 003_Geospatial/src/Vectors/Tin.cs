@@ -932,6 +932,42 @@ namespace Geospatial.Vectors {
 		}
 
 		/// <summary>
+		/// The edge joining points pA and pB. t is a starting hint (any triangle index, or -1); on
+		/// return it is a triangle that has the edge. When no triangle joins the two points this
+		/// throws, or with throwOnNotFound false returns the null edge definition.
+		/// </summary>
+		public EdgeDefinition FindEdge(int pA, int pB, ref int t, bool throwOnNotFound = true) {
+			if (t < 0 || t >= TriangleDefinition.Count || TriangleDefinition[t].Point012ByGlobalIdx(pA) < 0) {
+				if (t < 0 || t >= TriangleDefinition.Count) { t = 0; }
+				FindTriangleAndNearestPointIndexThreadsafe(Points[pA], ref t, out _);
+				if (t < 0 || TriangleDefinition[t].Point012ByGlobalIdx(pA) < 0) {
+					t = -1;
+					for (int i = 0; i < TriangleDefinition.Count && t < 0; i++)
+						if (!TriangleDefinition[i].IsDeleted && TriangleDefinition[i].Point012ByGlobalIdx(pA) >= 0) t = i;
+				}
+			}
+			if (t >= 0) {
+				foreach (int ti in TrianglesAroundPointCCW(pA, t)) {
+					if (TriangleDefinition[ti].Point012ByGlobalIdx(pB) >= 0) {
+						t = ti;
+						return GetEdgeDefinition(ti, pA, pB);
+					}
+				}
+			}
+			if (throwOnNotFound) { throw new ArgumentException($"No edge joins points {pA} and {pB}."); }
+			return EdgeDefinition.NullEdgeDefinition();
+		}
+
+		/// <summary>
+		/// The triangle containing point, searched from the hint t, and its corner p nearest the
+		/// point; t and the return value are -1 outside the TIN.
+		/// </summary>
+		public int FindTriangleAndNearestPointIndex(Point point, ref int t, out int p) {
+			FindTriangleAndNearestPointIndexThreadsafe(point, ref t, out p);
+			return t;
+		}
+
+		/// <summary>
 		/// Return a list ordered Counter-Clockwise around the given point.
 		/// </summary>
 		public List<int> TrianglesAroundPointCCW(int point, int startingTriangle) {
