@@ -85,6 +85,28 @@ namespace Geospatial.Rasters
         }
 
         /// <summary>
+        /// True when the two ranges overlap or touch with no integer between them, so that they
+        /// make one range together: [1,3] with [4,6] or [2,5], but not [5,6].
+        /// </summary>
+        public bool IsConesecutiveOrOverlappingWith(Range1D other)
+        {
+            return !IsStrictlyBeforeWithGap(other) && !IsStrictlyAfterWithGap(other);
+        }
+
+        /// <summary>
+        /// The union of two sorted lists of separate ranges, again sorted with touching and
+        /// overlapping ranges joined (each of b is added through InsertInto). Neither input changes.
+        /// </summary>
+        public static Utility.DataStructures.CompactList<Range1D> Merge(IList<Range1D> a, IList<Range1D> b)
+        {
+            var merged = new List<Range1D>(a);
+            foreach (var r in b) InsertInto(merged, r);
+            var retn = new Utility.DataStructures.CompactList<Range1D>();
+            foreach (var r in merged) retn.Add(r);
+            return retn;
+        }
+
+        /// <summary>
         /// Keeps the list sorted by Start with no overlapping or adjacent ranges, and assumes that
         /// on entry. Inserting [4,6] into [0,3],[7,9],[12,15] gives [0,9],[12,15].
         /// </summary>
