@@ -45,75 +45,105 @@ namespace Geospatial.Rasters
         }
 
  
-        public void Resample(ResampleArgs args, int profileIndex, Memory<T> outData, ResampleCache? cache = null)
+        public bool CanResampleInParallel => _baseRes.CanResampleInParallel && (_altBandedResampler?.CanResampleInParallel ?? true);
+
+        /// <summary>
+        /// Base band into a scratch buffer, the second source's step at the same time into outData
+        /// (no-data when it has none), then composeInPlace(base, outData).
+        /// </summary>
+        public void Resample(ResampleArgs args, int profileIndex, ref T[] outData)
         {
-            args.EnsureBuffer(outData, NoDataValue);
-
             int len = args.Raster.CellCount;
-            using var mem = SharedMemoryPool<T>.Rent(len, out Memory<T> alt);
-
-            // The caller's cache is split into one sub-cache per source, so the two resamplers
-            // never share cached state. The pair is created on first use, stored in SpatialCache
-            // and registered for disposal with the parent cache.
-            ResampleCache? cache0 = null, cache1 = null;
-            if (cache != null)
-            {
-                if (cache.SpatialCache is not Tuple<ResampleCache, ResampleCache> t)
-                {
-                    t = new Tuple<ResampleCache, ResampleCache>(new ResampleCache(), new ResampleCache());
-                    cache.SpatialCache = t;
-                    cache.TrackDisposable(t.Item1);
-                    cache.TrackDisposable(t.Item2);
-                }
-                cache0 = t.Item1;
-                cache1 = t.Item2;
-            }
-
-            _baseRes.Resample(args, profileIndex, alt, cache0);
+            if (outData == null || outData.Length != len)
+                outData = new T[len];
+            T[] alt = new T[len];
+            _baseRes.Resample(args, profileIndex, ref alt);
 
             DateTime time = _baseRes.Times[profileIndex];
             // A negative index means the second source has no step at this exact time.
             int altIndex = _altBandedResampler.IndexOfTime(time);
             if (altIndex >= 0)
-                _altBandedResampler.Resample(args, altIndex, outData, cache1);
+                _altBandedResampler!.Resample(args, altIndex, ref outData);
+            else
+                Array.Fill(outData, NoDataValue.GetValueOrDefault());
             _composeInPlace(alt, outData);
         }
 
-        public void Resample(ResampleArgs args, int bandStart, int bandCount, Memory<T>[] result)
+        public void Resample(ResampleArgs args, int profileIndex, Memory<T> outData, ResampleCache? cache = null)
         {
-            this.Resample_NaiiveLoop(args, bandStart, bandCount, result);
+            T[] result = null;
+            Resample(args, profileIndex, ref result);
+            result.AsMemory().CopyTo(outData);
+        }
+
+        public void Resample(ResampleArgs args, ref T[,] outData)
+        {
+            int n = args.Raster.CellCount;
+            if (outData == null || outData.GetLength(0) != ProfileCount || outData.GetLength(1) != n)
+                outData = new T[ProfileCount, n];
+            T[] band = null;
+            for (int b = 0; b < ProfileCount; b++)
+            {
+                Resample(args, b, ref band);
+                for (int i = 0; i < n; i++)
+                    outData[b, i] = band[i];
+            }
+        }
+
+        public T[] SamplePoints(IList<Vectors.Point> points, int profileIndex)
+        {
+            T[] alt = _baseRes.SamplePoints(points, profileIndex);
+
+            DateTime time = _baseRes.Times[profileIndex];
+            int altIndex = _altBandedResampler.IndexOfTime(time);
+            T[] outData;
+            if (altIndex >= 0)
+                outData = _altBandedResampler!.SamplePoints(points, altIndex);
+            else
+            {
+                outData = new T[points.Count];
+                Array.Fill(outData, NoDataValue.GetValueOrDefault());
+            }
+
+            _composeInPlace(alt, outData);
+            return outData;
+        }
+
+        public T[,] SamplePoints(IList<Vectors.Point> points)
+        {
+            var ret = new T[ProfileCount, points.Count];
+            for (int b = 0; b < ProfileCount; b++)
+            {
+                var vals = SamplePoints(points, b);
+                for (int i = 0; i < vals.Length; i++)
+                    ret[b, i] = vals[i];
+            }
+            return ret;
         }
 
         public void SamplePoints(Memory<Vectors.Point> points, int profileIndex, Memory<T> outData)
         {
-            int len = points.Length;
-            using var mem = SharedMemoryPool<T>.Rent(len, out Memory<T> alt);
-
-            _baseRes.SamplePoints(points, profileIndex, alt);
-
-            DateTime time = _baseRes.Times[profileIndex];
-            int altIndex = _altBandedResampler.IndexOfTime(time);
-            if (altIndex >= 0)
-                _altBandedResampler.SamplePoints(points, altIndex, outData);
-            else
-                outData.Span.Fill(NoDataValue.GetValueOrDefault());
-
-            _composeInPlace(alt, outData);
+            SamplePoints(points.ToArray(), profileIndex).AsMemory().CopyTo(outData);
         }
 
-        public void SamplePoints(Memory<Vectors.Point> points, int startBandIndex, int bandCount, Memory<T>[] outData)
+        /// <summary>
+        /// Only the base series' own times can be asked for (CanInterpolateTimesteps is false).
+        /// </summary>
+        public void Resample(ResampleArgs args, DateTime time, ref T[] outData)
         {
-            this.SamplePoints_NaiiveLoop(points, startBandIndex, bandCount, outData);
-        }
-
-        public void Resample(ResampleArgs args, DateTime time, Memory<T> outData, ResampleCache? cache = null)
-        {
-            throw new NotImplementedException();
+            int idx = _baseRes.IndexOfTime(time);
+            if (idx < 0)
+                throw new ArgumentOutOfRangeException(nameof(time), time, "The composed series has no timestep at this time.");
+            Resample(args, idx, ref outData);
         }
 
         public TimeSeries SamplePointTimeSeries(Vectors.Point pt)
         {
-            throw new NotImplementedException();
+            var values = SamplePoints(new[] { pt });
+            var series = new double[ProfileCount];
+            for (int b = 0; b < ProfileCount; b++)
+                series[b] = System.Convert.ToDouble(values[b, 0]);
+            return new TimeSeries(Times, series);
         }
     }
 }

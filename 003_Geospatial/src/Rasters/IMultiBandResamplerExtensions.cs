@@ -81,7 +81,7 @@ namespace Geospatial.Rasters
         public static IResample<T> AsSingleProfile<T>(this IMultiBandResampler<T> rts, int profileIdx)
             where T : unmanaged, IEquatable<T>
         {
-            return new PinnedProfileResampler<T>(rts, profileIdx);
+            return new PinnedProfileResampler<T>(rts.AsBandedResampler(), profileIdx);
         }
 
         public static IRaster<T> AsSingleProfile<T>(this IMultiBandRaster<T> rts, int profileIdx)
@@ -93,7 +93,7 @@ namespace Geospatial.Rasters
         public static IMultiBandRaster<T> AsBandedRaster<T>(this IMultiBandResampler<T> resample, RasterDefinition rasterDef)
             where T : unmanaged, IEquatable<T>
         {
-            return new VirtualBandedRaster<T>(resample, rasterDef);
+            return new VirtualMultiBandRaster<T>(resample, rasterDef);
         }
 
         /// <summary>
@@ -103,19 +103,19 @@ namespace Geospatial.Rasters
             where T : unmanaged, IEquatable<T>
         {
             RasterDefinition def = new RasterDefinition(resample.ValidExtent, cellSize);
-            return new VirtualBandedRaster<T>(resample, def);
+            return new VirtualMultiBandRaster<T>(resample, def);
         }
 
         public static ITimeSeriesResampler<T> AsTimeSeriesResampler<T>(this IMultiBandResampler<T> resampler, IList<DateTime> timesteps)
             where T : unmanaged, IEquatable<T>
         {
-            return new VirtualTimeSeriesResampler<T>(resampler, timesteps);
+            return new VirtualTimeSeriesResampler<T>(resampler.AsBandedResampler(), timesteps);
         }
 
         public static ITimeSeriesRaster<T> AsTimeSeriesRaster<T>(this IMultiBandResampler<T> resampler, IList<DateTime> timesteps, RasterDefinition raster)
             where T : unmanaged, IEquatable<T>
         {
-            return new TimeSeriesRasterizer<T>(new VirtualTimeSeriesResampler<T>(resampler, timesteps), raster);
+            return new TimeSeriesRasterizer<T>(new VirtualTimeSeriesResampler<T>(resampler.AsBandedResampler(), timesteps), raster);
         }
 
         public static IMultiBandResampler<T> WithTransformer<T>(this IMultiBandResampler<T> baseRes, ISpatialTransformer transformer)

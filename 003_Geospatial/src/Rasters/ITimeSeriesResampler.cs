@@ -45,5 +45,11 @@ namespace Geospatial.Rasters
         /// Returns the full time history at one point.
         /// </summary>
         TimeSeries SamplePointTimeSeries(Point pt);
+
+        /// <summary>
+        /// Raised by a series that grows after it is made (a run still writing). A fixed series
+        /// never raises it, and by default keeps no handlers.
+        /// </summary>
+        event TimestepAddedEvent TimestepAdded { add { } remove { } }
     }
 }

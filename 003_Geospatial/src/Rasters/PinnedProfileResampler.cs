@@ -30,7 +30,7 @@ namespace Geospatial.Rasters
 
         public T SamplePoint(Point query)
         {
-            return _ts.SamplePoint(query, _pfIdx);
+            return _ts.SamplePoints(new[] { query }, _pfIdx)[0];
         }
 
         public T[] SamplePoints(IList<Point> points)

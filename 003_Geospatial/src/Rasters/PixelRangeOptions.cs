@@ -22,7 +22,14 @@ namespace Geospatial.Rasters
         /// Represents a precise resmapling where all data inside the polygon must be present to generate
         /// a vaild statistic.
         /// </summary>
-        CompletePixelCovered
+        CompletePixelCovered,
+        /// <summary>
+        /// Every pixel sharing area with the bounds, the bounds first snapped onto the grid lines
+        /// they lie within a ten-millionth of a pixel of, so that floating point noise on an edge
+        /// that coincides with a grid line adds no row or column. Used to find the part of one
+        /// grid that lies inside another grid's bounds.
+        /// </summary>
+        BoundsContained
     }
     #endregion
 }

@@ -62,6 +62,10 @@ namespace Geospatial.Rasters
         /// it to ignore a range edge sitting on a cell boundary.
         /// </summary>
         public double RoughlyEpsilon { get { return CellSize / 1e7; } }
+        /// <summary>
+        /// Fraction of a pixel within which PixelRangeOptions.BoundsContained snaps a bound onto a grid line.
+        /// </summary>
+        const double BoundsSnapFraction = 1e-7;
 
         public double CenterX { get { return (MinX + MaxX) / 2; } }
         public double CenterY { get { return (MinY + MaxY) / 2; } }
@@ -596,6 +600,18 @@ namespace Geospatial.Rasters
                     return false;
                 }
             }
+            else if (rangeOptions == PixelRangeOptions.BoundsContained)
+            {
+                // Row values are flipped WRT Y values: maxY gives the first row.
+                minRow = (int)Math.Floor(FractionalRow(maxY) + BoundsSnapFraction);
+                maxRow = (int)Math.Ceiling(FractionalRow(minY) - BoundsSnapFraction) - 1;
+                if (maxRow < minRow || maxRow < 0 || minRow > _rows - 1)
+                {
+                    minRow = -1;
+                    maxRow = -1;
+                    return false;
+                }
+            }
             else
             {
                 throw new NotImplementedException();
@@ -649,6 +665,17 @@ namespace Geospatial.Rasters
                 minCol = (int)Math.Ceiling(FractionalCol(minX));
                 maxCol = (int)Math.Floor(FractionalCol(maxX)) - 1;
                 if (maxCol < minCol)
+                {
+                    minCol = -1;
+                    maxCol = -1;
+                    return false;
+                }
+            }
+            else if (rangeOptions == PixelRangeOptions.BoundsContained)
+            {
+                minCol = (int)Math.Floor(FractionalCol(minX) + BoundsSnapFraction);
+                maxCol = (int)Math.Ceiling(FractionalCol(maxX) - BoundsSnapFraction) - 1;
+                if (maxCol < minCol || maxCol < 0 || minCol > _cols - 1)
                 {
                     minCol = -1;
                     maxCol = -1;

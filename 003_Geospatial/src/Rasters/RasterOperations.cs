@@ -788,6 +788,22 @@ namespace Geospatial.Rasters
 
         }
 
+        /// <summary>
+        /// Copies each target cell from the source cell its centre maps onto (nearest cell, through
+        /// targetToSourceTransformer). Target cells that map outside the source keep their values.
+        /// </summary>
+        public static void Warp<T>(RasterDefinition sourceRaster, Memory<T> sourceData, RasterDefinition targetRaster, Memory<T> targetData, ISpatialTransformer targetToSourceTransformer)
+        {
+            if (sourceData.Length < sourceRaster.CellCount)
+                throw new ArgumentException("Source buffer is smaller than the source raster.", nameof(sourceData));
+            if (targetData.Length < targetRaster.CellCount)
+                throw new ArgumentException("Target buffer is smaller than the target raster.", nameof(targetData));
+            Warp(sourceRaster, targetRaster, targetToSourceTransformer, (srcPx, targetPx) =>
+            {
+                targetData.Span[targetPx] = sourceData.Span[srcPx];
+            });
+        }
+
         /// <param name="payload">A function with parameters (index of current pixel in source data, index in target array) </param>
         public static void Warp(RasterDefinition sourceRaster, RasterDefinition targetRaster, 
             ISpatialTransformer targetToSourceTransformer, Action<int,int> payload)

@@ -74,4 +74,14 @@ internal class TransformedBandedResampler<T>(IMultiBandResampler<T> baseRes, ISp
     {
         this.SamplePoints_NaiiveLoop(points, startBandIndex, bandCount, outData);
     }
+
+    /// <summary>
+    /// The points are mapped back into the base resampler's space; results keep the order of the
+    /// points given.
+    /// </summary>
+    public void SamplePoints(Memory<Point> points, int bandIndex, Memory<T> outData)
+    {
+        var sourcePoints = _reversed.Transform(points);
+        _baseRes.SamplePoints(sourcePoints, bandIndex, outData);
+    }
 }
