@@ -106,7 +106,7 @@ namespace Geospatial.Rasters
         public static ITimeSeriesRaster<T> AsTimeSeriesRaster<T>(this IMultiBandRaster<T> resampler, IList<DateTime> timesteps)
             where T : unmanaged, IEquatable<T>
         {
-            return new VirtualTimeSeriesRaster<T>(resampler, timesteps);
+            return new VirtualTimeSeriesRaster<T>(resampler.ToBandedRasterView(), timesteps);
         }
     }
 }

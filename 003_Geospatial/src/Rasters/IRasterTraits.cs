@@ -23,5 +23,15 @@ namespace Geospatial.Rasters
     /// </summary>
     /// <typeparam name="T"></typeparam>
     public interface IRaster<T> : IResample<T>, ISurface<T>, IRasterDefinition where T : struct
-    { }
+    {
+        /// <summary>
+        /// Copies the cells of a pixel range of RasterDefinition, row-major, into outData
+        /// (range.RowCount * range.ColCount cells). By default the sub-grid is resampled with
+        /// nearest sampling, which reads each cell's own value.
+        /// </summary>
+        void GetRange(PixelRange range, System.Memory<T> outData)
+        {
+            Resample(new ResampleArgs(RasterDefinition.GetSubRaster(range), InterpolationMode.Nearest), outData);
+        }
+    }
 }

@@ -74,4 +74,40 @@ public class InterpolatedBandedResampler : IMultiBandResampler<float>
         };
         
     }
+
+    public void Resample(ResampleArgs args, int startBandIndex, int bandCount, Memory<float>[] outData)
+        => this.Resample_NaiiveLoop(args, startBandIndex, bandCount, outData);
+
+    /// <summary>
+    /// The same blend as Resample, at points: band 0 is the from surface, the last band the to
+    /// surface, bands between a linear blend; no-data on either side gives no-data.
+    /// </summary>
+    public void SamplePoints(Memory<Point> points, int bandIndex, Memory<float> outData)
+    {
+        if (bandIndex == 0)
+        {
+            _fromResampler.SamplePoints(points, outData);
+            return;
+        }
+        if (bandIndex == ProfileCount - 1)
+        {
+            _toResampler.SamplePoints(points, outData);
+            return;
+        }
+        _fromResampler.SamplePoints(points, outData);
+        var noDataValue = NoDataValue ?? default;
+        var other = new float[outData.Length];
+        _toResampler.SamplePoints(points, other);
+        var interpolation = (float)bandIndex / (float)(ProfileCount - 1);
+        var span1 = outData.Span;
+        for (var i = 0; i < span1.Length; i++)
+        {
+            var val1 = span1[i];
+            var val2 = other[i];
+            span1[i] = (val1 == noDataValue || val2 == noDataValue) ? noDataValue : val1 + (val2 - val1) * interpolation;
+        }
+    }
+
+    public void SamplePoints(Memory<Point> points, int startBandIndex, int bandCount, Memory<float>[] outData)
+        => this.SamplePoints_NaiiveLoop(points, startBandIndex, bandCount, outData);
 }

@@ -30,8 +30,9 @@ namespace Geospatial.Rasters
         public void Resample(ResampleArgs args, int bandIndex, Memory<T> outData, ResampleCache? cache = null)
         {
             // bandIndex must be in range for _bands. Only that band is resampled into outData.
-            var data = new RasterData<T>(RasterDefinition, _bands[bandIndex]);
-            data.Resample(args, outData);
+            T[] result = null;
+            RasterOperations.Resample(RasterDefinition, BandArray(bandIndex), args, ref result, NoDataValue ?? default);
+            result.AsMemory(0, Math.Min(result.Length, outData.Length)).CopyTo(outData);
         }
 
         public void Resample(ResampleArgs args, int startBandIndex, int bandCount, Memory<T>[] outData)

@@ -23,6 +23,17 @@ namespace Geospatial.Rasters
         }
 
         /// <summary>
+        /// Presents a Memory-based banded raster through the ref-array IBandedRaster form.
+        /// </summary>
+        public static IBandedRaster<T> ToBandedRasterView<T>(this IMultiBandRaster<T> raster)
+            where T : unmanaged, IEquatable<T>
+        {
+            if (raster is IBandedRaster<T> already)
+                return already;
+            return new MultiBandAsBandedRaster<T>(raster);
+        }
+
+        /// <summary>
         /// Index of the exact time in Times, or -1 when the series has no step at that time. Times
         /// must be ascending.
         /// </summary>
@@ -108,6 +119,29 @@ namespace Geospatial.Rasters
             var vals = new T[pts.Length];
             _res.SamplePoints(pts, profileIndex, vals);
             return vals;
+        }
+    }
+
+    /// <summary>
+    /// IBandedRaster view of an IMultiBandRaster: GetProfile reads the whole grid of one band.
+    /// </summary>
+    internal class MultiBandAsBandedRaster<T> : MultiBandAsBandedResampler<T>, IBandedRaster<T> where T : unmanaged, IEquatable<T>
+    {
+        private readonly IMultiBandRaster<T> _raster;
+
+        public MultiBandAsBandedRaster(IMultiBandRaster<T> raster) : base(raster)
+        {
+            _raster = raster;
+        }
+
+        public RasterDefinition RasterDefinition => _raster.RasterDefinition;
+
+        public void GetProfile(int profileIndex, ref T[] outData)
+        {
+            var def = _raster.RasterDefinition;
+            if (outData == null || outData.Length != def.CellCount)
+                outData = new T[def.CellCount];
+            _raster.GetRange(new PixelRange(0, def.Rows - 1, 0, def.Cols - 1), profileIndex, outData);
         }
     }
 
