@@ -29,7 +29,7 @@ namespace Geospatial.IO
                 throw new Exception(
                     @"GDAL is not initialized.");
             }
-            var projDBPath = Path.Combine(OperatingSystem.IsWindows() ? GDALSetup.GdalInitializedDataDirectory : "/usr/share/proj", "proj.db");
+            var projDBPath = Path.Combine(Environment.GetEnvironmentVariable("PROJ_LIB"), "proj.db");
             if (!File.Exists(projDBPath))
             {
                 throw new Exception("Could not find " + projDBPath);
