@@ -2,7 +2,7 @@ using Geospatial.Rasters;
 
 namespace Geospatial.IO
 {
-    public abstract class TiffTileWriter<T> : ITileWriter<T> where T : struct
+    public partial class TiffTileWriter<T> : ITileWriter<T> where T : unmanaged, IEquatable<T>
     {
         /// <summary>
         /// Every writer uses fixed 256x256 tiles.
@@ -13,14 +13,14 @@ namespace Geospatial.IO
         /// Can the WriteTile method parallelize efficiently?
         /// Depends on the implementation.
         /// </summary>
-        public abstract bool CanWriteTilesInParallel { get; }
+        public bool CanWriteTilesInParallel => true;
 
         /// <summary>
         /// Write the tile data to the file....
         /// </summary>
         /// <param name="tileIdx"></param>
         /// <param name="data"></param>
-        public abstract void WriteTile(Pixel tileIdx, T[] data);
+        public void WriteTile(Pixel tileIdx, T[] data) => _file.WriteTile(_directory, tileIdx.To1D(TiledRasterDefinition.Cols), data);
 
         /// <summary>
         /// Gets the location where the tiff file will be written.
