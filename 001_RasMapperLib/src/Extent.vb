@@ -249,6 +249,143 @@ Public Class Extent
         Return EnforceMinDimensions(dx, dy)
     End Function
 
+
+    Public ReadOnly Property Left As Double
+        Get
+            Return _minX
+        End Get
+    End Property
+    Public ReadOnly Property Right As Double
+        Get
+            Return _maxX
+        End Get
+    End Property
+    Public ReadOnly Property Top As Double
+        Get
+            Return _maxY
+        End Get
+    End Property
+    Public ReadOnly Property Bottom As Double
+        Get
+            Return _minY
+        End Get
+    End Property
+    Public ReadOnly Property UpperRight As PointM
+        Get
+            Return New PointM(_maxX, _maxY)
+        End Get
+    End Property
+    Public ReadOnly Property LowerRight As PointM
+        Get
+            Return New PointM(_maxX, _minY)
+        End Get
+    End Property
+    Public ReadOnly Property UpperMidside As PointM
+        Get
+            Return New PointM((_minX + _maxX) / 2, _maxY)
+        End Get
+    End Property
+    Public ReadOnly Property LowerMidside As PointM
+        Get
+            Return New PointM((_minX + _maxX) / 2, _minY)
+        End Get
+    End Property
+    Public ReadOnly Property LeftMidside As PointM
+        Get
+            Return New PointM(_minX, (_minY + _maxY) / 2)
+        End Get
+    End Property
+    Public ReadOnly Property RightMidside As PointM
+        Get
+            Return New PointM(_maxX, (_minY + _maxY) / 2)
+        End Get
+    End Property
+    Public ReadOnly Property CenterPointM As PointM
+        Get
+            Return New PointM((_minX + _maxX) / 2, (_minY + _maxY) / 2)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The centre as a point feature.
+    ''' </summary>
+    Public ReadOnly Property CenterPoint As Point
+        Get
+            Return New Point(CenterPointM)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Length of the diagonal.
+    ''' </summary>
+    Public ReadOnly Property DeltaXY As Double
+        Get
+            Return Math.Sqrt(DeltaX * DeltaX + DeltaY * DeltaY)
+        End Get
+    End Property
+
+    Public ReadOnly Property MaxDeltaXY As Double
+        Get
+            Return Math.Max(DeltaX, DeltaY)
+        End Get
+    End Property
+
+    Public Function IsFinite() As Boolean
+        Return MaxMinXYDefined AndAlso Not IsNullOrInfinite(Me)
+    End Function
+
+    ''' <summary>
+    ''' Grown by delta on every side.
+    ''' </summary>
+    Public Function Extend(delta As Double) As Extent
+        Return New Extent(_maxX + delta, _minX - delta, _maxY + delta, _minY - delta, MaxZ, MinZ, MaxM, MinM)
+    End Function
+
+    ''' <summary>
+    ''' Scaled by the ratio about its centre.
+    ''' </summary>
+    Public Function RatioAboutCenter(ratio As Double) As Extent
+        Dim c = CenterPointM
+        Dim hw = DeltaX * ratio / 2, hh = DeltaY * ratio / 2
+        Return New Extent(c.X + hw, c.X - hw, c.Y + hh, c.Y - hh, MaxZ, MinZ, MaxM, MinM)
+    End Function
+
+    Public Function Ratio(value As Double) As Extent
+        Return RatioAboutCenter(value)
+    End Function
+
+    Public Function ToPolygon() As Polygon
+        Return New Polygon(New PointMs From {New PointM(_minX, _minY), New PointM(_maxX, _minY), New PointM(_maxX, _maxY), New PointM(_minX, _maxY)})
+    End Function
+
+    ''' <summary>
+    ''' Distance from the box to the point; 0 inside.
+    ''' </summary>
+    Public Function DistanceTo(pt As PointM) As Double
+        Dim dx = Math.Max(0, Math.Max(_minX - pt.X, pt.X - _maxX))
+        Dim dy = Math.Max(0, Math.Max(_minY - pt.Y, pt.Y - _maxY))
+        Return Math.Sqrt(dx * dx + dy * dy)
+    End Function
+
+    Public Function Intersects(other As IExtent) As Boolean
+        Return MBROverlaps(other)
+    End Function
+
+    ''' <summary>
+    ''' The overlap of the two boxes (XY only); NullExtent when they do not overlap.
+    ''' </summary>
+    Public Function IntersectionXY(other As IExtent) As Extent
+        If Not MBROverlaps(other) Then Return NullExtent
+        Return New Extent(Math.Min(_maxX, other.MaxX), Math.Max(_minX, other.MinX), Math.Min(_maxY, other.MaxY), Math.Max(_minY, other.MinY))
+    End Function
+
+    ''' <summary>
+    ''' Contains the point, allowing it to lie up to tolerance outside.
+    ''' </summary>
+    Public Function RoughlyContains(pt As PointM, tolerance As Double) As Boolean
+        Return DistanceTo(pt) <= tolerance
+    End Function
+
     Public Overrides Function ToString() As String
         Return $"X {_minX} to {_maxX}, Y {_minY} to {_maxY}"
     End Function

@@ -61,7 +61,7 @@ Public MustInherit Class Layer
 
     Public ReadOnly Property SourceFileExists As Boolean
         Get
-            Return Not String.IsNullOrEmpty(_sourceFilename) AndAlso IO.File.Exists(_sourceFilename)
+            Return Not String.IsNullOrEmpty(_sourceFilename) AndAlso System.IO.File.Exists(_sourceFilename)
         End Get
     End Property
 
@@ -70,7 +70,7 @@ Public MustInherit Class Layer
     ''' </summary>
     Public ReadOnly Property SourceFileDate As Date
         Get
-            Return If(SourceFileExists, IO.File.GetLastWriteTime(_sourceFilename), Date.MinValue)
+            Return If(SourceFileExists, System.IO.File.GetLastWriteTime(_sourceFilename), Date.MinValue)
         End Get
     End Property
 
@@ -91,7 +91,7 @@ Public MustInherit Class Layer
     End Function
 
     Public Overridable Function GetAllAvailableSourceFiles() As List(Of String)
-        Return GetAllSourceFiles().Where(Function(f) IO.File.Exists(f)).ToList()
+        Return GetAllSourceFiles().Where(Function(f) System.IO.File.Exists(f)).ToList()
     End Function
 
     Public Overridable Function GetAllVirtualizingFiles() As List(Of String)
@@ -103,7 +103,7 @@ Public MustInherit Class Layer
     End Function
 
     Public Overridable Function AllSourceFilesExist() As Boolean
-        Return GetAllSourceFiles().All(Function(f) IO.File.Exists(f))
+        Return GetAllSourceFiles().All(Function(f) System.IO.File.Exists(f))
     End Function
 
     Public Overridable Function GetLayersThatDependOnMe() As List(Of Layer)
@@ -124,6 +124,16 @@ Public MustInherit Class Layer
         End Get
     End Property
 #End Region
+
+    Public Const SourceFileDoesntExistMessage As String = "Source file does not exist."
+
+    ''' <summary>
+    ''' DateLastModified as a DSS date-time string; "" when unknown.
+    ''' </summary>
+    Public Function DateLastModifiedString() As String
+        Dim d = DateLastModified()
+        Return If(d = Date.MinValue, "", Utilities.DSS.ConvertToDSSDateTime(d))
+    End Function
 
 #Region "Tree and editing behaviour"
     Public Overridable ReadOnly Property DefaultLayerName As String
@@ -301,6 +311,32 @@ Public MustInherit Class Layer
 
     Public Shared Function GetLayerNameFromXML(el As XmlElement) As String
         Return If(el?.GetAttribute("Name"), "")
+    End Function
+
+    Public Shared Function GetRelativeFilenameFromXML(el As XmlElement) As String
+        Return If(el?.GetAttribute("Filename"), "")
+    End Function
+
+    ''' <summary>
+    ''' One layer made from its element (see LoadLayer).
+    ''' </summary>
+    Public Shared Function LoadLayerNew(el As XmlElement) As Layer
+        Return LoadLayer(el)
+    End Function
+
+    ''' <summary>
+    ''' One layer made from its element, a relative Filename resolved against baseFilename (or
+    ''' the .rasmap file when that is empty).
+    ''' </summary>
+    Public Shared Function XMLLoadFilename(node As XmlNode, baseFilename As String) As Layer
+        Dim el = TryCast(node, XmlElement)
+        If el Is Nothing Then Return Nothing
+        Dim fn = GetRelativeFilenameFromXML(el)
+        If Not String.IsNullOrEmpty(fn) AndAlso Not String.IsNullOrEmpty(baseFilename) AndAlso Not IO.Path.IsPathRooted(fn) Then
+            el = DirectCast(el.Clone(), XmlElement)
+            el.SetAttribute("Filename", Utilities.Path.MakeAbsolute(fn, baseFilename))
+        End If
+        Return LoadLayer(el)
     End Function
 
     Public Function GetSubLayerList(el As XmlElement) As XmlNodeList

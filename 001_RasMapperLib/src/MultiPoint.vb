@@ -34,6 +34,7 @@ Public Class MultiPoint
     ''' </summary>
     Protected Overridable Sub PointDataChanged()
         _extent = Nothing
+        _pointSpatialIndex = Nothing
     End Sub
 
     Public Overridable ReadOnly Property UsingQuadTree As Boolean
@@ -121,6 +122,59 @@ Public Class MultiPoint
         Next
     End Sub
 #End Region
+
+    Private Shared ReadOnly _nullPoints As New MultiPoint(New PointMs)
+
+    Public Shared Function NullPoints() As MultiPoint
+        Return _nullPoints
+    End Function
+
+    Public Shared Function GetAvailablePlotOptions(debugMode As Boolean) As List(Of PlotOption)
+        Return Point.GetAvailablePlotOptions(debugMode)
+    End Function
+
+    Private _pointSpatialIndex As SpatialIndex(Of Integer)
+
+    ''' <summary>
+    ''' Spatial index of the point indexes, built on first use and dropped when the points change.
+    ''' </summary>
+    Public Function GetPointSpatialIndex() As SpatialIndex(Of Integer)
+        If _pointSpatialIndex Is Nothing AndAlso Count > 0 Then _pointSpatialIndex = SpatialIndex.GetPointSpatialIndex(Me)
+        Return _pointSpatialIndex
+    End Function
+
+    ''' <summary>
+    ''' These point sets index their points with GetPointSpatialIndex (UsingQuadTree is False), so
+    ''' there is no quad tree.
+    ''' </summary>
+    Public Function GetPointQuadTree() As Geospatial.DataStructures.QuadTree(Of Integer)
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' Selects the points inside ext in the open feature: SelectNew replaces the selection,
+    ''' Append adds, Toggle flips and Deselect removes; with SelectSingle only the first point
+    ''' inside counts.
+    ''' </summary>
+    Public Sub SelectPoints(ext As Extent, mode As SelectionMode, range As SelectionRange, open As SelectedFeature)
+        Dim hits = Enumerable.Range(0, Count).Where(Function(i) ext.Contains(_pointM(i))).ToList()
+        If range = SelectionRange.SelectSingle AndAlso hits.Count > 1 Then hits = hits.Take(1).ToList()
+        Select Case mode
+            Case SelectionMode.SelectNew
+                open.ClearSelection()
+                open.SelectPoints(hits)
+            Case SelectionMode.Append
+                open.SelectPoints(hits)
+            Case SelectionMode.Toggle
+                For Each i In hits
+                    open.TogglePoint(i)
+                Next
+            Case SelectionMode.Deselect
+                For Each i In hits
+                    open.RemovePoint(i)
+                Next
+        End Select
+    End Sub
 
 #Region "Extent"
     Public Function ComputeExtent() As Extent
@@ -229,7 +283,7 @@ Public Class MultiPoint
     End Function
 
     Public Overrides Function LabelPoint(layer As FeatureLayer) As PointM
-        Return If(Count > 0, FirstPointM(), PointM.NullPoint())
+        Return If(Count > 0, FirstPointM(), RasMapperLib.PointM.NullPoint())
     End Function
 
     ''' <summary>

@@ -16,6 +16,141 @@ Public Class PointMs
         MyBase.New(points)
     End Sub
 
+    ''' <summary>
+    ''' Adds the point unless it equals (X and Y) the last one.
+    ''' </summary>
+    Public Sub AddNew(pt As PointM)
+        If Count = 0 OrElse Not Me(Count - 1).EqualXY(pt) Then Add(pt)
+    End Sub
+
+    Public Function Clone() As PointMs
+        Return New PointMs(Me)
+    End Function
+
+    Public Function PointMCount() As Integer
+        Return Count
+    End Function
+
+    Public Function PointM(index As Integer) As PointM
+        Return Me(index)
+    End Function
+
+    Public Function FirstPointM() As PointM
+        Return Me(0)
+    End Function
+
+    Public Function LastPointM() As PointM
+        Return Me(Count - 1)
+    End Function
+
+    Public Function SegmentCount() As Integer
+        Return Math.Max(0, Count - 1)
+    End Function
+
+    Public Function Segment(index As Integer) As SegmentM
+        Return New SegmentM(Me(index), Me(index + 1))
+    End Function
+
+    Public Function SegmentFirst() As SegmentM
+        Return Segment(0)
+    End Function
+
+    Public Function SegmentLast() As SegmentM
+        Return Segment(Count - 2)
+    End Function
+
+    Public Function ComputeExtent() As Extent
+        Return New Extent(DirectCast(Me, IEnumerable(Of PointM)))
+    End Function
+
+    Public Sub MaxMinXY(ByRef maxX As Double, ByRef minX As Double, ByRef maxY As Double, ByRef minY As Double)
+        Dim e = ComputeExtent()
+        maxX = e.MaxX : minX = e.MinX : maxY = e.MaxY : minY = e.MinY
+    End Sub
+
+    Public Function GetZ() As Double()
+        Return Me.Select(Function(p) p.Z).ToArray()
+    End Function
+
+    Public Function GetM() As Double()
+        Return Me.Select(Function(p) p.M).ToArray()
+    End Function
+
+    Public Sub SwapZM()
+        For i = 0 To Count - 1
+            Dim p = Me(i)
+            Dim z = p.Z
+            p.Z = p.M
+            p.M = z
+            Me(i) = p
+        Next
+    End Sub
+
+    Public Sub Transform(transformer As Transform)
+        For i = 0 To Count - 1
+            Dim p = Me(i)
+            transformer.TransformPointM(p)
+            Me(i) = p
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The location the fraction (0 to 1) of the total length along the points.
+    ''' </summary>
+    Public Function PointAtFraction(fraction As Double) As PointOnPolyline
+        Dim total = ComputeLength()
+        Dim target = Math.Max(0, Math.Min(1, fraction)) * total
+        Dim walked = 0.0
+        For i = 0 To Count - 2
+            Dim seg = Segment(i)
+            Dim len = seg.Length
+            If walked + len >= target OrElse i = Count - 2 Then
+                Dim f = If(len > 0, Math.Min(1, (target - walked) / len), 0)
+                Return New PointOnPolyline(seg.PointAtFraction(f), i, f)
+            End If
+            walked += len
+        Next
+        Return New PointOnPolyline(If(Count > 0, Me(0), RasMapperLib.PointM.NullPoint()), 0, 0)
+    End Function
+
+    Public Function PointMAtFraction(fraction As Double) As PointM
+        Return PointAtFraction(fraction).PointM
+    End Function
+
+    ''' <summary>
+    ''' Drops what lies before the location and starts the points there.
+    ''' </summary>
+    Public Sub TrimBeginning(pop As PointOnPolyline)
+        RemoveRange(0, Math.Min(Count, pop.SegmentIndex + 1))
+        Insert(0, pop.PointM)
+    End Sub
+
+    ''' <summary>
+    ''' Drops what lies after the location and ends the points there.
+    ''' </summary>
+    Public Sub TrimEnd(pop As PointOnPolyline)
+        Dim keep = Math.Min(Count, pop.SegmentIndex + 1)
+        RemoveRange(keep, Count - keep)
+        Add(pop.PointM)
+    End Sub
+
+    Public Sub ToImmediateWindow(label As String)
+        Debug.WriteLine(label)
+        For Each p In Me
+            Debug.WriteLine($"{p.X}, {p.Y}, {p.Z}, {p.M}")
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Writes VB code that rebuilds these points (for reproducing a case in a test).
+    ''' </summary>
+    Public Sub WriteToImmediateWindowAsPointMsCode(name As String)
+        Debug.WriteLine($"Dim {name} As New PointMs")
+        For Each p In Me
+            Debug.WriteLine($"{name}.Add(New PointM({p.X.ToString("R", Globalization.CultureInfo.InvariantCulture)}, {p.Y.ToString("R", Globalization.CultureInfo.InvariantCulture)}))")
+        Next
+    End Sub
+
     Public Overloads Sub CopyTo(target As IList(Of PointM))
         For Each p In Me
             target.Add(p)

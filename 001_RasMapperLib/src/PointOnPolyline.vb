@@ -31,6 +31,13 @@ Public Structure PointOnPolyline
         Return a.Fraction.CompareTo(b.Fraction)
     End Function
 
+    ''' <summary>
+    ''' True when this location comes before the other along the line.
+    ''' </summary>
+    Public Function LessThan(other As PointOnPolyline) As Boolean
+        Return Compare(Me, other) < 0
+    End Function
+
     Public Overrides Function ToString() As String
         Return $"{PointM} on segment {SegmentIndex} at {Fraction}"
     End Function

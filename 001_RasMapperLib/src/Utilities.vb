@@ -133,7 +133,7 @@ Namespace Utilities
             For i = 0 To names.Count - 1
                 Dim d = ConvertFromDSSDateTime(names(i))
                 If d = DateTime.MinValue Then Continue For
-                Dim diff = Math.Abs((d - target).TotalSeconds)
+                Dim diff = System.Math.Abs((d - target).TotalSeconds)
                 If diff < bestDiff Then
                     best = i
                     bestDiff = diff
@@ -269,6 +269,50 @@ Namespace Utilities
     End Class
 
     Partial Public Class Math
+
+        ''' <summary>
+        ''' The System.Math functions that files importing this namespace call as Math.X.
+        ''' </summary>
+        Public Shared Function Min(a As Double, b As Double) As Double
+            Return System.Math.Min(a, b)
+        End Function
+        Public Shared Function Min(a As Single, b As Single) As Single
+            Return System.Math.Min(a, b)
+        End Function
+        Public Shared Function Min(a As Integer, b As Integer) As Integer
+            Return System.Math.Min(a, b)
+        End Function
+        Public Shared Function Min(a As Long, b As Long) As Long
+            Return System.Math.Min(a, b)
+        End Function
+        Public Shared Function Max(a As Double, b As Double) As Double
+            Return System.Math.Max(a, b)
+        End Function
+        Public Shared Function Max(a As Single, b As Single) As Single
+            Return System.Math.Max(a, b)
+        End Function
+        Public Shared Function Max(a As Integer, b As Integer) As Integer
+            Return System.Math.Max(a, b)
+        End Function
+        Public Shared Function Max(a As Long, b As Long) As Long
+            Return System.Math.Max(a, b)
+        End Function
+        Public Shared Function Abs(a As Double) As Double
+            Return System.Math.Abs(a)
+        End Function
+        Public Shared Function Sqrt(a As Double) As Double
+            Return System.Math.Sqrt(a)
+        End Function
+        Public Shared Function Ceiling(a As Double) As Double
+            Return System.Math.Ceiling(a)
+        End Function
+        Public Shared Function Sin(a As Double) As Double
+            Return System.Math.Sin(a)
+        End Function
+        Public Shared Function Cos(a As Double) As Double
+            Return System.Math.Cos(a)
+        End Function
+
 
         ''' <summary>
         ''' Reads a big-endian 32-bit integer (as in shapefile headers) at offset.

@@ -35,6 +35,18 @@ Namespace Mapping
         ''' <summary>
         ''' The cross section of the given feature index, or Nothing.
         ''' </summary>
+        Public Function GetRiver(riverName As String) As River
+            Return Rivers.FirstOrDefault(Function(x) x.Name = riverName)
+        End Function
+
+        ''' <summary>
+        ''' The cross sections of the named river, top down; empty when there is no such river.
+        ''' </summary>
+        Public Function GetCrossSectionsOnRiver(riverName As String) As List(Of CrossSection)
+            Dim r = GetRiver(riverName)
+            Return If(r Is Nothing, New List(Of CrossSection), r.GetCrossSections())
+        End Function
+
         Public Function GetCrossSection(id As Integer) As CrossSection
             Return CrossSections.FirstOrDefault(Function(x) x.ID = id)
         End Function

@@ -10,6 +10,7 @@ Namespace Mesh
     Public Structure Cell
         Public Point As Point2Double
         Public Faces As IList(Of Integer)
+        Public MinimumElevation As Single
 
         Public Sub New(center As Point2Double)
             Point = center
