@@ -20,14 +20,14 @@ namespace Geospatial.Rasters
         {
             // The single point is sampled through the multi-point overload, which gives one row
             // per profile. ArrayCopyAll then flattens that into one value per profile.
-            var tmp = ts.SamplePoints(point.ToEnumerable().ToList());
+            var tmp = ts.SamplePoints(new List<Vectors.Point> { point });
             T[] result = null;
             Utility.Buffers.ArrayCopyAll(tmp, ref result);
             return result;
         }
         public static T SamplePoint<T>(this IBandedResampler<T> ts, Vectors.Point point, int profileIdx) where T : struct
         {
-            return ts.SamplePoints(point.ToEnumerable().ToList(),profileIdx)[0];
+            return ts.SamplePoints(new List<Vectors.Point> { point },profileIdx)[0];
         }
         public static IResample<T> AsResampler<T>(this IBandedResampler<T> rts, int profileIdx) where T : struct
         {
