@@ -67,6 +67,45 @@ namespace Geospatial.Rasters
             outData.Span.Fill(Value);
         }
 
+        public bool CanResampleInParallel => true;
+
+        public void Resample(ResampleArgs args, int profileIndex, ref T[] outData)
+        {
+            Utility.Buffers.EnsureArraySize(ref outData, args.Raster.CellCount);
+            Array.Fill(outData, Value);
+        }
+
+        public void Resample(ResampleArgs args, DateTime time, ref T[] outData)
+        {
+            Resample(args, 0, ref outData);
+        }
+
+        public void Resample(ResampleArgs args, ref T[,] outData)
+        {
+            int n = args.Raster.CellCount;
+            if (outData == null || outData.GetLength(0) != ProfileCount || outData.GetLength(1) != n)
+                outData = new T[ProfileCount, n];
+            for (int b = 0; b < ProfileCount; b++)
+                for (int i = 0; i < n; i++)
+                    outData[b, i] = Value;
+        }
+
+        public T[,] SamplePoints(IList<Vectors.Point> points)
+        {
+            var ret = new T[ProfileCount, points.Count];
+            for (int b = 0; b < ProfileCount; b++)
+                for (int i = 0; i < points.Count; i++)
+                    ret[b, i] = Value;
+            return ret;
+        }
+
+        public T[] SamplePoints(IList<Vectors.Point> points, int profileIndex)
+        {
+            var ret = new T[points.Count];
+            Array.Fill(ret, Value);
+            return ret;
+        }
+
         public PairedData.TimeSeries SamplePointTimeSeries(Vectors.Point pt)
         {
             throw new NotImplementedException();

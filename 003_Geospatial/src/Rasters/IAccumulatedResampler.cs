@@ -28,9 +28,40 @@ namespace Geospatial.Rasters
         /// <summary>
         /// Gives the total gathered between start and end for each output cell.
         /// </summary>
-        void ResampleAccumulated(ResampleArgs args, DateTime start, DateTime end, ref T[] outData);
+        void ResampleAccumulated(ResampleArgs args, DateTime start, DateTime end, ref T[] outData)
+        {
+            // Each form is written through the other; an implementation gives at least one.
+            if (outData == null || outData.Length != args.Raster.CellCount)
+                outData = new T[args.Raster.CellCount];
+            ResampleAccumulated(args, start, end, outData.AsMemory());
+        }
 
-        void ResampleRates(ResampleArgs args, DateTime time, ref T[] outData); // does not scale...blindly applies timeDenominator even if data were rate to begin with...can get confusing if user doesn't check which data type is native for this resampler
+        /// <summary>
+        /// Memory form of ResampleAccumulated: outData holds args.Raster.CellCount cells.
+        /// </summary>
+        void ResampleAccumulated(ResampleArgs args, DateTime start, DateTime end, Memory<T> outData)
+        {
+            T[] tmp = null;
+            ResampleAccumulated(args, start, end, ref tmp);
+            tmp.AsMemory(0, Math.Min(tmp.Length, outData.Length)).CopyTo(outData);
+        }
+
+        void ResampleRates(ResampleArgs args, DateTime time, ref T[] outData) // does not scale...blindly applies timeDenominator even if data were rate to begin with...can get confusing if user doesn't check which data type is native for this resampler
+        {
+            if (outData == null || outData.Length != args.Raster.CellCount)
+                outData = new T[args.Raster.CellCount];
+            ResampleRates(args, time, outData.AsMemory());
+        }
+
+        /// <summary>
+        /// Memory form of ResampleRates: outData holds args.Raster.CellCount cells.
+        /// </summary>
+        void ResampleRates(ResampleArgs args, DateTime time, Memory<T> outData)
+        {
+            T[] tmp = null;
+            ResampleRates(args, time, ref tmp);
+            tmp.AsMemory(0, Math.Min(tmp.Length, outData.Length)).CopyTo(outData);
+        }
 
         RateTimeSeries SampleRateTimeSeries(Point pt);
     }

@@ -127,8 +127,8 @@ namespace Geospatial.Rasters
         private void Init(Extent ext)
         {
             _baseCoM = ext.Center;
-            Point[] boundary = ext.GetBorderPoints();
-            Point[] xfrmd = _transformer.Transform(boundary);
+            var boundary = ext.GetBorderPoints();
+            var xfrmd = _transformer.Transform(boundary);
             var p = Polygon.CreateWithBuffer(xfrmd, null, null);
             _newCoM = p.ComputeCentroid();
         }
