@@ -16,7 +16,7 @@ namespace Geospatial.Vectors
     /// Provides a way to specify 2D point lists 
     /// </summary>
     [System.Diagnostics.DebuggerDisplay("{Count} Points")]
-    public class PointCollection : IList<Point>, IReadOnlyList<Point>, IExtent
+    public class PointCollection : IList<Point>, IReadOnlyList<Point>, IExtent, IMutableSpatialVersion
     {
         #region Construction
 
@@ -313,6 +313,23 @@ namespace Geospatial.Vectors
         public long UpdateVersion => _version;
         private long _version;
         private int _dataModifiedSuspended;
+
+        private Freezer _freezer;
+
+        /// <summary>
+        /// The spatial version: UpdateVersion, or the version at the first freeze while frozen.
+        /// </summary>
+        public long VersionXY => _freezer.IsFrozen ? _freezer.FrozenVersionXY : Interlocked.Read(ref _version);
+
+        public void FreezeOne() => _freezer.FreezeOne(this);
+
+        public void ThawOne() => _freezer.ThawOne();
+
+        /// <summary>
+        /// Sets the version outright (a version tracker giving a swapped-in collection a number
+        /// above the one it replaces); later edits count up from it.
+        /// </summary>
+        public void ForceSetVersion(long value) => Interlocked.Exchange(ref _version, value);
 
         protected virtual void PointDataModified()
         {
