@@ -34,4 +34,30 @@ public class LandCoverTests
 		Assert.Equal(0.5, fractions[2], 2);
 		Assert.Equal(new HashSet<int> { 1, 2, 3 }, lc.UniqueClassifications(new Extent(0, 4, 0, 4)));
 	}
+
+	[Fact]
+	public void ParameterRasterTakesBaseValuesAndPolygonOverrides()
+	{
+		var lc = LandCover();
+		var n = new Parameter("ManningsN");
+		n.AddOverride("Grass", 0.035f);
+		n.AddOverride("Forest", 0.1f);
+		n.AddOverride("Road", -9999f);
+		var forestOverride = new Parameter("ManningsN");
+		forestOverride.AddOverride("Forest", 0.2f);
+		var east = Polygon.FromExtent(new Extent(3, 4, 0, 4));
+		var pr = new ParameterResampler(lc, new ParameterSet(new[] { n }), new List<ParameterizedPolygon> { new(east, new ParameterSet(new[] { forestOverride })) });
+
+		// Road has only a no-data value, which is stripped, so road cells stay no-data.
+		var pts = pr.SamplePoints(new[] { new Point(0.5, 0.5), new Point(1.5, 0.5), new Point(2.5, 0.5), new Point(3.5, 0.5) }, 0);
+		Assert.Equal(new[] { -9999f, 0.035f, 0.1f, 0.2f }, pts);
+
+		float[] grid = null;
+		pr.Resample(new ResampleArgs(new RasterDefinition(new Extent(0, 4, 0, 4), 4, 4)), 0, ref grid);
+		Assert.Equal(new[] { -9999f, 0.035f, 0.1f, 0.2f }, grid.Take(4));
+
+		Assert.True(pr.SamplePolygon(Polygon.FromExtent(new Extent(1, 4, 0, 4)), 1200, out var fractions, out var mean));
+		Assert.Equal(1 / 3f, fractions[1], 2);
+		Assert.Equal((0.035f + 0.1f + 0.2f) / 3, mean[0], 3);
+	}
 }
