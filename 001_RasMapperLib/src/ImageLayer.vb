@@ -7,6 +7,7 @@ Imports RasMapperLib.Utilities
 Public Class ImageLayer
 Inherits Layer
     Private _bmp As Bitmap = Nothing
+    Private _nativeExtent As Extent
     Private _lastRenderedProjection As Projection = Nothing
 
 #Region "Layer Members"

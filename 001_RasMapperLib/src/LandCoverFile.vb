@@ -21,6 +21,7 @@ Partial Public Class LandCoverFile
     Public ValueToOutput As System.Data.DataTable
 
     Private _selectedIdentifierColumnName As String
+    Private _restrictToExtent As Extent = Extent.Infinite
 
     ''' <summary>
     ''' Columns in the attribute table that are not calculated fields. If

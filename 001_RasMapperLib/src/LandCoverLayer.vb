@@ -118,6 +118,7 @@ Partial Public Class LandCoverLayer
     Public Const DTID As String = "ID"
     Public Const sSelectedParameterForSurfaceFillLabeltag As String = "SelectedParameterForSurfaceFillLabel"
 
+    Private _rasterExtent As Extent
     Private _rasterExtentRead As Boolean
 
     Private Const sGUIDAttribute As String = "GUID"

@@ -84,6 +84,7 @@ Partial Public Class MeshFV2D
     Public FacePoints As New List(Of FacePoint)
     Public Faces As New List(Of Face)
     Private _cells As Cell()
+    Private _extent As Extent
     Private _perimeter As Polygon
     Private _statusMessage As String
     Private _badIndexes As New List(Of Integer)

@@ -90,6 +90,10 @@ Public Class SharedData
     Private Declare Function SendMessage Lib "user32.dll" Alias "SendMessageA" (ByVal hWnd As Int32, ByVal wMsg As Int32, ByVal wParam As Int32, ByVal lParam As String) As Int32
 
     Public Shared ZTrashValue As Int32 = 0
+    ''' <summary>
+    ''' Marks a map value that is not defined (the terrain's no-data value).
+    ''' </summary>
+    Public Const NullValue As Single = InterpolatedLayer.NoData
 
     Public Shared ReadOnly Property ArchitectureString() As String
         Get

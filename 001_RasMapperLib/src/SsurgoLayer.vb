@@ -12,6 +12,7 @@ Public Class SsurgoLayer
     Inherits PolygonFeatureLayer
 
     Private Const sMapUnitKey = "Map Unit Key"
+    Private _filterExtent As Extent
     Private Const sTextureGroup = "Texture Group"
     Public Const sHydrSoilGroup = "Hydrologic Group"
     Private Const sMergedGroups = "Merged Hydr : Texture"

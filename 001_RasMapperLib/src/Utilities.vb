@@ -8,33 +8,33 @@ Imports System.Text
 ''' </summary>
 Namespace Utilities
 
-    Public Class XML
+    Public Module XML
 
-        Private Shared Function Attr(node As XmlNode, name As String) As String
+        Private Function Attr(node As XmlNode, name As String) As String
             Dim a = node?.Attributes?(name)
             Return a?.Value
         End Function
 
-        Public Shared Function StringAttribute(node As XmlNode, name As String, Optional defaultValue As String = "") As String
+        Public Function StringAttribute(node As XmlNode, name As String, Optional defaultValue As String = "") As String
             Return If(Attr(node, name), defaultValue)
         End Function
 
-        Public Shared Function BooleanAttribute(node As XmlNode, name As String, Optional defaultValue As Boolean = False) As Boolean
+        Public Function BooleanAttribute(node As XmlNode, name As String, Optional defaultValue As Boolean = False) As Boolean
             Dim v As Boolean
             Return If(Boolean.TryParse(Attr(node, name), v), v, defaultValue)
         End Function
 
-        Public Shared Function IntegerAttribute(node As XmlNode, name As String, Optional defaultValue As Integer = 0) As Integer
+        Public Function IntegerAttribute(node As XmlNode, name As String, Optional defaultValue As Integer = 0) As Integer
             Dim v As Integer
             Return If(Integer.TryParse(Attr(node, name), NumberStyles.Integer, CultureInfo.InvariantCulture, v), v, defaultValue)
         End Function
 
-        Public Shared Function SingleAttribute(node As XmlNode, name As String, Optional defaultValue As Single = Single.NaN) As Single
+        Public Function SingleAttribute(node As XmlNode, name As String, Optional defaultValue As Single = Single.NaN) As Single
             Dim v As Single
             Return If(Single.TryParse(Attr(node, name), NumberStyles.Float, CultureInfo.InvariantCulture, v), v, defaultValue)
         End Function
 
-        Public Shared Function DoubleAttribute(node As XmlNode, name As String, Optional defaultValue As Double = Double.NaN) As Double
+        Public Function DoubleAttribute(node As XmlNode, name As String, Optional defaultValue As Double = Double.NaN) As Double
             Dim v As Double
             Return If(Double.TryParse(Attr(node, name), NumberStyles.Float, CultureInfo.InvariantCulture, v), v, defaultValue)
         End Function
@@ -42,7 +42,7 @@ Namespace Utilities
         ''' <summary>
         ''' Appends &lt;name&gt;value&lt;/name&gt; to parent and returns the new element.
         ''' </summary>
-        Public Shared Function AddTextElement(doc As XmlDocument, parent As XmlNode, name As String, value As String) As XmlElement
+        Public Function AddTextElement(doc As XmlDocument, parent As XmlNode, name As String, value As String) As XmlElement
             Dim el = doc.CreateElement(name)
             el.InnerText = If(value, "")
             parent.AppendChild(el)
@@ -52,7 +52,7 @@ Namespace Utilities
         ''' <summary>
         ''' As AddTextElement, with characters XML cannot hold (control characters) left out.
         ''' </summary>
-        Public Shared Function AddTextElementSanitized(doc As XmlDocument, parent As XmlNode, name As String, value As String) As XmlElement
+        Public Function AddTextElementSanitized(doc As XmlDocument, parent As XmlNode, name As String, value As String) As XmlElement
             Dim sb As New StringBuilder
             For Each c In If(value, "")
                 If XmlConvert.IsXmlChar(c) Then sb.Append(c)
@@ -63,45 +63,88 @@ Namespace Utilities
         ''' <summary>
         ''' Text of the child element at xpath, or Nothing when there is none.
         ''' </summary>
-        Public Shared Function GetTextElementText(node As XmlNode, xpath As String) As String
+        Public Function GetTextElementText(node As XmlNode, xpath As String) As String
             Return node?.SelectSingleNode(xpath)?.InnerText
         End Function
 
-        Public Shared Function StringTextElement(node As XmlNode, xpath As String, Optional defaultValue As String = "") As String
+        Public Function StringTextElement(node As XmlNode, xpath As String, Optional defaultValue As String = "") As String
             Return If(GetTextElementText(node, xpath), defaultValue)
         End Function
 
-        Public Shared Function IntegerTextElement(node As XmlNode, xpath As String, Optional defaultValue As Integer = 0) As Integer
+        Public Function IntegerTextElement(node As XmlNode, xpath As String, Optional defaultValue As Integer = 0) As Integer
             Dim v As Integer
             Return If(Integer.TryParse(GetTextElementText(node, xpath), NumberStyles.Integer, CultureInfo.InvariantCulture, v), v, defaultValue)
         End Function
 
-        Public Shared Function SingleTextElement(node As XmlNode, xpath As String, Optional defaultValue As Single = Single.NaN) As Single
+        Public Function SingleTextElement(node As XmlNode, xpath As String, Optional defaultValue As Single = Single.NaN) As Single
             Dim v As Single
             Return If(Single.TryParse(GetTextElementText(node, xpath), NumberStyles.Float, CultureInfo.InvariantCulture, v), v, defaultValue)
         End Function
 
-        Public Shared Function DoubleTextElement(node As XmlNode, xpath As String, Optional defaultValue As Double = Double.NaN) As Double
+        Public Function DoubleTextElement(node As XmlNode, xpath As String, Optional defaultValue As Double = Double.NaN) As Double
             Dim v As Double
             Return If(Double.TryParse(GetTextElementText(node, xpath), NumberStyles.Float, CultureInfo.InvariantCulture, v), v, defaultValue)
         End Function
 
-        Public Shared Function BooleanTextElement(node As XmlNode, xpath As String, Optional defaultValue As Boolean = False) As Boolean
+        Public Function BooleanTextElement(node As XmlNode, xpath As String, Optional defaultValue As Boolean = False) As Boolean
             Dim v As Boolean
             Return If(Boolean.TryParse(GetTextElementText(node, xpath), v), v, defaultValue)
         End Function
 
-    End Class
+    End Module
 
-    Public Class DSS
+    Public Module Path
 
-        Private Shared ReadOnly Formats As String() = {"ddMMMyyyy HH:mm:ss", "ddMMMyyyy HH:mm", "ddMMMyyyy HHmm", "ddMMMyyyyHHmm", "ddMMMyyyy HHmmss", "ddMMMyyyy"}
+        ''' <summary>
+        ''' filename (relative to the folder of baseFilename, or rooted) as a full path.
+        ''' </summary>
+        Public Function MakeAbsolute(filename As String, baseFilename As String) As String
+            Return Utility.Files.FileHelpers.MakeAbsoluteOLD(filename, baseFilename)
+        End Function
+
+        ''' <summary>
+        ''' filename relative to the folder of baseFilename.
+        ''' </summary>
+        Public Function MakeRelative(filename As String, baseFilename As String) As String
+            Return Utility.Files.FileHelpers.MakeRelativeOLD(filename, baseFilename)
+        End Function
+
+        ''' <summary>
+        ''' Replaces characters a file name cannot hold with underscores.
+        ''' </summary>
+        Public Function EnsureFileCharacters(name As String) As String
+            If name Is Nothing Then Return ""
+            For Each c In IO.Path.GetInvalidFileNameChars().Concat({"\"c, "/"c, ":"c, "*"c, "?"c, """"c, "<"c, ">"c, "|"c})
+                name = name.Replace(c, "_"c)
+            Next
+            Return name
+        End Function
+
+        Public Function FolderName(filename As String) As String
+            Return IO.Path.GetDirectoryName(filename)
+        End Function
+
+        ''' <summary>
+        ''' World file beside a raster: the extension's first and last letters with "w", e.g.
+        ''' a.tif gives a.tfw.
+        ''' </summary>
+        Public Function CreateWorldFilename(filename As String) As String
+            Dim ext = IO.Path.GetExtension(filename).TrimStart("."c)
+            If ext.Length < 2 Then Return IO.Path.ChangeExtension(filename, ext & "w")
+            Return IO.Path.ChangeExtension(filename, ext.First & ext.Last & "w")
+        End Function
+
+    End Module
+
+    Public Module DSS
+
+        Private ReadOnly Formats As String() = {"ddMMMyyyy HH:mm:ss", "ddMMMyyyy HH:mm", "ddMMMyyyy HHmm", "ddMMMyyyyHHmm", "ddMMMyyyy HHmmss", "ddMMMyyyy"}
 
         ''' <summary>
         ''' Parses DSS date-times such as "01JAN2000 24:00:00" (hour 24 is midnight of the next
         ''' day). Text that does not parse gives DateTime.MinValue.
         ''' </summary>
-        Public Shared Function ConvertFromDSSDateTime(dssDateTime As String) As DateTime
+        Public Function ConvertFromDSSDateTime(dssDateTime As String) As DateTime
             If String.IsNullOrWhiteSpace(dssDateTime) Then Return DateTime.MinValue
             Dim s = dssDateTime.Trim()
             Dim addDay = False
@@ -117,7 +160,7 @@ Namespace Utilities
             Return DateTime.MinValue
         End Function
 
-        Public Shared Function ConvertToDSSDateTime(d As DateTime) As String
+        Public Function ConvertToDSSDateTime(d As DateTime) As String
             Return d.ToString("ddMMMyyyy HH:mm:ss", CultureInfo.InvariantCulture).ToUpperInvariant()
         End Function
 
@@ -125,7 +168,7 @@ Namespace Utilities
         ''' Index of the name equal to dateName, else of the name whose date is nearest to it; -1
         ''' when none of them parses.
         ''' </summary>
-        Public Shared Function NearestDSSDateIndex(names As IList(Of String), dateName As String) As Integer
+        Public Function NearestDSSDateIndex(names As IList(Of String), dateName As String) As Integer
             Dim exact = names.IndexOf(dateName)
             If exact >= 0 Then Return exact
             Dim target = ConvertFromDSSDateTime(dateName)
@@ -142,22 +185,22 @@ Namespace Utilities
             Return best
         End Function
 
-    End Class
+    End Module
 
-    Public Class General
+    Public Module General
 
-        Public Shared Sub ConsoleWriteLineToStdErr(message As String)
+        Public Sub ConsoleWriteLineToStdErr(message As String)
             Console.Error.WriteLine(message)
         End Sub
 
-        Public Shared Function BooleanToString(b As Boolean) As String
+        Public Function BooleanToString(b As Boolean) As String
             Return If(b, "True", "False")
         End Function
 
         ''' <summary>
         ''' "True"/"False" in any case, "1"/"0", "Yes"/"No"; anything else is False.
         ''' </summary>
-        Public Shared Function StringToBoolean(s As String) As Boolean
+        Public Function StringToBoolean(s As String) As Boolean
             If s Is Nothing Then Return False
             Select Case s.Trim().ToUpperInvariant()
                 Case "TRUE", "1", "YES", "Y", "T"
@@ -167,60 +210,60 @@ Namespace Utilities
             End Select
         End Function
 
-    End Class
+    End Module
 
-    Public Class Form
+    Public Module Form
 
-        Private Shared Function Item(row As DataRow, col As Integer) As Object
+        Private Function Item(row As DataRow, col As Integer) As Object
             If row Is Nothing OrElse col < 0 OrElse col >= row.Table.Columns.Count Then Return Nothing
             Dim v = row(col)
             Return If(TypeOf v Is DBNull, Nothing, v)
         End Function
 
-        Public Shared Function DataRowItemToString(row As DataRow, col As Integer) As String
+        Public Function DataRowItemToString(row As DataRow, col As Integer) As String
             Dim v = Item(row, col)
             Return If(v Is Nothing, "", v.ToString())
         End Function
 
-        Public Shared Function DataRowItemToInteger(row As DataRow, col As Integer, defaultValue As Integer) As Integer
+        Public Function DataRowItemToInteger(row As DataRow, col As Integer, defaultValue As Integer) As Integer
             Dim v = Item(row, col)
             Try
-                Return If(v Is Nothing, defaultValue, Convert.ToInt32(v, CultureInfo.InvariantCulture))
+                Return If(v Is Nothing, defaultValue, System.Convert.ToInt32(v, CultureInfo.InvariantCulture))
             Catch ex As Exception
                 Return defaultValue
             End Try
         End Function
 
-        Public Shared Function DataRowItemToSingle(row As DataRow, col As Integer, defaultValue As Single) As Single
+        Public Function DataRowItemToSingle(row As DataRow, col As Integer, defaultValue As Single) As Single
             Dim v = Item(row, col)
             Try
-                Return If(v Is Nothing, defaultValue, Convert.ToSingle(v, CultureInfo.InvariantCulture))
+                Return If(v Is Nothing, defaultValue, System.Convert.ToSingle(v, CultureInfo.InvariantCulture))
             Catch ex As Exception
                 Return defaultValue
             End Try
         End Function
 
-        Public Shared Function DataRowItemToDouble(row As DataRow, col As Integer, defaultValue As Double) As Double
+        Public Function DataRowItemToDouble(row As DataRow, col As Integer, defaultValue As Double) As Double
             Dim v = Item(row, col)
             Try
-                Return If(v Is Nothing, defaultValue, Convert.ToDouble(v, CultureInfo.InvariantCulture))
+                Return If(v Is Nothing, defaultValue, System.Convert.ToDouble(v, CultureInfo.InvariantCulture))
             Catch ex As Exception
                 Return defaultValue
             End Try
         End Function
 
-        Public Shared Function MillisecondsToString(ms As Long) As String
+        Public Function MillisecondsToString(ms As Long) As String
             Return TimeSpan.FromMilliseconds(ms).ToString("hh\:mm\:ss\.fff", CultureInfo.InvariantCulture)
         End Function
 
-        Public Shared Function ElapsedTimeToString(sw As Stopwatch) As String
+        Public Function ElapsedTimeToString(sw As Stopwatch) As String
             Return MillisecondsToString(sw.ElapsedMilliseconds)
         End Function
 
         ''' <summary>
         ''' Comma-separated values, invariant culture; parts that do not parse are NaN.
         ''' </summary>
-        Public Shared Function CSSToDoubleArray(css As String) As Double()
+        Public Function CSSToDoubleArray(css As String) As Double()
             If String.IsNullOrWhiteSpace(css) Then Return Array.Empty(Of Double)()
             Return css.Split(","c).Select(Function(s)
                                               Dim v As Double
@@ -228,20 +271,20 @@ Namespace Utilities
                                           End Function).ToArray()
         End Function
 
-        Public Shared Function ArrayToCSS(values As IEnumerable(Of Double)) As String
+        Public Function ArrayToCSS(values As IEnumerable(Of Double)) As String
             If values Is Nothing Then Return ""
             Return String.Join(",", values.Select(Function(v) v.ToString("R", CultureInfo.InvariantCulture)))
         End Function
 
-    End Class
+    End Module
 
-    Public Class Vector
+    Public Module Vector
 
         ''' <summary>
         ''' The union of ext and other; either may be Nothing. With includeZM False only X and Y
         ''' are kept.
         ''' </summary>
-        Public Shared Function MaximumExtent(ext As Extent, other As IExtent, Optional includeZM As Boolean = True) As Extent
+        Public Function MaximumExtent(ext As Extent, other As IExtent, Optional includeZM As Boolean = True) As Extent
             If other Is Nothing Then Return ext
             If ext Is Nothing Then Return If(includeZM, New Extent(other), New Extent(other).UnionXY(Nothing))
             Return If(includeZM, New Extent(ext, other), ext.UnionXY(other))
@@ -250,66 +293,66 @@ Namespace Utilities
         ''' <summary>
         ''' Z of (b - a) x (c - a): positive when c lies left of the line from a to b.
         ''' </summary>
-        Public Shared Function CrossProduct(a As PointM, b As PointM, c As PointM) As Double
+        Public Function CrossProduct(a As PointM, b As PointM, c As PointM) As Double
             Return (b.X - a.X) * (c.Y - a.Y) - (b.Y - a.Y) * (c.X - a.X)
         End Function
 
-        Public Shared Function CrossProduct(a As Point2Double, b As Point2Double, c As Point2Double) As Double
+        Public Function CrossProduct(a As Point2Double, b As Point2Double, c As Point2Double) As Double
             Return (b.X - a.X) * (c.Y - a.Y) - (b.Y - a.Y) * (c.X - a.X)
         End Function
 
         ''' <summary>
         ''' Angle in radians (0 to pi) at vertex between the directions to a and to b.
         ''' </summary>
-        Public Shared Function AngleBetween(a As Point2Double, b As Point2Double, vertex As Point2Double) As Double
+        Public Function AngleBetween(a As Point2Double, b As Point2Double, vertex As Point2Double) As Double
             Dim ax = a.X - vertex.X, ay = a.Y - vertex.Y, bx = b.X - vertex.X, by = b.Y - vertex.Y
             Return System.Math.Abs(System.Math.Atan2(ax * by - ay * bx, ax * bx + ay * by))
         End Function
 
-    End Class
+    End Module
 
-    Partial Public Class Math
+    Public Module Math
 
         ''' <summary>
         ''' The System.Math functions that files importing this namespace call as Math.X.
         ''' </summary>
-        Public Shared Function Min(a As Double, b As Double) As Double
+        Public Function Min(a As Double, b As Double) As Double
             Return System.Math.Min(a, b)
         End Function
-        Public Shared Function Min(a As Single, b As Single) As Single
+        Public Function Min(a As Single, b As Single) As Single
             Return System.Math.Min(a, b)
         End Function
-        Public Shared Function Min(a As Integer, b As Integer) As Integer
+        Public Function Min(a As Integer, b As Integer) As Integer
             Return System.Math.Min(a, b)
         End Function
-        Public Shared Function Min(a As Long, b As Long) As Long
+        Public Function Min(a As Long, b As Long) As Long
             Return System.Math.Min(a, b)
         End Function
-        Public Shared Function Max(a As Double, b As Double) As Double
+        Public Function Max(a As Double, b As Double) As Double
             Return System.Math.Max(a, b)
         End Function
-        Public Shared Function Max(a As Single, b As Single) As Single
+        Public Function Max(a As Single, b As Single) As Single
             Return System.Math.Max(a, b)
         End Function
-        Public Shared Function Max(a As Integer, b As Integer) As Integer
+        Public Function Max(a As Integer, b As Integer) As Integer
             Return System.Math.Max(a, b)
         End Function
-        Public Shared Function Max(a As Long, b As Long) As Long
+        Public Function Max(a As Long, b As Long) As Long
             Return System.Math.Max(a, b)
         End Function
-        Public Shared Function Abs(a As Double) As Double
+        Public Function Abs(a As Double) As Double
             Return System.Math.Abs(a)
         End Function
-        Public Shared Function Sqrt(a As Double) As Double
+        Public Function Sqrt(a As Double) As Double
             Return System.Math.Sqrt(a)
         End Function
-        Public Shared Function Ceiling(a As Double) As Double
+        Public Function Ceiling(a As Double) As Double
             Return System.Math.Ceiling(a)
         End Function
-        Public Shared Function Sin(a As Double) As Double
+        Public Function Sin(a As Double) As Double
             Return System.Math.Sin(a)
         End Function
-        Public Shared Function Cos(a As Double) As Double
+        Public Function Cos(a As Double) As Double
             Return System.Math.Cos(a)
         End Function
 
@@ -317,11 +360,11 @@ Namespace Utilities
         ''' <summary>
         ''' Reads a big-endian 32-bit integer (as in shapefile headers) at offset.
         ''' </summary>
-        Public Shared Function BitConverterSwapBytesToInteger(bytes As Byte(), offset As Integer) As Integer
+        Public Function BitConverterSwapBytesToInteger(bytes As Byte(), offset As Integer) As Integer
             Return System.Buffers.Binary.BinaryPrimitives.ReadInt32BigEndian(bytes.AsSpan(offset, 4))
         End Function
 
-        Public Shared Function BitConverterSwapBytesGetBytes(value As Integer) As Byte()
+        Public Function BitConverterSwapBytesGetBytes(value As Integer) As Byte()
             Dim b(3) As Byte
             System.Buffers.Binary.BinaryPrimitives.WriteInt32BigEndian(b, value)
             Return b
@@ -330,43 +373,47 @@ Namespace Utilities
         ''' <summary>
         ''' Copies bytes into buffer starting at offset.
         ''' </summary>
-        Public Shared Sub AddBytes(offset As Integer, buffer As Byte(), bytes As Byte())
+        Public Sub AddBytes(offset As Integer, buffer As Byte(), bytes As Byte())
             System.Array.Copy(bytes, 0, buffer, offset, bytes.Length)
         End Sub
 
         ''' <summary>
         ''' Step between progress reports over count items: about one report per percent.
         ''' </summary>
-        Public Shared Function ProgressMod(count As Integer) As Integer
+        Public Function ProgressMod(count As Integer) As Integer
             Return System.Math.Max(1, count \ 100)
         End Function
 
-        Public Shared Function IsInRange(value As Double, min As Double, max As Double) As Boolean
+        Public Function IsInRange(value As Double, min As Double, max As Double) As Boolean
             Return value >= min AndAlso value <= max
         End Function
 
-        Public Shared Function GetInRange(value As Double, min As Double, max As Double) As Double
+        Public Function GetInRange(value As Double, min As Double, max As Double) As Double
             Return System.Math.Min(max, System.Math.Max(min, value))
         End Function
 
-        Public Shared Sub ArrayMaxMin(values As Double(), ByRef max As Double, ByRef min As Double)
+        Public Sub ArrayMaxMin(values As Double(), ByRef max As Double, ByRef min As Double)
             max = values.Max()
             min = values.Min()
         End Sub
 
-        Public Shared Function Max3(a As Double, b As Double, c As Double) As Double
+        Public Function Max3(a As Double, b As Double, c As Double) As Double
             Return System.Math.Max(a, System.Math.Max(b, c))
         End Function
 
-        Public Shared Sub MaxMin3(a As Double, b As Double, c As Double, ByRef max As Double, ByRef min As Double)
+        Public Sub MaxMin3(a As Double, b As Double, c As Double, ByRef max As Double, ByRef min As Double)
             max = Max3(a, b, c)
             min = System.Math.Min(a, System.Math.Min(b, c))
         End Sub
 
+        Public Function Min3(a As Double, b As Double, c As Double) As Double
+            Return System.Math.Min(a, System.Math.Min(b, c))
+        End Function
+
         ''' <summary>
         ''' Index (0, 1 or 2) of the smallest value; the first wins a tie.
         ''' </summary>
-        Public Shared Function Min3Index(a As Double, b As Double, c As Double) As Integer
+        Public Function Min3Index(a As Double, b As Double, c As Double) As Integer
             If a <= b AndAlso a <= c Then Return 0
             Return If(b <= c, 1, 2)
         End Function
@@ -374,13 +421,13 @@ Namespace Utilities
         ''' <summary>
         ''' Sorts the three values ascending in place.
         ''' </summary>
-        Public Shared Sub Sort3(ByRef a As Double, ByRef b As Double, ByRef c As Double)
+        Public Sub Sort3(ByRef a As Double, ByRef b As Double, ByRef c As Double)
             If a > b Then Swap(a, b)
             If b > c Then Swap(b, c)
             If a > b Then Swap(a, b)
         End Sub
 
-        Private Shared Sub Swap(ByRef a As Double, ByRef b As Double)
+        Private Sub Swap(ByRef a As Double, ByRef b As Double)
             Dim t = a
             a = b
             b = t
@@ -389,25 +436,29 @@ Namespace Utilities
         ''' <summary>
         ''' Solves a*x + b*y = e, c*x + d*y = f; a singular system gives NaN.
         ''' </summary>
-        Public Shared Sub Solve2x2(a As Double, b As Double, c As Double, d As Double, e As Double, f As Double, ByRef x As Double, ByRef y As Double)
+        Public Sub Solve2x2(a As Double, b As Double, c As Double, d As Double, e As Double, f As Double, ByRef x As Double, ByRef y As Double)
             Dim det = a * d - b * c
             x = (e * d - b * f) / det
             y = (a * f - e * c) / det
         End Sub
 
-        Public Shared Function String2Integer(s As String) As Integer
+        Public Function String2Integer(s As String) As Integer
             Dim v As Integer
             Integer.TryParse(s?.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, v)
             Return v
         End Function
 
-        Public Shared Function String2Double(s As String) As Double
+        Public Function String2Double(s As String) As Double
             Dim v As Double
             If Double.TryParse(s?.Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, v) Then Return v
             Return Double.NaN
         End Function
 
-    End Class
+
+        Public Sub GaussJordan(a As Double(,), b As Double(,), makeInverse As Boolean)
+            Utility.MathHelpers.GaussJordan(a, b, makeInverse)
+        End Sub
+    End Module
 
     ''' <summary>
     ''' Builds an MD5 hash from the values added, in order.

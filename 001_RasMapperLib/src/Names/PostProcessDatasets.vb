@@ -57,14 +57,14 @@ Namespace Names
                     Return Named(area, "Minimum Shear Stress")
                 End Function
 
-                Public Shared Function HydraulicRadius(areas As IEnumerable(Of String)) As String()
-                    Return areas.Select(Function(a) HydraulicRadius(a)).ToArray()
+                Public Shared Function HydraulicRadius(areas As IEnumerable(Of String)) As List(Of String)
+                    Return areas.Select(Function(a) HydraulicRadius(a)).ToList()
                 End Function
-                Public Shared Function MaxShear(areas As IEnumerable(Of String)) As String()
-                    Return areas.Select(Function(a) MaxShear(a)).ToArray()
+                Public Shared Function MaxShear(areas As IEnumerable(Of String)) As List(Of String)
+                    Return areas.Select(Function(a) MaxShear(a)).ToList()
                 End Function
-                Public Shared Function MinShear(areas As IEnumerable(Of String)) As String()
-                    Return areas.Select(Function(a) MinShear(a)).ToArray()
+                Public Shared Function MinShear(areas As IEnumerable(Of String)) As List(Of String)
+                    Return areas.Select(Function(a) MinShear(a)).ToList()
                 End Function
             End Class
         End Class

@@ -138,7 +138,7 @@ Public Class ShearRenderer
 
                 '// Compute the rest of it if we have all the requisite information
                 Dim meshFaceWaterElevations As Single()() = ReadMappedMeshProfile(_ws2D, _ws2DRow, cache, mps)
-                Dim hydroRadiusNames = Names.PostProcessDatasets.Profile.FlowAreas.HydraulicRadius(_d2FlowAreaNames)
+                Dim hydroRadiusNames = RasMapperLib.Names.PostProcessDatasets.Profile.FlowAreas.HydraulicRadius(_d2FlowAreaNames)
                 Dim meshFaceVelocities = ReadMappedMeshProfile(_vel2D, _vel2DRow, cache, mps)
                 ' The profile number itself is used as the row of the hydraulic radius dataset.
                 ' The other reads use the rows resolved by LoadAllNames.
@@ -279,28 +279,28 @@ Public Class ShearRenderer
         If _result.UnsteadyHydraulics Then
 
             ' Summary datasets hold one row, so the row is 0.
-            wsNames.Max2D = Names.ResultsDatasets.Unsteady.SummaryOutput.FlowAreas.MaxWaterSurface.Name(_d2FlowAreaNames)
+            wsNames.Max2D = RasMapperLib.Names.ResultsDatasets.Unsteady.SummaryOutput.FlowAreas.MaxWaterSurface.Name(_d2FlowAreaNames)
             wsNames.Max2DRow = 0
 
-            shearNames.Max1D = Names.PostProcessDatasets.Profile.CrossSections.MaxShear
+            shearNames.Max1D = RasMapperLib.Names.PostProcessDatasets.Profile.CrossSections.MaxShear
 
-            shearNames.Min1D = Names.PostProcessDatasets.Profile.CrossSections.MinShear
+            shearNames.Min1D = RasMapperLib.Names.PostProcessDatasets.Profile.CrossSections.MinShear
 
-            shearNames.Max2D = Names.PostProcessDatasets.Profile.FlowAreas.MaxShear(_d2FlowAreaNames)
+            shearNames.Max2D = RasMapperLib.Names.PostProcessDatasets.Profile.FlowAreas.MaxShear(_d2FlowAreaNames)
             shearNames.Max2DRow = 0
 
-            shearNames.Min2D = Names.PostProcessDatasets.Profile.FlowAreas.MinShear(_d2FlowAreaNames)
+            shearNames.Min2D = RasMapperLib.Names.PostProcessDatasets.Profile.FlowAreas.MinShear(_d2FlowAreaNames)
             shearNames.Min2DRow = 0
 
-            wsNames.Min2D = Names.ResultsDatasets.Unsteady.SummaryOutput.FlowAreas.MinWaterSurface.Name(_d2FlowAreaNames)
+            wsNames.Min2D = RasMapperLib.Names.ResultsDatasets.Unsteady.SummaryOutput.FlowAreas.MinWaterSurface.Name(_d2FlowAreaNames)
             wsNames.Min2DRow = 0
 
             flowNames.Profile1D = "Results/Unsteady/Output/Output Blocks/Base Output/Unsteady Time Series/Cross Sections/Flow"
 
             wsNames.Profile1D = "Results/Unsteady/Output/Output Blocks/Base Output/Unsteady Time Series/Cross Sections/Water Surface"
 
-            velNames.Profile2D = Names.ResultsDatasets.Unsteady.TimeSeriesOutput.FlowAreas.FaceVelocity(_d2FlowAreaNames)
-            wsNames.Profile2D = Names.ResultsDatasets.Unsteady.TimeSeriesOutput.FlowAreas.WaterSurface(_d2FlowAreaNames)
+            velNames.Profile2D = RasMapperLib.Names.ResultsDatasets.Unsteady.TimeSeriesOutput.FlowAreas.FaceVelocity(_d2FlowAreaNames)
+            wsNames.Profile2D = RasMapperLib.Names.ResultsDatasets.Unsteady.TimeSeriesOutput.FlowAreas.WaterSurface(_d2FlowAreaNames)
 
         ElseIf _result.SteadyHydraulics Then
 
