@@ -46,6 +46,16 @@ namespace Geospatial.Rasters
         /// <summary>
         /// The buffer is sized to Raster.CellCount.
         /// </summary>
+        /// <summary>
+        /// The same for a caller-sized buffer: with InitializeBufferToNoData and a no-data value,
+        /// every cell is set to it; otherwise the buffer is left as it is.
+        /// </summary>
+        public void EnsureBuffer<T>(Memory<T> outData, T? noData) where T : struct
+        {
+            if (InitializeBufferToNoData && noData.HasValue)
+                outData.Span.Fill(noData.Value);
+        }
+
         public void EnsureBuffer<T>(ref T[] outData, T noData) where T : struct
         {
             if (InitializeBufferToNoData)
@@ -67,6 +77,14 @@ namespace Geospatial.Rasters
 
             if (InitializeBufferToNoData)
                 Utility.Buffers.ArraySetAll(outData, noData);
+        }
+
+        /// <summary>A clone that leaves the caller's buffer as it is instead of filling it with no data.</summary>
+        public ResampleArgs CloneWithoutBufferClear()
+        {
+            var dup = Clone();
+            dup.InitializeBufferToNoData = false;
+            return dup;
         }
 
         public ResampleArgs Clone()
