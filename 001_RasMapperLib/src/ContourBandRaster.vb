@@ -36,7 +36,7 @@ Public Class ContourBandRaster
 		_bandXYFilename = New String(_bandCount - 1) {}
 		_bandBW = New BinaryWriter(_bandCount - 1) {}
 		_containedPolygonFN = GetTempXYName()
-		_containedPolygonFN = Path.ChangeExtension(_containedPolygonFN, ".contained.xy")
+		_containedPolygonFN = System.IO.Path.ChangeExtension(_containedPolygonFN, ".contained.xy")
 		_containedPolygonBW = New BinaryWriter(File.Open(_containedPolygonFN, FileMode.Create))
 
 
@@ -49,7 +49,7 @@ Public Class ContourBandRaster
 	End Sub
 
 	Private Shared Function GetTempXYName() As String
-		Dim xyfilename As String = Path.GetTempPath() & Path.DirectorySeparatorChar & Guid.NewGuid().ToString() & ".xy"
+		Dim xyfilename As String = System.IO.Path.GetTempPath() & System.IO.Path.DirectorySeparatorChar & Guid.NewGuid().ToString() & ".xy"
 		If File.Exists(xyfilename) Then
 			File.Delete(xyfilename)
 		End If
@@ -847,7 +847,7 @@ Public Class ContourBandRaster
 		MergePolygonCommand.ExecuteOutOfProcess(mergedXY)
 		Dim outputXYFilename = CreateOutputFilename(mergedXY)
 		If Not File.Exists(outputXYFilename) Then
-			Throw New Exception("Compute maps failed to create inundation boundary " & Path.GetFileName(shpFilename))
+			Throw New Exception("Compute maps failed to create inundation boundary " & System.IO.Path.GetFileName(shpFilename))
 		End If
 		' Merge in the contained polygons
 		Using bigXY As New BinaryWriter(File.Open(outputXYFilename, FileMode.Append))

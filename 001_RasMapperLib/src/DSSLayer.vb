@@ -15,7 +15,7 @@ Public Class DSSLayer : Inherits Layer
     End Sub
 
     Public Sub New(srcFilename As String)
-        MyBase.New(Path.GetFileNameWithoutExtension(srcFilename), srcFilename)
+        MyBase.New(System.IO.Path.GetFileNameWithoutExtension(srcFilename), srcFilename)
         EnsureDataLoaded()
     End Sub
 

@@ -643,7 +643,7 @@ Partial Public Class DelaunayTINFactory
 
         Dim atriangle As DevelopmentTriangle = _triangles(at)
         If atriangle.IsDeleted Then Return False
-        Dim circle As Circle = atriangle.CircumCircleCompute(_points)
+        Dim circle As CircleM = atriangle.CircumCircleCompute(_points)
 
         If Not circle.ContainsPoint(point) Then Return False
 

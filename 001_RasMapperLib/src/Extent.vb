@@ -3,7 +3,7 @@
 ''' bounds in max/min order (maxX, minX, maxY, minY). NaN bounds mean "not defined".
 ''' </summary>
 Public Class Extent
-    Implements IExtent
+    Inherits Feature
 
     Private _maxX, _minX, _maxY, _minY As Double
     Public MaxZ As Double = Double.NaN
@@ -108,39 +108,39 @@ Public Class Extent
         End If
     End Sub
 
-    Public ReadOnly Property MaxX As Double Implements IExtent.MaxX
+    Public Overrides ReadOnly Property MaxX As Double
         Get
             Return _maxX
         End Get
     End Property
-    Public ReadOnly Property MinX As Double Implements IExtent.MinX
+    Public Overrides ReadOnly Property MinX As Double
         Get
             Return _minX
         End Get
     End Property
-    Public ReadOnly Property MaxY As Double Implements IExtent.MaxY
+    Public Overrides ReadOnly Property MaxY As Double
         Get
             Return _maxY
         End Get
     End Property
-    Public ReadOnly Property MinY As Double Implements IExtent.MinY
+    Public Overrides ReadOnly Property MinY As Double
         Get
             Return _minY
         End Get
     End Property
 
-    Public ReadOnly Property MaxMinXYDefined As Boolean Implements IExtent.MaxMinXYDefined
+    Public Overrides ReadOnly Property MaxMinXYDefined As Boolean
         Get
             Return Not (Double.IsNaN(_maxX) OrElse Double.IsNaN(_minX) OrElse Double.IsNaN(_maxY) OrElse Double.IsNaN(_minY))
         End Get
     End Property
 
-    Public ReadOnly Property HasZ As Boolean
+    Public Overrides ReadOnly Property HasZ As Boolean
         Get
             Return Not Double.IsNaN(MinZ)
         End Get
     End Property
-    Public ReadOnly Property HasM As Boolean
+    Public Overrides ReadOnly Property HasM As Boolean
         Get
             Return Not Double.IsNaN(MinM)
         End Get
@@ -217,10 +217,6 @@ Public Class Extent
         Return MBROverlaps(other)
     End Function
 
-    Public Function MBROverlaps(other As IExtent) As Boolean
-        If other Is Nothing OrElse Not other.MaxMinXYDefined OrElse Not MaxMinXYDefined Then Return False
-        Return Not (other.MinX > _maxX OrElse other.MaxX < _minX OrElse other.MinY > _maxY OrElse other.MaxY < _minY)
-    End Function
 
     Public Function Contains(pt As PointM) As Boolean
         Return pt.X >= _minX AndAlso pt.X <= _maxX AndAlso pt.Y >= _minY AndAlso pt.Y <= _maxY
@@ -367,8 +363,8 @@ Public Class Extent
         Return Math.Sqrt(dx * dx + dy * dy)
     End Function
 
-    Public Function Intersects(other As IExtent) As Boolean
-        Return MBROverlaps(other)
+    Public Overrides Function Intersects(extent As Extent) As Boolean
+        Return MBROverlaps(extent)
     End Function
 
     ''' <summary>
@@ -384,6 +380,108 @@ Public Class Extent
     ''' </summary>
     Public Function RoughlyContains(pt As PointM, tolerance As Double) As Boolean
         Return DistanceTo(pt) <= tolerance
+    End Function
+
+
+#Region "Feature"
+    ''' <summary>
+    ''' The four corners.
+    ''' </summary>
+    Public Overrides ReadOnly Property Count As Integer
+        Get
+            Return 4
+        End Get
+    End Property
+
+    Public Overrides ReadOnly Property SummaryText As String
+        Get
+            Return ToString()
+        End Get
+    End Property
+
+    Public Overrides Function LabelPoint(layer As FeatureLayer) As PointM
+        Return CenterPointM
+    End Function
+
+    Public Overrides Function EqualXY(feature As Feature) As Boolean
+        Dim e = TryCast(feature, Extent)
+        Return e IsNot Nothing AndAlso e._minX = _minX AndAlso e._maxX = _maxX AndAlso e._minY = _minY AndAlso e._maxY = _maxY
+    End Function
+
+    Public Overrides Function Intersects(pt As PointM, nearDistance As Double) As Boolean
+        Return DistanceTo(pt) <= nearDistance
+    End Function
+
+    Public Overrides Function AvailablePlotOptions(debugMode As Boolean) As List(Of PlotOption)
+        Return New List(Of PlotOption)
+    End Function
+
+    Public Overrides ReadOnly Property UsesPointSymbol As Boolean
+        Get
+            Return False
+        End Get
+    End Property
+    Public Overrides ReadOnly Property UsesPen As Boolean
+        Get
+            Return True
+        End Get
+    End Property
+    Public Overrides ReadOnly Property UsesBrush As Boolean
+        Get
+            Return False
+        End Get
+    End Property
+    Public Overrides ReadOnly Property UsesSurfaceFill As Boolean
+        Get
+            Return False
+        End Get
+    End Property
+
+    Public Overrides Function GetZPerVertex() As IList(Of Double)
+        Return {MinZ, MinZ, MinZ, MinZ}
+    End Function
+
+    Public Overrides Function GetMPerVertex() As IList(Of Double)
+        Return {MinM, MinM, MinM, MinM}
+    End Function
+
+    Public Overrides Function SetZPerVertex(zs As IList(Of Double)) As Feature
+        Return New Extent(_maxX, _minX, _maxY, _minY, zs.Max(), zs.Min(), MaxM, MinM)
+    End Function
+
+    Public Overrides Function SetMPerVertex(ms As IList(Of Double)) As Feature
+        Return New Extent(_maxX, _minX, _maxY, _minY, MaxZ, MinZ, ms.Max(), ms.Min())
+    End Function
+
+    Public Overrides Function SetZAll(z As Double) As Feature
+        Return New Extent(_maxX, _minX, _maxY, _minY, z, z, MaxM, MinM)
+    End Function
+
+    Public Overrides Function SetMAll(m As Double) As Feature
+        Return New Extent(_maxX, _minX, _maxY, _minY, MaxZ, MinZ, m, m)
+    End Function
+
+    Public Overrides Sub MD5HashAppend(hash As Utilities.Hash)
+        hash.Add(_minX, _maxX, _minY, _maxY, MinZ, MaxZ, MinM, MaxM)
+    End Sub
+
+    ''' <summary>
+    ''' A box is not edited point by point.
+    ''' </summary>
+    Public Overrides Function GetMutableView() As IEditableFeature
+        Return Nothing
+    End Function
+#End Region
+
+    ''' <summary>
+    ''' Four values in the order MinXMaxXMinYMaxY writes them.
+    ''' </summary>
+    Public Sub New(minXMaxXMinYMaxY As Double())
+        Me.New(minXMaxXMinYMaxY(1), minXMaxXMinYMaxY(0), minXMaxXMinYMaxY(3), minXMaxXMinYMaxY(2))
+    End Sub
+
+    Public Function Translate(offset As PointM) As Extent
+        Return Translate(offset.X, offset.Y)
     End Function
 
     Public Overrides Function ToString() As String

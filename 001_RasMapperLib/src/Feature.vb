@@ -45,6 +45,12 @@ Public MustInherit Class Feature : Implements IExtent
     End Function
 
     Public MustOverride Function Intersects(PointM As PointM, nearDistance As Double) As Boolean
+    ''' <summary>
+    ''' Whether the feature touches the box; by default, whether the bounding boxes overlap.
+    ''' </summary>
+    Public Overridable Function Intersects(extent As Extent) As Boolean
+        Return MBROverlaps(extent)
+    End Function
     Public MustOverride Function AvailablePlotOptions(debugMode As Boolean) As List(Of PlotOption)
 
     ' Used by most features
@@ -304,7 +310,7 @@ Public Class Line : Inherits Feature
         Return DistanceToPoint(PointM) < nearDistance
     End Function
 
-    Public Overloads Function Intersects(extent As Extent) As Boolean
+    Public Overrides Function Intersects(extent As Extent) As Boolean
         ' The clipped segment is thrown away; only whether the line reaches the extent matters.
         Return CreateLineSegment(extent, New SegmentM)
     End Function

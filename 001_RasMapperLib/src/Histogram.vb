@@ -475,7 +475,7 @@ Public Class Histogram
     ''' <param name="filename">Path for output file</param>
     Public Sub WriteDataToFile(filename As String)
         ' Overwrites any existing file. Numbers use the current culture's format.
-        Dim file As New IO.StreamWriter(filename)
+        Dim file As New System.IO.StreamWriter(filename)
         file.WriteLine("Bin Center" & ControlChars.Tab & "Area")
         For index As Integer = 0 To _bin.Count - 1
             file.WriteLine(BinMiddle(index).ToString & ControlChars.Tab & _bin(index).ToString())

@@ -189,7 +189,7 @@ Partial Public Class LandCoverFile
         ' SSURGO. Any other file is read as a raster.
         If ext.RoughlyEquals(".shp") Then
             successFul = InitializePolygon()
-        ElseIf File.Exists(Path.Combine(dir, "gdb")) Then
+        ElseIf File.Exists(System.IO.Path.Combine(dir, "gdb")) Then
             successFul = InitializeSSURGO()
         Else
             successFul = InitializeRaster()

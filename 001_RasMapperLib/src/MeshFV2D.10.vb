@@ -548,7 +548,7 @@ Partial Public Class MeshFV2D
         End If
     End Function
 
-    Public Overloads Function Intersects(extent As Extent) As Boolean
+    Public Overrides Function Intersects(extent As Extent) As Boolean
         ' Hit tests by extent or point always report no intersection for this feature.
         Return False
     End Function

@@ -611,7 +611,7 @@ Partial Public Class MeshFV2D
     ''' </summary>
     Public Sub Stream(bw As BinaryWriter)
         _perimeter.Stream(bw)
-        Cell.Stream(bw, _cells)
+        Mesh.Cell.Stream(bw, _cells)
         Face.Stream(bw, Me.Faces)
         FacePoint.Stream(bw, Me.FacePoints)
     End Sub
@@ -623,7 +623,7 @@ Partial Public Class MeshFV2D
     Public Shared Function Stream(br As BinaryReader) As MeshFV2D
         Dim m As New MeshFV2D
         m._perimeter = Polygon.Stream(br)
-        m._cells = Cell.Stream(br)
+        m._cells = Mesh.Cell.Stream(br)
         m.Faces = Face.Stream(br).ToList
         m.FacePoints = FacePoint.Stream(br).ToList
         m._extent = m._perimeter.ComputeExtent

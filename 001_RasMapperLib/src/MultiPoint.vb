@@ -58,6 +58,20 @@ Public Class MultiPoint
         Return _pointM(index)
     End Function
 
+    Default Public ReadOnly Property Item(index As Integer) As PointM
+        Get
+            Return _pointM(index)
+        End Get
+    End Property
+
+    Public Function First() As PointM
+        Return _pointM(0)
+    End Function
+
+    Public Function Last() As PointM
+        Return _pointM(_pointM.Count - 1)
+    End Function
+
     Public Function FirstPointM() As PointM
         Return _pointM(0)
     End Function
@@ -247,7 +261,7 @@ Public Class MultiPoint
     ''' <summary>
     ''' True when any point lies inside the extent.
     ''' </summary>
-    Public Overridable Overloads Function Intersects(extent As Extent) As Boolean
+    Public Overrides Function Intersects(extent As Extent) As Boolean
         If Not extent.MBROverlaps(Me) Then Return False
         For Each p In _pointM
             If extent.Contains(p) Then Return True

@@ -222,7 +222,7 @@ Public Class Point : Inherits Feature
         Return PointM.CloseTo(_x, _y, nearDistance)
     End Function
 
-    Public Overloads Function Intersects(ByVal extent As Extent) As Boolean
+    Public Overrides Function Intersects(ByVal extent As Extent) As Boolean
         Return extent.Contains(Me)
     End Function
 

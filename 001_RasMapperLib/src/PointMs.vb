@@ -301,6 +301,30 @@ Public Class PointMs
         Return a / 2
     End Function
 
+    ''' <summary>
+    ''' One value per point.
+    ''' </summary>
+    Public Sub SetZ(zs As IList(Of Double))
+        For i = 0 To Count - 1
+            Dim p = Me(i)
+            p.Z = zs(i)
+            Me(i) = p
+        Next
+    End Sub
+
+    Public Sub SetM(ms As IList(Of Double))
+        For i = 0 To Count - 1
+            Dim p = Me(i)
+            p.M = ms(i)
+            Me(i) = p
+        Next
+    End Sub
+
+    Public Sub SetZM(zs As IList(Of Double), ms As IList(Of Double))
+        SetZ(zs)
+        SetM(ms)
+    End Sub
+
     Public Sub SetZ(z As Double)
         SetZM(z, Double.NaN, True, False)
     End Sub

@@ -2,10 +2,13 @@
 ''' A location on a polyline: the point, the index of the segment it lies on and the fraction
 ''' (0 at the segment's first point, 1 at its second) along that segment.
 ''' </summary>
-Public Structure PointOnPolyline
+Public Class PointOnPolyline
     Public PointM As PointM
     Public SegmentIndex As Integer
     Public Fraction As Double
+
+    Public Sub New()
+    End Sub
 
     Public Sub New(pt As PointM, segmentIndex As Integer, fraction As Double)
         PointM = pt
@@ -41,4 +44,4 @@ Public Structure PointOnPolyline
     Public Overrides Function ToString() As String
         Return $"{PointM} on segment {SegmentIndex} at {Fraction}"
     End Function
-End Structure
+End Class

@@ -1,6 +1,7 @@
 Public Enum SelectionRange
     [SelectSingle]
     [SelectMultiple]
+    [FirstOnly] = SelectSingle
 End Enum
 Public Enum SelectionMode
     ''' <summary>
@@ -10,6 +11,11 @@ Public Enum SelectionMode
     [Append] = 1
     [Toggle] = 2
     [Deselect] = 3
+    ''' <summary>
+    ''' Other names of SelectNew.
+    ''' </summary>
+    [Replace] = SelectNew
+    [Set] = SelectNew
 End Enum
 Public Enum SelectionType
     Selected

@@ -8,7 +8,6 @@ Imports Utility.Files
 Imports Utility.Progress
 Imports Utility.Strings
 Imports Utility.Buffers
-Imports Geospatial.Rasters
 
 ''' <summary>
 ''' Map layer over one HDF5 terrain file. The file's "Terrain" group holds one subgroup per GeoTIFF,

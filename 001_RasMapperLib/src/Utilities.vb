@@ -406,6 +406,13 @@ Namespace Utilities
             min = System.Math.Min(a, System.Math.Min(b, c))
         End Sub
 
+        ''' <summary>
+        ''' The middle one of the three values.
+        ''' </summary>
+        Public Function Mid3(a As Double, b As Double, c As Double) As Double
+            Return System.Math.Max(System.Math.Min(a, b), System.Math.Min(System.Math.Max(a, b), c))
+        End Function
+
         Public Function Min3(a As Double, b As Double, c As Double) As Double
             Return System.Math.Min(a, System.Math.Min(b, c))
         End Function

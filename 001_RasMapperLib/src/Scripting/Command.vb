@@ -65,11 +65,11 @@ Namespace Scripting
             ' The file is deleted after Run returns, and a failed delete is ignored so the command
             ' itself is not failed.
             Dim ele = XMLSave()
-            Dim tmp = IO.Path.GetTempFileName()
+            Dim tmp = System.IO.Path.GetTempFileName()
             ele.Save(tmp)
             ProcessHelper.Run(RasProcessEXE, MakeCommandFileArgs(tmp), showWindow, Nothing)
             Try
-                IO.File.Delete(tmp)
+                System.IO.File.Delete(tmp)
             Catch ex As Exception
             End Try
         End Sub
@@ -170,12 +170,12 @@ Namespace Scripting
         ''' </summary>
         Public Function ExecuteOutOfProcessAsync(Optional prog As ProgressReporter = Nothing) As Task
             Dim ele = XMLSave()
-            Dim tmp = IO.Path.GetTempFileName()
+            Dim tmp = System.IO.Path.GetTempFileName()
             ele.Save(tmp)
             Dim tsk As Task = ProcessHelper.RunAsync(RasProcessEXE, MakeCommandFileArgs(tmp), Nothing)
             tsk.ContinueWith(Sub()
                                  Try
-                                     IO.File.Delete(tmp)
+                                     System.IO.File.Delete(tmp)
                                  Catch ex As Exception
                                  End Try
                              End Sub)

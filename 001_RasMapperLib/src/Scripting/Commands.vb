@@ -116,7 +116,7 @@ Namespace Scripting
             If Not String.IsNullOrEmpty(_TerrainFilename) Then
                 ' The layer name is the file name without its extension, e.g. "C:\t\Terrain50.hdf"
                 ' gives "Terrain50".
-                Dim trLayer As New TerrainLayer(Path.GetFileNameWithoutExtension(_TerrainFilename), _TerrainFilename)
+                Dim trLayer As New TerrainLayer(System.IO.Path.GetFileNameWithoutExtension(_TerrainFilename), _TerrainFilename)
                 rasGeo.Terrain = trLayer
                 prog.ReportMessage($"Terrain association set to {_TerrainFilename.InSingleQuotes}")
             End If
@@ -292,7 +292,7 @@ Namespace Scripting
                         Dim res As New RasMapperLib.RASResults(resFilePath)
 
                         If res.Geometry.Terrain Is Nothing Then
-                            prog.ReportError($"No Terrain association found for {Path.GetFileName(resFilePath).InSingleQuotes}")
+                            prog.ReportError($"No Terrain association found for {System.IO.Path.GetFileName(resFilePath).InSingleQuotes}")
                             ' Skips the whole result file, because no map for it is attempted
                             ' without a terrain.
                             Continue For
@@ -319,12 +319,12 @@ Namespace Scripting
                                         mapsCountTot += 1
                                     End If
                                 Catch ex As Exception
-                                    prog.ReportError($"Store-Map error from {Path.GetFileName(resFilePath).InSingleQuotes}, {ex.Message}")
+                                    prog.ReportError($"Store-Map error from {System.IO.Path.GetFileName(resFilePath).InSingleQuotes}, {ex.Message}")
                                 End Try
                             End If
                         Next
 
-                        prog.ReportMessage($"{mapsCountTot - mapsCount} Maps generated for {Path.GetFileName(resFilePath).InSingleQuotes}")
+                        prog.ReportMessage($"{mapsCountTot - mapsCount} Maps generated for {System.IO.Path.GetFileName(resFilePath).InSingleQuotes}")
 
                     Catch ex As Exception
                         prog.ReportError($"Result error {resFilePath.InSingleQuotes}, {ex.Message}")
@@ -343,7 +343,7 @@ Namespace Scripting
         ''' </summary>
         Private Function Matches(resFileXML As String) As Boolean
             If String.IsNullOrEmpty(ResultFilename) Then Return True
-            If Path.GetFileName(resFileXML).ToLowerInvariant = Path.GetFileName(ResultFilename).ToLowerInvariant Then Return True
+            If System.IO.Path.GetFileName(resFileXML).ToLowerInvariant = System.IO.Path.GetFileName(ResultFilename).ToLowerInvariant Then Return True
             Return False
         End Function
 

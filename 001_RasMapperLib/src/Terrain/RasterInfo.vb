@@ -126,7 +126,7 @@ Public Class RasterFileInfo
         Me.Groupname = $"/Terrain/{groupname}"
         Dim shortfilename As String = ""
         hr.ReadAttributeScalar(Of String)(Me.Groupname, "File", shortfilename)
-        Me.Filename = $"{directory}{Path.DirectorySeparatorChar}{shortfilename}"
+        Me.Filename = $"{directory}{System.IO.Path.DirectorySeparatorChar}{shortfilename}"
 
         Me.BaseName = groupname
         hr.ReadAttributeScalar(Of String)(Me.Groupname, "File Last-Write", FileLastWrite)
@@ -533,7 +533,7 @@ Public Class TileDescriptor
     Public ReadOnly Property TileIdx As String
     Public ReadOnly Property FileWithoutPath As String
         Get
-            Return Path.GetFileNameWithoutExtension(Filename)
+            Return System.IO.Path.GetFileNameWithoutExtension(Filename)
         End Get
     End Property
     Public Sub New(filename As String, level As Integer, tileidx As Integer)
