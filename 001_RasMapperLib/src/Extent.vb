@@ -484,6 +484,25 @@ Public Class Extent
         Return Translate(offset.X, offset.Y)
     End Function
 
+    ''' <summary>
+    ''' Writes the bounds as MinX, MaxX, MinY and MaxY attributes of the node.
+    ''' </summary>
+    Public Sub XMLSave(doc As XmlDocument, node As XmlNode)
+        Dim el = DirectCast(node, XmlElement)
+        el.SetAttribute("MinX", _minX.ToString("R", Globalization.CultureInfo.InvariantCulture))
+        el.SetAttribute("MaxX", _maxX.ToString("R", Globalization.CultureInfo.InvariantCulture))
+        el.SetAttribute("MinY", _minY.ToString("R", Globalization.CultureInfo.InvariantCulture))
+        el.SetAttribute("MaxY", _maxY.ToString("R", Globalization.CultureInfo.InvariantCulture))
+    End Sub
+
+    ''' <summary>
+    ''' The extent an XMLSave node holds; NullExtent when the bounds are missing.
+    ''' </summary>
+    Public Shared Function XMLLoad(node As XmlNode) As Extent
+        Return New Extent(Utilities.XML.DoubleAttribute(node, "MaxX"), Utilities.XML.DoubleAttribute(node, "MinX"),
+                          Utilities.XML.DoubleAttribute(node, "MaxY"), Utilities.XML.DoubleAttribute(node, "MinY"))
+    End Function
+
     Public Overrides Function ToString() As String
         Return $"X {_minX} to {_maxX}, Y {_minY} to {_maxY}"
     End Function

@@ -23,4 +23,6 @@ Public Interface IPoints
 
     Function LastPointM() As PointM
 
+    Function ComputeExtent() As Extent
+
 End Interface

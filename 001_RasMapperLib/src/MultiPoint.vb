@@ -5,6 +5,7 @@
 ''' </summary>
 Public Class MultiPoint
     Inherits Feature
+    Implements IPoints
 
     Protected _pointM As IList(Of PointM)
     Protected _extent As Extent
@@ -50,11 +51,11 @@ Public Class MultiPoint
         End Get
     End Property
 
-    Public Function PointMCount() As Integer
+    Public Function PointMCount() As Integer Implements IPoints.PointMCount
         Return _pointM.Count
     End Function
 
-    Public Function PointM(index As Integer) As PointM
+    Public Function PointM(index As Integer) As PointM Implements IPoints.PointM
         Return _pointM(index)
     End Function
 
@@ -72,11 +73,11 @@ Public Class MultiPoint
         Return _pointM(_pointM.Count - 1)
     End Function
 
-    Public Function FirstPointM() As PointM
+    Public Function FirstPointM() As PointM Implements IPoints.FirstPointM
         Return _pointM(0)
     End Function
 
-    Public Function LastPointM() As PointM
+    Public Function LastPointM() As PointM Implements IPoints.LastPointM
         Return _pointM(_pointM.Count - 1)
     End Function
 
@@ -191,7 +192,7 @@ Public Class MultiPoint
     End Sub
 
 #Region "Extent"
-    Public Function ComputeExtent() As Extent
+    Public Function ComputeExtent() As Extent Implements IPoints.ComputeExtent
         If _extent Is Nothing Then _extent = New Extent(_pointM)
         Return _extent
     End Function

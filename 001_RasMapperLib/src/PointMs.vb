@@ -4,6 +4,7 @@
 ''' </summary>
 Public Class PointMs
     Inherits List(Of PointM)
+    Implements IPoints
 
     Public Sub New()
     End Sub
@@ -27,19 +28,19 @@ Public Class PointMs
         Return New PointMs(Me)
     End Function
 
-    Public Function PointMCount() As Integer
+    Public Function PointMCount() As Integer Implements IPoints.PointMCount
         Return Count
     End Function
 
-    Public Function PointM(index As Integer) As PointM
+    Public Function PointM(index As Integer) As PointM Implements IPoints.PointM
         Return Me(index)
     End Function
 
-    Public Function FirstPointM() As PointM
+    Public Function FirstPointM() As PointM Implements IPoints.FirstPointM
         Return Me(0)
     End Function
 
-    Public Function LastPointM() As PointM
+    Public Function LastPointM() As PointM Implements IPoints.LastPointM
         Return Me(Count - 1)
     End Function
 
@@ -59,7 +60,7 @@ Public Class PointMs
         Return Segment(Count - 2)
     End Function
 
-    Public Function ComputeExtent() As Extent
+    Public Function ComputeExtent() As Extent Implements IPoints.ComputeExtent
         Return New Extent(DirectCast(Me, IEnumerable(Of PointM)))
     End Function
 

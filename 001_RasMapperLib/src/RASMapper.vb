@@ -38,6 +38,7 @@ Partial Public Class RASMapper
     Private _resultsGroup As ResultsGroup
     Private _mapLayersGroup As MapLayersGroup
     Private _terrainsGroup As TerrainsGroup
+    Private _extentDesired As Extent
 
     Private _treeNodesToExpand As New Stack(Of TreeNode)
     Private _treeNodeToSelect As TreeNode = Nothing

@@ -48,6 +48,22 @@ Public Class RasterizeSegment
         ComputeCells(seg, Sub(cell, i) action(cell))
     End Sub
 
+    ''' <summary>
+    ''' The action gets the row and column of each cell crossed and of the cells within
+    ''' bufferCells rows and columns of it (inside the raster).
+    ''' </summary>
+    Public Sub ComputeCells(seg As SegmentM, action As Action(Of Integer, Integer), bufferCells As Integer)
+        Dim cols = _raster.Cols, rows = _raster.Rows
+        ComputeCells(seg, Sub(cell As Integer, i As Integer)
+                              Dim r0 = cell \ cols, c0 = cell Mod cols
+                              For r = Math.Max(0, r0 - bufferCells) To Math.Min(rows - 1, r0 + bufferCells)
+                                  For c = Math.Max(0, c0 - bufferCells) To Math.Min(cols - 1, c0 + bufferCells)
+                                      action(r, c)
+                                  Next
+                              Next
+                          End Sub)
+    End Sub
+
     Public Sub ComputeCells(seg As SegmentM, action As Action(Of Integer, Integer))
         Dim r = _raster, cs = r.CellSize
         Dim x0 = (seg.A.X - r.MinX) / cs, y0 = (r.MaxY - seg.A.Y) / cs
@@ -280,4 +296,40 @@ Public Class ShortCircuit
     ''' When False, SharedData does not set up GDAL on first use.
     ''' </summary>
     Public Shared AllowGDALInitialization As Boolean = True
+End Class
+
+''' <summary>
+''' The raster cells whose centres lie in a triangle, with the value interpolated linearly from
+''' the corners' Z at each centre.
+''' </summary>
+Public Class RasterizeTriangle
+    Private ReadOnly _raster As RasterM
+
+    Public Sub New(raster As RasterM)
+        _raster = raster
+    End Sub
+
+    ''' <summary>
+    ''' The indexes of the cells whose centres lie in the triangle.
+    ''' </summary>
+    Public Sub ComputeCells(p0 As PointM, p1 As PointM, p2 As PointM, action As Action(Of Integer))
+        ComputeCellsZNew(p0, p1, p2, Sub(n As Integer, z As Single) action(n))
+    End Sub
+
+    Public Sub ComputeCellsZNew(p0 As PointM, p1 As PointM, p2 As PointM, action As Action(Of Integer, Single))
+        Dim det = (p1.Y - p2.Y) * (p0.X - p2.X) + (p2.X - p1.X) * (p0.Y - p2.Y)
+        If det = 0 Then Return
+        Dim range = _raster.RowColRange(Math.Min(p0.X, Math.Min(p1.X, p2.X)), Math.Max(p0.X, Math.Max(p1.X, p2.X)),
+                                        Math.Min(p0.Y, Math.Min(p1.Y, p2.Y)), Math.Max(p0.Y, Math.Max(p1.Y, p2.Y)), True)
+        For row = range.MinRow To range.MaxRow
+            For col = range.MinCol To range.MaxCol
+                Dim c = _raster.CellCenter(row, col)
+                Dim w0 = ((p1.Y - p2.Y) * (c.X - p2.X) + (p2.X - p1.X) * (c.Y - p2.Y)) / det
+                Dim w1 = ((p2.Y - p0.Y) * (c.X - p2.X) + (p0.X - p2.X) * (c.Y - p2.Y)) / det
+                Dim w2 = 1 - w0 - w1
+                If w0 < 0 OrElse w1 < 0 OrElse w2 < 0 Then Continue For
+                action(row * _raster.Cols + col, CSng(w0 * p0.Z + w1 * p1.Z + w2 * p2.Z))
+            Next
+        Next
+    End Sub
 End Class

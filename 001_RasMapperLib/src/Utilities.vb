@@ -413,6 +413,22 @@ Namespace Utilities
             Return System.Math.Max(System.Math.Min(a, b), System.Math.Min(System.Math.Max(a, b), c))
         End Function
 
+        ''' <summary>
+        ''' Where the range minV..maxV lies along the step from v0 to v1: the fractions (0 to 1,
+        ''' ascending) between which the value is within the range. False when it never is.
+        ''' </summary>
+        Public Function ParametricFractions(v0 As Double, v1 As Double, maxV As Double, minV As Double, ByRef fractionMin As Double, ByRef fractionMax As Double) As Boolean
+            If v0 = v1 Then
+                If v0 < minV OrElse v0 > maxV Then Return False
+                fractionMin = 0 : fractionMax = 1
+                Return True
+            End If
+            Dim fa = (minV - v0) / (v1 - v0), fb = (maxV - v0) / (v1 - v0)
+            fractionMin = System.Math.Max(0, System.Math.Min(fa, fb))
+            fractionMax = System.Math.Min(1, System.Math.Max(fa, fb))
+            Return fractionMin <= fractionMax
+        End Function
+
         Public Function Min3(a As Double, b As Double, c As Double) As Double
             Return System.Math.Min(a, System.Math.Min(b, c))
         End Function

@@ -154,7 +154,7 @@ Public Class VirtualPointMs : Implements IPoints
         Return New PointM(_x(index), _y(index))
     End Function
 
-    Public Function ComputeExtent() As Extent
+    Public Function ComputeExtent() As Extent Implements IPoints.ComputeExtent
         Dim minx As Double = Double.MaxValue
         Dim maxX As Double = Double.MinValue
         Dim miny As Double = Double.MaxValue
