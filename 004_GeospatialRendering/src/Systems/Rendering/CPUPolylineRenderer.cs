@@ -1,3 +1,4 @@
+using Geospatial.Rasters;
 using Geospatial.Vectors;
 using Geospatial.Vectors.Polylines;
 using Geospatial.Vectors.Rasterizers;
