@@ -8,11 +8,11 @@ Imports Utility
 ''' </summary>
 Public Class LinePreserverProfileInfo
     Implements IProfileInfo
-    Private _profile As Mapping.Profile
+    Private _profile As Profile
     Private _xsLayer As RASXS
     Private _xsid As Integer
     Private _xsSubset As XSSubSet
-    Private _origXSProfile As Mapping.Profile
+    Private _origXSProfile As Profile
     Private _origXSPolyline As Polyline
     ''' <summary>
     ''' Item1 is the left bank station and Item2 the right bank station, both taken at construction
@@ -178,13 +178,13 @@ Public Class LinePreserverProfileInfo
 
         'Get Original XS Cut Line Profile. 
         If banksPreserved Then
-            Dim ip As New Mapping.Profile
+            Dim ip As New Profile
 
             Dim infoBefore = _xsLayer.GetProfileProperties(_xsid)
             ' The profile tracks terrain only long enough to read the ground under the current
             ' line, and then its earlier properties are put back.
             _xsLayer.SetProfileTrackTerrain(_xsid)
-            Dim xsCutLineCurrentProfile As Mapping.Profile = _xsLayer.GetProfile(_xsid)
+            Dim xsCutLineCurrentProfile As Profile = _xsLayer.GetProfile(_xsid)
             _xsLayer.SetProfileProperties(_xsid, infoBefore)
 
 
@@ -347,7 +347,7 @@ Public Class LinePreserverProfileInfo
         ' Same temporary terrain-tracking switch as in ComputeProfile, with the earlier properties
         ' put back.
         xsLayer.SetProfileTrackTerrain(xsid)
-        Dim xsCutLineCurrentProfile As Mapping.Profile = xsLayer.GetProfile(xsid)
+        Dim xsCutLineCurrentProfile As Profile = xsLayer.GetProfile(xsid)
         xsLayer.SetProfileProperties(xsid, infoBefore)
 
         'Compute over the near distance.
@@ -454,7 +454,7 @@ Public Class LinePreserverProfileInfo
             crossSectionPoints.Add(New PointM(rightMostelevation, rightMostStation))
         End If
 
-        Dim ip As New Mapping.Profile
+        Dim ip As New Profile
         ' The first point kept at a station wins, and terrain points go in before control points.
         ' Stations are compared exactly, so near-equal distances are both added.
         Dim distancesAddedToProfile As New HashSet(Of Double)
