@@ -22,6 +22,14 @@ Partial Public Class LandCoverFile
 
     Private _selectedIdentifierColumnName As String
     Private _restrictToExtent As Extent = Extent.Infinite
+    ''' <summary>
+    ''' Extent of every polygon read, before any restriction.
+    ''' </summary>
+    Public FullExtent As Extent
+    ''' <summary>
+    ''' Extent of the polygons kept (inside the restriction).
+    ''' </summary>
+    Public Extent As Extent
 
     ''' <summary>
     ''' Columns in the attribute table that are not calculated fields. If
