@@ -1,23 +1,19 @@
 Imports RasMapperLib.Scripting
 Imports Utility.Progress
 
-Namespace RasProcess
+''' <summary>
+''' The program start: hands the command line to Command.ParseExecute with console progress.
+''' </summary>
+Public Module Program
 
-    ''' <summary>
-    ''' The program start: hands the command line to Command.ParseExecute with console progress.
-    ''' </summary>
-    Public Module Program
+    Public Function Main(args As String()) As Integer
+        Try
+            Command.ParseExecute(args, ProgressReporter.ConsoleWrite(True))
+            Return 0
+        Catch ex As Exception
+            Console.Error.WriteLine(ex.Message)
+            Return 1
+        End Try
+    End Function
 
-        Public Function Main(args As String()) As Integer
-            Try
-                Command.ParseExecute(args, ProgressReporter.ConsoleWrite(True))
-                Return 0
-            Catch ex As Exception
-                Console.Error.WriteLine(ex.Message)
-                Return 1
-            End Try
-        End Function
-
-    End Module
-
-End Namespace
+End Module
