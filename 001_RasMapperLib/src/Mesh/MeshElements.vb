@@ -327,6 +327,18 @@ Namespace Mesh
             Return Not a = b
         End Operator
 
+        Public Shared Operator +(a As Vector2D, b As Vector2D) As Vector2D
+            Return New Vector2D(a.X + b.X, a.Y + b.Y)
+        End Operator
+
+        Public Shared Operator *(s As Single, v As Vector2D) As Vector2D
+            Return New Vector2D(s * v.X, s * v.Y)
+        End Operator
+
+        Public Shared Operator /(v As Vector2D, s As Single) As Vector2D
+            Return New Vector2D(v.X / s, v.Y / s)
+        End Operator
+
         Public Overrides Function Equals(obj As Object) As Boolean
             Return TypeOf obj Is Vector2D AndAlso Me = DirectCast(obj, Vector2D)
         End Function

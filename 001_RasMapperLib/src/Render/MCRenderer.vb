@@ -23,7 +23,7 @@ Public Class MCRenderer : Inherits Renderer
         Dim runsStr = Path.GetDirectoryName(result) & Path.DirectorySeparatorChar & "run"
         If Directory.Exists(runsStr) = False Then Throw New Exception("No Monte Carlo runs found")
         Dim dirs = Directory.GetDirectories(runsStr)
-        For Each dir In dirs
+        For Each dir As String In dirs
             Dim dirInfo = New DirectoryInfo(dir)
             Dim runNum = dirInfo.Name
             Dim resFile = dir & Path.DirectorySeparatorChar & "run" & runNum & _suffix

@@ -23,7 +23,7 @@ Namespace Render
 		''' Integer.MaxValue selects the max dataset and row and Integer.MinValue the min. Any other
 		''' value selects the profile dataset with pfIndex as the row.
 		''' </summary>
-		Public Sub Get1D(pfIndex As Integer, ByRef dataset As String, ByRef row As Integer)
+		Public Sub Get1D(pfIndex As Integer, ByRef dataset As String, Optional ByRef row As Integer = 0)
 			If pfIndex = Integer.MaxValue Then 'Max is being called for
 				dataset = Max1D : row = Max1DRow
 			ElseIf pfIndex = Integer.MinValue Then

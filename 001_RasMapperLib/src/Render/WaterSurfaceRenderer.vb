@@ -168,7 +168,7 @@ Public Class WaterSurfaceRenderer : Inherits Renderer
                            ' AsComputed renders a sloped area with flat cell levels.
                            If CellRenderMode = CellRenderMethod.AsComputed Then
                                jobs.Add(Task.Factory.StartNew(Sub() ComputeCellValuesFlat(slopedArea, cellWS, outWS, Nothing, cellWS)))
-                           ElseIf CellRenderMode = CellRenderMethod.CellStencil Then
+                           ElseIf CellRenderMode = CellRenderMethod.Pretty Then
                                jobs.Add(Task.Factory.StartNew(Sub() ComputeFromFacepointValuesPixelParallelCellLocal(slopedArea, cellFPValues, outWS, Nothing, cellWS)))
                            Else
                                Throw New NotImplementedException
@@ -607,7 +607,7 @@ Public Class WaterSurfaceRenderer : Inherits Renderer
 
             If CellRenderMode = CellRenderMethod.AsComputed Then
                 jobs.Add(Task.Factory.StartNew(Sub() ComputeCellValuesFlat(slopedCell, cellWaterSurfaces, outWaterSurfaces, Nothing, cellWaterSurfaces)))
-            ElseIf CellRenderMode = CellRenderMethod.CellStencil Then
+            ElseIf CellRenderMode = CellRenderMethod.Pretty Then
                 jobs.Add(Task.Factory.StartNew(Sub() ComputeWS2DSloped(slopedCell, cellWaterSurfaces, outWaterSurfaces)))
             Else
                 Throw New NotImplementedException
@@ -634,7 +634,7 @@ Public Class WaterSurfaceRenderer : Inherits Renderer
 
         If CellStencilMode = CellStencilMethod.WithFaces Then
             Render2D_NodeDonatedWeights_WaterSurface(slopedArea, allValues, valuesByFace, cellWaterSurface, output)
-        ElseIf CellStencilMode = CellStencilMethod.CellOnly Then
+        ElseIf CellStencilMode = CellStencilMethod.JustFacepoints Then
             ComputeFromFacepointValues_SpecialWaterSurfaceMode(slopedArea, cellWaterSurface, allValues, valuesByFace, output)
         Else
             Throw New NotImplementedException
