@@ -746,6 +746,32 @@ Partial Public Class MeshFV2D
 
     End Function
 
+    ''' <summary>
+    ''' Velocity of a face from the level pools it belongs to at its two facepoints: the mean of
+    ''' the facepoint velocities computed for the arc that holds this face at each end. A face
+    ''' whose water stands no more than minDepth above its lowest point gets a zero vector.
+    ''' </summary>
+    Private Function ComputeFaceVelocity_LocalLevelPool(fIdx As Integer,
+                                                        fpVels As Mesh.FacePointVels(),
+                                                        faceWSValues As Mesh.FaceValues(),
+                                                        minDepth As Single,
+                                                        slopedArea As Mapping.SlopingMeshMap) As Mesh.Vector2D
+        Dim face = Faces(fIdx)
+        Dim ws = faceWSValues(fIdx)
+        If Math.Max(ws.ValueA, ws.ValueB) - face.MinimumElevation <= minDepth Then Return New Mesh.Vector2D
+        Dim sum As New Mesh.Vector2D
+        Dim count = 0
+        For Each fp In {face.fpA, face.fpB}
+            If fp < 0 OrElse fpVels(fp).Velocity Is Nothing Then Continue For
+            Dim localIdx = FacePoints(fp).Faces.IndexOf(fIdx)
+            If localIdx < 0 OrElse localIdx >= fpVels(fp).Velocity.Length Then Continue For
+            sum += fpVels(fp).Velocity(localIdx)
+            count += 1
+        Next
+        If count = 0 Then Return New Mesh.Vector2D
+        Return sum / CSng(count)
+    End Function
+
     Public Function ComputeFaceTrueVelocities(faceWSValues As Mesh.FaceValues(),
                                               fpVels As Mesh.FacePointVels(),
                                               Optional slopedArea As Mapping.SlopingMeshMap = Nothing) As Mesh.Vector2D()

@@ -259,7 +259,7 @@ Namespace Render
 
 
       ' Face water surfaces come from the sloping map only.
-      faceWSs = Me._d2FlowArea.ComputeSlopingWSFaceFactors(wss, slopMap)
+      faceWSs = SlopingFactors.ComputeSlopingWSFaceFactors(Me._d2FlowArea, wss, slopMap)
       faceVolumeTransfer = Me.ComputeVolumeAcrossFaces(mesh, faceWSs, faceVelocities, faceAreaTables, timestep)
       Dim faceVolumeChange(mesh.CellCount - 1) As Single
 
