@@ -102,7 +102,7 @@ Public Class MapProcessingEngine
 
         ' Per-mesh spatial indexes, areas and inverse face lengths are built once here, before the
         ' parallel tile loops.
-        For Each mesh In _geometry.D2FlowArea.Meshes
+        For Each mesh As MeshFV2D In _geometry.D2FlowArea.Meshes
             SharedData.GetMeshCellSpatialIndex(mesh)
             SharedData.GetMeshCellAreas(mesh)
             mesh.EnsureFaceInvLengths()
@@ -458,7 +458,7 @@ CANCEL:
                     Dim numMaps = CInt(Math.Ceiling(_result.ProfileCount / ProfilesAtATime))
 
                     Dim rpTemp = rp.WithProgressModifier(0, 0.7)
-                    For mid = 0 To numMaps - 1
+                    For mid As Integer = 0 To numMaps - 1
                         ' Check to see if the user canceled
                         If _reporter.CancelRequested Then Exit For
 

@@ -696,7 +696,7 @@ Partial Public Class MeshFV2D
         Dim minResolution As Double = 0.000001
         Dim TINF As New DelaunayTINFactory(minResolution)
         Dim pts As New PointMs
-        For Each cell In _cells
+        For Each cell As Mesh.Cell In _cells
             ' Cells with no faces or only one face are not used as TIN points.
             If cell.Faces Is Nothing = False AndAlso cell.Faces.Count > 1 Then
                 pts.Add(New PointM(cell.Point))
@@ -724,7 +724,7 @@ Partial Public Class MeshFV2D
 
     Public Function ExportMeshTINLayer(name As String) As FeatureLayer
         Dim pts As New PointMs
-        For Each cell In _cells
+        For Each cell As Mesh.Cell In _cells
             If cell.Faces Is Nothing = False AndAlso cell.Faces.Count > 1 Then
                 pts.Add(New PointM(cell.Point))
             End If

@@ -95,7 +95,7 @@ Partial Public Class MeshFV2D
 
         'Write face points of cells
         Dim maxFacesPerCell As Integer = 3
-        For Each cell In _cells
+        For Each cell As Mesh.Cell In _cells
             If cell.Faces IsNot Nothing AndAlso cell.Faces.Count > maxFacesPerCell Then
                 maxFacesPerCell = cell.Faces.Count
             End If
@@ -266,7 +266,7 @@ Partial Public Class MeshFV2D
 
                     'NOTE!!!! this code implies that the fp.Faces codes are CCW!!!!  Though definitely assumed in code, might break?
 
-                    For Each cell In cellorder
+                    For Each cell As Integer In cellorder
                         ' The loop stops at the first cell with no counter-clockwise face, so
                         ' fewer value rows than fplist.Count may follow this face point's info
                         ' row.

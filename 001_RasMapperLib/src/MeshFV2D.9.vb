@@ -806,7 +806,7 @@ Partial Public Class MeshFV2D
         ' Any unit system other than SI or English throws before gamma is used.
         If SharedData.Units = SharedData.EnumUnits.SIUnits Then
             gamma = siGamma
-        ElseIf SharedData.Units = SharedData.EnumUnits.EnglishUnits Then
+        ElseIf SharedData.Units = SharedData.EnumUnits.USCustomary Then
             gamma = 28.258362F
         Else
             Throw New NotImplementedException

@@ -395,7 +395,7 @@ Partial Public Class MeshFV2D
                         Dim _startIndex As Integer, _count As Integer
                         hbrFacePointIndex.ReadRow(_startIndex, _count)
                         ' A count of 0 gives an empty array, and the loop below does not run.
-                        ReDim _fp.Faces(_count - 1)
+                        _fp.Faces = New Integer(_count - 1) {}
                         If _count > 0 Then
                             For _j = 0 To _count - 1
                                 Dim cellIndex As Integer, orientation As Integer

@@ -93,7 +93,7 @@ Public Class MeshFeatureLayer
     ''' null mesh.
     ''' </summary>
     Public Iterator Function Meshes() As IEnumerable(Of MeshFV2D)
-        For Each mesh In Me.FeaturesOfType(Of MeshFV2D)
+        For Each mesh As MeshFV2D In Me.FeaturesOfType(Of MeshFV2D)
             Yield mesh
         Next
     End Function
