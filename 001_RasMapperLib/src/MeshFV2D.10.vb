@@ -533,7 +533,7 @@ Partial Public Class MeshFV2D
             Return (Me.BadIndexes.Count.ToString() & " Error(s) - Maximum 8 Faces per Cell")
         ElseIf (Me.MeshCompletionState = MeshStatus.MaxFacesPerFacepointExceeded) Then
             Return (Me.BadIndexes.Count.ToString() & " Error(s) - Maximum 8 Faces per FacePoint")
-        ElseIf (Me.MeshCompletionState = MeshStatus.PerimeterPointsNumError) Then
+        ElseIf (Me.MeshCompletionState = MeshStatus.FewerThanMinPerimeterPoints) Then
             Return "Error - Needs More Perimeter Points"
         ElseIf (Me.MeshCompletionState = MeshStatus.FewerThanMinNumCells) Then
             Return "Error - Needs > 1 Cell"

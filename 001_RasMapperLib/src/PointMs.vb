@@ -24,6 +24,14 @@ Public Class PointMs
         If Count = 0 OrElse Not Me(Count - 1).EqualXY(pt) Then Add(pt)
     End Sub
 
+    ''' <summary>
+    ''' Adds both ends of the segment, A then B.
+    ''' </summary>
+    Public Overloads Sub Add(seg As SegmentM)
+        Add(seg.A)
+        Add(seg.B)
+    End Sub
+
     Public Function Clone() As PointMs
         Return New PointMs(Me)
     End Function

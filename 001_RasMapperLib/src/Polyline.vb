@@ -19,6 +19,13 @@ Public Class Polyline
     ''' </summary>
     Private Shared _nullPolyline As New Polyline(New PointMs)
 
+    ''' <summary>
+    ''' A segment read as a two-point polyline.
+    ''' </summary>
+    Public Shared Widening Operator CType(seg As SegmentM) As Polyline
+        Return FromBuffers(New PointM() {seg.A, seg.B})
+    End Operator
+
     Public Shared Function NullPolyline() As Polyline
         Return _nullPolyline
     End Function

@@ -509,6 +509,12 @@ Namespace Utilities
             _md5.AppendData(values)
         End Sub
 
+        Public Sub Add(points As Point2Double())
+            For Each p In points
+                Add(p.X, p.Y)
+            Next
+        End Sub
+
         ''' <summary>
         ''' The hash of everything added so far; adding may go on afterwards.
         ''' </summary>

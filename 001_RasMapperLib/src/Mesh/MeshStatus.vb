@@ -19,6 +19,10 @@ Namespace Mesh
         ''' Complete is last at 14, so a zero value reads FewerThanMinPerimeterPoints, not Complete.
         ''' </summary>
         Complete
+        ''' <summary>
+        ''' A mesh whose cells were never generated (not readable).
+        ''' </summary>
+        NoGenerationAttempted
     End Enum
 
 End Namespace
