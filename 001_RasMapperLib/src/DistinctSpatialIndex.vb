@@ -77,9 +77,21 @@ Public Class DistinctSpatialIndex
         For i = 0 To poly.SegmentCount - 1
             sidx.Add(poly.Segment(i), i)
         Next
+        sidx._segments = poly
         Return sidx
     End Function
 
+    ''' <summary>
+    ''' The indexes of the stored segments that the segment crosses or touches. Only an index made by
+    ''' CreateSegmentIndex knows its segments; any other returns every element in the segment's box.
+    ''' </summary>
+    Public Function IntersectMulti(seg As SegmentM) As List(Of Integer)
+        Dim candidates = GetDistinctElements(seg.MinX, seg.MaxX, seg.MinY, seg.MaxY)
+        If _segments Is Nothing Then Return candidates
+        Return candidates.Where(Function(i) _segments.Segment(i).Intersects(seg)).ToList
+    End Function
+
+    Private _segments As ISegments
     Private _knownMaxValue As Integer = -1
     Private _isComplete As Boolean = False
     Private _bitmasks As ThreadLocal(Of BitArray)

@@ -862,6 +862,20 @@ EndFunctionWithError:
         Return index
     End Function
 
+    ''' <summary>
+    ''' Area of a cell from its facepoints (shoelace), without building its polygon.
+    ''' </summary>
+    Private Function CellAreaFast(c As Integer) As Single
+        Dim fps = CellFacePoints(c)
+        Dim sum As Double = 0
+        For k = 0 To fps.Count - 1
+            Dim p = FacePoints(fps(k)).Point
+            Dim q = FacePoints(fps((k + 1) Mod fps.Count)).Point
+            sum += p.X * q.Y - q.X * p.Y
+        Next
+        Return CSng(Math.Abs(sum) / 2)
+    End Function
+
     Public Function ComputeAllCellAreas() As Single()
         Dim areas(_cells.Count - 1) As Single
         ' Each chunk covers start to stop inclusive and writes only its own indexes of areas.

@@ -514,6 +514,15 @@ Public Structure SegmentM
     End Function
 
     ''' <summary>
+    ''' The XY midpoint, however short the segment.
+    ''' </summary>
+    Public ReadOnly Property VerySmallLengthMidPoint As PointM
+        Get
+            Return MidPointXY()
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Get a point at the midpoint of this segment. Ignores z and m values if part of this segment. 
     ''' </summary>
     ''' <returns></returns>
