@@ -33,6 +33,13 @@ Partial Public Class DelaunayTINFactory
     End Sub
 
     ''' <summary>
+    ''' The triangulation of a perimeter alone.
+    ''' </summary>
+    Public Function ComputeTIN(perimeter As Polygon) As DevelopmentTin
+        Return ComputeTIN(perimeter, Nothing, Nothing, Nothing)
+    End Function
+
+    ''' <summary>
     ''' Creates a constrained Development TIN from the points
     ''' on the boundary (perimeterPoints), breaklines, and masspoints.
     ''' Mass points that are within "NearPointTolerance" distance of an

@@ -152,6 +152,27 @@ Partial Public Class MeshFV2D
         Return elev
     End Function
 
+    ''' <summary>
+    ''' One smoothing pass for a cell of the initial conditions: a cell given by a point keeps its
+    ''' level, a cell not reached keeps its level, and any other moves by approachFactor (0 to 1)
+    ''' toward the mean level of its neighbours, never below its lowest ground.
+    ''' </summary>
+    Private Function ElevationFromICs(c As Integer, elev As Single(), ICs As Single(), isCellDefined As Boolean(), approachFactor As Single) As Single
+        If ICs(c) <> -9999 Then Return ICs(c)
+        If Not isCellDefined(c) Then Return elev(c)
+        Dim sum As Double = 0
+        Dim n As Integer = 0
+        For Each f In _cells(c).Faces
+            Dim o = Faces(f).OtherCell(c)
+            If o < 0 OrElse o >= elev.Length Then Continue For
+            sum += elev(o)
+            n += 1
+        Next
+        If n = 0 Then Return elev(c)
+        Dim moved = elev(c) + approachFactor * (CSng(sum / n) - elev(c))
+        Return Math.Max(moved, CellMinimumElevation(c))
+    End Function
+
 #End Region 'Initial Conditions
 
 #Region "IEditableFeature Interface (Not Supported)"

@@ -13,6 +13,10 @@ Public Class PointMs
         MyBase.New(capacity)
     End Sub
 
+    Public Sub New(seg As SegmentM)
+        MyBase.New({seg.A, seg.B})
+    End Sub
+
     Public Sub New(points As IEnumerable(Of PointM))
         MyBase.New(points)
     End Sub
@@ -30,6 +34,10 @@ Public Class PointMs
     Public Overloads Sub Add(seg As SegmentM)
         Add(seg.A)
         Add(seg.B)
+    End Sub
+
+    Public Overloads Sub Add(x As Double, y As Double, z As Double)
+        Add(New PointM(x, y, z))
     End Sub
 
     Public Function Clone() As PointMs

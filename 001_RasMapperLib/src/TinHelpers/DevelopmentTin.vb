@@ -83,7 +83,30 @@ Public Class DevelopmentTin
         Return New PointM(x, y)
     End Function
 
-    Private Function Edge(t As Integer, e As Integer) As SegmentM
+    ''' <summary>
+    ''' The point after p in triangle t (p0, p1, p2 order).
+    ''' </summary>
+    Public Function TrianglePointAfterPoint(t As Integer, p As Integer) As Integer
+        Dim tri = Triangles(t)
+        If tri.p0 = p Then Return tri.p1
+        If tri.p1 = p Then Return tri.p2
+        Return tri.p0
+    End Function
+
+    ''' <summary>
+    ''' The triangles that are not deleted, each as a polygon (for looking at a triangulation).
+    ''' </summary>
+    Public Function DebugExportTrisAsPolygonLayer(name As String) As List(Of Polygon)
+        Dim pgons As New List(Of Polygon)
+        For t = 0 To Triangles.Count - 1
+            Dim tri = Triangles(t)
+            If tri.IsDeleted Then Continue For
+            pgons.Add(New Polygon(New PointMs({Points(tri.p0), Points(tri.p1), Points(tri.p2)})))
+        Next
+        Return pgons
+    End Function
+
+    Public Function Edge(t As Integer, e As Integer) As SegmentM
         Dim tri = Triangles(t)
         Dim pts = {tri.p0, tri.p1, tri.p2}
         Return New SegmentM(Points(pts(e)), Points(pts((e + 1) Mod 3)))
