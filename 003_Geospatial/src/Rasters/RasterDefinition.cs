@@ -761,6 +761,28 @@ namespace Geospatial.Rasters
         }
         #endregion
         #region "--------------- Block Indexing ---------------------"
+        /// <summary>
+        /// Groups the points by the block of bs they fall in: block index to the indexes of its
+        /// points, in order. Points outside the grid go under -1.
+        /// </summary>
+        public Dictionary<int, List<int>> GetBlockPointMap(BlockSize bs, Memory<Point> points)
+        {
+            var buckets = new Dictionary<int, List<int>>();
+            var span = points.Span;
+            for (int i = 0; i < span.Length; i++)
+            {
+                int cell = CellIndexBounded(span[i]);
+                int block = cell < 0 ? -1 : GetBlockIndex(bs, cell);
+                if (!buckets.TryGetValue(block, out var list))
+                {
+                    list = new List<int>();
+                    buckets[block] = list;
+                }
+                list.Add(i);
+            }
+            return buckets;
+        }
+
         public int GetBlockIndex(BlockSize bs, int pxIdx)
         {
             return GetBlockIndex(bs, CellIndex2D(pxIdx));

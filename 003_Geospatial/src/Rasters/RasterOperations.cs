@@ -554,6 +554,28 @@ namespace Geospatial.Rasters
             dest.CopyTo(destData);
         }
 
+        /// <summary>The same copy from and into blocks of memory.</summary>
+        public static void CopyTo<T>(RasterDefinition sourceRaster, Memory<T> sourceData,
+            RasterDefinition destRaster, Memory<T> destData) where T : struct
+        {
+            T[] src = System.Runtime.InteropServices.MemoryMarshal.TryGetArray<T>(sourceData, out var seg) && seg.Offset == 0 && seg.Count == seg.Array!.Length
+                ? seg.Array : sourceData.ToArray();
+            CopyTo(sourceRaster, src, destRaster, destData);
+        }
+
+        /// <summary>
+        /// Memory form of Resample: the source cells are read from sourceData and the result is
+        /// written into destData (args.Raster.CellCount cells).
+        /// </summary>
+        public static void Resample<T>(RasterDefinition sourceRaster, Memory<T> sourceData, ResampleArgs args, Memory<T> destData, T noDataValue) where T : struct, IEquatable<T>
+        {
+            T[] src = System.Runtime.InteropServices.MemoryMarshal.TryGetArray<T>(sourceData, out var seg) && seg.Offset == 0 && seg.Count == seg.Array!.Length
+                ? seg.Array : sourceData.ToArray();
+            T[] dest = null;
+            Resample(sourceRaster, src, args, ref dest, noDataValue);
+            dest.AsMemory(0, Math.Min(dest.Length, destData.Length)).CopyTo(destData);
+        }
+
         public static void CopyTo(RasterDefinition sourceRaster, float[] sourceData, PixelRange sourceMask,
             RasterDefinition destRaster, float[] destData)
         {

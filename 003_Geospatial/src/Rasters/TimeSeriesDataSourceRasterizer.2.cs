@@ -71,4 +71,68 @@ internal class TimeSeriesDataSourceRasterizer<T> : BandedDataSourceRasterizer<T>
         }
         throw new NotImplementedException();
     }
+
+    #region Array forms (IBandedRaster / ITimeSeriesResampler)
+
+    /// <summary>
+    /// Blocks are read one call at a time through the provider, so callers go one at a time.
+    /// </summary>
+    public bool CanResampleInParallel => false;
+
+    public void GetProfile(int profileIndex, ref T[] outData)
+    {
+        var def = RasterDefinition;
+        Utility.Buffers.EnsureArraySize(ref outData, def.CellCount);
+        GetRange(new PixelRange(0, def.Rows - 1, 0, def.Cols - 1), profileIndex, outData);
+    }
+
+    public void Resample(ResampleArgs args, int profileIndex, ref T[] outData)
+    {
+        Utility.Buffers.EnsureArraySize(ref outData, args.Raster.CellCount);
+        Resample(args, profileIndex, outData.AsMemory());
+    }
+
+    public void Resample(ResampleArgs args, DateTime time, ref T[] outData)
+    {
+        Utility.Buffers.EnsureArraySize(ref outData, args.Raster.CellCount);
+        Resample(args, time, outData.AsMemory());
+    }
+
+    public void Resample(ResampleArgs args, ref T[,] outData)
+    {
+        int n = args.Raster.CellCount;
+        if (outData == null || outData.GetLength(0) != ProfileCount || outData.GetLength(1) != n)
+            outData = new T[ProfileCount, n];
+        var band = new T[n];
+        for (int b = 0; b < ProfileCount; b++)
+        {
+            Resample(args, b, band.AsMemory());
+            for (int i = 0; i < n; i++)
+                outData[b, i] = band[i];
+        }
+    }
+
+    public T[,] SamplePoints(IList<Point> points)
+    {
+        var pts = points as Point[] ?? points.ToArray();
+        var ret = new T[ProfileCount, pts.Length];
+        var vals = new T[pts.Length];
+        for (int b = 0; b < ProfileCount; b++)
+        {
+            SamplePoints(pts, b, vals);
+            for (int i = 0; i < pts.Length; i++)
+                ret[b, i] = vals[i];
+        }
+        return ret;
+    }
+
+    public T[] SamplePoints(IList<Point> points, int profileIndex)
+    {
+        var pts = points as Point[] ?? points.ToArray();
+        var vals = new T[pts.Length];
+        SamplePoints(pts, profileIndex, vals);
+        return vals;
+    }
+
+    #endregion
 }
