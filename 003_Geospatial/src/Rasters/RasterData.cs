@@ -15,6 +15,11 @@ namespace Geospatial.Rasters
         }
 
         /// <summary>
+        /// The same grid as Raster.
+        /// </summary>
+        public RasterDefinition RasterDefinition => Raster;
+
+        /// <summary>
         /// Both values are stored as given. The array is kept by reference, so later changes by the
         /// caller show through.
         /// </summary>

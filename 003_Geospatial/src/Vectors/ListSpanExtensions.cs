@@ -7,6 +7,15 @@ namespace Geospatial.Vectors
 {
     public static class ListSpanExtensions
     {
+        extension<T>(T[] array)
+        {
+            /// <summary>
+            /// The array viewed in place as a span, so code written for Memory-held tile data
+            /// reads array-held data the same way.
+            /// </summary>
+            public Span<T> Span => array;
+        }
+
         extension(IList<int> list)
         {
             /// <summary>
