@@ -9,8 +9,8 @@ namespace Geospatial.Vectors
     /// </summary>
     public class PlanarRegression
     {
-        private readonly double _baseX;
-        private readonly double _baseY;
+        private double _baseX;
+        private double _baseY;
 
         private double _sumX2 = 0.0;
         private double _sumX = 0.0;
@@ -38,6 +38,21 @@ namespace Geospatial.Vectors
 
         public PlanarRegression(Point basePt)
         {
+            _baseX = basePt.X;
+            _baseY = basePt.Y;
+        }
+
+        /// <summary>
+        /// Based at the origin; Clear(Point) moves the base before reuse.
+        /// </summary>
+        public PlanarRegression() : this(0d, 0d) { }
+
+        /// <summary>
+        /// Empties the sums and moves the base point, so one instance serves point after point.
+        /// </summary>
+        public void Clear(Point basePt)
+        {
+            Clear();
             _baseX = basePt.X;
             _baseY = basePt.Y;
         }

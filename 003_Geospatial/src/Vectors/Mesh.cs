@@ -527,6 +527,11 @@ namespace Geospatial.Vectors
     [System.Diagnostics.DebuggerDisplay("{DebuggerString}")]
     public struct FaceValues
     {
+        /// <summary>
+        /// Marks a dry or missing side (the -9999 no-data value the mesh computations use).
+        /// </summary>
+        public const double InvalidValue = -9999d;
+
         public float ValueA;
         public float ValueB;
         public HydraulicConnection HydraulicConnection;

@@ -9,6 +9,8 @@ namespace Geospatial.Vectors
         /// compares them exactly.
         /// </summary>
         public static readonly Vector NullVelocity = new Vector(Double.MaxValue, Double.MaxValue);
+        /// <summary>The zero vector.</summary>
+        public static readonly Vector Zero = new Vector(0d, 0d);
 
         public double DeltaX;
         public double DeltaY;

@@ -229,7 +229,7 @@ public partial class HydraulicMeshComputer
             // flat arrays hold 10 entries. A cell's entries run from its start for Faces.Length
             // items, in cell.Faces order.
             retn[i] = count;
-            count += mesh.Cells[i].Faces.Length;
+            count += mesh.Cells[i].Faces.Count;
         }
         return retn;
     });
@@ -573,7 +573,7 @@ public partial class HydraulicMeshComputer
 
                     // Uses two facepoints of the previous face and the next facepoint of the
                     // current face, all taken relative to cell c.
-                    retn[c, i] = Vector.CrossProduct(in pp1, in ppn, in pp0);
+                    retn[c, i] = Vector.CrossProduct(pp1, ppn, pp0);
                 }
             }
         }, 4000);
@@ -589,16 +589,16 @@ public partial class HydraulicMeshComputer
 		// Start of the last cell plus its face count, e.g. 7 + 3 = 10 for counts 3, 4, 3. Zero
 		// cells return 0 before CellCount - 1 would index -1.
 		return CellFaceStartIndex[_mesh.CellCount - 1] +
-		       _mesh.Cells[_mesh.CellCount - 1].Faces.Length;
+		       _mesh.Cells[_mesh.CellCount - 1].Faces.Count;
 	}
 	#endregion
 	/// <summary>Gets the mesh that is being computed on.</summary>
 	public Mesh Mesh => _mesh;
 
 	/// <summary>Gets the array of mesh faces.</summary>
-	Face[] Faces => Mesh.Faces;
+	List<Face> Faces => Mesh.Faces;
     /// <summary>Gets the array of face points.</summary>
-    FacePoint[] FacePoints => Mesh.FacePoints;
+    List<FacePoint> FacePoints => Mesh.FacePoints;
     /// <summary>Gets the array of mesh cells.</summary>
     Cell[] Cells => Mesh.Cells;
 
@@ -616,7 +616,7 @@ public partial class HydraulicMeshComputer
     {
         int count = 0;
         // Zero cells give 0.
-        for (int i = 0; i < mesh.CellCount; i++) { count = Math.Max(count, mesh.Cells[i].Faces.Length); }
+        for (int i = 0; i < mesh.CellCount; i++) { count = Math.Max(count, mesh.Cells[i].Faces.Count); }
         return count;
     }).Value;
 
@@ -1804,7 +1804,7 @@ public partial class HydraulicMeshComputer
                     cellWSEL_B = cellElevations[face.cellB];
                     globalWSEL = Math.Max(cellWSEL_A, cellWSEL_B);
                 }
-                else if (method == FaceElevationMethod.Avg)
+                else if (method == FaceElevationMethod.Average)
                 {
                     cellWSEL_B = cellElevations[face.cellB];
                     globalWSEL = 0.5 * (cellWSEL_A + cellWSEL_B);
@@ -2026,7 +2026,7 @@ public partial class HydraulicMeshComputer
             {
                 return siGamma;
             }
-            if (units == UnitSystem.ENGLISH)
+            if (units == UnitSystem.USCustomary)
             {
                 return 28.258361123740826;
             }
@@ -2380,7 +2380,7 @@ public partial class HydraulicMeshComputer
             if (shouldSkip) 
             {
                 //'Null-op', just equal stuff. Shouldn't be used.
-                return new FacePointVels(fnUVs.AsMemory());
+                return new FacePointVels(fnUVs);
             }
             // Each local face gets the velocity of its arc, so faces in one arc get equal values.
             for (int startLocIdx = 0; startLocIdx < fp.Faces.Count; startLocIdx++)
@@ -2439,7 +2439,7 @@ public partial class HydraulicMeshComputer
 
                 fnUVs[startLocIdx] = new(numer_x / denom, numer_y / denom);
             }
-            return new FacePointVels(fnUVs.AsMemory());
+            return new FacePointVels(fnUVs);
         }
         /// <summary>Averages face vectors onto every node.</summary>
         /// <param name="faceVectors">Face vectors ordered by face index.</param>
