@@ -77,7 +77,7 @@ internal class BandedRasterPyramid<T> : IMultiBandRaster<T>, IPyramidLevel
                 }, parIntent: ParallelizationIntent.Parallelized);
             return;
         }
-        var ras = dataSource.AsRasterizer();
+        IRaster<T> ras = dataSource.AsRasterizer();
         // The ratio is forwarded only when it is not the default 1 and the rasterizer is a pyramid
         // level.
         if(PyramidSelectionRatio != 1)
@@ -106,7 +106,7 @@ internal class BandedRasterPyramid<T> : IMultiBandRaster<T>, IPyramidLevel
     public void SamplePoints(Memory<Point> points, int bandIndex, Memory<T> outData)
     {
         var dataSource = _datasource.AsSingleProfile(bandIndex);
-        dataSource.AsRasterizer().SamplePoints(points, outData);
+        ((IResample<T>)dataSource.AsRasterizer()).SamplePoints(points, outData);
     }
 
     public void GetRange(PixelRange range, int bandIndex, Memory<T> result)

@@ -161,7 +161,7 @@ public static partial class ExportEngine
         }
         #endregion
 
-        Parallel.For(0, tileCt, writeNext);
+        System.Threading.Tasks.Parallel.For(0, tileCt, writeNext);
     }
 
     #region - creating pyramids / overviews -
@@ -385,7 +385,7 @@ public static partial class ExportEngine
         }
         #endregion
 
-        Parallel.For(0, targetTileCount, catTile);
+        System.Threading.Tasks.Parallel.For(0, targetTileCount, catTile);
     }
 
     /// <summary>
@@ -547,7 +547,7 @@ public static partial class ExportEngine
         }
         #endregion
 
-        Parallel.For(0, targetTileCount, catTile);
+        System.Threading.Tasks.Parallel.For(0, targetTileCount, catTile);
     }
     #endregion
 
@@ -720,6 +720,13 @@ public static class IMultiBandRasterProviderExtensions
     #endregion
 
     #region - convert to rasterizer --------------------------
+    /// <summary>
+    /// The rasterizer never disposes its source, so ownsDataSource changes nothing yet: both
+    /// values give the same read-through wrapper.
+    /// </summary>
+    public static IMultiBandRaster<T> AsBandedRasterizer<T>(this IMultiBandRasterProvider<T> datasource, bool ownsDataSource, bool readSourceAndDisconnect = false) where T : unmanaged, IEquatable<T>
+        => datasource.AsBandedRasterizer(readSourceAndDisconnect);
+
     public static IMultiBandRaster<T> AsBandedRasterizer<T>(this IMultiBandRasterProvider<T> datasource, bool readSourceAndDisconnect = false) where T : unmanaged, IEquatable<T>
     {
         // When true, every profile is read into memory up front and the result no longer reads
@@ -729,10 +736,11 @@ public static class IMultiBandRasterProviderExtensions
             // import everything. 
             int nProfiles = datasource.ProfileCount;
             // Just literally load the range queried.
-            return new MultiBandRaster<T>(
+            // MultiBandRaster waits on Utility's Any<>; MemoryBandedRaster holds the same bands.
+            return new MemoryBandedRaster<T>(
                 datasource.RasterDefinition,
-                Enumerable.Range(0, nProfiles).Select(t => datasource.ReadProfile(t)).ToArray(),
-                datasource.NoDataValue);
+                Enumerable.Range(0, nProfiles).Select(t => (Memory<T>)datasource.ReadProfile(t)).ToList())
+            { NoDataValue = datasource.NoDataValue };
         }
         else
         {

@@ -65,6 +65,11 @@ namespace Geospatial.Rasters
             return true;
         }
 
+        /// <summary>
+        /// Reads one tile by its row and column in TiledRasterDefinition.
+        /// </summary>
+        bool ReadBlock(Pixel tileIdx, Memory<T> block) => ReadBlock(tileIdx.To1D(TiledRasterDefinition.Cols), block);
+
         /// <summary>A tile is one square block of TileSize cells per side.</summary>
         BlockSize BlockSize => new BlockSize(TileSize, TileSize);
     }
@@ -81,8 +86,38 @@ namespace Geospatial.Rasters
         bool CanWriteTilesInParallel { get; }
         RasterDefinition TiledRasterDefinition { get; }
         RasterDefinition WorldRasterDefinition { get; }
-        void WriteTile(Pixel tileIdx, T[] data);
+        /// <summary>
+        /// A writer implements WriteTile or WriteBlock; each is written through the other.
+        /// </summary>
+        void WriteTile(Pixel tileIdx, T[] data) => WriteBlock(tileIdx.To1D(TiledRasterDefinition.Cols), data);
         RasterDefinition GetTileRasterDefinition(Pixel tileIdx);
+
+        /// <summary>
+        /// Cells per tile side: a tile cell's size over a world cell's size.
+        /// </summary>
+        int TileSize => (int)Math.Round(TiledRasterDefinition.CellSize / WorldRasterDefinition.CellSize);
+
+        /// <summary>
+        /// Null when the writer keeps no no-data value.
+        /// </summary>
+        T? NoDataValue => null;
+
+        /// <summary>
+        /// The area holding data; by default the whole world grid.
+        /// </summary>
+        Extent ValidExtent => WorldRasterDefinition.Extent;
+
+        int TileCount => TiledRasterDefinition.CellCount;
+
+        /// <summary>
+        /// Writes one tile by its row-major index in TiledRasterDefinition.
+        /// </summary>
+        void WriteBlock(int blockIndex, Memory<T> block) => WriteTile(TiledRasterDefinition.CellIndex2D(blockIndex), block.ToArray());
+
+        /// <summary>
+        /// The world-grid cells of one tile, by its row-major index.
+        /// </summary>
+        RasterDefinition GetTileRaster(int blockIndex) => GetTileRasterDefinition(TiledRasterDefinition.CellIndex2D(blockIndex));
     }
 
     public interface IPyramidTileProvider<T> where T: struct

@@ -554,6 +554,76 @@ namespace Geospatial.Rasters
             dest.CopyTo(destData);
         }
 
+        /// <summary>
+        /// Hands each tile of pyramid level `level` that meets desiredExtent to processAction
+        /// (data, tile index, the tile's grid, its cells). A tile that cannot be read (ReadBlock
+        /// false or throwing) is replaced by the tiles of the next coarser level covering it, and
+        /// so on down the pyramid. With clipTilesToDesiredExtent a tile reaching past the extent
+        /// is cut to the cells the extent touches. Tiles are handed over one at a time, whatever
+        /// parIntent asks, because the actions write into one shared buffer.
+        /// </summary>
+        public static void ProcessTiles_FallbackToLowerRes<T, TData>(IPyramidTileProvider<T> src, int level, Extent desiredExtent,
+            bool clipTilesToDesiredExtent, TData data, Action<TData, long, RasterDefinition, Memory<T>> processAction,
+            Utility.ParallelizationIntent parIntent = Utility.ParallelizationIntent.Serial) where T : struct, IEquatable<T>
+        {
+            var levels = src.PyramidLevel;
+            if (level < 0 || level >= levels.Length)
+                return;
+            var tp = levels[level];
+            var worldTileDef = tp.TiledRasterDefinition;
+            var range = worldTileDef.GetPixelRange(desiredExtent, PixelRangeOptions.PartialPixelCovered);
+            if (range.IsNull())
+                return;
+            int tileCells = tp.TileSize * tp.TileSize;
+            foreach (var px in range)
+            {
+                int tIdx = worldTileDef.CellIndex(px);
+                var tileRd = worldTileDef.GetCellRasterDefinition(tIdx, tp.TileSize);
+                T[] buf = new T[tileCells];
+                bool ok;
+                try { ok = tp.ReadBlock((long)tIdx, buf.AsMemory()); }
+                catch (Exception) { ok = false; }
+                if (!ok)
+                {
+                    var lost = tileRd.Extent.Intersection(desiredExtent);
+                    if (lost.IsValid())
+                        ProcessTiles_FallbackToLowerRes(src, level + 1, lost, clipTilesToDesiredExtent, data, processAction, parIntent);
+                    continue;
+                }
+                if (clipTilesToDesiredExtent && !desiredExtent.Contains(tileRd.CellCenterExtent()))
+                {
+                    var subDef = tileRd.GetSubRaster(desiredExtent, PixelRangeOptions.PartialPixelCovered);
+                    T[] temp = new T[subDef.CellCount];
+                    Resample_Nearest(tileRd, buf, subDef, temp, default);
+                    tileRd = subDef;
+                    buf = temp;
+                }
+                processAction(data, tIdx, tileRd, buf);
+            }
+        }
+
+        /// <summary>
+        /// Sets to noData every cell of the grid whose centre lies outside validExtent, so a tile
+        /// built from coarser or wider data keeps no values beyond the area that holds data.
+        /// </summary>
+        public static void PreserveRegion<T>(RasterDefinition raster, Memory<T> data, Extent validExtent, T noData)
+        {
+            var span = data.Span;
+            for (int r = 0; r < raster.Rows; r++)
+            {
+                double y = raster.MaxY - (r + 0.5) * raster.CellSize;
+                bool rowIn = y >= validExtent.MinY && y <= validExtent.MaxY;
+                int o = r * raster.Cols;
+                for (int c = 0; c < raster.Cols; c++)
+                {
+                    if (o + c >= span.Length) return;
+                    double x = raster.MinX + (c + 0.5) * raster.CellSize;
+                    if (!rowIn || x < validExtent.MinX || x > validExtent.MaxX)
+                        span[o + c] = noData;
+                }
+            }
+        }
+
         /// <summary>The same copy from and into blocks of memory.</summary>
         public static void CopyTo<T>(RasterDefinition sourceRaster, Memory<T> sourceData,
             RasterDefinition destRaster, Memory<T> destData) where T : struct
@@ -571,7 +641,9 @@ namespace Geospatial.Rasters
         {
             T[] src = System.Runtime.InteropServices.MemoryMarshal.TryGetArray<T>(sourceData, out var seg) && seg.Offset == 0 && seg.Count == seg.Array!.Length
                 ? seg.Array : sourceData.ToArray();
-            T[] dest = null;
+            // Seeded from destData, so cells the source does not reach keep their values when
+            // args leaves the buffer uncleared.
+            T[] dest = destData.Length == args.Raster.CellCount ? destData.ToArray() : null;
             Resample(sourceRaster, src, args, ref dest, noDataValue);
             dest.AsMemory(0, Math.Min(dest.Length, destData.Length)).CopyTo(destData);
         }

@@ -83,6 +83,19 @@ namespace Geospatial.Rasters
         /// level 2 (size 4) matches and level 1 (size 2) is returned. An exact match at 4 also
         /// returns size 2.
         /// </summary>
+        /// <summary>
+        /// The same choice over a list of tile-provider levels, finest first.
+        /// </summary>
+        internal static int GetBestPyramidLevel(IList<ITileProvider<T>> levels, double targetCellSize, double targetCellSizeHeuristic = 1)
+        {
+            for (int i = 0; i < levels.Count; i++)
+            {
+                if (levels[i].RasterDefinition.CellSize >= (targetCellSize * targetCellSizeHeuristic))
+                    return i == 0 ? 0 : i - 1;
+            }
+            return levels.Count - 1;
+        }
+
         private int GetBestPyramidLevel(double targetCellSize, double targetCellSizeHeuristic = 1)
         {
             //from finest to coarsest

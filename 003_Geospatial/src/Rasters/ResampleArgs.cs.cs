@@ -32,6 +32,11 @@ namespace Geospatial.Rasters
         /// </summary>
         public bool InitializeBufferToNoData { get; set; } = true;
 
+        /// <summary>
+        /// Progress and cancellation for the request; by default a reporter nobody listens to.
+        /// </summary>
+        public Utility.Progress.ProgressReporter Reporter { get; set; } = Utility.Progress.ProgressReporter.None();
+
         public ResampleArgs(RasterDefinition queryRaster)
         {
             Raster = queryRaster;
@@ -41,6 +46,18 @@ namespace Geospatial.Rasters
         {
             Raster = queryRaster;
             Mode = mode;
+        }
+
+        /// <summary>
+        /// Mode, cell-size ratio and buffer initialisation taken from a SamplingParams.
+        /// </summary>
+        public ResampleArgs(RasterDefinition queryRaster, SamplingParams sampling)
+        {
+            Raster = queryRaster;
+            Mode = sampling.Mode;
+            InitializeBufferToNoData = sampling.InitializeBufferToNoData;
+            if (!sampling.IsNull())
+                ResampleCellSizeRatio = sampling.ResampleCellSizeRatio;
         }
 
         /// <summary>
@@ -94,7 +111,8 @@ namespace Geospatial.Rasters
             return new ResampleArgs(Raster, Mode)
             {
                 InitializeBufferToNoData = InitializeBufferToNoData,
-                ResampleCellSizeRatio = ResampleCellSizeRatio
+                ResampleCellSizeRatio = ResampleCellSizeRatio,
+                Reporter = Reporter
             };
         }
 
