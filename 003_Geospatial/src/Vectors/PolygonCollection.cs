@@ -9,14 +9,14 @@ namespace Geospatial.Vectors
     /// Owns its list: the constructor copies the caller's list, so later changes to that list are
     /// not seen here, though the Polygon objects themselves are shared.
     /// </summary>
-    public class PolygonCollection : IList<Polygon>
+    public partial class PolygonCollection : IList<Polygon>, IPolygonCollection
     {
         private List<Polygon> _polygonCollection;
 
         public Polygon this[int index]
         {
             get => _polygonCollection[index]; 
-            set => _polygonCollection[index] = value;
+            set { var old = _polygonCollection[index]; _polygonCollection[index] = value; OnListChanged(old); }
         }
 
         public int Count => _polygonCollection.Count;
@@ -86,11 +86,14 @@ namespace Geospatial.Vectors
         public void Add(Polygon item)
         {
             _polygonCollection.Add(item);
+            OnListChanged();
         }
 
         public void Clear()
         {
+            var removed = _polygonCollection.ToArray();
             _polygonCollection.Clear();
+            OnListChanged(removed);
         }
 
         public bool Contains(Polygon item)
@@ -111,16 +114,21 @@ namespace Geospatial.Vectors
         public void Insert(int index, Polygon item)
         {
             _polygonCollection.Insert(index, item);
+            OnListChanged();
         }
 
         public bool Remove(Polygon item)
         {
-            return _polygonCollection.Remove(item);
+            bool removed = _polygonCollection.Remove(item);
+            if (removed) OnListChanged(item);
+            return removed;
         }
 
         public void RemoveAt(int index)
         {
+            var old = _polygonCollection[index];
             _polygonCollection.RemoveAt(index);
+            OnListChanged(old);
         }
 
         public void Translate(double x, double y)

@@ -11,7 +11,7 @@ namespace Geospatial.Vectors
     /// Static helpers that find segment crossings by bucketing segments into grid bins and testing
     /// only segments that share a bin.
     /// </summary>
-    public class PolylineCollection
+    public partial class PolylineCollection : IPolylineCollection, IList<Polyline>
     {
         /// <summary>
         /// Returns all intersections between all pairs of polylines in the given collection.
