@@ -21,6 +21,15 @@ Partial Public Class LandCoverFile
     Public ValueToOutput As System.Data.DataTable
 
     Private _selectedIdentifierColumnName As String
+    Private _restrictToExtent As Extent = Extent.Infinite
+    ''' <summary>
+    ''' Extent of every polygon read, before any restriction.
+    ''' </summary>
+    Public FullExtent As Extent
+    ''' <summary>
+    ''' Extent of the polygons kept (inside the restriction).
+    ''' </summary>
+    Public Extent As Extent
 
     ''' <summary>
     ''' Columns in the attribute table that are not calculated fields. If
@@ -188,7 +197,7 @@ Partial Public Class LandCoverFile
         ' SSURGO. Any other file is read as a raster.
         If ext.RoughlyEquals(".shp") Then
             successFul = InitializePolygon()
-        ElseIf File.Exists(Path.Combine(dir, "gdb")) Then
+        ElseIf File.Exists(System.IO.Path.Combine(dir, "gdb")) Then
             successFul = InitializeSSURGO()
         Else
             successFul = InitializeRaster()
