@@ -1,0 +1,120 @@
+using Geospatial.GDALAssist;
+using OSGeo.GDAL;
+
+namespace CSharpTests.GDALAssist;
+
+[Collection("GDAL")]
+public class GdalRasterTests : IDisposable
+{
+	readonly string _dir;
+	readonly string _tif;
+
+	public GdalRasterTests()
+	{
+		GDALSetup.InitializeMultiplatform();
+		_dir = GdalInputs.NewFolder();
+		_tif = GdalInputs.WriteGeoTiff(_dir);
+	}
+
+	public void Dispose() => Directory.Delete(_dir, true);
+
+	[Fact]
+	public void OpensAndReadsABand()
+	{
+		using var r = new GDALRaster(_tif);
+		Assert.Equal((4, 3, 1), (r.PixelsWide, r.PixelsTall, r.GetBandCount()));
+		Assert.Equal("GTiff", r.DriverShortName);
+		Assert.Equal(typeof(float), r.GetDataType());
+		Assert.Equal(10, r.GetCellSizeX(), 9);
+		Assert.Equal(-9999, r.GetNoData()[0]);
+		Assert.True(r.GetProjection().IsEqual(new EPSGProjection(32615)));
+		float[] band = null;
+		r.ReadBand(1, ref band);
+		Assert.Equal(GdalInputs.GridValues, band);
+	}
+
+	[Fact]
+	public void ReadsAWarpedRaster()
+	{
+		using var r = new GDALRaster(_tif);
+		// The same grid in NAD83's UTM zone: the datum shift is well under half a cell.
+		var warped = r.GetWarped<float>(new EPSGProjection(26915), r.GetNativeRaster());
+		Assert.Equal(GdalInputs.GridValues.Take(11), warped.Bands[0].Take(11));
+	}
+
+	[Fact]
+	public void StatisticsAndHistograms()
+	{
+		GDALRaster.GetStats(_tif, out double min, out double max, out double mean, out _, true);
+		Assert.Equal((1.0, 11.0, 6.0), (min, max, mean));
+		GDALRaster.GetHistogram(_tif, 0.5, 11.5, 11, out int[] counts, null);
+		Assert.All(counts, c => Assert.Equal(1, c));
+		// A default histogram is kept in a VRT's own XML.
+		string vrt = Path.Combine(_dir, "dem.vrt");
+		Executables.GdalBuildVRT("\"" + vrt + "\" \"" + _tif + "\"", out _, out _);
+		GDALRaster.SetHistogram(vrt, 0, 12, new[] { 4, 4, 3 });
+		GDALRaster.ReadCurrentHistogram(vrt, out min, out max, out counts, null);
+		Assert.Equal((0.0, 12.0), (min, max));
+		Assert.Equal(new[] { 4, 4, 3 }, counts);
+	}
+
+	[Fact]
+	public void CreatesNewAndInMemoryRasters()
+	{
+		using (var made = GDALRaster.CreateNew(Path.Combine(_dir, "new.tif"), "GTiff", 5, 2, 3, DataType.GDT_Int16))
+			Assert.Equal((5, 2, 3, typeof(short)), (made.PixelsWide, made.PixelsTall, made.GetBandCount(), made.GetDataType()));
+
+		var values = new float[,] { { 1, 2, 3 }, { 4, 5, 6 } };
+		using var mem = new GDALRaster(values, 100, 200, 5, WellKnownProjections.WGS84);
+		float[,] back = null;
+		mem.ReadBand(1, ref back);
+		Assert.Equal(values, back);
+		Assert.Equal(190, mem.GetFullNativeExtents().MinY, 9);
+	}
+
+	[Fact]
+	public void BuildsAMultibandVrt()
+	{
+		string second = GdalInputs.WriteGeoTiff(_dir, "second");
+		string vrt = Path.Combine(_dir, "both.vrt");
+		GDALRaster.BuildMultibandVRT(new List<string> { _tif, second }, vrt);
+		using (var r = new GDALRaster(vrt))
+		{
+			Assert.Equal(2, r.GetBandCount());
+			r.TryIdentifyVRTFileForBand(2, out string file, out int band);
+			Assert.Equal((second, 1), (Path.GetFullPath(file), band));
+		}
+		Assert.Contains(GDALRaster.GetVRTSources(vrt), f => f.EndsWith("second.tif"));
+	}
+
+	[Fact]
+	public void SummarisesACollectionOfTimedBands()
+	{
+		string second = GdalInputs.WriteGeoTiff(_dir, "second");
+		string vrt = Path.Combine(_dir, "timed.vrt");
+		var t0 = new DateTime(2020, 1, 1, 6, 0, 0);
+		var bands = new List<Tuple<BandIdentifier, DateTime>>
+		{
+			Tuple.Create(new BandIdentifier(new DatasetIdentifier(_tif), 1), t0),
+			Tuple.Create(new BandIdentifier(new DatasetIdentifier(second), 1), t0.AddHours(1)),
+		};
+		GDALRaster.BuildMultibandVRT(bands, vrt, new Dictionary<string, List<string>> { ["units"] = new() { "ft", "ft" } });
+		using var rasters = GdalRasterCollection.Open(new[] { vrt });
+		var summary = GdalRasterSummary.ParseCollection(rasters).Single();
+		Assert.Equal(2, summary.BandCount);
+		Assert.Equal(new[] { t0, t0.AddHours(1) }, summary.BandTimestamps);
+		Assert.Equal("ft", summary.Units);
+	}
+
+	[Fact]
+	public void MetadataReadsAndRewritesTheHeader()
+	{
+		Assert.Equal("GTiff", Metadata.GetDriverName(_tif));
+		Metadata.SetLocationInfo(_tif, 1000, 2000, 5);
+		Assert.Equal(new double[] { 1000, 5, 0, 2000, 0, -5 }, Metadata.GetLocationInfo(_tif));
+		var nad83 = new EPSGProjection(26915);
+		Metadata.SetProjectionInfo(_tif, nad83);
+		Assert.True(Metadata.GetProjectionInfo(_tif).IsEqual(nad83));
+		Assert.Equal("metre", Metadata.GetLinearUnitsName(_tif));
+	}
+}
