@@ -117,4 +117,15 @@ public class GdalRasterTests : IDisposable
 		Assert.True(Metadata.GetProjectionInfo(_tif).IsEqual(nad83));
 		Assert.Equal("metre", Metadata.GetLinearUnitsName(_tif));
 	}
+
+	[Fact]
+	public void BandedDataSourceReadsBlocks()
+	{
+		var source = new GdalBandedRasterDataSource<float>(_tif);
+		Assert.Equal((1, -9999f), (source.ProfileCount, source.NoDataValue));
+		float[] block = null;
+		source.ReadBlock(0, 0, ref block);
+		source.Dispose();
+		Assert.Equal(GdalInputs.GridValues, block.Take(GdalInputs.GridValues.Length));
+	}
 }
