@@ -1,4 +1,5 @@
 using Geospatial.GDALAssist;
+using Geospatial.Rasters;
 using OSGeo.GDAL;
 
 namespace CSharpTests.GDALAssist;
@@ -37,8 +38,10 @@ public class GdalRasterTests : IDisposable
 	public void ReadsAWarpedRaster()
 	{
 		using var r = new GDALRaster(_tif);
-		// The same grid in NAD83's UTM zone: the datum shift is well under half a cell.
-		var warped = r.GetWarped<float>(new EPSGProjection(26915), r.GetNativeRaster());
+		// The same grid in US survey feet: a pure scaling, so every cell keeps its value.
+		var feet = new Proj4Projection("+proj=utm +zone=15 +datum=WGS84 +units=us-ft +no_defs");
+		var grid = new RasterDefinition(Projector.GetBoundingBox(r.GetFullNativeExtents(), r.GetProjection(), feet), 3, 4);
+		var warped = r.ReadWarpedRaster<float>(feet, grid);
 		Assert.Equal(GdalInputs.GridValues.Take(11), warped.Bands[0].Take(11));
 	}
 
