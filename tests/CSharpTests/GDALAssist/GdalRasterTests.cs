@@ -131,4 +131,17 @@ public class GdalRasterTests : IDisposable
 		source.Dispose();
 		Assert.Equal(GdalInputs.GridValues, block.Take(GdalInputs.GridValues.Length));
 	}
+
+	[Fact]
+	public void UnreadableFilesAreRefused()
+	{
+		string notes = Path.Combine(_dir, "notes.txt");
+		File.WriteAllText(notes, "not a raster");
+		Assert.Null(GDALRaster.TryOpen(notes));
+		Assert.False(GDALRaster.IsValidRaster(notes));
+		Assert.True(GDALRaster.IsValidRaster(_tif));
+		GDALRaster.GetStats(notes, out double min, out _, out _, out _);
+		Assert.True(double.IsNaN(min));
+		Assert.Throws<Exception>(() => new GDALRaster(notes));
+	}
 }
