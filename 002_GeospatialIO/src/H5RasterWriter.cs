@@ -247,13 +247,14 @@ namespace Geospatial.IO
 		}
 
 		/// <summary>
-		/// Readers require StorageConfiguration to equal Sequential and the stored raster
-		/// definition to match the column count; a new GUID is made on every write.
+		/// Readers require StorageConfiguration to equal Sequential (Tiled for the tiled writer)
+		/// and the stored raster definition to match the column count; a new GUID is made on every
+		/// write.
 		/// </summary>
-		private static void SignRaster(H5Writer hw, string dataset, RasterDefinition rasterDef)
+		internal static void SignRaster(H5Writer hw, string dataset, RasterDefinition rasterDef, bool tiled = false)
 		{
 			HDF5VectorReader.WriteAttribute(hw, dataset, rasterDef, "Raster");
-			hw.WriteAttribute(dataset, Attributes.StorageConfiguration, Attributes.StorageConfig_Sequential);
+			hw.WriteAttribute(dataset, Attributes.StorageConfiguration, tiled ? Attributes.StorageConfig_Tiled : Attributes.StorageConfig_Sequential);
 			hw.WriteAttribute(dataset, Attributes.GUID, Guid.NewGuid().ToString());
 			hw.WriteAttribute(dataset, Attributes.Version, "1.0");
 		}
@@ -261,6 +262,13 @@ namespace Geospatial.IO
 		#endregion
 
 		#region Reading from file
+		public static bool IsTiledConfig(H5Reader hr, string dataset)
+		{
+			string storageConfig = string.Empty;
+			return hr.TryReadAttributeScalar(dataset, Attributes.StorageConfiguration, ref storageConfig)
+				&& storageConfig == Attributes.StorageConfig_Tiled;
+		}
+
 		/// <summary>
 		/// Checks run cheapest first and stop at the first failure, which is reported as a warning;
 		/// any exception also gives false instead of being thrown.
