@@ -5,6 +5,7 @@
 ''' </summary>
 Public Class MultiPoint
     Inherits Feature
+    Implements IPoints
 
     Protected _pointM As IList(Of PointM)
     Protected _extent As Extent
@@ -50,19 +51,33 @@ Public Class MultiPoint
         End Get
     End Property
 
-    Public Function PointMCount() As Integer
+    Public Function PointMCount() As Integer Implements IPoints.PointMCount
         Return _pointM.Count
     End Function
 
-    Public Function PointM(index As Integer) As PointM
+    Public Function PointM(index As Integer) As PointM Implements IPoints.PointM
         Return _pointM(index)
     End Function
 
-    Public Function FirstPointM() As PointM
+    Default Public ReadOnly Property Item(index As Integer) As PointM
+        Get
+            Return _pointM(index)
+        End Get
+    End Property
+
+    Public Function First() As PointM
         Return _pointM(0)
     End Function
 
-    Public Function LastPointM() As PointM
+    Public Function Last() As PointM
+        Return _pointM(_pointM.Count - 1)
+    End Function
+
+    Public Function FirstPointM() As PointM Implements IPoints.FirstPointM
+        Return _pointM(0)
+    End Function
+
+    Public Function LastPointM() As PointM Implements IPoints.LastPointM
         Return _pointM(_pointM.Count - 1)
     End Function
 
@@ -177,7 +192,7 @@ Public Class MultiPoint
     End Sub
 
 #Region "Extent"
-    Public Function ComputeExtent() As Extent
+    Public Function ComputeExtent() As Extent Implements IPoints.ComputeExtent
         If _extent Is Nothing Then _extent = New Extent(_pointM)
         Return _extent
     End Function
@@ -247,7 +262,7 @@ Public Class MultiPoint
     ''' <summary>
     ''' True when any point lies inside the extent.
     ''' </summary>
-    Public Overridable Overloads Function Intersects(extent As Extent) As Boolean
+    Public Overrides Function Intersects(extent As Extent) As Boolean
         If Not extent.MBROverlaps(Me) Then Return False
         For Each p In _pointM
             If extent.Contains(p) Then Return True
