@@ -113,7 +113,7 @@ namespace Geospatial.IO
                 // use hours.
                 if (grd.DataType == DssDataType.PER_AVER || grd.DataType == DssDataType.INST_VAL)
                 {
-                    dataType = TimeSeriesDataType.PeriodAverageAccumulation;
+                    dataType = TimeSeriesDataType.Rate;
                     PeriodAveragePrecipitation paFormat = PeriodAveragePrecipitation.TryParse(grd.DataUnits);
                     if (paFormat == null)
                     {
@@ -128,7 +128,7 @@ namespace Geospatial.IO
                 }
                 else if (grd.DataType == DssDataType.PER_CUM)
                 {
-                    dataType = TimeSeriesDataType.PeriodCumulative;
+                    dataType = TimeSeriesDataType.Delta;
                     PeriodCumulativePrecipitation pcFormat = PeriodCumulativePrecipitation.TryParse(grd.DataUnits);
                     if (pcFormat == null)
                     {
@@ -143,8 +143,8 @@ namespace Geospatial.IO
                 }
                 else if (grd.DataType == DssDataType.INST_CUM)
                 {
-                    dataType = TimeSeriesDataType.InstantaneousCumulative;
-                    CumulativePrecipitation icFormat = CumulativePrecipitation.TryParse(grd.DataUnits);
+                    dataType = TimeSeriesDataType.Amount;
+                    PeriodCumulativePrecipitation icFormat = PeriodCumulativePrecipitation.TryParse(grd.DataUnits);
                     if (icFormat == null)
                     {
                         errMessages.ReportMessage("Could not parse data units: " + grd.DataUnits, MessageType.Error);

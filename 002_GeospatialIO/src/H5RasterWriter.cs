@@ -198,9 +198,9 @@ namespace Geospatial.IO
 				}
 			}
 
-			// NoData replacement is turned off when writing Total data, even if a replacement
+			// NoData replacement is turned off when writing Amount (running total) data, even if a replacement
 			// value was given.
-			canReplace = canReplace && desiredWriteType != TimeSeriesDataType.Total;
+			canReplace = canReplace && desiredWriteType != TimeSeriesDataType.Amount;
 
 			// Sign the dataset as a band raster
 			SignRaster(hw, dataset, rasterizer.RasterDefinition);
