@@ -60,7 +60,7 @@ namespace Geospatial.IO
 
                         // Copies the tile into the full raster. Parts of an edge tile that fall
                         // outside rd are left to CopyTo to handle.
-                        tileRd.CopyTo(tileBuf, rd, pixels);
+                        RasterOperations.CopyTo(tileRd, tileBuf, rd, pixels);
                     }
                 }
 
