@@ -95,7 +95,7 @@ namespace Geospatial.IO
 			#endregion
 
 			#region Node Block
-			var points = new PointCollection(has3D: true, flipYAxis: false);
+			var points = new PointCollection(hasZ: true);
 			for (int ii = 2; ii < 2 + numPt; ii++)
 			{
 				// Nodes fill 0–45% of the progress. The ratio uses the line index, so it runs from
