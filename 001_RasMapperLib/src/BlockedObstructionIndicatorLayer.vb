@@ -39,7 +39,7 @@ Public Class BlockedObstructionIndicatorLayer
             Return _xs
         End Get
     End Property
-    Public ReadOnly Property HDFGroupName As String
+    Public ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
         Get
             Return ""
         End Get

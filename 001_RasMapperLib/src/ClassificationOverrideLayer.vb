@@ -20,7 +20,7 @@ Public Class ClassificationOverrideLayer
     Public Const sClassification As String = "Classification"
 
     Private _HDFGroupName As String
-    Private ReadOnly Property HDFGroupName As String
+    Private ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
         Get
             Return _HDFGroupName
         End Get

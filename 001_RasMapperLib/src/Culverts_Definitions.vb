@@ -4,6 +4,7 @@ Imports RasMapperLib.Structures
 Public Class CulvertGroupLayer
     Inherits DependentPolygonFeatureLayer
     Implements IGeometryLayer, Structures.IGroupLayer
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
 
     Public Const sCulvertGroups As String = "Culvert Groups"
     Public Const HDFGroupName As String = "Geometry/Structures/Culvert Groups"
@@ -347,6 +348,7 @@ End Class
 Partial Public Class CulvertBarrelLayer
     Inherits PolylineFeatureLayer
     Implements IGeometryLayer, Structures.IOpeningLayer
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
 
 
     Public Const sBarrels As String = "Culvert Barrels"

@@ -996,9 +996,9 @@ Public Class FeatureLayer
     Public Function InsertFeature(fID As Integer, feature As Feature) As DataRow
         If SharedData.DebugEditingTools Then
         End If
-        Me.FeatureChangingInternal(New FeatureChangedEventArgs(fID, FeatureChangedType.FeatureAdded, Nothing))
+        Me.FeatureChangingInternal(New FeatureChangedEventArgs(fID, FeatureChangedType.FeatureAdded))
         Dim result = InsertFeatureInternal(fID, feature)
-        FeatureChangedInternal(New FeatureChangedEventArgs(fID, FeatureChangedType.FeatureAdded, Nothing))
+        FeatureChangedInternal(New FeatureChangedEventArgs(fID, FeatureChangedType.FeatureAdded))
         Return result
     End Function
     ''' <summary>
@@ -1122,13 +1122,13 @@ Public Class FeatureLayer
 
     Public Function SetFeature(fID As Integer, feature As Feature) As DataRow
 
-        Me.FeatureChangingInternal(New FeatureChangedEventArgs(fID, FeatureChangedType.FeatureModified, Nothing))
+        Me.FeatureChangingInternal(New FeatureChangedEventArgs(fID, FeatureChangedType.FeatureModified))
 
         If SharedData.DebugEditingTools Then
         End If
         Dim result = SetFeatureEventless(fID, feature)
 
-        FeatureChangedInternal(New FeatureChangedEventArgs(fID, FeatureChangedType.FeatureModified, Nothing))
+        FeatureChangedInternal(New FeatureChangedEventArgs(fID, FeatureChangedType.FeatureModified))
         Return result
     End Function
 
@@ -1270,7 +1270,7 @@ Public Class FeatureLayer
     End Sub
 
     Public Sub NotifyFeatureModified(fID As Integer)
-        Me.FeatureChangedInternal(New FeatureChangedEventArgs(fID, FeatureChangedType.FeatureModified, Nothing))
+        Me.FeatureChangedInternal(New FeatureChangedEventArgs(fID, FeatureChangedType.FeatureModified))
     End Sub
 
     Public Sub NotifyFeatureModified(fIDs As IList(Of Integer))

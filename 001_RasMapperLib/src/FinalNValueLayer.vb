@@ -74,7 +74,7 @@ Public Class FinalNValueLayer
     Return nLayer IsNot Nothing AndAlso nLayer.SourceFileExists
   End Function
 
-  Private ReadOnly Property IGeometryLayer_HDFGroupName As String
+  Private ReadOnly Property IGeometryLayer_HDFGroupName As String Implements IGeometryLayer.HDFGroupName
     Get
       Return HDFGroupName
     End Get

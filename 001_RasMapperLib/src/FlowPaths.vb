@@ -5,6 +5,7 @@
 Public Class FlowPaths
     Inherits PolylineFeatureLayer
     Implements IGeometryLayer
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
 
 
     Public Const HDFGroupName As String = "Geometry/River Flow Paths"

@@ -13,6 +13,7 @@ Imports Storage = RasMapperLib.HDF5Storage
 Public Class GateGroupLayer
     Inherits DependentPolygonFeatureLayer
     Implements IGeometryLayer, IGroupLayer
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
 
 #Region " Fields and Properties "
     Public Const sGateGroups$ = "Gate Groups", HDFGroupName = "Geometry/Structures/Gate Groups"
@@ -313,6 +314,7 @@ End Class
 Public Class GateOpeningLayer
     Inherits PolylineFeatureLayer
     Implements IGeometryLayer, IOpeningLayer
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
     ''' <summary>
     ''' Nested under the gate groups' HDF path.
     ''' </summary>

@@ -95,7 +95,7 @@ Public Class GeometryGroupLayer : Inherits GroupLayer : Implements IGeometryLaye
     ''' <summary>
     ''' Empty because the group has nothing in the HDF file, and its load and save do nothing.
     ''' </summary>
-    Public ReadOnly Property HDFGroupName As String
+    Public ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
         Get
             Return ""
         End Get

@@ -85,7 +85,7 @@ Friend Module GeometryLayerExtensions
             End Get
         End Property
 
-        Public ReadOnly Property HDFGroupName As String
+        Public ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
             Get
                 Return _geometryLayerInstance.HDFGroupName
             End Get

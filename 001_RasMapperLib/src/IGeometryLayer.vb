@@ -12,6 +12,11 @@ Public Interface IGeometryLayer
     ReadOnly Property Geometry() As RASGeometry
 
     ''' <summary>
+    ''' HDF group that holds the layer's features and Attributes table.
+    ''' </summary>
+    ReadOnly Property HDFGroupName As String
+
+    ''' <summary>
     ''' Tabular load of non vector data
     ''' </summary>
     ''' <param name="hr"></param>

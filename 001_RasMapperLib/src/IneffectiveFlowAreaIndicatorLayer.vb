@@ -47,7 +47,7 @@ Public Class IneffectiveFlowAreaIndicatorLayer : Inherits PolylineFeatureLayer :
         End Get
     End Property
 
-    Public ReadOnly Property HDFGroupName As String
+    Public ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
         Get
             Return ""
         End Get

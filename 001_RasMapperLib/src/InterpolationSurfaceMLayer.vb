@@ -38,7 +38,7 @@ Public Class InterpolationSurfaceMLayer : Inherits TinFeatureLayer : Implements 
         End Get
     End Property
 
-    Public ReadOnly Property HDFGroupName As String
+    Public ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
         Get
             Return ""
         End Get

@@ -9,7 +9,7 @@ Public MustInherit Class MeshPolygonLayer : Inherits PolygonFeatureLayer
 
     Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry
 
-    Public MustOverride ReadOnly Property HDFGroupName As String
+    Public MustOverride ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
 
 
     Protected Sub New(lyrName As String, geometry As RASGeometry)

@@ -25,7 +25,7 @@ Public MustInherit Class ObstructionAreaLayer : Inherits PolygonFeatureLayer : I
         _Geometry = geom
     End Sub
 
-    Public MustOverride ReadOnly Property HDFGroupName As String
+    Public MustOverride ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
 
     Public Sub HDFLoadFeatureTable(hr As H5Reader) Implements IGeometryLayer.HDFLoadFeatureTable
 

@@ -9,6 +9,7 @@ Imports System.IO
 Public Class RASBankLines
 	Inherits PolylineFeatureLayer
 	Implements IGeometryLayer
+	Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
 	Public Const HDFGroupName As String = "Geometry/River Bank Lines"
 	Public Overrides Property SimpleFeatureTypeName As String = "Bankline"
 	Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry

@@ -14,6 +14,7 @@ Imports RasMapperLib.Names
 Public Class RASBoundaryConditionLines
     Inherits PolylineFeatureLayer
     Implements IGeometryLayer, IFlowHydrograph
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
 
     Public Const HDFGroupName As String = "Geometry/Boundary Condition Lines"
     Public Const HDFCellListDataset As String = HDFGroupName & "/Internal Cells"

@@ -5,6 +5,7 @@ Imports H5Assist.VB
 Public Class RASD2FlowArea
 	Inherits MeshFeatureLayer
 	Implements IGeometryLayer
+	Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
 
 
 #Region " Static / Const Members "

@@ -10,6 +10,7 @@ Imports RasMapperLib.Mapping
 Public Class RASEdgeLines
   Inherits PolylineFeatureLayer
   Implements IGeometryLayer
+  Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
 
   'HDF and data storage
   Public Const HDFGroupName = "Geometry/River Edge Lines"

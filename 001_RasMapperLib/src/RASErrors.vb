@@ -34,7 +34,7 @@ Public Class RASErrors
         End Get
     End Property
 
-    Private ReadOnly Property IGeometryLayer_HDFGroupName As String
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String Implements IGeometryLayer.HDFGroupName
         Get
             Return HDFGroupName
         End Get

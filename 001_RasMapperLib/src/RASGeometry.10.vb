@@ -656,6 +656,7 @@ End Class
 Public Class RASInitialConditionsPoints
   Inherits PointFeatureLayer
   Implements IGeometryLayer
+  Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
 
   Public Const PointDatasetName = "Geometry/IC Points/Points"
   Public Const HDFGroupName = "Geometry/IC Points"

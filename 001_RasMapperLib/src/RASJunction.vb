@@ -67,7 +67,7 @@ Public Class RASJunction
         End Get
     End Property
 
-    Private ReadOnly Property IGeometryLayer_HDFGroupName() As String
+    Private ReadOnly Property IGeometryLayer_HDFGroupName() As String Implements IGeometryLayer.HDFGroupName
         Get
             Return HDFGroupName
         End Get

@@ -37,7 +37,7 @@ Public Class RASPipeLinks
 
     End Property
 
-    Public ReadOnly Property HDFGroupName() As String
+    Public ReadOnly Property HDFGroupName() As String Implements IGeometryLayer.HDFGroupName
         Get
             Return DefaultHDFGroupName
         End Get

@@ -37,7 +37,7 @@ Public Class RASPipeNodes
 
     End Property
 
-    ReadOnly Property IGeometryLayer_HDFGroupName() As String
+    ReadOnly Property IGeometryLayer_HDFGroupName() As String Implements IGeometryLayer.HDFGroupName
         Get
             Return HDFGroupName
         End Get

@@ -5,6 +5,7 @@
 Public Class RASReferencePoints
     Inherits PointFeatureLayer
     Implements IGeometryLayer
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
 
     Public Const HDFGroupName As String = "Geometry/Reference Points"
     Public Const PointDatasetName As String = HDFGroupName & "/Points"

@@ -7,6 +7,7 @@ Imports Utility.Extensions
 Partial Public Class RASRiver
 	Inherits PolylineFeatureLayer
 	Implements IGeometryLayer
+	Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
 
 #Region " HDF "
 	Public Const HDFGroupName As String = "Geometry/River Centerlines"

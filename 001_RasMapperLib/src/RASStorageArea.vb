@@ -10,6 +10,7 @@ Imports RasMapperLib.RasTerrains
 Public Class RASStorageArea
     Inherits PolygonFeatureLayer
     Implements IGeometryLayer
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
 
 #Region "Overrides"
     Public Const HDFGroupName As String = "Geometry/Storage Areas"

@@ -20,6 +20,7 @@ Imports Web
 Public Class RASXS
     Inherits PolylineFeatureLayer
     Implements IGeometryLayer, IHasRRRSLayer, IHasProfileProperties
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
 
 #Region " Constants "
     Public Const sRiverStationComputed As String = "ComputedUnroundedRS"

@@ -20,6 +20,7 @@ Imports Utility.Extensions
 Public Class RASXSInterpolationSurface
     Inherits TinFeatureLayer
     Implements IGeometryLayer
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
 
     ''' <summary>
     ''' These column names are also passed to the HDF5Storage reads and writes below, so stored

@@ -30,7 +30,7 @@ Public Class RiverStations
     End Property
 
     <Browsable(False)>
-    Public ReadOnly Property HDFGroupName As String
+    Public ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
         Get
             Return GroupName
         End Get

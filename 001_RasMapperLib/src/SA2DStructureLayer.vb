@@ -93,7 +93,7 @@ Public Class SA2DStructureLayer
         End Get
     End Property
 
-    Private ReadOnly Property GeometryHDFGroupName As String
+    Private ReadOnly Property GeometryHDFGroupName As String Implements IGeometryLayer.HDFGroupName
         Get
             Return HDFGroupName
         End Get

@@ -8,6 +8,7 @@ Imports Utility.Systems.Pipe
 Public Class StructureLayer
     Inherits PolylineFeatureLayer
     Implements IGeometryLayer, IProvideWidth, IEnforceBreaklineLayer, IFlowHydrograph, IHasRRRSLayer, IHasProfileProperties, IStructureLayer
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
 
     ' Geometry/Structure Attributes
     Public Const sPlotWidth As String = "Plot Width"

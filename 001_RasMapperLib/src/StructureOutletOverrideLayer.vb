@@ -11,6 +11,7 @@ Public MustInherit Class StructureOutletOverrideLayer
     Inherits PolylineFeatureLayer
     Implements Structures.IStructurePolylineLayer
     Implements IGeometryLayer
+    Public MustOverride ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
 
     Public Class Cols
         ''' <summary>

@@ -30,7 +30,7 @@ Public Class VirtualGeometryFeatureLayer
         DirectCast(SourceLayer, IGeometryLayer).HDFSaveFeatureTable(hw)
     End Sub
 
-    ReadOnly Property HDFGroupName As String
+    ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
         Get
             Return DirectCast(SourceLayer, IGeometryLayer).HDFGroupName
         End Get

@@ -11,6 +11,7 @@ Public Class WindLayer
     Inherits Layer
     Implements IWindLayer
     Implements IVelocityLayer
+    Public ReadOnly Property CanProvideVelocity As Boolean = True Implements IVelocityLayer.CanProvideVelocity
     Public Const HDFWindGroupName As String = "Event Conditions/Meteorology/Wind"
     Public Const HDFWindDirectionGroupName As String = "Event Conditions/Meteorology/Wind Direction"
     Public Const HDFWindSpeedGroupName As String = "Event Conditions/Meteorology/Wind Speed"
@@ -64,7 +65,7 @@ Public Class WindLayer
     End Property
 
     Private _CanAnimate As Boolean = True
-    Public ReadOnly Property CanAnimate As Boolean Implements IVelocityLayer.CanAnimate
+    Public ReadOnly Property CanAnimate As Boolean
         Get
             Return True
         End Get
@@ -101,7 +102,7 @@ Public Class WindLayer
     Private _currentBandIndex As Integer
 
 
-    Public Property CurrentProfileIndex As Integer Implements IVelocityLayer.CurrentProfileIndex
+    Public Property CurrentProfileIndex As Integer
         Get
             Return _currentBandIndex
         End Get
@@ -110,7 +111,7 @@ Public Class WindLayer
         End Set
     End Property
 
-    Public ReadOnly Property CurrentProfileName As String Implements IVelocityLayer.CurrentProfileName
+    Public ReadOnly Property CurrentProfileName As String
         Get
             ' Checking for the null profile first keeps a negative or out-of-range index from
             ' reaching the list lookup.
@@ -127,14 +128,14 @@ Public Class WindLayer
         End Get
     End Property
 
-    Public ReadOnly Property ProfileCount As Integer Implements IVelocityLayer.ProfileCount
+    Public ReadOnly Property ProfileCount As Integer
         Get
             Return If(AvailableProfiles Is Nothing, 0, AvailableProfiles.Count)
         End Get
     End Property
 
     Private _RasterInterpMode As Geospatial.Rasters.InterpolationMode = Nothing
-    Public Property RasterInterpMode As Geospatial.Rasters.InterpolationMode Implements IWindLayer.RasterInterpMode, IVelocityLayer.RasterInterpMode
+    Public Property RasterInterpMode As Geospatial.Rasters.InterpolationMode Implements IWindLayer.RasterInterpMode
         Get
             Return _RasterInterpMode
         End Get
@@ -149,11 +150,11 @@ Public Class WindLayer
     End Function
 
 
-    Function GetTimeSeries(pt As PointM, ByRef values() As Single, ByRef times() As Date) As Boolean Implements IWindLayer.GetTimeSeries, IVelocityLayer.GetTimeSeries
+    Function GetTimeSeries(pt As PointM, ByRef values() As Single, ByRef times() As Date) As Boolean Implements IWindLayer.GetTimeSeries
         Return GetWindTimeSeries(pt, values, Nothing, times)
     End Function
 
-    Public Sub ResampleVelocities(profileIndex As Integer, raster As RasterM, ByRef vx() As Single, ByRef vy() As Single, Optional ByRef velMag() As Single = Nothing) Implements IVelocityLayer.ResampleVelocities
+    Public Sub ResampleVelocities(profileIndex As Integer, raster As RasterM, ByRef vx() As Single, ByRef vy() As Single, Optional ByRef velMag() As Single = Nothing)
 
     End Sub
 #End Region
@@ -450,7 +451,7 @@ Public Class WindLayer
         Return False
     End Function
 
-    Public Function ReadNativeRaster(profileIndex As Integer, ByRef vx() As Single, ByRef vy() As Single) As Boolean Implements IVelocityLayer.ReadNativeRaster
+    Public Function ReadNativeRaster(profileIndex As Integer, ByRef vx() As Single, ByRef vy() As Single) As Boolean
 
         Return False
 
@@ -481,7 +482,7 @@ Public Class WindLayer
     ''' The first loosely matching name wins. If nothing matches, or there is no profile list, the
     ''' current index is left as it is.
     ''' </summary>
-    Public Sub TrySetProfile(profile As String)
+    Public Sub TrySetProfile(profile As String) Implements IVelocityLayer.TrySetProfile
         If _profiles Is Nothing Then Exit Sub
         For i = 0 To _profiles.Count - 1
             If profile.RoughlyEquals(_profiles(i)) Then
@@ -500,7 +501,7 @@ Public Class WindLayer
 
 
 
-    Public Sub AlertTimeWindowChanged(startDt As Date, endDt As Date) Implements IWindLayer.AlertTimeWindowChanged, IVelocityLayer.AlertTimeWindowChanged
+    Public Sub AlertTimeWindowChanged(startDt As Date, endDt As Date) Implements IWindLayer.AlertTimeWindowChanged
         'no-op
     End Sub
 End Class

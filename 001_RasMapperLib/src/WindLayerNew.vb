@@ -18,6 +18,7 @@ Imports RasMapperLib.Mapping
 Public Class WindLayerNew
     Inherits Layer
     Implements IWindLayer, IVelocityLayer
+    Public ReadOnly Property CanProvideVelocity As Boolean = True Implements IVelocityLayer.CanProvideVelocity
 
     Public Const HDFWindGroupName As String = "Event Conditions/Meteorology/Wind"
     Public Const HDFWindDirectionGroupName As String = "Event Conditions/Meteorology/Wind Direction"
@@ -62,7 +63,7 @@ Public Class WindLayerNew
 
     Public ReadOnly Property CanProvideMinMax As Boolean Implements IVelocityLayer.CanProvideMinMax
 
-    Public ReadOnly Property CanAnimate As Boolean = True Implements IVelocityLayer.CanAnimate
+    Public ReadOnly Property CanAnimate As Boolean = True
 
     Public ReadOnly Property IsProfile As Boolean Implements IVelocityLayer.IsProfile
         Get
@@ -82,7 +83,7 @@ Public Class WindLayerNew
         End Get
     End Property
 
-    Public Property CurrentProfileIndex As Integer Implements IVelocityLayer.CurrentProfileIndex
+    Public Property CurrentProfileIndex As Integer
         Get
             Return _currentBandIndex
         End Get
@@ -91,7 +92,7 @@ Public Class WindLayerNew
         End Set
     End Property
 
-    Public ReadOnly Property CurrentProfileName As String Implements IVelocityLayer.CurrentProfileName
+    Public ReadOnly Property CurrentProfileName As String
         Get
             ' An out-of-range index returns "None" instead of indexing past the list.
             If IsNullProfile Then
@@ -108,7 +109,7 @@ Public Class WindLayerNew
         End Get
     End Property
 
-    Public ReadOnly Property ProfileCount As Integer Implements IVelocityLayer.ProfileCount
+    Public ReadOnly Property ProfileCount As Integer
         Get
             ' A layer without a profile list reports zero profiles, which makes every index a
             ' null profile.
@@ -132,7 +133,7 @@ Public Class WindLayerNew
         Return GetWindTimeSeries(pt, values, directions, times)
     End Function
 
-    Public Sub ResampleVelocities(profileIndex As Integer, raster As RasterM, ByRef vx As Single(), ByRef vy As Single(), Optional ByRef velMag As Single() = Nothing) Implements IVelocityLayer.ResampleVelocities
+    Public Sub ResampleVelocities(profileIndex As Integer, raster As RasterM, ByRef vx As Single(), ByRef vy As Single(), Optional ByRef velMag As Single() = Nothing)
     End Sub
 
     Public Shared Sub ConvertToVxVy(mag As Single(), dir As Single(), ByRef vx As Single(), ByRef vy As Single())
@@ -231,7 +232,7 @@ Public Class WindLayerNew
         Return False
     End Function
 
-    Public Function ReadNativeRaster(profileIndex As Integer, ByRef vx As Single(), ByRef vy As Single()) As Boolean Implements IVelocityLayer.ReadNativeRaster
+    Public Function ReadNativeRaster(profileIndex As Integer, ByRef vx As Single(), ByRef vy As Single()) As Boolean
         Return False
     End Function
 
@@ -249,6 +250,12 @@ Public Class WindLayerNew
         Dim metaElem As XmlElement = doc.CreateElement("Metadata")
         xmlLayer.AppendChild(metaElem)
         metaElem.SetAttribute("BandIndex", _currentBandIndex.ToString())
+    End Sub
+
+    Public Sub SetToMaxProfile() Implements IVelocityLayer.SetToMaxProfile
+    End Sub
+
+    Public Sub SetToMinProfile() Implements IVelocityLayer.SetToMinProfile
     End Sub
 
     Public Sub TrySetProfile(profile As String) Implements IVelocityLayer.TrySetProfile
