@@ -349,6 +349,9 @@ Partial Public Class CulvertBarrelLayer
     Inherits PolylineFeatureLayer
     Implements IGeometryLayer, Structures.IOpeningLayer
     Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
+    Public Function AddNewElement(parentIndex As Integer, Optional elementName As String = "") As Integer Implements Structures.IStructurePolylineLayer.AddNewElement
+        Return -1
+    End Function
 
 
     Public Const sBarrels As String = "Culvert Barrels"

@@ -6,7 +6,7 @@ Public Class MeshPointLayer
     Inherits MultiPointFeatureLayer : Implements IGeometryLayer
 
 #Region "IGeometryLayer interface"
-    Public ReadOnly Property HDFGroupName As String
+    Public ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
         Get
             Return _HDFGroupName
         End Get
