@@ -61,7 +61,7 @@ Public Class CulvertGroupLayer
         If Not hr.ExistsAsDataset(sAttr) Then Exit Sub
         'Feature Table
         For i As Integer = 0 To CInt(hr.GetDatasetDimensions(sAttr)(0)) - 1 - FeatureCount()
-            Dim nullpoly As Polygon = Polygon.NullPolygon()
+            Dim nullpoly As Polygon = RasMapperLib.Polygon.NullPolygon()
             AddFeature(nullpoly)
         Next
 

@@ -45,7 +45,7 @@ Public Class ElevationModificationGroup
         End Get
     End Property
 
-    Public ReadOnly Property LayerName As String
+    Public ReadOnly Property LayerName As String Implements IFeatureLayer.LayerName
         Get
             Return Name
         End Get

@@ -63,7 +63,7 @@ Public Class FeatureLayer
 
     Protected _spatialIndex As SpatialIndex(Of Integer)
 
-    Public ReadOnly Property LayerName As String
+    Public ReadOnly Property LayerName As String Implements IFeatureLayer.LayerName
         Get
             Return Name()
         End Get

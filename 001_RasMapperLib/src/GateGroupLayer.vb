@@ -137,7 +137,7 @@ Public Class GateGroupLayer
             ' their openings by RecomputePolygon.
             Dim nFeatures% = CInt(hr.GetDatasetDimensions(datasetPath)(0)) - 1 - Me.FeatureCount
             For i = 0 To nFeatures
-                Me.AddFeature(Polygon.NullPolygon())
+                Me.AddFeature(RasMapperLib.Polygon.NullPolygon())
             Next
             Me.ReadManagedColumns(hr, datasetPath)
             For fID = 0 To Me.FeatureCount - 1

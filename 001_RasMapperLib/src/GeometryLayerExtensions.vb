@@ -93,7 +93,7 @@ Friend Module GeometryLayerExtensions
 
         Public ReadOnly Property Layer As FeatureLayer
             Get
-                Return _virtualFeatureLayerInstance.Layer
+                Return TryCast(_virtualFeatureLayerInstance, FeatureLayer)
             End Get
         End Property
 

@@ -83,7 +83,7 @@ Public Class InterpretationOverrideLayer
         Dim polys As New List(Of ParameterizedPolygon)
         For fid = 0 To FeatureCount - 1
             Dim poly = Me.Polygon(fid)
-            If Not Polygon.IsValidPolygon(poly) Then Continue For
+            If Not RasMapperLib.Polygon.IsValidPolygon(poly) Then Continue For
             polys.Add(New ParameterizedPolygon(Utilities.Converter.Convert(poly), ToParameterSet(fid)))
         Next
         Return polys

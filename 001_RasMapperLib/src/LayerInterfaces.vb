@@ -38,6 +38,7 @@ End Interface
 
 Public Interface IFeatureLayer
     Function FeatureTable() As DataTable
+    ReadOnly Property LayerName As String
 End Interface
 
 Public Interface IHasRRRSLayer

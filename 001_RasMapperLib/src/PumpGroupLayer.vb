@@ -38,7 +38,7 @@ Public Class PumpGroupLayer
         If Not hr.ExistsAsDataset(datasetPath) Then Return
         ' Group polygons are rebuilt from the pumps, so each row starts as a null polygon.
         For i = Me.FeatureCount To CInt(hr.GetDatasetDimensions(datasetPath)(0)) - 1
-            Me.AddFeature(Polygon.NullPolygon())
+            Me.AddFeature(RasMapperLib.Polygon.NullPolygon())
         Next
         Me.ReadManagedColumns(hr, datasetPath)
     End Sub

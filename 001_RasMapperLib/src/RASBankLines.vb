@@ -70,7 +70,7 @@ Public Class RASBankLines
 		val.SuppressFeatureChanged(True)
 		' The count is read once as the loop bound; zero gives an empty layer.
 		For i = 0 To br.ReadInt32 - 1
-			Dim pline = Polyline.Stream(br)
+			Dim pline = RasMapperLib.Polyline.Stream(br)
 			val.AddFeature(pline)
 		Next
 		Return val

@@ -114,7 +114,7 @@ Public Class RASBoundaryConditionLines
         BCLines.SuppressFeatureChanged(True)
         Dim nft As Integer = br.ReadInt32
         For i As Integer = 0 To nft - 1
-            BCLines.AddFeature(Polyline.Stream(br))
+            BCLines.AddFeature(RasMapperLib.Polyline.Stream(br))
             ' The index is valid because each AddFeature appends to a table that started empty.
             ' SetFeatureName also marks the name as not default.
             BCLines.SetFeatureName(i, br.ReadStringA)
@@ -506,7 +506,7 @@ Public Class RASBoundaryConditionLines
             For fid = 0 To FeatureCount() - 1
                 Dim PLine As Polyline = GetPolyline(fid)
                 Dim id As String = "BC Line " & GetFeatureName(fid).InSingleQuotes
-                If Polyline.IsValidPolyline(PLine) = False Then
+                If RasMapperLib.Polyline.IsValidPolyline(PLine) = False Then
                     prog.ReportError(id & " is not a valid Polyline.") : allValid = False : Continue For
                 End If
                 Dim connectionType As String = GetConnectionType(fid)

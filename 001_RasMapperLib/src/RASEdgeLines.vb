@@ -120,7 +120,7 @@ Public Class RASEdgeLines
     ' exactly that many polylines, and a count of 0 reads none.
     Dim numFeatures As Integer = br.ReadInt32 - 1
     For i As Integer = 0 To numFeatures
-      Dim pl As Polyline = Polyline.Stream(br)
+      Dim pl As Polyline = RasMapperLib.Polyline.Stream(br)
       xl.AddFeature(pl)
     Next
     Return xl

@@ -483,7 +483,7 @@ Partial Public Class RASRiver
 			Dim xsChecked As New HashSet(Of Integer)
 			For riv As Integer = 0 To FeatureCount - 1
 				Dim pl As Polyline = GetPolyline(riv)
-				If Polyline.IsValidPolyline(pl) Then
+				If RasMapperLib.Polyline.IsValidPolyline(pl) Then
 					Dim ips As List(Of PointIntersect) = pl.GetLineIntersectionMulti(pline)
 					If ips.IsNullOrEmpty = False Then
 						For Each ip As PointIntersect In ips

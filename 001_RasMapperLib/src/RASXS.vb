@@ -3064,7 +3064,7 @@ Public Class RASXS
 
     Public Function GetRValueQuick(fid As Integer) As Single
         Dim pline As Polyline = GetPolyline(fid)
-        If Not Polyline.IsValidPolyline(pline) Then Return Single.NaN
+        If Not RasMapperLib.Polyline.IsValidPolyline(pline) Then Return Single.NaN
 
         Dim bProfile As IProfileInfo = ProfileProperties(fid)
         ' Polyline length divided by the profile's station span. Example: 550 / 500 gives 1.1. A
@@ -3082,7 +3082,7 @@ Public Class RASXS
         ' Unlike GetRValueQuick, this divides by the profile's own Length.
         If GetRValValid(fid) = False Then
             Dim pline As Polyline = GetPolyline(fid)
-            If Not Polyline.IsValidPolyline(pline) Then
+            If Not RasMapperLib.Polyline.IsValidPolyline(pline) Then
                 Return Single.NaN
             End If
 

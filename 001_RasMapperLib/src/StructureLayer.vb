@@ -548,7 +548,7 @@ Public Class StructureLayer
         ' VB evaluates the upper bound once, so the count is read a single time before any feature
         ' data.
         For fid As Integer = 0 To br.ReadInt32 - 1
-            Dim pl = Polyline.Stream(br)
+            Dim pl = RasMapperLib.Polyline.Stream(br)
             ' The feature is added before its attributes are set so that row fid exists. This
             ' relies on the new layer starting empty, so the nth added feature gets fid n.
             weirLayer.AddFeature(pl)
@@ -613,7 +613,7 @@ Public Class StructureLayer
             End If
 
             ' An invalid polyline also clears both lists, but it counts as an error.
-            If Not Polyline.IsValidPolyline(lyr.GetPolyline(fid)) Then
+            If Not RasMapperLib.Polyline.IsValidPolyline(lyr.GetPolyline(fid)) Then
                 lyr.SetUSCellList(fid, Nothing)
                 lyr.SetDSCellList(fid, Nothing)
                 prog.ReportError("Structure needs geospatial Hw Tw connectivity but no polyline was found for: " & lyr.GetFeatureName(fid))
@@ -951,7 +951,7 @@ Public Class StructureLayer
                 Dim brkDset As String = GetBreachingVariablesDataset(fid)
 
                 Dim pl = GetPolyline(fid)
-                If Not Polyline.IsValidPolyline(pl) OrElse
+                If Not RasMapperLib.Polyline.IsValidPolyline(pl) OrElse
                         Not hfi.ExistsAsDataset(sDset) OrElse
                         Not hfi.ExistsAsDataset(brkDset) Then
                     'Structure and Breaching datasets must exist.
@@ -1002,7 +1002,7 @@ Public Class StructureLayer
         Dim brkDset As String = GetBreachingVariablesDataset(fid)
 
         Dim pl = GetPolyline(fid)
-        If Not Polyline.IsValidPolyline(pl) Then
+        If Not RasMapperLib.Polyline.IsValidPolyline(pl) Then
             Return False
         End If
 
