@@ -9,6 +9,7 @@ Imports System.IO
 Public Class RASBankLines
 	Inherits PolylineFeatureLayer
 	Implements IGeometryLayer
+	Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
 	Public Const HDFGroupName As String = "Geometry/River Bank Lines"
 	Public Overrides Property SimpleFeatureTypeName As String = "Bankline"
 	Public ReadOnly Property Geometry As RASGeometry Implements IGeometryLayer.Geometry
@@ -69,7 +70,7 @@ Public Class RASBankLines
 		val.SuppressFeatureChanged(True)
 		' The count is read once as the loop bound; zero gives an empty layer.
 		For i = 0 To br.ReadInt32 - 1
-			Dim pline = Polyline.Stream(br)
+			Dim pline = RasMapperLib.Polyline.Stream(br)
 			val.AddFeature(pline)
 		Next
 		Return val
