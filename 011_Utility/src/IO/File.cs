@@ -81,4 +81,11 @@ public static class File
             }
         }
     }
+
+    // Callers that import Utility reach these as IO.File; each hands on to System.IO.
+    public static bool Exists(string path) => System.IO.File.Exists(path);
+
+    public static void Delete(string path) => System.IO.File.Delete(path);
+
+    public static DateTime GetLastWriteTime(string path) => System.IO.File.GetLastWriteTime(path);
 }
