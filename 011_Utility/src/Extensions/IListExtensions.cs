@@ -50,6 +50,29 @@ public static class IListExtensions
 	}
 
 	/// <summary>
+	/// The items that <paramref name="keep"/> accepts, in order. <paramref name="map"/> gives, for each
+	/// input item, its position in the result, or -1 when it was left out.
+	/// </summary>
+	public static List<T> Filter<T>(this IList<T> list, Func<T, bool> keep, out int[] map)
+	{
+		var kept = new List<T>();
+		map = new int[list.Count];
+		for (int i = 0; i < list.Count; i++)
+		{
+			if (keep(list[i]))
+			{
+				map[i] = kept.Count;
+				kept.Add(list[i]);
+			}
+			else
+			{
+				map[i] = -1;
+			}
+		}
+		return kept;
+	}
+
+	/// <summary>
 	/// A read-only view of <paramref name="list"/> in reverse order; it follows changes to the list.
 	/// </summary>
 	public static IList<T> ReverseIndexing<T>(this IList<T> list) => new ReversedList<T>(list);

@@ -50,4 +50,12 @@ public class TableAndXmlExtensionTests
 		Assert.Empty(files);
 		Assert.False(ms.CanRead);
 	}
+
+	[Fact]
+	public void FilterKeepsMatchesAndMapsEachInputToItsPlace()
+	{
+		var kept = new[] { 5, -1, 7, -3 }.Filter(v => v > 0, out var map);
+		Assert.Equal([5, 7], kept);
+		Assert.Equal([0, -1, 1, -1], map);
+	}
 }
