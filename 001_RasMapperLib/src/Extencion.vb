@@ -23,6 +23,11 @@ Public Enum FeatureChangedType
     FeatureModified
     FeatureDeleted
     FeatureAdded
+    FeatureGeometryChanged
+    MovedVertex
+    PointsChanged
+    StartEdit
+    Unknown
 End Enum
 
 ''' <summary>

@@ -97,7 +97,7 @@ Public Class LinePreserverProfileInfo
 
     Private Function XSSubsetDiffers() As Boolean
         Select Case _xsSubset
-            Case XSSubSet.None
+            Case XSSubSet.EntireXS
 
         End Select
 
@@ -270,7 +270,7 @@ Public Class LinePreserverProfileInfo
                     ' coordinates and stored as an elevation control point. It is then matched to
                     ' the new line by distance.
                     Dim pt2D_M As PointM = _origXSPolyline.PointAtDistance(pt2D.X).PointM
-                    elevationPtLayer.AddFeature(New Feature.Point(pt2D_M))
+                    elevationPtLayer.AddFeature(New Point(pt2D_M))
                     elevationPtLayer.SetElevation(elevationPtLayer.FeatureCount - 1, pt2D.Y)
                 End If
 
@@ -341,7 +341,7 @@ Public Class LinePreserverProfileInfo
         Dim layer = elevationPtLayer
 
         Dim xsLine As Polyline = xsLayer.GetPolyline(xsid)
-        Dim crossSectionPoints As List(Of Geometry.PointM) = New List(Of Geometry.PointM)
+        Dim crossSectionPoints As List(Of PointM) = New List(Of PointM)
 
         Dim infoBefore = xsLayer.GetProfileProperties(xsid)
         ' Same temporary terrain-tracking switch as in ComputeProfile, with the earlier properties
@@ -412,7 +412,7 @@ Public Class LinePreserverProfileInfo
         End If
 
         'If we don't have a valid queries fid we need to add two more.
-        If xsSubSet = XSSubSet.None Then
+        If xsSubSet = XSSubSet.EntireXS Then
             'Find Minimum and Maximum points
             Dim leftMostElevation As Single = 0
             ' With no subset, the bounds are the smallest and largest stations of the nearby
@@ -475,7 +475,7 @@ Public Class LinePreserverProfileInfo
                 'Once assigned the outer point extent create an envelope to add additional points in between any preserved subregion
                 If (Not distancesAddedToProfile.Contains(pt2D.X)) Then
 
-                    If (xsSubSet = XSSubSet.ChannelOnly) OrElse (xsSubSet = XSSubSet.None) Then
+                    If (xsSubSet = XSSubSet.ChannelOnly) OrElse (xsSubSet = XSSubSet.EntireXS) Then
                         'Always within this condition unless we have no point buds to start.
                         If (pt2D.X <= crossSectionPoints(0).X OrElse pt2D.X >= crossSectionPoints(1).X) Then
                             ip.Add(pt2D)
@@ -522,7 +522,7 @@ Public Class LinePreserverProfileInfo
                             ip.Add(dist, el)
                             distancesAddedToProfile.Add(dist)
                         End If
-                    ElseIf (xsSubSet = XSSubSet.None) Then
+                    ElseIf (xsSubSet = XSSubSet.EntireXS) Then
                         ip.Add(dist, el)
                         distancesAddedToProfile.Add(dist)
                     Else

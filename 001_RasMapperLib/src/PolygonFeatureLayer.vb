@@ -388,7 +388,7 @@ Public Class PolygonFeatureLayer
         Dim sCellSize As String = " -tr " & cellSize.ToString & " " & cellSize.ToString
 
         ' The layer to burn is named as the input file name without its extension.
-        Dim sLayerName As String = " -l """ & IO.Path.GetFileNameWithoutExtension(inputfilename) & """"
+        Dim sLayerName As String = " -l """ & System.IO.Path.GetFileNameWithoutExtension(inputfilename) & """"
 
         inputfilename = " """ & inputfilename & """"
         outputfilename = " """ & outputfilename & """"

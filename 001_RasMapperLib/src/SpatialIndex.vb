@@ -234,16 +234,16 @@ Public Class SpatialIndex(Of T)
     End Sub
 
     Public Sub Add(ByVal polygon As Polygon, ByVal key As T)
-        Dim diminished_pts As New List(Of Point)
+        Dim diminished_pts As New List(Of Geospatial.Vectors.Point)
         ' The last vertex is dropped before the polygon is rasterized.
         For i = 0 To polygon.PointMCount() - 2
             diminished_pts.Add(New Geospatial.Vectors.Point(polygon.PointM(i).X, polygon.PointM(i).Y))
         Next
-        Dim pol As New Polygon(diminished_pts)
+        Dim pol As New Geospatial.Vectors.Polygon(diminished_pts)
 
         Dim cellsCoveredOrNot(_raster.Cols * _raster.Rows - 1) As Boolean
         Dim rastDef As New Geospatial.Rasters.RasterDefinition(New Geospatial.Vectors.Point(_raster.Left, _raster.Top), _raster.CellSize, _raster.Rows, _raster.Cols)
-        If pol.Rasterize(rastDef, cellsCoveredOrNot, Geospatial.Rasters.PixelRangeOptions.Area) Then
+        If pol.Rasterize(rastDef, cellsCoveredOrNot, Geospatial.Rasters.PixelRangeOptions.PartialPixelCovered) Then
             For bin As Integer = 0 To _bins.Length - 1
                 ' The rasterized array is indexed the same way as the bins, so RasterDefinition
                 ' must produce the same row-major order.
@@ -671,7 +671,7 @@ Public Class SpatialIndex(Of T)
         'Fill the indices for raster.
         Dim index As Integer
         ' FileMode.Create overwrites an existing file.
-        Using fs As New System.IO.FileStream(bilFilename, IO.FileMode.Create)
+        Using fs As New System.IO.FileStream(bilFilename, System.IO.FileMode.Create)
             Dim tempVals(_raster.Cols - 1) As Integer
             ' Four bytes per cell hold one Integer count.
             Dim tempBytes(_raster.Cols * 4 - 1) As Byte

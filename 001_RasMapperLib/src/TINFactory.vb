@@ -375,7 +375,7 @@ Public MustInherit Class TINFactory
     pFL.AddAttributeColumn("ID", GetType(Integer), Nothing, DataColumnViewState.FreeRange)
     For i = 0 To _points.Count - 1
       ' ID is the index into _points, matching the triangles' point indexes.
-      Dim pnt As Point = pFL.AddFeature(New Point(_points(i)))
+      Dim pnt = pFL.AddFeature(New Point(_points(i)))
       pnt("ID") = i
     Next
     pFL.SourceFilename = filename
@@ -385,7 +385,7 @@ Public MustInherit Class TINFactory
   Public Function ExportToComputedPointLayer(layername As String) As FeatureLayer
     Dim pts As PointFeatureLayer = New PointFeatureLayer(layername)
     For i = 0 To _points.Count - 1
-      Dim pnt As Point = pts.AddFeature(New Point(_points(i)))
+      Dim pnt = pts.AddFeature(New Point(_points(i)))
     Next
     Return pts
   End Function

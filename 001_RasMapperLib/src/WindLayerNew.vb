@@ -327,7 +327,7 @@ Public Class WindLayerNew
                 Return TryParseWindLayer_VxVy_Constant(h5r, ratioVx, ratioVy, lyr, prog)
             ElseIf modeVx = MeteorologyMode.Gridded Then
                 Return TryParseWindLayer_VxVy_Gridded(h5r, ratioVx, ratioVy, lyr, prog)
-            ElseIf modeVx = MeteorologyMode.Gauged Then
+            ElseIf modeVx = MeteorologyMode.Point Then
                 Return TryParseWindLayer_VxVy_Point(h5r, res, metLayer, ratioVx, ratioVy, lyr, prog)
             Else
                 prog.ReportError("Could not parse the Wind Mode data - exiting...")
@@ -353,7 +353,7 @@ Public Class WindLayerNew
                 Return TryParseWindLayer_MagDir_Constant(h5r, ratioMag, lyr, prog)
             ElseIf modeMag = MeteorologyMode.Gridded Then
                 Return TryParseWindLayer_MagDir_Gridded(h5r, ratioMag, lyr, prog)
-            ElseIf modeMag = MeteorologyMode.Gauged Then
+            ElseIf modeMag = MeteorologyMode.Point Then
                 Return TryParseWindLayer_MagDir_Point(h5r, res, metLayer, ratioMag, lyr, prog)
             Else
                 prog.ReportError("Could not parse the Wind Mode data - exiting...")
@@ -590,7 +590,7 @@ Public Class WindLayerNew
 
             Next
 
-            Dim pts As List(Of Point) = Utilities.Converter.Convert(ptsFilt)
+            Dim pts As List(Of Geospatial.Vectors.Point) = Utilities.Converter.Convert(ptsFilt)
             ' The -9999 nodata value matches the sentinel used by the conversion routines.
             ' Points outside the gauge triangulation take the nearest gauge's value.
             Dim resample As New GaugedVelocityResampler(pts, tseries, New TinInterpolator(TinExtrapolationMethod.NearestNeighbor), -9999.0F)

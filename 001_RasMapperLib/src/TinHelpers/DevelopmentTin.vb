@@ -12,10 +12,11 @@ Public Class DevelopmentTin
     Public ReadOnly Property Points As PointMs
     Public ReadOnly Property Extent As Extent
 
-    Public Sub New(triangles As List(Of DevelopmentTriangle), points As PointMs, extent As Extent)
+    ''' <param name="extent">Without it, the extent of the points.</param>
+    Public Sub New(triangles As List(Of DevelopmentTriangle), points As PointMs, Optional extent As Extent = Nothing)
         Me.Triangles = triangles
         Me.Points = points
-        Me.Extent = extent
+        Me.Extent = If(extent, New Extent(points))
     End Sub
 
     Public Function PointMCount() As Integer
