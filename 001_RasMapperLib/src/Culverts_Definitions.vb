@@ -4,6 +4,7 @@ Imports RasMapperLib.Structures
 Public Class CulvertGroupLayer
     Inherits DependentPolygonFeatureLayer
     Implements IGeometryLayer, Structures.IGroupLayer
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
 
     Public Const sCulvertGroups As String = "Culvert Groups"
     Public Const HDFGroupName As String = "Geometry/Structures/Culvert Groups"
@@ -60,7 +61,7 @@ Public Class CulvertGroupLayer
         If Not hr.ExistsAsDataset(sAttr) Then Exit Sub
         'Feature Table
         For i As Integer = 0 To CInt(hr.GetDatasetDimensions(sAttr)(0)) - 1 - FeatureCount()
-            Dim nullpoly As Polygon = Polygon.NullPolygon()
+            Dim nullpoly As Polygon = RasMapperLib.Polygon.NullPolygon()
             AddFeature(nullpoly)
         Next
 
@@ -347,6 +348,10 @@ End Class
 Partial Public Class CulvertBarrelLayer
     Inherits PolylineFeatureLayer
     Implements IGeometryLayer, Structures.IOpeningLayer
+    Private ReadOnly Property IGeometryLayer_HDFGroupName As String = HDFGroupName Implements IGeometryLayer.HDFGroupName
+    Public Function AddNewElement(parentIndex As Integer, Optional elementName As String = "") As Integer Implements Structures.IStructurePolylineLayer.AddNewElement
+        Return -1
+    End Function
 
 
     Public Const sBarrels As String = "Culvert Barrels"

@@ -85,7 +85,7 @@ Friend Module GeometryLayerExtensions
             End Get
         End Property
 
-        Public ReadOnly Property HDFGroupName As String
+        Public ReadOnly Property HDFGroupName As String Implements IGeometryLayer.HDFGroupName
             Get
                 Return _geometryLayerInstance.HDFGroupName
             End Get
@@ -93,7 +93,7 @@ Friend Module GeometryLayerExtensions
 
         Public ReadOnly Property Layer As FeatureLayer
             Get
-                Return _virtualFeatureLayerInstance.Layer
+                Return TryCast(_virtualFeatureLayerInstance, FeatureLayer)
             End Get
         End Property
 
