@@ -462,4 +462,15 @@ Public MustInherit Class Layer
     End Function
 #End Region
 
+    ''' <summary>
+    ''' A layer's file is missing parts it needs or holds them malformed.
+    ''' </summary>
+    Public Class BadFileException
+        Inherits Exception
+
+        Public Sub New(message As String)
+            MyBase.New(message)
+        End Sub
+    End Class
+
 End Class

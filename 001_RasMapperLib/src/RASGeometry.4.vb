@@ -86,7 +86,7 @@ Partial Public Class RASGeometry
                     Dim terrainfilenames = RasMapperCom.TerrainFilesAvailable()
                     ' Only a terrain whose source files all exist is accepted. Exit For keeps the
                     ' first such match.
-                    For Each terrainFilename In terrainfilenames
+                    For Each terrainFilename As String In terrainfilenames
                         Dim terrLyr As New TerrainLayer("Terrain", terrainFilename)
                         If terrLyr.AllSourceFilesExist Then
                             ' Set this terrain and warn the user
@@ -886,12 +886,12 @@ Partial Public Class RASGeometry
                         rasMapperFolder = IO.Directory.GetParent(rasMapperFolder).FullName
                     End If
                     If IO.File.Exists(rasMapperPath) Then
-                        Dim mapper As New IO.FileInfo(rasMapperPath)
+                        Dim mapper As New System.IO.FileInfo(rasMapperPath)
                         hw.WriteAttribute(Of String)(sGeometry, IO.Path.GetFileName(rasMapperPath) & " Date", mapper.LastWriteTime.ToString)
                     End If
                     Dim rasExePath = IO.Path.Combine(rasMapperFolder, "Ras.exe")
                     If IO.File.Exists(rasExePath) Then
-                        Dim fInfo As New IO.FileInfo(rasExePath)
+                        Dim fInfo As New System.IO.FileInfo(rasExePath)
                         hw.WriteAttribute(Of String)(sGeometry, IO.Path.GetFileName(rasExePath) & " Date", fInfo.LastWriteTime.ToString)
 
                     End If

@@ -420,7 +420,7 @@ Partial Public Class RASGeometry
             Dim lobBandPoly As Polygon = Nothing
             Dim robBandPoly As Polygon = Nothing
             If (lobTin IsNot Nothing) Then
-              lobBandPoly = GeoProcessing.ContourTIN(lobTin, curLow, curUpp, Function(pnt) lobTinStreamer.GetStripM(pnt), filterTol, 1000.0)
+              lobBandPoly = GeoProcessing.ContourTIN(lobTin, curLow, curUpp, Function(pnt) lobTinStreamer.MStrip(pnt), filterTol, 1000.0)
             End If
             If (lobBandPoly IsNot Nothing) Then
               lobBandPoly = GeoProcessing.IntersectPolygon(lobBandPoly, contLobPoly, 1000.0) 'Call IntersectPolygon to make the slice polygons smaller, hopefully on the snap line
@@ -428,7 +428,7 @@ Partial Public Class RASGeometry
             'it used to be that all ROB polys were converted to a negative station value (-sta) basically on the grounds of 'this is the ROB'... too confusing an interpretation I think.
             'that is now fixed in 4.5.5
             If (robTin IsNot Nothing) Then
-              robBandPoly = GeoProcessing.ContourTIN(robTin, curLow, curUpp, Function(pnt) robTinStreamer.GetStripM(pnt), filterTol, 1000.0)
+              robBandPoly = GeoProcessing.ContourTIN(robTin, curLow, curUpp, Function(pnt) robTinStreamer.MStrip(pnt), filterTol, 1000.0)
             End If
             If (robBandPoly IsNot Nothing) Then
               robBandPoly = GeoProcessing.IntersectPolygon(robBandPoly, contRobPoly, 1000.0) 'Call IntersectPolygon to make the slice polygons smaller, hopefully on the snap line

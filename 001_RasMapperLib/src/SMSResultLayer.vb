@@ -220,7 +220,7 @@ Public Class SMSResultLayer
     ''' or when the file name is neither fort63 nor fort64.
     ''' </summary>
     Public Function SaveToSMSResultFile(correspondingResult As RASResults, meshIdx As Integer, guid As String) As Boolean
-        Dim area As D2FlowArea = correspondingResult.Geometry.D2FlowArea
+        Dim area As RASD2FlowArea = correspondingResult.Geometry.D2FlowArea
         Dim terrain As TerrainLayer = correspondingResult.Geometry.Terrain
         If terrain Is Nothing OrElse Not terrain.AllSourceFilesExist Then
             Return False

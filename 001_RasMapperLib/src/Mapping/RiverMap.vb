@@ -164,6 +164,16 @@ Namespace Mapping
             Public CumulativeSegLengths As Double()
 
             ''' <summary>
+            ''' Length of the combined river line (0 before it is built).
+            ''' </summary>
+            Public ReadOnly Property Length As Double
+                Get
+                    If CombinedPolyline Is Nothing Then Return 0
+                    Return CombinedPolyline.Length
+                End Get
+            End Property
+
+            ''' <summary>
             ''' Reaches of this river from the top down, following each reach's downstream
             ''' connection to the reach of this river leaving it. Reaches not on that chain are left
             ''' out (they are disconnected from the river line).
