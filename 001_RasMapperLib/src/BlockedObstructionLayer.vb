@@ -26,7 +26,7 @@ Public Class BlockedObstructionLayer
     ''' leaves the layer empty. Reloading and change notification are switched off before the
     ''' features are added and are not switched back on here.
     ''' </summary>
-    Public Shared Function Stream(br As IO.BinaryReader, geom As RASGeometry) As BlockedObstructionLayer
+    Public Shared Overloads Function Stream(br As IO.BinaryReader, geom As RASGeometry) As BlockedObstructionLayer
         Dim bopl As New BlockedObstructionLayer(geom)
         bopl.InitializeEmptyFeatureTable()
         bopl.SuppressTableReload(True)

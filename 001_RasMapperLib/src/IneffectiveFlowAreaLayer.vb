@@ -42,7 +42,7 @@ Public Class IneffectiveFlowAreaLayer
         End Get
     End Property
 
-    Public Shared Shadows Function Stream(br As BinaryReader, geom As RASGeometry) As IneffectiveFlowAreaLayer
+    Public Shared Overloads Function Stream(br As BinaryReader, geom As RASGeometry) As IneffectiveFlowAreaLayer
         Dim ifaLayer As New IneffectiveFlowAreaLayer(geom)
         ifaLayer.InitializeEmptyFeatureTable()
         ' Change handling is turned off before the bulk add so each added polygon raises no table

@@ -2237,7 +2237,7 @@ Public Class RASD2FlowArea
 				Dim faceFlow As Single = 0
 				' Interior faces with no hydraulic connection carry no flow; perimeter faces are
 				' always evaluated.
-				If eqFaceWSEL.HydraulicConnection = RasMapperLib.Mesh.FaceHydraulicConnection.None AndAlso Not isPerimeter Then
+				If eqFaceWSEL.HydraulicConnection = RasMapperLib.Mesh.HydraulicConnection.None AndAlso Not isPerimeter Then
 					faceFlow = 0
 				Else
 					Dim maxValue As Single

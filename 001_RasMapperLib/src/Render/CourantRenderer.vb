@@ -355,8 +355,8 @@ Namespace Render
 
         'No hydraulic connection, no mass transfer
         Dim wsValue As FaceValues = faceWSs(i)
-        ' Weir-connected faces carry zero volume here.
-        If wsValue.HydraulicConnection = FaceHydraulicConnection.Weir Then
+        ' Faces joined over a levee (weir flow) carry zero volume here.
+        If wsValue.HydraulicConnection = HydraulicConnection.Levee Then
           faceVolumes(i) = 0
           Continue For
         End If
@@ -391,7 +391,7 @@ Namespace Render
 
         'No hydraulic connection, no mass transfer
         Dim wsValue As FaceValues = faceWSs(i)
-        If wsValue.HydraulicConnection = FaceHydraulicConnection.Weir Then
+        If wsValue.HydraulicConnection = HydraulicConnection.Levee Then
           courants(i) = 0
           Continue For
         End If
