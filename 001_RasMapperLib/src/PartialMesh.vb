@@ -1,6 +1,7 @@
 Partial Public Class PartialMesh
     Public Mesh As MeshFV2D
     Public Timestamp As Date
+    Public ValidExtent As Extent
 
     ''' <summary>
     ''' Keeps the mesh together with the extent it applies to and the time it was taken.
