@@ -1,5 +1,6 @@
 using Geospatial.GDALAssist;
 using Geospatial.Rasters;
+using Geospatial.Vectors;
 using OSGeo.GDAL;
 
 namespace CSharpTests.GDALAssist;
@@ -143,5 +144,13 @@ public class GdalRasterTests : IDisposable
 		GDALRaster.GetStats(notes, out double min, out _, out _, out _);
 		Assert.True(double.IsNaN(min));
 		Assert.Throws<Exception>(() => new GDALRaster(notes));
+	}
+
+	[Fact]
+	public void BandedRasterSamplesPointsWithNoDataOutside()
+	{
+		var banded = new GdalBandedRaster<float>(_tif);
+		var values = banded.SamplePoints(new List<Point> { new Point(500005, 4000025), new Point(400000, 0), new Point(500025, 4000005) }, 0);
+		Assert.Equal(new float[] { 1, -9999, 11 }, values);
 	}
 }
