@@ -3,7 +3,8 @@ namespace Geospatial
     public enum UnitSystem
     {
         USCustomary,
-        SI
+        SI,
+        English = USCustomary
     }
 
     public enum RotationUnits
