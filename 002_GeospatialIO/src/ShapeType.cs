@@ -9,6 +9,10 @@ namespace Geospatial.IO
         Point,
         Line,
         Polygon,
-        Multipoint
+        Multipoint,
+        /// <summary>
+        /// The shape type code (0) of a null record in a .shp file.
+        /// </summary>
+        Null = 0
     }
 }

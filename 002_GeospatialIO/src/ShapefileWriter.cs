@@ -184,7 +184,7 @@ namespace Geospatial.IO
             OperationResult result = TryReadShapefileInternal(shpFilename, ShapeType.Point, (shpBytes, records, header) =>
             {
                 LoadFeatures(shpBytes, records, header.ShapeOordinates, reprojectTransform, out pts, out z, out m);
-            }, prog, out Table? tbl);
+            }, prog, out Geospatial.Table? tbl);
 
             if (result.Result)
             {
@@ -211,7 +211,7 @@ namespace Geospatial.IO
             OperationResult result = TryReadShapefileInternal(shpFilename, ShapeType.Line, (shpBytes, records, header) =>
             {
                 LoadFeatures(shpBytes, records, header.ShapeOordinates, reprojectTransform, out plines);
-            }, prog, out Table? tbl);
+            }, prog, out Geospatial.Table? tbl);
 
             if (result.Result)
             {
@@ -254,7 +254,7 @@ namespace Geospatial.IO
             OperationResult result = TryReadShapefileInternal(shpFilename, ShapeType.Line, (shpBytes, records, header) =>
             {
                 LoadFeatures(shpBytes, records, header.ShapeOordinates, reprojectTransform, out plines);
-            }, prog, out Table? tbl);
+            }, prog, out Geospatial.Table? tbl);
 
             if (result.Result)
             {
@@ -303,7 +303,7 @@ namespace Geospatial.IO
             OperationResult result = TryReadShapefileInternal(shpFilename, ShapeType.Polygon, (shpBytes, records, header) =>
             {
                 LoadFeatures(shpBytes, records, header.ShapeOordinates, reprojectTransform, out pgons);
-            }, prog, out Table? tbl);
+            }, prog, out Geospatial.Table? tbl);
 
             if (result.Result)
                 collection = new PolygonFeatureCollection(new PolygonCollection(pgons!), tbl!);
@@ -343,7 +343,7 @@ namespace Geospatial.IO
             OperationResult result = TryReadShapefileInternal(shpFilename, ShapeType.Polygon, (shpBytes, records, header) =>
             {
                 LoadFeatures(shpBytes, records, header.ShapeOordinates, reprojectTransform, out pgons);
-            }, prog, out Table? tbl);
+            }, prog, out Geospatial.Table? tbl);
 
             if (result.Result)
             {
@@ -370,7 +370,7 @@ namespace Geospatial.IO
             OperationResult result = TryReadShapefileInternal(shpFilename, ShapeType.Multipoint, (shpBytes, records, header) =>
             {
                 LoadFeatures(shpBytes, records, header.ShapeOordinates, reprojectTransform, out pts);
-            }, prog, out Table? tbl);
+            }, prog, out Geospatial.Table? tbl);
 
             if (result.Result)
             {
@@ -384,7 +384,7 @@ namespace Geospatial.IO
         }
         #endregion
         #region Base implementation
-        private static OperationResult TryReadShapefileInternal(string shpFilename, ShapeType expectedShape, Action<byte[], int[], ShapefileHeader> parseFeatures, ProgressReporter prog, out Table? tbl)
+        private static OperationResult TryReadShapefileInternal(string shpFilename, ShapeType expectedShape, Action<byte[], int[], ShapefileHeader> parseFeatures, ProgressReporter prog, out Geospatial.Table? tbl)
         {
             // This is the most compute intensive part. It can be done in parallel.
             // Booleans have to be retrieved, so can't use action-style of parallel functions.
@@ -406,7 +406,7 @@ namespace Geospatial.IO
                 Task shpFileHeader = Task.Run(() => shpHeaderSuccess = ReadFileParseHeader(shpFilename, out shpBytes, out header));
 
                 // from DBF
-                Table? attrTable = null;
+                Geospatial.Table? attrTable = null;
                 OperationResult dbfSuccess = false;
                 Task dbfAttributes = Task.Run(() => dbfSuccess = TryReadDbf(dbf, out attrTable));
 
@@ -1185,7 +1185,7 @@ namespace Geospatial.IO
         #endregion
 
         #region DBF Metadata
-        public static OperationResult TryReadDbf(string dbfFilename, out Table? attrTable)
+        public static OperationResult TryReadDbf(string dbfFilename, out Geospatial.Table? attrTable)
         {
             try
             {
@@ -1296,9 +1296,9 @@ namespace Geospatial.IO
             return true;
         }
 
-        private static void BuildTable(DBFField[] fields, out Table dt)
+        private static void BuildTable(DBFField[] fields, out Geospatial.Table dt)
         {
-            dt = new Table();
+            dt = new Geospatial.Table();
             for (int n = 0; n < fields.Length; n++)
             {
                 DBFField fld = fields[n];
@@ -1306,7 +1306,7 @@ namespace Geospatial.IO
             }
         }
 
-        private static void ReadAttributes(string dbfFilename, DBFField[] fields, Table dt, int rowCount)
+        private static void ReadAttributes(string dbfFilename, DBFField[] fields, Geospatial.Table dt, int rowCount)
         {
             byte[] dbfBytes = File.ReadAllBytes(dbfFilename);
             int numCols = fields.Length;
