@@ -184,6 +184,10 @@ Public Class Pier
         _BottomCap = MakeCap(center, angleRotation, width, -bodyHeight / 2, bottomCapLength, bottomCapType, EllipseSection.Bottom)
     End Sub
 
+    Public Shared Function IsValid(p As Pier) As Boolean
+        Return p IsNot Nothing AndAlso p.IsValid()
+    End Function
+
     Private Shared Function MakeCap(center As PointM, angle As Double, width As Double, offset As Double, length As Double, type As CapType, section As EllipseSection) As AffineFeature
         If Not length > 0 Then Return Nothing
         Dim at = RotatePointsAroundCenterPoint(New PointMs From {New PointM(center.X, center.Y + offset)}, center, angle)(0)

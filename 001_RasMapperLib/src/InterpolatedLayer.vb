@@ -665,7 +665,7 @@ Public Class InterpolatedLayer
         Dim bytes = New Byte(values.Length * 4 - 1) {}
         ' The four bytes per value are copied in the machine's own byte order.
         Buffer.BlockCopy(values, 0, bytes, 0, bytes.Length)
-        Dim fs As New IO.FileStream(filename, IO.FileMode.CreateNew, IO.FileAccess.Write)
+        Dim fs As New System.IO.FileStream(filename, System.IO.FileMode.CreateNew, System.IO.FileAccess.Write)
         fs.Write(bytes, 0, bytes.Length)
         fs.Close()
         raster.WriteFloatHeaderfile(filename, NoData)

@@ -509,6 +509,10 @@ Namespace Utilities
             _md5.AppendData(values)
         End Sub
 
+        Public Sub Add(Of T As Structure)(values As T())
+            _md5.AppendData(System.Runtime.InteropServices.MemoryMarshal.AsBytes(values.AsSpan()))
+        End Sub
+
         Public Sub Add(points As Point2Double())
             For Each p In points
                 Add(p.X, p.Y)
