@@ -151,6 +151,45 @@ Public Class PointMs
         Add(pop.PointM)
     End Sub
 
+    ''' <summary>
+    ''' Every crossing of these points (as a line, A) with other's (B), in A's segment order, into
+    ''' intersections (cleared first).
+    ''' </summary>
+    Public Sub Intersections(other As PointMs, intersections As List(Of PointIntersect))
+        intersections.Clear()
+        For i = 0 To Count - 2
+            Dim segA As New SegmentM(Me(i), Me(i + 1))
+            For j = 0 To other.Count - 2
+                Dim x, y, t1, t2 As Double
+                If segA.IntersectPoint(New SegmentM(other(j), other(j + 1)), x, y, t1, t2) Then
+                    intersections.Add(New PointIntersect(x, y, i, t1, j, t2))
+                End If
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Cuts out the loops where the line crosses itself: the points between two crossing segments
+    ''' are replaced by the crossing point. Segments that only share a vertex do not count.
+    ''' </summary>
+    Public Sub TrimSelfIntersections()
+        Dim i = 0
+        Do While i < Count - 3
+            Dim segA As New SegmentM(Me(i), Me(i + 1))
+            Dim cut = False
+            For j = Count - 2 To i + 2 Step -1
+                Dim x, y, t1, t2 As Double
+                If segA.IntersectPoint(New SegmentM(Me(j), Me(j + 1)), x, y, t1, t2) Then
+                    RemoveRange(i + 1, j - i)
+                    Insert(i + 1, New PointM(x, y))
+                    cut = True
+                    Exit For
+                End If
+            Next
+            If Not cut Then i += 1
+        Loop
+    End Sub
+
     Public Sub ToImmediateWindow(label As String)
         Debug.WriteLine(label)
         For Each p In Me
