@@ -190,6 +190,52 @@ Public Class PointMs
         Loop
     End Sub
 
+    ''' <summary>
+    ''' Reprojects the points in place (X and Y; Z and M are kept).
+    ''' </summary>
+    Public Sub Project(fromProjection As Geospatial.GDALAssist.Projection, toProjection As Geospatial.GDALAssist.Projection)
+        If Count = 0 Then Return
+        Dim xy(2 * Count - 1) As Double
+        For i = 0 To Count - 1
+            xy(2 * i) = Me(i).X
+            xy(2 * i + 1) = Me(i).Y
+        Next
+        Geospatial.GDALAssist.Projector.TransformPoints(fromProjection, toProjection, xy)
+        For i = 0 To Count - 1
+            Dim p = Me(i)
+            p.X = xy(2 * i)
+            p.Y = xy(2 * i + 1)
+            Me(i) = p
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Points along the line every spacing, from the first point to the last (always kept), into
+    ''' output (cleared first).
+    ''' </summary>
+    Public Sub Resample(spacing As Double, output As PointMs)
+        output.Clear()
+        If Count = 0 Then Return
+        output.Add(Me(0))
+        If spacing <= 0 OrElse Double.IsNaN(spacing) Then
+            If Count > 1 Then output.Add(Me(Count - 1))
+            Return
+        End If
+        Dim carried As Double = 0
+        For i = 0 To Count - 2
+            Dim a = Me(i), b = Me(i + 1)
+            Dim len = a.DistanceTo(b)
+            Dim pos = spacing - carried
+            Do While pos < len
+                Dim f = pos / len
+                output.Add(New PointM(a.X + (b.X - a.X) * f, a.Y + (b.Y - a.Y) * f, a.Z + (b.Z - a.Z) * f, a.M + (b.M - a.M) * f))
+                pos += spacing
+            Loop
+            carried = len - (pos - spacing)
+        Next
+        If Not output(output.Count - 1).EqualXY(Me(Count - 1)) Then output.Add(Me(Count - 1))
+    End Sub
+
     Public Sub ToImmediateWindow(label As String)
         Debug.WriteLine(label)
         For Each p In Me
