@@ -40,6 +40,23 @@ Public Class PointMs
         Add(New PointM(x, y, z))
     End Sub
 
+    ''' <summary>
+    ''' Adds the point unless it lies within tolerance (XY) of the last point held.
+    ''' </summary>
+    Public Overloads Sub Add(pt As PointM, tolerance As Double)
+        If Count > 0 AndAlso Me(Count - 1).DistanceTo(pt) <= tolerance Then Return
+        Add(pt)
+    End Sub
+
+    ''' <summary>
+    ''' Adds the first count points of the coordinate arrays.
+    ''' </summary>
+    Public Overloads Sub AddRange(count As Integer, xs As Double(), ys As Double())
+        For i = 0 To count - 1
+            Add(New PointM(xs(i), ys(i)))
+        Next
+    End Sub
+
     Public Function Clone() As PointMs
         Return New PointMs(Me)
     End Function
@@ -298,7 +315,7 @@ Public Class PointMs
     ''' Adds the stretch of the polyline from one location on it to a later one: the start point,
     ''' the vertices between and the end point.
     ''' </summary>
-    Public Overloads Sub AddRange(pline As Polyline, fromPop As PointOnPolyline, toPop As PointOnPolyline)
+    Public Overloads Sub AddRange(pline As IPoints, fromPop As PointOnPolyline, toPop As PointOnPolyline)
         Add(fromPop.PointM)
         For i = fromPop.SegmentIndex + 1 To toPop.SegmentIndex
             Add(pline.PointM(i))
@@ -316,7 +333,7 @@ Public Class PointMs
     ''' <summary>
     ''' As AddRange(pline, fromPop, toPop), walked from toPop back to fromPop.
     ''' </summary>
-    Public Sub AddRangeReverse(pline As Polyline, fromPop As PointOnPolyline, toPop As PointOnPolyline)
+    Public Sub AddRangeReverse(pline As IPoints, fromPop As PointOnPolyline, toPop As PointOnPolyline)
         Add(toPop.PointM)
         For i = toPop.SegmentIndex To fromPop.SegmentIndex + 1 Step -1
             Add(pline.PointM(i))
@@ -477,3 +494,16 @@ Public Class PointMs
     End Sub
 
 End Class
+
+''' <summary>
+''' PointMs' reverse add for any list of points.
+''' </summary>
+Public Module PointListExtensions
+    <Runtime.CompilerServices.Extension>
+    Public Sub AddRangeReverse(list As List(Of PointM), points As IList(Of PointM))
+        If points Is Nothing Then Return
+        For i = points.Count - 1 To 0 Step -1
+            list.Add(points(i))
+        Next
+    End Sub
+End Module
