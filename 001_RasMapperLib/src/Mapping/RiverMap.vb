@@ -32,6 +32,10 @@ Namespace Mapping
             Return r?.Reaches.FirstOrDefault(Function(x) x.Name = reachName)
         End Function
 
+        Public Function GetReach(river As River, reachName As String) As Reach
+            Return river?.Reaches.FirstOrDefault(Function(x) x.Name = reachName)
+        End Function
+
         ''' <summary>
         ''' The cross section of the given feature index, or Nothing.
         ''' </summary>
@@ -222,8 +226,8 @@ Namespace Mapping
             Public River As River
             Public Length As Double
             Public SegmentCount As Integer
-            Public UpstreamConnection As Connection
-            Public DownstreamConnection As Connection
+            Public Property UpstreamConnection As Connection
+            Public Property DownstreamConnection As Connection
             Public CumulativeSegLengths As Double()
             Public ReadOnly CrossSections As New List(Of CrossSection)
 
@@ -234,6 +238,39 @@ Namespace Mapping
                 Dim sorted = CrossSections.OrderBy(Function(x) x.DistanceFromTopOfReach).ToList()
                 CrossSections.Clear()
                 CrossSections.AddRange(sorted)
+            End Sub
+
+            ''' <summary>
+            ''' The top cross section of the reach, or one with ID -1 when the reach has none.
+            ''' </summary>
+            Public Function UpstreamCrossSection() As CrossSection
+                If CrossSections.Count = 0 Then Return New CrossSection With {.ID = -1, .Reach = Me}
+                Return CrossSections(0)
+            End Function
+
+            ''' <summary>
+            ''' The bottom cross section of the reach, or one with ID -1 when the reach has none.
+            ''' </summary>
+            Public Function DownstreamCrossSection() As CrossSection
+                If CrossSections.Count = 0 Then Return New CrossSection With {.ID = -1, .Reach = Me}
+                Return CrossSections(CrossSections.Count - 1)
+            End Function
+
+            ''' <summary>
+            ''' The cross sections either side of a distance from the top of the reach: us the last at
+            ''' or above it, ds the first below it (Nothing past either end).
+            ''' </summary>
+            Public Sub UpstreamAndDownstreamCrossSection(distanceFromTop As Double, ByRef us As CrossSection, ByRef ds As CrossSection)
+                us = Nothing
+                ds = Nothing
+                For Each xs In CrossSections
+                    If xs.DistanceFromTopOfReach <= distanceFromTop Then
+                        us = xs
+                    Else
+                        ds = xs
+                        Exit For
+                    End If
+                Next
             End Sub
         End Class
 
@@ -254,7 +291,7 @@ Namespace Mapping
             Public Reach As Reach
             Public DistanceFromTopOfReach As Double = Double.NaN
             Public DistanceFromEndOfRiver As Double = Double.NaN
-            Public RiverStationComputed_WithRMM As Double = Double.NaN
+            Public Property RiverStationComputed_WithRMM As Double = Double.NaN
 
             ''' <summary>
             ''' The next cross section up the river (across reaches), or Nothing.
