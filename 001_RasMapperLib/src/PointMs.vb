@@ -57,6 +57,10 @@ Public Class PointMs
         Next
     End Sub
 
+    Public Overloads Sub Add(x As Double, y As Double, z As Double, m As Double)
+        Add(New PointM(x, y, z, m))
+    End Sub
+
     Public Function Clone() As PointMs
         Return New PointMs(Me)
     End Function

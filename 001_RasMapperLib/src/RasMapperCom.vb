@@ -377,7 +377,7 @@ Public Class RasMapperCom
                     ' This state reports the same status code as the per-cell limit.
                     status = ErrorCodes.MaxFacesPerCell
                     Processface = True
-                ElseIf m.MeshCompletionState = MeshStatus.Incomplete Then
+                ElseIf m.MeshCompletionState = MeshStatus.NoGenerationAttempted Then
                     status = ErrorCodes.IncompleteCellMesh
                 ElseIf m.MeshCompletionState = MeshStatus.FewerThanMinNumCells Then
                     status = ErrorCodes.LessThanMinCells
