@@ -317,6 +317,13 @@ Public Class RasterizeTriangle
     End Sub
 
     Public Sub ComputeCellsZNew(p0 As PointM, p1 As PointM, p2 As PointM, action As Action(Of Integer, Single))
+        ComputeCellsZM(p0, p1, p2, Sub(n As Integer, z As Single, m As Single) action(n, z))
+    End Sub
+
+    ''' <summary>
+    ''' Each cell whose centre lies in the triangle, with Z and M interpolated there.
+    ''' </summary>
+    Public Sub ComputeCellsZM(p0 As PointM, p1 As PointM, p2 As PointM, action As Action(Of Integer, Single, Single))
         Dim det = (p1.Y - p2.Y) * (p0.X - p2.X) + (p2.X - p1.X) * (p0.Y - p2.Y)
         If det = 0 Then Return
         Dim range = _raster.RowColRange(Math.Min(p0.X, Math.Min(p1.X, p2.X)), Math.Max(p0.X, Math.Max(p1.X, p2.X)),
@@ -328,7 +335,7 @@ Public Class RasterizeTriangle
                 Dim w1 = ((p2.Y - p0.Y) * (c.X - p2.X) + (p0.X - p2.X) * (c.Y - p2.Y)) / det
                 Dim w2 = 1 - w0 - w1
                 If w0 < 0 OrElse w1 < 0 OrElse w2 < 0 Then Continue For
-                action(row * _raster.Cols + col, CSng(w0 * p0.Z + w1 * p1.Z + w2 * p2.Z))
+                action(row * _raster.Cols + col, CSng(w0 * p0.Z + w1 * p1.Z + w2 * p2.Z), CSng(w0 * p0.M + w1 * p1.M + w2 * p2.M))
             Next
         Next
     End Sub
