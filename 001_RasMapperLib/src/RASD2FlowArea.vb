@@ -983,7 +983,7 @@ Public Class RASD2FlowArea
 				Dim tiffMap As New Dictionary(Of String, TiffBinaryReader.TiffFile)
 
 				For i = 0 To terrain.RasterFileCount - 1
-					Dim filename = terrain.Item(i)
+					Dim filename = terrain(i)
 					If Not File.Exists(filename) Then
 						tiffMap.DisposeAll()
 						Throw New Exception($"Error resampling terrain. File '{filename}' does not exist.")
