@@ -1333,16 +1333,16 @@ Public Class ShapefileStorage
                             Next
                             ' MultiPatch records always carry Z and M blocks, each preceded by its
                             ' min and max, whatever hasZ and hasM say.
-                            bwShape.Write(feat.MinZ)
-                            bwShape.Write(feat.MaxZ)
+                            bwShape.Write(tin.MinZ)
+                            bwShape.Write(tin.MaxZ)
                             For i As Integer = 0 To tin.TriangleCount - 1
                                 Dim tri As TriangleStruct = tin.Triangle(i)
                                 bwShape.Write(tin.Z(tri.p0))
                                 bwShape.Write(tin.Z(tri.p1))
                                 bwShape.Write(tin.Z(tri.p2))
                             Next
-                            bwShape.Write(feat.MinM)
-                            bwShape.Write(feat.MaxM)
+                            bwShape.Write(tin.MinM)
+                            bwShape.Write(tin.MaxM)
                             For i As Integer = 0 To tin.TriangleCount - 1
                                 Dim tri As TriangleStruct = tin.Triangle(i)
                                 bwShape.Write(tin.M(tri.p0))
