@@ -824,11 +824,11 @@ Partial Public Class RASGeometry
                 Me.GeometryCompletionProblem(prog)
                 Return False
             End If
-            If Me.StructureTimeSeries.EnsureConnectivity(Nothing) = False Then
+            If Me.StructureTimeSeries.EnsureConnectivity() = False Then
                 Me.GeometryCompletionProblem(prog)
                 Return False
             End If
-            If Me.StructureRatingCurves.EnsureConnectivity(Nothing) = False Then
+            If Me.StructureRatingCurves.EnsureConnectivity() = False Then
                 Me.GeometryCompletionProblem(prog)
                 Return False
             End If
