@@ -11,6 +11,7 @@ using System.IO;
 using Utility.Units;
 using Utility.Memory;
 using Utility.Extensions;
+using H5Assist;
 using Grid = Garnemex.Dss.Grid;
 using Time = Utility.Units.Time;
 
