@@ -184,7 +184,7 @@ Public Class Pier
         _BottomCap = MakeCap(center, angleRotation, width, -bodyHeight / 2, bottomCapLength, bottomCapType, EllipseSection.Bottom)
     End Sub
 
-    Public Shared Function IsValid(p As Pier) As Boolean
+    Public Overloads Shared Function IsValid(p As Pier) As Boolean
         Return p IsNot Nothing AndAlso p.IsValid()
     End Function
 

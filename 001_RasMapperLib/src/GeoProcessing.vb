@@ -539,7 +539,7 @@ Public Module GeoProcessing
             End If
         Next
 
-        Dim allPoints As New List(Of PointM)(totalPoints)
+        Dim allPoints As New PointMs(totalPoints)
         Dim polyPoints As New PointMs()
         Dim partOffsets As New List(Of Integer)
 

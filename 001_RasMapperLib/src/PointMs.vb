@@ -193,6 +193,14 @@ Public Class PointMs
     ''' <summary>
     ''' Adds points, leaving out each one that lies within tolerance (XY) of the last point held.
     ''' </summary>
+    ''' <summary>
+    ''' Adds the point unless it lies within tolerance of the last one.
+    ''' </summary>
+    Public Overloads Sub Add(pt As PointM, tolerance As Double)
+        If Count > 0 AndAlso Me(Count - 1).DistanceTo(pt) <= tolerance Then Return
+        Add(pt)
+    End Sub
+
     Public Overloads Sub AddRange(points As IList(Of PointM), tolerance As Double)
         If points Is Nothing Then Return
         For Each p In points
@@ -235,6 +243,67 @@ Public Class PointMs
     ''' Drops points closer than tolerance (XY) to the previous point kept. The last point always
     ''' stays, taking the place of the previous one kept if that one is too close.
     ''' </summary>
+    ''' <summary>
+    ''' Every crossing of these points' segments (A) with the other's (B), in segment order; result
+    ''' is cleared first.
+    ''' </summary>
+    Public Sub Intersections(other As IList(Of PointM), result As List(Of PointIntersect))
+        result.Clear()
+        For i = 0 To Count - 2
+            Dim a As New SegmentM(Me(i), Me(i + 1))
+            For j = 0 To other.Count - 2
+                Dim x, y, t1, t2 As Double
+                If a.IntersectPoint(New SegmentM(other(j), other(j + 1)), x, y, t1, t2, 0) Then
+                    result.Add(New PointIntersect(x, y, i, t1, j, t2))
+                End If
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Cuts out the loops where the line crosses itself: the points between two crossing segments
+    ''' give way to the crossing point.
+    ''' </summary>
+    Public Sub TrimSelfIntersections()
+        Dim i = 0
+        While i < Count - 3
+            Dim a As New SegmentM(Me(i), Me(i + 1))
+            Dim cut = False
+            For j = Count - 2 To i + 2 Step -1
+                Dim x, y, t1, t2 As Double
+                If a.IntersectPoint(New SegmentM(Me(j), Me(j + 1)), x, y, t1, t2, 0) AndAlso t1 > 0 AndAlso t1 < 1 Then
+                    RemoveRange(i + 1, j - i)
+                    Insert(i + 1, New PointM(x, y))
+                    cut = True
+                    Exit For
+                End If
+            Next
+            If Not cut Then i += 1
+        End While
+    End Sub
+
+    ''' <summary>
+    ''' Points every spacing along the line, from its first point to its last, into result.
+    ''' </summary>
+    Public Sub Resample(spacing As Double, result As PointMs)
+        result.Clear()
+        If Count = 0 Then Return
+        result.Add(Me(0))
+        If spacing > 0 Then
+            Dim nextAt = spacing, walked = 0.0
+            For i = 0 To Count - 2
+                Dim seg As New SegmentM(Me(i), Me(i + 1))
+                Dim len = seg.Length
+                While len > 0 AndAlso nextAt < walked + len
+                    result.Add(seg.PointAtFraction((nextAt - walked) / len))
+                    nextAt += spacing
+                End While
+                walked += len
+            Next
+        End If
+        If Count > 1 AndAlso Not result(result.Count - 1).EqualXY(Me(Count - 1)) Then result.Add(Me(Count - 1))
+    End Sub
+
     Public Sub FilterXY(tolerance As Double)
         If Count < 3 Then Return
         Dim kept As New List(Of PointM)(Count) From {Me(0)}

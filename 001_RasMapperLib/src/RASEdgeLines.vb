@@ -209,8 +209,8 @@ Public Class RASEdgeLines
 
         'determine filter distance
         Dim geom = Me.Geometry
-        Dim river As Mapping.RASRiver = geom.River
-        Dim XS As Mapping.RASXS = geom.XS
+        Dim river As RASRiver = geom.River
+        Dim XS As RASXS = geom.XS
         Dim bl As RASBankLines = geom.BankLines
         ' Bank lines must exist before cross sections are intersected with them.
         bl.EnsureBankLines()
