@@ -90,7 +90,7 @@ Public Class Ellipse
         Return pts
     End Function
 
-    Public Shared Function IsValid(e As Ellipse) As Boolean
+    Public Overloads Shared Function IsValid(e As Ellipse) As Boolean
         Return e IsNot Nothing AndAlso e.RadiusX > 0 AndAlso e.RadiusY > 0
     End Function
 End Class
@@ -114,7 +114,7 @@ Public Class RectangleFeature
         Return New PointMs From {New PointM(-w, h), New PointM(w, h), New PointM(w, -h), New PointM(-w, -h)}
     End Function
 
-    Public Shared Function IsValid(r As RectangleFeature) As Boolean
+    Public Overloads Shared Function IsValid(r As RectangleFeature) As Boolean
         Return r IsNot Nothing AndAlso r.Width > 0 AndAlso r.Height > 0
     End Function
 End Class
@@ -149,6 +149,9 @@ Public Class Triangle
             Return 2 * _halfHeight
         End Get
     End Property
+    Public Overloads Shared Function IsValid(t As Triangle) As Boolean
+        Return t IsNot Nothing AndAlso t.IsValid()
+    End Function
 End Class
 
 ''' <summary>

@@ -99,6 +99,39 @@ Public MustInherit Class Feature : Implements IExtent
     Public MustOverride Function SetZAll(z As Double) As Feature
     Public MustOverride Function SetMAll(m As Double) As Feature
 
+    ''' <summary>
+    ''' Range of the vertices' Z and M values; NaN when none is set.
+    ''' </summary>
+    Public Overridable ReadOnly Property MinZ As Double
+        Get
+            Return ValueRange(GetZPerVertex(), True)
+        End Get
+    End Property
+
+    Public Overridable ReadOnly Property MaxZ As Double
+        Get
+            Return ValueRange(GetZPerVertex(), False)
+        End Get
+    End Property
+
+    Public Overridable ReadOnly Property MinM As Double
+        Get
+            Return ValueRange(GetMPerVertex(), True)
+        End Get
+    End Property
+
+    Public Overridable ReadOnly Property MaxM As Double
+        Get
+            Return ValueRange(GetMPerVertex(), False)
+        End Get
+    End Property
+
+    Private Shared Function ValueRange(values As IList(Of Double), min As Boolean) As Double
+        Dim vals = If(values, New List(Of Double)).Where(Function(v) Not Double.IsNaN(v)).ToList()
+        If vals.Count = 0 Then Return Double.NaN
+        Return If(min, vals.Min(), vals.Max())
+    End Function
+
     Public MustOverride Sub MD5HashAppend(hash As Hash)
 
     ''' <summary>
@@ -362,25 +395,25 @@ Public Class Line : Inherits Feature
         End Get
     End Property
 
-    Public ReadOnly Property MaxZ As Double
+    Public Overrides ReadOnly Property MaxZ As Double
         Get
             Return Double.NaN
         End Get
     End Property
 
-    Public ReadOnly Property MinZ As Double
+    Public Overrides ReadOnly Property MinZ As Double
         Get
             Return Double.NaN
         End Get
     End Property
 
-    Public ReadOnly Property MaxM As Double
+    Public Overrides ReadOnly Property MaxM As Double
         Get
             Return Double.NaN
         End Get
     End Property
 
-    Public ReadOnly Property MinM As Double
+    Public Overrides ReadOnly Property MinM As Double
         Get
             Return Double.NaN
         End Get

@@ -181,6 +181,29 @@ Public Class PointMs
     ''' Adds points, leaving out the first and/or the last: used to join pieces that share their
     ''' end points.
     ''' </summary>
+    Public Overloads Sub Add(x As Double, y As Double, z As Double, m As Double)
+        Add(New PointM(x, y, z, m))
+    End Sub
+
+    ''' <summary>
+    ''' Reprojects the points in place (X and Y; Z and M are kept).
+    ''' </summary>
+    Public Sub Project(fromProjection As Geospatial.GDALAssist.Projection, toProjection As Geospatial.GDALAssist.Projection)
+        If Count = 0 OrElse fromProjection Is Nothing OrElse toProjection Is Nothing Then Return
+        Dim xy(Count * 2 - 1) As Double
+        For i = 0 To Count - 1
+            xy(2 * i) = Me(i).X
+            xy(2 * i + 1) = Me(i).Y
+        Next
+        Geospatial.GDALAssist.Projector.TransformPoints(fromProjection, toProjection, xy)
+        For i = 0 To Count - 1
+            Dim p = Me(i)
+            p.X = xy(2 * i)
+            p.Y = xy(2 * i + 1)
+            Me(i) = p
+        Next
+    End Sub
+
     Public Overloads Sub AddRange(points As IList(Of PointM), skipFirst As Boolean, skipLast As Boolean)
         If points Is Nothing Then Return
         Dim first = If(skipFirst, 1, 0)

@@ -55,7 +55,7 @@ Public Class SsurgoLayer
     ''' loading, or the load stops with an error.
     ''' </summary>
     Public Sub New(ByVal filename As String, ByVal ext As Extent)
-        MyBase.New(IO.Path.GetFileNameWithoutExtension(filename), filename)
+        MyBase.New(System.IO.Path.GetFileNameWithoutExtension(filename), filename)
         _filterExtent = ext
     End Sub
 
