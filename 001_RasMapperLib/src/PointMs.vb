@@ -204,6 +204,15 @@ Public Class PointMs
         Next
     End Sub
 
+    ''' <summary>
+    ''' Adds the first count points of parallel X and Y lists.
+    ''' </summary>
+    Public Overloads Sub AddRange(count As Integer, xs As IList(Of Double), ys As IList(Of Double))
+        For i = 0 To count - 1
+            Add(New PointM(xs(i), ys(i)))
+        Next
+    End Sub
+
     Public Overloads Sub AddRange(points As IList(Of PointM), skipFirst As Boolean, skipLast As Boolean)
         If points Is Nothing Then Return
         Dim first = If(skipFirst, 1, 0)
@@ -236,7 +245,7 @@ Public Class PointMs
     ''' Adds the stretch of the polyline from one location on it to a later one: the start point,
     ''' the vertices between and the end point.
     ''' </summary>
-    Public Overloads Sub AddRange(pline As Polyline, fromPop As PointOnPolyline, toPop As PointOnPolyline)
+    Public Overloads Sub AddRange(pline As IPoints, fromPop As PointOnPolyline, toPop As PointOnPolyline)
         Add(fromPop.PointM)
         For i = fromPop.SegmentIndex + 1 To toPop.SegmentIndex
             Add(pline.PointM(i))
@@ -254,7 +263,7 @@ Public Class PointMs
     ''' <summary>
     ''' As AddRange(pline, fromPop, toPop), walked from toPop back to fromPop.
     ''' </summary>
-    Public Sub AddRangeReverse(pline As Polyline, fromPop As PointOnPolyline, toPop As PointOnPolyline)
+    Public Sub AddRangeReverse(pline As IPoints, fromPop As PointOnPolyline, toPop As PointOnPolyline)
         Add(toPop.PointM)
         For i = toPop.SegmentIndex To fromPop.SegmentIndex + 1 Step -1
             Add(pline.PointM(i))

@@ -52,7 +52,7 @@ Public Class TimeProfile
         If profileName.ToLowerInvariant <> "Max".ToLowerInvariant AndAlso profileName.ToLowerInvariant <> "Max WS".ToLowerInvariant Then
             If profileName.ToLowerInvariant <> "Min".ToLowerInvariant AndAlso profileName.ToLowerInvariant <> "Min WS".ToLowerInvariant Then
                 If ProfileDates Is Nothing Then
-                    Dim idx As Integer = ProfileNames.IndexOf(profileName)
+                    Dim idx As Integer = Array.IndexOf(ProfileNames, profileName)
                     ' An unknown name falls back to the first profile instead of -1.
                     If idx = -1 Then Return 0
                     Return idx

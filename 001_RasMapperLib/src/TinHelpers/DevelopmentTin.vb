@@ -198,6 +198,13 @@ Public Class DevelopmentTin
     End Function
 
     ''' <summary>
+    ''' Writes the finished TIN's elevations into the raster cells it covers (see Tin.Rasterize).
+    ''' </summary>
+    Public Function Rasterize(raster As RasterM, values() As Single) As Boolean
+        Return MakeCleanTin().Rasterize(raster, values)
+    End Function
+
+    ''' <summary>
     ''' The finished TIN: the live triangles, without the super points.
     ''' </summary>
     Public Function MakeCleanTin() As Tin
