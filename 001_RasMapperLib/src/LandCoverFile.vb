@@ -325,6 +325,34 @@ Partial Public Class LandCoverFile
         Return True
     End Function
 
+    ''' <summary>
+    ''' The distinct values of the raster's first band, ascending, with its no-data value (read into
+    ''' NoDataValue) among them when the band has one. The whole file is read, a row at a time.
+    ''' </summary>
+    Private Function GetUniqueRasterValues(list As List(Of Integer)) As Boolean
+        Try
+            Geospatial.GDALAssist.GDALSetup.EnsureInitialized()
+            Using ds = OSGeo.GDAL.Gdal.Open(Filename, OSGeo.GDAL.Access.GA_ReadOnly)
+                Dim band = ds.GetRasterBand(1)
+                Dim noData As Double, hasNoData As Integer
+                band.GetNoDataValue(noData, hasNoData)
+                If hasNoData <> 0 Then NoDataValue = CInt(noData)
+                Dim values As New HashSet(Of Integer)
+                Dim row(band.XSize - 1) As Integer
+                For y = 0 To band.YSize - 1
+                    band.ReadRaster(0, y, band.XSize, 1, row, band.XSize, 1, 0, 0)
+                    values.UnionWith(row)
+                Next
+                list.Clear()
+                list.AddRange(values.OrderBy(Function(v) v))
+            End Using
+            Return True
+        Catch ex As Exception
+            ErrMsg = "Could not read the values of " & ShortName & ": " & ex.Message
+            Return False
+        End Try
+    End Function
+
     Private Function InitializeRaster() As Boolean
         IsRaster = True
 
@@ -457,7 +485,7 @@ Partial Public Class LandCoverFile
                 ' Convert.ToInt32 reads them back. Every mapped name must normalize to an entry in
                 ' names, otherwise the indexer throws KeyNotFoundException. A no-data row is
                 ' mapped to "NoData", so names must then include a no-data spelling.
-                _rasterLookup.Add(Convert.ToInt32(kvp.Key), readableToInternal(normalize(kvp.Value)))
+                _rasterLookup.Add(System.Convert.ToInt32(kvp.Key), readableToInternal(normalize(kvp.Value)))
             Next
         Else
             _vectorLookup.Clear()
