@@ -401,7 +401,7 @@ Public Class ManningsNPolygonLayer
         Dim indices(raster.CellMaxIndex) As Integer
         ArraySetAllVB(indices, -1)
 
-        Dim pRasterize As New Vectors.Raster.RasterizePolygon(raster)
+        Dim pRasterize As New RasterizePolygon(raster)
         For pnum = 0 To FeatureTable.Rows.Count - 1
             Dim jurisP = Polygon(pnum)
             pRasterize.ComputeCells(jurisP, Sub(n) indices(n) = pnum)
