@@ -338,6 +338,13 @@ Public Class Extent
     End Function
 
     ''' <summary>
+    ''' Grown by its own amount on each side.
+    ''' </summary>
+    Public Function Extend(left As Double, right As Double, bottom As Double, top As Double) As Extent
+        Return New Extent(_maxX + right, _minX - left, _maxY + top, _minY - bottom, MaxZ, MinZ, MaxM, MinM)
+    End Function
+
+    ''' <summary>
     ''' Scaled by the ratio about its centre.
     ''' </summary>
     Public Function RatioAboutCenter(ratio As Double) As Extent

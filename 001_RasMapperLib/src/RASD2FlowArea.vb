@@ -443,7 +443,7 @@ Public Class RASD2FlowArea
 
 		If FeatureCount() = 0 Then Return True
 		If GetPinnedPropertyTables() Then
-			SharedData.ReportMessage("Did not recompute property tables - Tables are pinned. You may unpin via RasMapper or deleting this geometry .hdf file.", includeTimestamp:=False)
+			SharedData.ReportMessage("Did not recompute property tables - Tables are pinned. You may unpin via RasMapper or deleting this geometry .hdf file.")
 			Return True
 		End If
 
@@ -453,7 +453,7 @@ Public Class RASD2FlowArea
 			Dim meshName As String = GetFeatureName(idx)
 			Dim status As PropertyTablesState = ContainsCurrentTables(idx)
 			If status.Status = TablesStatus.FatalError OrElse status.Status = TablesStatus.NotApplicable Then
-				SharedData.ReportMessage($"{meshName}: {status.Message}", includeTimestamp:=False, isError:=True)
+				SharedData.ReportMessage($"{meshName}: {status.Message}", isError:=True)
 				Return False
 			End If
 
@@ -465,7 +465,7 @@ Public Class RASD2FlowArea
 						shouldRecompute = True
 
 					Case TablesStatus.CantRecomputeUseOldTables
-						SharedData.ReportMessageGreen($"NOTE! {meshName}: {status.Message}", includeTimestamp:=False, isError:=True)
+						SharedData.ReportMessageGreen($"NOTE! {meshName}: {status.Message}", isError:=True)
 						shouldRecompute = False
 
 					Case Else
@@ -477,9 +477,9 @@ Public Class RASD2FlowArea
 					shouldRecompute = True
 				Else
 					If status.Status = TablesStatus.CantRecomputeUseOldTables Then
-						SharedData.ReportMessageGreen($"NOTE! {meshName}: {status.Message}", includeTimestamp:=False, isError:=False)
+						SharedData.ReportMessageGreen($"NOTE! {meshName}: {status.Message}", isError:=False)
 					Else
-						If verboseMessages Then SharedData.ReportMessage($"{meshName}: {status.Message}", includeTimestamp:=False, isError:=False)
+						If verboseMessages Then SharedData.ReportMessage($"{meshName}: {status.Message}", isError:=False)
 					End If
 					shouldRecompute = False
 				End If
@@ -489,7 +489,7 @@ Public Class RASD2FlowArea
 				If terrain Is Nothing Then
 					Throw New Exception("The geometry needs to be associated with a Terrain layer to compute tables. Go to the GIS Tools\RAS Mapper window and right click on this geometry in the leftpanel and select 'Manage Geometry Associations ...' ")
 				Else
-					SharedData.ReportMessage($"Computing 2D Flow Area '{meshName}' tables: {status.Message}", includeTimestamp:=False)
+					SharedData.ReportMessage($"Computing 2D Flow Area '{meshName}' tables: {status.Message}")
 					Dim sw As Stopwatch = Stopwatch.StartNew()
 					Using New WaitCursor(SharedData.RasMapper)
 						' Without a RasMapper window, progress goes to the console.
@@ -500,7 +500,7 @@ Public Class RASD2FlowArea
 						End If
 					End Using
 					sw.Stop()
-					SharedData.ReportMessage($"2D Flow Area '{meshName}' tables complete {Format(sw.ElapsedMilliseconds / 1000.0, "0.00")} sec", includeTimestamp:=False)
+					SharedData.ReportMessage($"2D Flow Area '{meshName}' tables complete {Format(sw.ElapsedMilliseconds / 1000.0, "0.00")} sec")
 				End If
 			End If
 		Next
@@ -983,7 +983,7 @@ Public Class RASD2FlowArea
 				Dim tiffMap As New Dictionary(Of String, TiffBinaryReader.TiffFile)
 
 				For i = 0 To terrain.RasterFileCount - 1
-					Dim filename = terrain.Item(i)
+					Dim filename = terrain(i)
 					If Not File.Exists(filename) Then
 						tiffMap.DisposeAll()
 						Throw New Exception($"Error resampling terrain. File '{filename}' does not exist.")

@@ -423,14 +423,14 @@ Public Class SharedData
         End Get
     End Property
 
-    Public Shared Sub ReportMessage(ByVal text As String, Optional ByVal replacePreviousIfPossible As Boolean = False, Optional ByVal errorMessage As Boolean = False)
+    Public Shared Sub ReportMessage(ByVal text As String, Optional ByVal replacePreviousIfPossible As Boolean = False, Optional ByVal isError As Boolean = False)
         ' Only CR splits the text, so a CR LF pair leaves the LF at the start of the next piece.
         ' Each piece goes to RasMapper status messages when an instance exists; otherwise errors
         ' go to standard error and the rest to standard output.
         For Each txt In text.Split(ControlChars.Cr)
             If RasMapper IsNot Nothing Then
                 RasMapper.StatusMessageAdd(txt, replacePreviousIfPossible)
-            ElseIf errorMessage Then    ' This adds extra control characters for RasMapper output.
+            ElseIf isError Then    ' This adds extra control characters for RasMapper output.
                 Utilities.General.ConsoleWriteLineToStdErr(txt)
             Else
                 Console.WriteLine(txt)
@@ -1141,15 +1141,15 @@ Public Class SharedData
     ''' </summary>
     ''' <param name="text"></param>
     ''' <param name="replacePreviousIfPossible"></param>
-    ''' <param name="errorMessage"></param>
+    ''' <param name="isError"></param>
     ''' <remarks></remarks>
-    Public Shared Sub ReportMessageGreen(ByVal text As String, Optional ByVal replacePreviousIfPossible As Boolean = False, Optional ByVal errorMessage As Boolean = False)
+    Public Shared Sub ReportMessageGreen(ByVal text As String, Optional ByVal replacePreviousIfPossible As Boolean = False, Optional ByVal isError As Boolean = False)
         ' Only the standard output path is wrapped in FONT=GREEN and FONT=BLACK lines. The
         ' RasMapper and error paths behave as in ReportMessage.
         For Each txt In text.Split(ControlChars.Cr)
             If RasMapper IsNot Nothing Then
                 RasMapper.StatusMessageAdd(txt, replacePreviousIfPossible)
-            ElseIf errorMessage Then
+            ElseIf isError Then
                 Utilities.General.ConsoleWriteLineToStdErr(txt)
             Else
                 ' Hackified colors for RasMapper's codewords FONT=XYZ
