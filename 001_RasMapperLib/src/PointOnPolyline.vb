@@ -3,7 +3,7 @@
 ''' (0 at the segment's first point, 1 at its second) along that segment.
 ''' </summary>
 Public Class PointOnPolyline
-    Public PointM As PointM
+    Public Property PointM As PointM
     Public SegmentIndex As Integer
     Public Fraction As Double
 

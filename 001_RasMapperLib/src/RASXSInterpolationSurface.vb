@@ -848,8 +848,8 @@ Public Class RASXSInterpolationSurface
                             ' A: B-to-A b-to-b
                             ' B: b-to-A A-to-A
                             XSStream.Clear()
-                            XSStream.AddRange(xsAToJunction.abq)
-                            XSStream.AddRangeReverse(xsBToJunction.abq)
+                            XSStream.AddRange(xsAToJunction.XStoJunction)
+                            XSStream.AddRangeReverse(xsBToJunction.XStoJunction)
                             XSStream.FilterXY(geom.FilterToleranceTIN)
 
                             Dim LinePoints As New PointMs 'Calcualtes bankline endpoints
@@ -929,8 +929,8 @@ Public Class RASXSInterpolationSurface
 
                                     'us, ds, bnk offset, edge offset
                                     XSStream.Clear()
-                                    XSStream.AddRange(upstreamFace.abq)
-                                    XSStream.AddRangeReverse(downstreamFace.abq)
+                                    XSStream.AddRange(upstreamFace.XStoJunction)
+                                    XSStream.AddRangeReverse(downstreamFace.XStoJunction)
                                     XSStream.FilterXY(geom.FilterToleranceTIN)
 
                                     Dim LBLine As Integer = -1

@@ -33,6 +33,13 @@ Namespace Mapping
         End Function
 
         ''' <summary>
+        ''' The reach of that name on the given river, or Nothing.
+        ''' </summary>
+        Public Function GetReach(river As River, reachName As String) As Reach
+            Return river?.Reaches.FirstOrDefault(Function(x) x.Name = reachName)
+        End Function
+
+        ''' <summary>
         ''' The cross section of the given feature index, or Nothing.
         ''' </summary>
         Public Function GetRiver(riverName As String) As River
@@ -222,8 +229,8 @@ Namespace Mapping
             Public River As River
             Public Length As Double
             Public SegmentCount As Integer
-            Public UpstreamConnection As Connection
-            Public DownstreamConnection As Connection
+            Public Property UpstreamConnection As Connection
+            Public Property DownstreamConnection As Connection
             Public CumulativeSegLengths As Double()
             Public ReadOnly CrossSections As New List(Of CrossSection)
 
@@ -234,6 +241,36 @@ Namespace Mapping
                 Dim sorted = CrossSections.OrderBy(Function(x) x.DistanceFromTopOfReach).ToList()
                 CrossSections.Clear()
                 CrossSections.AddRange(sorted)
+            End Sub
+
+            ''' <summary>
+            ''' The top cross section of the reach; without any, a cross section with ID -1.
+            ''' </summary>
+            Public Function UpstreamCrossSection() As CrossSection
+                Return If(CrossSections.FirstOrDefault(), New CrossSection With {.ID = -1})
+            End Function
+
+            ''' <summary>
+            ''' The bottom cross section of the reach; without any, a cross section with ID -1.
+            ''' </summary>
+            Public Function DownstreamCrossSection() As CrossSection
+                Return If(CrossSections.LastOrDefault(), New CrossSection With {.ID = -1})
+            End Function
+
+            ''' <summary>
+            ''' The cross sections of the reach on either side of a station measured along the river
+            ''' from its upstream end; either is Nothing past the reach's first or last section.
+            ''' </summary>
+            Public Sub UpstreamAndDownstreamCrossSection(station As Double, ByRef us As CrossSection, ByRef ds As CrossSection)
+                us = Nothing
+                ds = Nothing
+                For Each xs In CrossSections
+                    If River.Length - xs.DistanceFromEndOfRiver <= station Then
+                        us = xs
+                    ElseIf ds Is Nothing Then
+                        ds = xs
+                    End If
+                Next
             End Sub
         End Class
 
@@ -254,7 +291,7 @@ Namespace Mapping
             Public Reach As Reach
             Public DistanceFromTopOfReach As Double = Double.NaN
             Public DistanceFromEndOfRiver As Double = Double.NaN
-            Public RiverStationComputed_WithRMM As Double = Double.NaN
+            Public Property RiverStationComputed_WithRMM As Double = Double.NaN
 
             ''' <summary>
             ''' The next cross section up the river (across reaches), or Nothing.

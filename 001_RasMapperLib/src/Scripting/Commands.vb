@@ -307,8 +307,8 @@ Namespace Scripting
                             Dim storemap As New RASResultsMap(res)
                             ' XMLLoad takes an XmlElement, so the XElement is copied into a new
                             ' XmlDocument node through its reader.
-                            Dim myNode = New Xml.XmlDocument().ReadNode(storemapLyr.CreateReader)
-                            storemap.XMLLoad(TryCast(myNode, Xml.XmlElement))
+                            Dim myNode = New System.Xml.XmlDocument().ReadNode(storemapLyr.CreateReader)
+                            storemap.XMLLoad(TryCast(myNode, System.Xml.XmlElement))
                             ' Maps whose output mode is not a stored type are loaded but never
                             ' generated.
                             If storemap.OutputModeIsStoredType Then
@@ -482,7 +482,7 @@ Namespace Scripting
             _initialSRSFilename = SharedData.SRSFilename
 
             If Not SharedData.IsSRSFilenameOK() OrElse forceOverwriteSRSFilename Then
-                Dim rm As New Xml.XmlDocument()
+                Dim rm As New System.Xml.XmlDocument()
                 rm.Load(rasmapFile)
                 SharedData.SRSFilename = RasMapperCom.GetSRSFromRasmapDoc(rm, rasmapFile)
             End If
