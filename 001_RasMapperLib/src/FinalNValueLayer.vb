@@ -233,6 +233,13 @@ Public Class FinalNValueLayer
     End If
   End Sub
 
+  ''' <summary>
+  ''' The n value of a land cover ID outside every calibration region.
+  ''' </summary>
+  Public Function GetManningsN(landCoverID As Integer) As Single
+    Return GetManningsFromTable(landCoverID, -1)
+  End Function
+
   Public Function GetManningsFromTable(landCoverID As Integer, regionFID As Integer) As Single
     ' Land-cover ID 0 outside every region yields NoData instead of a table lookup.
     If landCoverID = 0 AndAlso regionFID = -1 Then Return NoData

@@ -97,6 +97,14 @@ Public Module IStructurePolylineLayerExtensions
     End Function
 
     ''' <summary>
+    ''' The openings of the layer that belong to the given group.
+    ''' </summary>
+    <Extension()>
+    Public Function FindElementsWithinGroup(Of T As {FeatureLayer, IOpeningLayer})(lyr As T, groupIndex As Integer) As List(Of Integer)
+        Return Enumerable.Range(0, lyr.FeatureCount).Where(Function(fid) lyr.TryGetGroupIndex(fid) = groupIndex).ToList()
+    End Function
+
+    ''' <summary>
     ''' One row per cell range of every opening, tagged with its structure, group and opening IDs.
     ''' With no ranges the dataset is removed, so an old one does not outlive its connectivity.
     ''' </summary>

@@ -156,7 +156,7 @@ Public Class RASStorageArea
             Return RASGeometry.ProcessPolygonAssociations(hw, HDFGroupName, Polygons.ToList(), association, resampler,
                                                           Function(idx) "Fatal resampling error for Storage Area " _
                                                                         & GetFeatureName(idx) & " " _
-                                                                        & InParentheses(association.AssociationName),
+                                                                        & association.AssociationName.InParentheses(),
                                                           reporter)
         End Using
     End Function
