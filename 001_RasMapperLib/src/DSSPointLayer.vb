@@ -51,7 +51,7 @@ Public Class DSSPointLayer
                     If DSSLayer.TimeSeriesRecordTypes.Contains(p.RecordType) Then
                         ' Every feature sits at 0,0, so the path in its row, not its location,
                         ' identifies it.
-                        AddFeature(New Geospatial.Features.Point(0, 0))
+                        AddFeature(New Point(0, 0))
                         ' This assumes AddFeature appends, so the new row is the last fid.
                         Dim fid As Integer = FeatureCount() - 1
                         SetPathName(fid, p.FullPath)

@@ -180,7 +180,7 @@ Public Class DatatableLoadManager
 
                 ' Fields are matched by name rather than position, so their order in the file does
                 ' not matter.
-                For Each val In elements
+                For Each val As KeyValuePair(Of H5Assist.Identifiers.CompoundFieldDefinition, Array) In elements
                     If val.Key.Name.RoughlyEquals("InMemoryName") Then
                         inMemoryNames = val.Value
                     ElseIf val.Key.Name.RoughlyEquals("DiskName") Then

@@ -49,6 +49,20 @@ Namespace Utilities
         End Function
 
         ''' <summary>
+        ''' A polygon with holes: one part per ring, the outer ring first.
+        ''' </summary>
+        <Extension()>
+        Public Function Convert(pgon As Geospatial.Vectors.ComplexPolygon) As Polygon
+            Dim pts As New PointMs()
+            Dim starts As New List(Of Integer)
+            For Each ring In pgon.Rings
+                starts.Add(pts.Count)
+                pts.AddRange(DirectCast(ring, IList(Of GV.Point)).Select(Function(p) New PointM(p.X, p.Y)))
+            Next
+            Return New Polygon(pts, starts.ToArray())
+        End Function
+
+        ''' <summary>
         ''' The raster grid (upper-left corner, cell size, rows and columns).
         ''' </summary>
         <Extension()>
