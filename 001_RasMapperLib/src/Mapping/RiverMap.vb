@@ -32,6 +32,9 @@ Namespace Mapping
             Return r?.Reaches.FirstOrDefault(Function(x) x.Name = reachName)
         End Function
 
+        ''' <summary>
+        ''' The reach of that name on the given river, or Nothing.
+        ''' </summary>
         Public Function GetReach(river As River, reachName As String) As Reach
             Return river?.Reaches.FirstOrDefault(Function(x) x.Name = reachName)
         End Function
@@ -241,34 +244,31 @@ Namespace Mapping
             End Sub
 
             ''' <summary>
-            ''' The top cross section of the reach, or one with ID -1 when the reach has none.
+            ''' The top cross section of the reach; without any, a cross section with ID -1.
             ''' </summary>
             Public Function UpstreamCrossSection() As CrossSection
-                If CrossSections.Count = 0 Then Return New CrossSection With {.ID = -1, .Reach = Me}
-                Return CrossSections(0)
+                Return If(CrossSections.FirstOrDefault(), New CrossSection With {.ID = -1})
             End Function
 
             ''' <summary>
-            ''' The bottom cross section of the reach, or one with ID -1 when the reach has none.
+            ''' The bottom cross section of the reach; without any, a cross section with ID -1.
             ''' </summary>
             Public Function DownstreamCrossSection() As CrossSection
-                If CrossSections.Count = 0 Then Return New CrossSection With {.ID = -1, .Reach = Me}
-                Return CrossSections(CrossSections.Count - 1)
+                Return If(CrossSections.LastOrDefault(), New CrossSection With {.ID = -1})
             End Function
 
             ''' <summary>
-            ''' The cross sections either side of a distance from the top of the reach: us the last at
-            ''' or above it, ds the first below it (Nothing past either end).
+            ''' The cross sections of the reach on either side of a station measured along the river
+            ''' from its upstream end; either is Nothing past the reach's first or last section.
             ''' </summary>
-            Public Sub UpstreamAndDownstreamCrossSection(distanceFromTop As Double, ByRef us As CrossSection, ByRef ds As CrossSection)
+            Public Sub UpstreamAndDownstreamCrossSection(station As Double, ByRef us As CrossSection, ByRef ds As CrossSection)
                 us = Nothing
                 ds = Nothing
                 For Each xs In CrossSections
-                    If xs.DistanceFromTopOfReach <= distanceFromTop Then
+                    If River.Length - xs.DistanceFromEndOfRiver <= station Then
                         us = xs
-                    Else
+                    ElseIf ds Is Nothing Then
                         ds = xs
-                        Exit For
                     End If
                 Next
             End Sub
