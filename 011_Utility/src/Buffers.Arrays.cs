@@ -91,13 +91,14 @@ namespace Utility
 
 		/// <summary>
 		/// result = a - b, element by element; where a or b is nodata the result is
-		/// <paramref name="noDataResult"/>.
+		/// <paramref name="noDataResult"/>. A null nodata value is never matched.
 		/// </summary>
-		public static void ArraySubtractAll<T>(T[] a, T[] b, ref T[] result, T noDataA, T noDataB, T noDataResult) where T : INumber<T>
+		public static void ArraySubtractAll<T>(T[] a, T[] b, ref T[] result, T? noDataA, T? noDataB, T? noDataResult) where T : struct, INumber<T>
 		{
 			EnsureArraySize(ref result, a.Length);
+			T nd = noDataResult.GetValueOrDefault();
 			for (int i = 0; i < a.Length; i++)
-				result[i] = a[i] == noDataA || b[i] == noDataB ? noDataResult : a[i] - b[i];
+				result[i] = (noDataA.HasValue && a[i] == noDataA.Value) || (noDataB.HasValue && b[i] == noDataB.Value) ? nd : a[i] - b[i];
 		}
 
 		public static void ArrayCopyAll<T>(this T[] source, ref T[] dest)

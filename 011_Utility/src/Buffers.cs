@@ -36,7 +36,7 @@ namespace Utility
 		}
 		//Fills array a with with value v
 		public static void ArraySetAll<T>(ref T[] a, T v, int count)
-			where T : unmanaged
+			where T : struct
 		{
 			EnsureArraySize(ref a, count);
 			IListExtensions.Fill(a, v);

@@ -8,6 +8,7 @@ using Utility;
 using Utility.DataStructures;
 using Utility.Units;
 using System.Threading;
+using Parallel = Utility.Parallel;
 
 namespace Geospatial.Rasters
 {

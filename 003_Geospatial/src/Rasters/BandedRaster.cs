@@ -85,6 +85,18 @@ namespace Geospatial.Rasters
             return MemoryRaster<float>.SamplePoints(RasterDefinition, band, NoDataValue.GetValueOrDefault(), points);
         }
 
+        public void Resample(ResampleArgs args, ref float[,] outData)
+        {
+            args.EnsureTimeSeriesBuffer(ref outData, ProfileCount, NoDataValue.GetValueOrDefault());
+            int n = args.Raster.CellCount;
+            float[] band = null;
+            for (int i = 0; i < ProfileCount; i++)
+            {
+                Resample(args, i, ref band);
+                Buffer.BlockCopy(band, 0, outData, i * n * sizeof(float), n * sizeof(float));
+            }
+        }
+
         /// <summary>
         /// The index is not range checked here, unlike in Resample and SamplePoints, so a bad index
         /// surfaces as the list's own exception.
@@ -168,6 +180,13 @@ namespace Geospatial.Rasters
             InitializeBufferToNoData = true,
             ResampleCellSizeRatio = args.ResampleCellSizeRatio
         };
+
+        public void Resample(ResampleArgs args, ref TOut[,] outData)
+        {
+            TIn[,] tmp = null;
+            _input.Resample(Clean(args), ref tmp);
+            _translator.Translate(tmp, ref outData);
+        }
 
         public TOut[,] SamplePoints(IList<Vectors.Point> points)
         {

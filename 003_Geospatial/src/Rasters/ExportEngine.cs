@@ -736,11 +736,10 @@ public static class IMultiBandRasterProviderExtensions
             // import everything. 
             int nProfiles = datasource.ProfileCount;
             // Just literally load the range queried.
-            // MultiBandRaster waits on Utility's Any<>; MemoryBandedRaster holds the same bands.
-            return new MemoryBandedRaster<T>(
+            return new MultiBandRaster<T>(
                 datasource.RasterDefinition,
-                Enumerable.Range(0, nProfiles).Select(t => (Memory<T>)datasource.ReadProfile(t)).ToList())
-            { NoDataValue = datasource.NoDataValue };
+                Enumerable.Range(0, nProfiles).Select(t => datasource.ReadProfile(t)).ToArray(),
+                datasource.NoDataValue);
         }
         else
         {

@@ -28,5 +28,20 @@ namespace Geospatial.Rasters
             this.Raster = def;
             this.Data = data;
         }
+
+        /// <summary>
+        /// Writes the cell of data under each point into result; a point outside raster reads
+        /// noData.
+        /// </summary>
+        public static void SamplePoints(RasterDefinition raster, T[] data, T noData, Memory<Vectors.Point> points, Memory<T> result)
+        {
+            var pts = points.Span;
+            var dst = result.Span;
+            for (int i = 0; i < pts.Length; i++)
+            {
+                int idx = raster.CellIndexBounded(pts[i]);
+                dst[i] = idx == -1 ? noData : data[idx];
+            }
+        }
     }
 }

@@ -1158,5 +1158,20 @@ namespace Geospatial.Rasters
 
 
         public static int ConvolutionMaxRadiusPixels = 100;
+
+        /// <summary>
+        /// Copies the cells of range, row by row, from data laid out on raster into result.
+        /// </summary>
+        public static void CopyRange<T>(RasterDefinition raster, T[] data, PixelRange range, Memory<T> result)
+        {
+            var dst = result.Span;
+            int width = range.ColCount;
+            int o = 0;
+            for (int r = range.MinRow; r <= range.MaxRow; r++)
+            {
+                data.AsSpan(r * raster.Cols + range.MinCol, width).CopyTo(dst.Slice(o, width));
+                o += width;
+            }
+        }
     }
 }

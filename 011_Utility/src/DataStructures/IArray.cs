@@ -59,9 +59,57 @@ public class FuncArrayWrapper<T>(Func<T> value, Func<int> count) : IArray<T>
 	IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
 }
 
+/// <summary>
+/// An <see cref="IArray{T}"/> over a two-dimensional array, read row by row: index i is
+/// element [i / columns, i % columns]. Reads and writes go to the array, and, as with an array,
+/// its length cannot change.
+/// </summary>
+public class Array2DWrapper<T>(T[,] array) : IArray<T>, IList<T>
+{
+	private readonly int _columns = array.GetLength(1);
+	public T this[int index]
+	{
+		get => array[index / _columns, index % _columns];
+		set => array[index / _columns, index % _columns] = value;
+	}
+	public int Count => array.Length;
+	public bool IsReadOnly => false;
+	public T First() => this[0];
+	public T Last() => this[Count - 1];
+	public List<T> ToList() => [.. this];
+	public IList<T> BackingBuffer => this;
+	public int IndexOf(T item)
+	{
+		int i = 0;
+		foreach (T v in array)
+		{
+			if (EqualityComparer<T>.Default.Equals(v, item)) return i;
+			i++;
+		}
+		return -1;
+	}
+	public bool Contains(T item) => IndexOf(item) >= 0;
+	public void CopyTo(T[] dest, int arrayIndex)
+	{
+		foreach (T v in array) dest[arrayIndex++] = v;
+	}
+	public void Insert(int index, T item) => throw new NotSupportedException();
+	public void RemoveAt(int index) => throw new NotSupportedException();
+	public void Add(T item) => throw new NotSupportedException();
+	public void Clear() => throw new NotSupportedException();
+	public bool Remove(T item) => throw new NotSupportedException();
+	public IEnumerator<T> GetEnumerator()
+	{
+		foreach (T v in array) yield return v;
+	}
+	IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+}
+
 public static class ArrayWrapperExtensions
 {
 	public static IArray<T> Wrapped<T>(this IList<T> list) => new ArrayWrapper<T>(list);
+
+	public static IArray<T> Wrapped<T>(this T[,] array) => new Array2DWrapper<T>(array);
 
 	/// <summary>
 	/// The index of <paramref name="value"/> in the sorted array, or the complement of the index it
