@@ -369,7 +369,7 @@ namespace Utility
 		}
 
 		public static void ReplaceValue<T>(Span<T> sp, T from, T to)
-			where T : unmanaged, IEquatable<T>
+			where T : struct, IEquatable<T>
 		{
 			for (int i = 0; i < sp.Length; i++)
 			{

@@ -51,7 +51,7 @@ public static class Pipe
 		public const string ImportMetRasterData = "ImportMetRasterData";
 	}
 
-	public static T[] ReadArray<T>(BinaryReader reader) where T : struct
+	public static T[] ReadArray<T>(this BinaryReader reader) where T : struct
 	{
 		if (typeof(T) == typeof(bool))
 		{
@@ -101,7 +101,7 @@ public static class Pipe
 		WriteArray(writer, arr.ToArray());
 	}
 	
-	public static void WriteArray<T>(BinaryWriter writer, T[] arr) where T : struct
+	public static void WriteArray<T>(this BinaryWriter writer, T[] arr) where T : struct
 	{
 		if (arr == null || arr.Length == 0)
 		{
@@ -171,7 +171,7 @@ public static class Pipe
 		WriteArray<byte>(writer, byteArr);
 	}
 
-	public static void WriteString(BinaryWriter writer, string s)
+	public static void WriteString(this BinaryWriter writer, string s)
 	{
 		ASCIIEncoding a = new ASCIIEncoding();
 		byte[] sBytes = a.GetBytes(s);
