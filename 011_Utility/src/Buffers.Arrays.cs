@@ -5,7 +5,7 @@ namespace Utility
 	// The scalar paths and whole-array helpers of Buffers.
 	public static partial class Buffers
 	{
-		public static void ArraySetAll<T>(T[] a, T v) => a.AsSpan().Fill(v);
+		public static void ArraySetAll<T>(this T[] a, T v) => a.AsSpan().Fill(v);
 
 		private static bool ArrayCompare_AVX2<T>(Span<T> a, Span<T> b) where T : unmanaged, IEquatable<T>
 			=> MemoryExtensions.SequenceEqual<T>(a, b);

@@ -2,6 +2,17 @@ namespace Utility.Extensions;
 
 public static class IListExtensions
 {
+	/// <summary>
+	/// The index of the first element equal to <paramref name="value"/>, or -1.
+	/// </summary>
+	public static int IndexOf<T>(this IReadOnlyList<T> list, T value)
+	{
+		var cmp = EqualityComparer<T>.Default;
+		for (int i = 0; i < list.Count; i++)
+			if (cmp.Equals(list[i], value)) return i;
+		return -1;
+	}
+
 	public static bool IsNullOrEmpty<T>(this IEnumerable<T> items) => items switch
 	{
 		null => true,

@@ -56,3 +56,25 @@ public class DeferredBandTests
 		Assert.Equal(new double[,] { { 10, 20, 30 }, { 40, 50, 60 } }, result);
 	}
 }
+
+public class AttributeHelperTests
+{
+	private class Option : Attribute { }
+	private class Layer
+	{
+		[Option] public bool Shaded { get; set; }
+		[Option] public DayOfWeek Day { get; set; }
+		[Option] public string Label { get; set; }
+		public bool Plain { get; set; }
+		[Option] public bool Field;
+	}
+
+	[Fact]
+	public void Members_with_the_attribute_are_kept_by_value_type()
+	{
+		var names = global::Utility.Attributes.AttributeHelpers
+			.GetMembersWithAttribute(typeof(Layer), typeof(Option), true, typeof(bool), typeof(Enum))
+			.Select(m => m.Name).OrderBy(n => n);
+		Assert.Equal(new[] { "Day", "Field", "Shaded" }, names);
+	}
+}
