@@ -563,9 +563,11 @@ namespace Geospatial.Vectors {
 			}
 
 			//Now see if we can find an opposing ray, passing through some segment interior to the triangulation.
+			// "Within triangle" names run round the triangle, so around the start point they are
+			// reversed: the point next within the triangle counter-clockwise lies clockwise of the other.
 			foreach (int ti in travTriIdx) {
 				var t = TriangleDefinition[ti];
-				int cwPtIdx = t.GetClockwisePointWithinTriangle(startPointIdx);
+				int cwPtIdx = t.GetCounterClockwisePointWithinTriangle(startPointIdx);
 				Point cwPt = Points[cwPtIdx];
 				var cwSeg = new Segment(start, cwPt);
 				var cwRay = cwSeg.AsVector();
@@ -574,7 +576,7 @@ namespace Geospatial.Vectors {
 				// above instead.
 				if (ray.CrossProduct(cwRay) >= 0) { continue; }
 
-				int ccwPtIdx = t.GetCounterClockwisePointWithinTriangle(startPointIdx);
+				int ccwPtIdx = t.GetClockwisePointWithinTriangle(startPointIdx);
 				Point ccwPt = Points[ccwPtIdx];
 				var ccwSeg = new Segment(start, ccwPt);
 				var ccwRay = ccwSeg.AsVector();
