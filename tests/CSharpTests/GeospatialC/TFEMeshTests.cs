@@ -31,3 +31,27 @@ public class TFEMeshTests
 		Assert.True(perim > 0 && bline > 0);
 	}
 }
+
+public class MeshFactoryBreaklineTests
+{
+	[Fact]
+	public void BreaklineDrawsNearbyFacePointsOntoIt()
+	{
+		var perimeter = new Polygon(new[] { new Point(0, 0), new Point(40, 0), new Point(40, 40), new Point(0, 40) });
+		var centers = new List<Point>();
+		for (int i = 0; i < 4; i++)
+			for (int j = 0; j < 4; j++)
+				centers.Add(new Point(5 + 10 * i, 5 + 10 * j));
+		var breakline = new Polyline(new[] { new Point(3, 21), new Point(37, 19) });
+
+		Mesh mesh = MeshFactory.CreateMesh(perimeter, centers, new List<Polyline> { breakline });
+
+		Assert.True(mesh.IsValid());
+		double area = Enumerable.Range(0, mesh.NonVirtualCellCount).Sum(c => mesh.CellPolygonArea(c));
+		Assert.Equal(1600, area, 3);
+		// The grid corners (10,20), (20,20) and (30,20) now sit on the breakline.
+		var seg = new Segment(breakline[0], breakline[1]);
+		foreach (double x in new[] { 10.0, 20, 30 })
+			Assert.Contains(mesh.FacePoints, fp => Math.Abs(fp.Point.X - x) < 1 && Math.Abs(seg.PerpendicularSignedDistance(fp.Point)) < 1e-6);
+	}
+}
