@@ -1538,7 +1538,7 @@ namespace Geospatial.Vectors
 
                     var myFacePoint = FacePoints[iFp];
                     // The search square has side 2d, centred on the facepoint.
-                    Extent ext = new Extent(new Point(myFacePoint.Point), d * 2d, d * 2d);
+                    Extent ext = new Extent(new Point(myFacePoint.Point.X - d, myFacePoint.Point.Y + d), d * 2d, d * 2d);
 
                     var plineSegmentIndices = spatialIndex.GetElements(ext, true);
                     if (plineSegmentIndices.Count == 0)

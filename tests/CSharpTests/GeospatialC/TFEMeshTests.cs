@@ -42,7 +42,7 @@ public class MeshFactoryBreaklineTests
 		for (int i = 0; i < 4; i++)
 			for (int j = 0; j < 4; j++)
 				centers.Add(new Point(5 + 10 * i, 5 + 10 * j));
-		var breakline = new Polyline(new[] { new Point(3, 21), new Point(37, 19) });
+		var breakline = new Polyline(new[] { new Point(3, 19), new Point(37, 21) });
 
 		Mesh mesh = MeshFactory.CreateMesh(perimeter, centers, new List<Polyline> { breakline });
 
