@@ -30,6 +30,9 @@ namespace Geospatial.Vectors
                 List<int> l => CollectionsMarshal.AsSpan(l),
                 _ => list.ToArray(),
             };
+
+            /// <summary>The number of indices, as the Memory-based mesh code reads it.</summary>
+            public int Length => list.Count;
         }
     }
 }
