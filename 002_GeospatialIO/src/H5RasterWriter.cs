@@ -576,6 +576,14 @@ namespace Geospatial.IO
 		/// Example: "Rain" becomes "Rain (Vertical)".
 		/// </summary>
 		public static string GetDefaultVerticalDatasetName(string dataset) => dataset + " (Vertical)";
+
+		/// <summary>
+		/// Overview levels of a tiled dataset sit in this group as datasets named 1, 2, ... (coarser
+		/// with each number).
+		/// </summary>
+		public static string GetDefaultOverviewGroupName(string dataset) => dataset + " (Overviews)";
+
+		public static string GetDefaultOverviewLevelName(string overviewGroup, int level) => overviewGroup + "/" + level;
 		#endregion
 	}
 }
