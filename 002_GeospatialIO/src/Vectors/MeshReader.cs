@@ -536,7 +536,7 @@ namespace Geospatial.IO.Vectors
                     // remaining cells are skipped.
                     if (ccwFaceIdx == -1) break;
 
-                    var idxOrientValue = fp2search.IndexOf(f => f.faceIndex == ccwFaceIdx);
+                    var idxOrientValue = fp2search.FirstIndexOf(f => f.faceIndex == ccwFaceIdx);
                     faceOrient.Add(new Tuple<int, int>(ccwFaceIdx, fp2search[idxOrientValue].faceOrientation));
                 }
 
