@@ -169,11 +169,9 @@ namespace Geospatial.IO
 
         public static void WritePolygon(H5Writer hw, Polygon pgon, string datasetPrefix)
         {
-            // Writes only the points dataset, with no Info dataset. The result reads back through
-            // TryReadSinglePolygon, not the jagged readers.
-            string pointsDataset = datasetPrefix + " Points";
-
-            Write(hw, pgon.Points, pointsDataset);
+            // Writes only the points dataset, named datasetPrefix, with no Info dataset. The result
+            // reads back through TryReadSinglePolygon, not the jagged readers.
+            Write(hw, pgon.Points, datasetPrefix);
         }
 
         public static void Write(H5Writer hw, List<Point> points, string dataset)
