@@ -298,6 +298,9 @@ namespace Geospatial.Vectors
         /// </summary>
         /// <param name="clockwise"></param>
         /// <returns></returns>
+        /// <summary>The clockwise perpendicular: outward from a counter-clockwise ring's sides.</summary>
+        public Vector Perpendicular() { return Perpendicular(true); }
+
         public Vector Perpendicular(bool clockwise)
         {
             // (dx,dy) → (dy,-dx) turns clockwise in a Y-up frame: (0,1) becomes (1,0).

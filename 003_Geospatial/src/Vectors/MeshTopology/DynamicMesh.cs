@@ -378,6 +378,29 @@ public class DynamicMesh
 		return new Polygon(pts);
 	}
 
+	/// <summary>
+	/// Circumcentre of the cell: the mean of the circumcentres of each three consecutive corners
+	/// (exact for a cell whose corners lie on one circle, a triangle giving its own).
+	/// </summary>
+	public Point CellCircumcenter(int cIdx)
+	{
+		var pts = CellToNodes(cIdx).Select(n => NodePoints[n]).ToList();
+		int count = pts.Count;
+		if (count < 3) return new Point(pts.Average(p => p.X), pts.Average(p => p.Y));
+		int triangles = count == 3 ? 1 : count;
+		double x = 0, y = 0;
+		for (int i = 0; i < triangles; i++)
+		{
+			var c = Triangle.ComputeCircumCircle(pts[i], pts[(i + 1) % count], pts[(i + 2) % count]).Center;
+			x += c.X;
+			y += c.Y;
+		}
+		return new Point(x / triangles, y / triangles);
+	}
+
+	/// <summary>Segment of a half-edge, from the node it leaves to the node it reaches.</summary>
+	public Segment FaceSegment(HalfEdge he) => new Segment(NodePoints[HalfEdgeNodeBack(he)], NodePoints[HalfEdgeNodeForward(he)]);
+
 	/// <summary>Circumcentre of a cell's first three corners, pulled toward the centroid until it lies clearance of the cell's size inside it.</summary>
 	public Point CellNudgedCircumcenter(int cIdx, double clearance)
 	{
