@@ -1227,6 +1227,15 @@ namespace Geospatial.Vectors
         /// </summary>
         public int Count => Points.Count;
 
+        /// <summary>True when both hold the same number of points, equal in X and Y in order.</summary>
+        public bool EqualsXY(PointCollection other)
+        {
+            if (other == null || other.Count != Count) return false;
+            for (int i = 0; i < Count; i++)
+                if (!this[i].EqualXY(other[i])) return false;
+            return true;
+        }
+
         public bool IsReadOnly => ((IList<Point>)Points).IsReadOnly;
 
         public Point this[int index]

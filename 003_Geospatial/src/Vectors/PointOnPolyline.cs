@@ -21,6 +21,18 @@ namespace Geospatial.Vectors
         /// </summary>
         public double Fraction; 
 
+        /// <summary>True at the polyline's first point, within fractionTolerance of the first segment.</summary>
+        public bool IsStart(double fractionTolerance)
+        {
+            return SegmentIndex == 0 && Fraction <= fractionTolerance;
+        }
+
+        /// <summary>True at the last point of a polyline of segmentCount segments, within fractionTolerance of the last segment.</summary>
+        public bool IsEnd(int segmentCount, double fractionTolerance)
+        {
+            return SegmentIndex == segmentCount - 1 && Fraction >= 1 - fractionTolerance;
+        }
+
         public bool IsValid()
         {
             return IsValid(this);

@@ -67,6 +67,27 @@ namespace Geospatial.Vectors
 		/// tolerance of 0.001. It is NaN for an invalid polygon.
 		/// </summary>
 		public double AreaTolerance { get { return Math.Sqrt(Math.Abs(Area)) / 1000000.00; } }
+		/// <summary>Distance from p to the nearest side, positive inside the polygon and negative outside.</summary>
+		public double SignedPointToPolygonDistance(Point p)
+		{
+			double d = double.MaxValue;
+			foreach (var s in Segments)
+				d = Math.Min(d, s.DistanceToPoint(p));
+			return Contains(p) ? d : -d;
+		}
+
+		/// <summary>True when the points run clockwise (negative shoelace area).</summary>
+		public bool IsClockwise()
+		{
+			double twice = 0;
+			for (int i = 0; i < Count; i++)
+			{
+				Point a = this[i], b = this[(i + 1) % Count];
+				twice += a.X * b.Y - b.X * a.Y;
+			}
+			return twice < 0;
+		}
+
 		public double Area
 		{
 			get

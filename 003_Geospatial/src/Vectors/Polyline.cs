@@ -54,6 +54,25 @@ namespace Geospatial.Vectors
     public Polyline (IList<Point> points, IList<double> z, IList<double> m) : base (points, z, m) { }
     public Polyline (IEnumerable<Point> points) : base (points) { }
 
+    /// <summary>
+    /// The lines joined end to start in order; where a line starts on the previous line's last
+    /// point, that point is kept once.
+    /// </summary>
+    public static Polyline Concatenate (IEnumerable<Polyline> lines)
+    {
+      var pts = new List<Point> ();
+      foreach (var line in lines)
+      {
+        if (line == null) continue;
+        for (int i = 0; i < line.Count; i++)
+        {
+          if (i == 0 && pts.Count > 0 && pts[pts.Count - 1].EqualXY (line[0])) continue;
+          pts.Add (line[i]);
+        }
+      }
+      return new Polyline (pts);
+    }
+
     public static Polyline CreateWithBuffer (PointCollection points)
     {
       var pl = new Polyline ();

@@ -28,6 +28,15 @@ namespace Geospatial.Vectors
             get { return Triangle.ComputeArea( PointA, PointB, PointC ); }
         }
 
+        /// <summary>
+        /// Square root of the area over the perimeter: about 0.2193 for an equilateral triangle,
+        /// falling towards 0 as the triangle flattens.
+        /// </summary>
+        public double PerimeterRatio
+        {
+            get { return Math.Sqrt( Area ) / ( PointA.DistanceTo( PointB ) + PointB.DistanceTo( PointC ) + PointC.DistanceTo( PointA ) ); }
+        }
+
         public Extent Extent
         {
             get { return new Extent( PM.Min3( PointA.X, PointB.X, PointC.X ), PM.Max3( PointA.X, PointB.X, PointC.X ), PM.Min3( PointA.Y, PointB.Y, PointC.Y ), PM.Max3( PointA.Y, PointB.Y, PointC.Y ) ); }

@@ -96,6 +96,12 @@ namespace Geospatial.Vectors
             throw new System.ArgumentException(ptIdx.ToString() + " doesn't belong to this edge.");
         }
 
+        /// <summary>The triangle on the other side of the edge from t (-1 where there is none).</summary>
+        public int OtherTriangle(int t)
+        {
+            return t == ATriangleIndex ? BTriangleIndex : ATriangleIndex;
+        }
+
         /// <summary>
         /// Prefers side A, and returns -1 only when both sides are missing.
         /// </summary>
