@@ -73,6 +73,29 @@ namespace Geospatial.Vectors
       return new Polyline (pts);
     }
 
+    /// <summary>
+    /// Moves the first point to newStart and the last to newEnd in place (a null point leaves
+    /// that end where it is); the points between follow, each by the two end moves weighted by
+    /// its share of the length along the line.
+    /// </summary>
+    public void Warp (Point newStart, Point newEnd)
+    {
+      int n = Count;
+      if (n == 0) return;
+      Vector dA = newStart.IsNull () ? new Vector (0, 0) : newStart - this[0];
+      Vector dB = newEnd.IsNull () ? new Vector (0, 0) : newEnd - this[n - 1];
+      var along = new double[n];
+      for (int i = 1; i < n; i++)
+        along[i] = along[i - 1] + this[i - 1].DistanceTo (this[i]);
+      double total = along[n - 1];
+      for (int i = 0; i < n; i++)
+      {
+        double t = total > 0 ? along[i] / total : (n == 1 ? 0 : (double)i / (n - 1));
+        this[i] = this[i] + dA * (1 - t) + dB * t;
+      }
+      PointDataModified ();
+    }
+
     public static Polyline CreateWithBuffer (PointCollection points)
     {
       var pl = new Polyline ();

@@ -783,6 +783,45 @@ namespace Geospatial.Vectors {
 			t = -1;
 		}
 
+		/// <summary>As FindTriangleContainingPointThreadsafe: t is the starting hint and the result (-1 when not found).</summary>
+		public void FindTriangleContainingPoint(Point point, ref int t) { FindTriangleContainingPointThreadsafe(point, ref t); }
+
+		/// <summary>
+		/// As FindTriangleCheckNearbyCorners, walking from the hint t, which ends as the triangle
+		/// found (-1 outside the TIN).
+		/// </summary>
+		public void FindTriangleCheckNearbyCorners(Point point, double nearTolerance, ref int t, out int p) {
+			FindTriangleContainingPointThreadsafe(point, ref t);
+			p = -1;
+			if (t == -1) { return; }
+			var tri = this.TriangleDefinition[t];
+			if (point.CloseToXY(Points[tri.p0], nearTolerance) ||
+				point.CloseToXY(Points[tri.p1], nearTolerance) ||
+				point.CloseToXY(Points[tri.p2], nearTolerance)) {
+				p = ClosestPoint(point, tri.p0, tri.p1, tri.p2);
+			}
+		}
+
+		/// <summary>
+		/// Finds the live triangle whose corners' (Z, M) values, read as X and Y, hold the point,
+		/// trying the hint t first; t ends as -1 when none does.
+		/// </summary>
+		public void FindTriangleContainingZMPoint(Point zm, ref int t) {
+			bool Holds(int i) {
+				var d = _triangleDefinition[i];
+				if (d.IsDeleted) { return false; }
+				Point a = new Point(Z[d.p0], M[d.p0]), b = new Point(Z[d.p1], M[d.p1]), c = new Point(Z[d.p2], M[d.p2]);
+				double o1 = Vector.CrossProduct(a, b, zm), o2 = Vector.CrossProduct(b, c, zm), o3 = Vector.CrossProduct(c, a, zm);
+				double tol = 1e-12 * Math.Max(1, Math.Abs(Vector.CrossProduct(a, b, c)));
+				return (o1 >= -tol && o2 >= -tol && o3 >= -tol) || (o1 <= tol && o2 <= tol && o3 <= tol);
+			}
+			if (t >= 0 && t < _triangleDefinition.Count && Holds(t)) { return; }
+			for (int i = 0; i < _triangleDefinition.Count; i++) {
+				if (Holds(i)) { t = i; return; }
+			}
+			t = -1;
+		}
+
 		public int FindTriangleCheckNearbyCorners(Point point, double nearTolerance, out int p) {
 			//Find the containing triangle
 			int tIdx = FindTriangleContainingPoint(point);
@@ -973,6 +1012,36 @@ namespace Geospatial.Vectors {
 		/// <summary>
 		/// Return a list ordered Counter-Clockwise around the given point.
 		/// </summary>
+		/// <summary>
+		/// The live (not deleted) triangles around the point in counter-clockwise order, as
+		/// TrianglesAroundPointCCW but stopping at deleted triangles as at the TIN's edge.
+		/// isBoundary is true when the fan is open, the point lying on the boundary.
+		/// </summary>
+		public List<int> BoundaryTrianglesAroundPointCCW(int point, out bool isBoundary, int startingTriangle) {
+			int Next(int t, bool ccw) {
+				var tri = _triangleDefinition[t];
+				int n = ccw ? tri.GetCounterClockwiseTriangleAroundPoint(point, out _) : tri.GetClockwiseTriangleAroundPoint(point, out _);
+				return n != -1 && _triangleDefinition[n].IsDeleted ? -1 : n;
+			}
+			List<int> o = new List<int>();
+			int t = startingTriangle;
+			do {
+				o.Add(t);
+				t = Next(t, true);
+			} while (t != startingTriangle && t != -1);
+			isBoundary = t == -1;
+			if (!isBoundary) { return o; }
+			t = Next(startingTriangle, false);
+			while (t != -1) {
+				o.Insert(0, t);
+				t = Next(t, false);
+			}
+			return o;
+		}
+
+		/// <summary>The spatial index of the triangles, built on first use.</summary>
+		public SpatialIndex<int> TriangleSpatialIndex => GetTriangleSpatialIndex();
+
 		public List<int> TrianglesAroundPointCCW(int point, int startingTriangle) {
 			// Walks counter-clockwise first. Returning to the start means the point is interior
 			// and the list is a full ring.
