@@ -103,6 +103,14 @@ namespace Geospatial.Vectors
       return pl;
     }
 
+    /// <summary>The lists become the polyline's storage without copying; z and m may be null.</summary>
+    public static Polyline CreateWithBuffer (List<Point> points, List<double> z, List<double> m)
+    {
+      var pl = new Polyline ();
+      pl.AssignBuffers (points, z, m);
+      return pl;
+    }
+
     public static Polyline CreateWithBuffer (List<Point> points)
     {
       var pl = new Polyline ();

@@ -78,6 +78,14 @@ public class DynamicMesh
 		return CellFaces.Count - 1;
 	}
 
+	/// <summary>Adds a cell bounded by the half edges, in order, putting it on the left of each.</summary>
+	public int AddCell(List<HalfEdge> halfEdges)
+	{
+		int c = AddCell();
+		foreach (var he in halfEdges) SetFaceCell(he, c, true);
+		return c;
+	}
+
 	/// <summary>Flags the node deleted; its faces must already be gone (see DeleteNodeCascade).</summary>
 	public virtual void DeleteNode(int nIdx)
 	{
@@ -110,6 +118,14 @@ public class DynamicMesh
 			if (HalfEdgeToCell(he) == cIdx) SetFaceCell(he, -1, false);
 		CellFaces[cIdx].Clear();
 		CellDeleted[cIdx] = true;
+	}
+
+	/// <summary>As DeleteCell, adding the cell's half edges, now without a cell, to exposed.</summary>
+	public void DeleteCell(int cIdx, ICollection<HalfEdge> exposed)
+	{
+		foreach (var he in CellFaces[cIdx])
+			if (HalfEdgeToCell(he) == cIdx) exposed?.Add(he);
+		DeleteCell(cIdx);
 	}
 
 	/// <summary>Deletes a face and then any node left without faces; the deleted half edges are added to removed.</summary>
@@ -150,6 +166,13 @@ public class DynamicMesh
 	{
 		for (int n = 0; n < NodeCount; n++)
 			if (!NodeDeleted[n] && _nodeFaces[n].Count == 0) DeleteNode(n);
+	}
+
+	/// <summary>Deletes those of the face's two nodes that no face uses any more.</summary>
+	public void DeleteNakedNodes(Duple<int> nodes)
+	{
+		if (!NodeDeleted[nodes.A] && _nodeFaces[nodes.A].Count == 0) DeleteNode(nodes.A);
+		if (!NodeDeleted[nodes.B] && _nodeFaces[nodes.B].Count == 0) DeleteNode(nodes.B);
 	}
 	#endregion
 
@@ -276,6 +299,9 @@ public class DynamicMesh
 	#region Cells
 	/// <summary>Puts cell on the left of he; with addToCell the half edge is also appended to the cell's list.</summary>
 	public void SetFaceCell(HalfEdge he, int cell, bool addToCell) => SetFaceCell(he.fIdx, he.orient, cell, addToCell);
+
+	/// <summary>Puts cell (or a negative tag) on the left of he without adding he to the cell's list.</summary>
+	public void SetFaceCell(HalfEdge he, int cell) => SetFaceCell(he, cell, false);
 
 	public void SetFaceCell(int fIdx, int side, int cell, bool addToCell)
 	{
