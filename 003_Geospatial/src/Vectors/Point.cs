@@ -5,7 +5,7 @@ using System;
 namespace Geospatial.Vectors
 {
     [System.Diagnostics.DebuggerDisplay("{DebuggerDisplay(),nq}")]
-    public struct Point : IPoint, IPoint3D, IPoint4D
+    public struct Point : IPoint, IPoint3D, IPoint4D, Utility.Systems.IStreamableObject
     {
         public double       X, Y;
         /// <summary>
@@ -188,6 +188,19 @@ namespace Geospatial.Vectors
         /// <summary>
         /// Equalty test for X and Y, not Z,M
         /// </summary>
+        /// <summary>Reads X then Y, as StreamOut writes them.</summary>
+        public void StreamIn(System.IO.BinaryReader br)
+        {
+            X = br.ReadDouble();
+            Y = br.ReadDouble();
+        }
+
+        public void StreamOut(System.IO.BinaryWriter bw)
+        {
+            bw.Write(X);
+            bw.Write(Y);
+        }
+
         public bool EqualXY(Point other)
         {
             return X == other.X && Y == other.Y;

@@ -1148,6 +1148,21 @@ namespace Geospatial.Vectors
                 AddRange(streamed);
         }
 
+        /// <summary>Writes the X,Y pairs as StreamIn reads them (see Stream).</summary>
+        public void StreamOut(BinaryWriter bw)
+        {
+            Stream(bw);
+        }
+
+        /// <summary>A hash of the X,Y values in order.</summary>
+        public int GetDataHash()
+        {
+            int code = Count;
+            for (int i = 0; i < Count; i++)
+                code = HashCode.Combine(code, this[i].X, this[i].Y);
+            return code;
+        }
+
         public static void StreamIn(BinaryReader br, IList<Point> points)
         {
             double[] buffer = Pipe.ReadArray<double>(br);

@@ -121,6 +121,28 @@ namespace Geospatial.Vectors
             return Contains(pt.X, pt.Y, out lambda0, out lambda1, out lambda2, 1e-6);
         }
 
+        /// <summary>
+        /// The reverse of ComputeZM: zm gives a (Z, M) pair, and xy the point of the triangle
+        /// that interpolates to it. False, with a null point, when the pair lies outside the
+        /// triangle's (Z, M) corners by more than tolerance in weight units.
+        /// </summary>
+        public bool ComputeXY(Point zm, out Point xy, double tolerance = 1e-6)
+        {
+            Triangle.InterpolationWeights(
+                PointA.Z, PointA.M,
+                PointB.Z, PointB.M,
+                PointC.Z, PointC.M,
+                zm.X, zm.Y,
+                out double l0, out double l1, out double l2);
+            if (l0 < -tolerance || l1 < -tolerance || l2 < -tolerance || double.IsNaN(l0 + l1 + l2))
+            {
+                xy = Point.NullPoint;
+                return false;
+            }
+            xy = new Point(l0 * PointA.X + l1 * PointB.X + l2 * PointC.X, l0 * PointA.Y + l1 * PointB.Y + l2 * PointC.Y);
+            return true;
+        }
+
         public bool Contains(double ptx, double pty, out double lambda0, out double lambda1, out double lambda2, double tolerance = 1e-6)
         {
             Triangle.InterpolationWeights(
