@@ -814,7 +814,7 @@ namespace Geospatial.Vectors.Topology
 			string prep_src = "";
 			try {
 				// user could copy-paste something not applicable
-				if (TopologyRecipe.TryParse(prep_src, out var recipe, true)) {
+				if (TopologyRecipe.TryParse(prep_src, out TopologyRecipe recipe, true)) {
 					foreach (TopologyStep step in recipe.Steps) {
 						step.Apply(mesh);
 					}

@@ -217,7 +217,7 @@ public class DefaultStep : TopologyStep {
 		// Each branch splits the progress range evenly among its steps. Two steps get offsets 0
 		// and 50 with scale 0.5; five get 0, 20, 40, 60 and 80 with scale 0.2. Other patch types
 		// run nothing and still return true.
-		if (md.PatchType == PatchType.Standard) {
+		if (md.PatchType == PatchType.Quad) {
 			var step = new SmoothStep { count = 10, sliding = false };
 			step.Apply(mesh, md, reporter.WithProgressModifier(0, 0.5f));
 			var step2 = new SplitStep { threshold = 0.75 };
