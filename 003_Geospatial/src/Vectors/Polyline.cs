@@ -54,10 +54,60 @@ namespace Geospatial.Vectors
     public Polyline (IList<Point> points, IList<double> z, IList<double> m) : base (points, z, m) { }
     public Polyline (IEnumerable<Point> points) : base (points) { }
 
+    /// <summary>
+    /// The lines joined end to start in order; where a line starts on the previous line's last
+    /// point, that point is kept once.
+    /// </summary>
+    public static Polyline Concatenate (IEnumerable<Polyline> lines)
+    {
+      var pts = new List<Point> ();
+      foreach (var line in lines)
+      {
+        if (line == null) continue;
+        for (int i = 0; i < line.Count; i++)
+        {
+          if (i == 0 && pts.Count > 0 && pts[pts.Count - 1].EqualXY (line[0])) continue;
+          pts.Add (line[i]);
+        }
+      }
+      return new Polyline (pts);
+    }
+
+    /// <summary>
+    /// Moves the first point to newStart and the last to newEnd in place (a null point leaves
+    /// that end where it is); the points between follow, each by the two end moves weighted by
+    /// its share of the length along the line.
+    /// </summary>
+    public void Warp (Point newStart, Point newEnd)
+    {
+      int n = Count;
+      if (n == 0) return;
+      Vector dA = newStart.IsNull () ? new Vector (0, 0) : newStart - this[0];
+      Vector dB = newEnd.IsNull () ? new Vector (0, 0) : newEnd - this[n - 1];
+      var along = new double[n];
+      for (int i = 1; i < n; i++)
+        along[i] = along[i - 1] + this[i - 1].DistanceTo (this[i]);
+      double total = along[n - 1];
+      for (int i = 0; i < n; i++)
+      {
+        double t = total > 0 ? along[i] / total : (n == 1 ? 0 : (double)i / (n - 1));
+        this[i] = this[i] + dA * (1 - t) + dB * t;
+      }
+      PointDataModified ();
+    }
+
     public static Polyline CreateWithBuffer (PointCollection points)
     {
       var pl = new Polyline ();
       pl.AssignBuffers (points);
+      return pl;
+    }
+
+    /// <summary>The lists become the polyline's storage without copying; z and m may be null.</summary>
+    public static Polyline CreateWithBuffer (List<Point> points, List<double> z, List<double> m)
+    {
+      var pl = new Polyline ();
+      pl.AssignBuffers (points, z, m);
       return pl;
     }
 
