@@ -161,6 +161,11 @@ Inherits Layer
 
     Public Property CurrentPlottedRaster As RasterM
 
+    ''' <summary>
+    ''' Set to make the next render draw a new bitmap even when the raster and projection are unchanged.
+    ''' </summary>
+    Public Property ResetBitmap As Boolean
+
 #End Region
 
 

@@ -253,7 +253,7 @@ Partial Public Class MeshFV2D
 
     Private Function GetPerimeterTin(perimeter As Polygon) As DevelopmentTin
         ' Construct a TIN which we will use only to test whether our cell centers are inside the 2D area
-        Dim perimTinTol As Double = PolylineSegmentM.eps
+        Dim perimTinTol As Double = SegmentM.eps
         Dim tinFactory As New DelaunayTINFactory(perimTinTol)
         Dim ccTin As DevelopmentTin = tinFactory.ComputeTIN(perimeter)
         Return ccTin
@@ -423,7 +423,7 @@ Partial Public Class MeshFV2D
                                                          While q.Any()
                                                              Dim u As Integer = q.Dequeue()
 
-                                                             For Each ai As Integer In _cells(u).AdjacentCells
+                                                             For Each ai As Integer In _cells(u).Faces.Select(Function(f) If(Faces(f).cellA = u, Faces(f).cellB, Faces(f).cellA))
                                                                  If ai <> -1 AndAlso Not visited(ai) Then
                                                                      visited.[Set](ai, True)
                                                                      component_id(ai) = num_components

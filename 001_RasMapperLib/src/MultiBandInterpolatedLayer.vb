@@ -391,9 +391,9 @@ Public Class MultiBandInterpolatedLayer
                 ' Adds the leading timestamp only once, before the first in-range entry, and only
                 ' when an earlier one exists.
                 If inRangeDTs.Count = 0 AndAlso i > 0 Then
-                    inRangeDTs.Add(sL.Values(i - 1), sL.Keys(i - 1))
+                    inRangeDTs.Add(Tuple.Create(sL.Values(i - 1), sL.Keys(i - 1)))
                 End If
-                inRangeDTs.Add(bandIndex, sdt)
+                inRangeDTs.Add(Tuple.Create(bandIndex, sdt))
                 If sdt > resEndTime Then Exit For
             End If
         Next

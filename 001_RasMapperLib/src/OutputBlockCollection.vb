@@ -207,6 +207,17 @@ Partial Public Class OutputBlockCollection : Implements IStreamableObject
     End Function
 
     ''' <summary>
+    ''' Uncertainty results fill only the base block, one profile per run.
+    ''' </summary>
+    Public Shared Function ParseUncertaintyAnalysis(hr As H5Reader) As OutputBlockCollection
+        Dim block = New OutputBlockCollection() With {
+            ._blocks = New Dictionary(Of String, TimeProfile)
+        }
+        block.Blocks(sBaseOutput) = TimeProfile.ReadUncertainty(hr, RASResults.sUncertaintyAnalysisXSWaterSurface)
+        Return block
+    End Function
+
+    ''' <summary>
     ''' Returns Nothing, with errMessage set, when no known results group exists or when parsing
     ''' throws.
     ''' </summary>

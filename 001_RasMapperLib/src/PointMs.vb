@@ -41,24 +41,12 @@ Public Class PointMs
     End Sub
 
     ''' <summary>
-    ''' Adds the point unless it lies within tolerance (XY) of the last point held.
-    ''' </summary>
-    Public Overloads Sub Add(pt As PointM, tolerance As Double)
-        If Count > 0 AndAlso Me(Count - 1).DistanceTo(pt) <= tolerance Then Return
-        Add(pt)
-    End Sub
-
-    ''' <summary>
     ''' Adds the first count points of the coordinate arrays.
     ''' </summary>
     Public Overloads Sub AddRange(count As Integer, xs As Double(), ys As Double())
         For i = 0 To count - 1
             Add(New PointM(xs(i), ys(i)))
         Next
-    End Sub
-
-    Public Overloads Sub Add(x As Double, y As Double, z As Double, m As Double)
-        Add(New PointM(x, y, z, m))
     End Sub
 
     Public Function Clone() As PointMs
@@ -172,91 +160,6 @@ Public Class PointMs
         Add(pop.PointM)
     End Sub
 
-    ''' <summary>
-    ''' Every crossing of these points (as a line, A) with other's (B), in A's segment order, into
-    ''' intersections (cleared first).
-    ''' </summary>
-    Public Sub Intersections(other As PointMs, intersections As List(Of PointIntersect))
-        intersections.Clear()
-        For i = 0 To Count - 2
-            Dim segA As New SegmentM(Me(i), Me(i + 1))
-            For j = 0 To other.Count - 2
-                Dim x, y, t1, t2 As Double
-                If segA.IntersectPoint(New SegmentM(other(j), other(j + 1)), x, y, t1, t2) Then
-                    intersections.Add(New PointIntersect(x, y, i, t1, j, t2))
-                End If
-            Next
-        Next
-    End Sub
-
-    ''' <summary>
-    ''' Cuts out the loops where the line crosses itself: the points between two crossing segments
-    ''' are replaced by the crossing point. Segments that only share a vertex do not count.
-    ''' </summary>
-    Public Sub TrimSelfIntersections()
-        Dim i = 0
-        Do While i < Count - 3
-            Dim segA As New SegmentM(Me(i), Me(i + 1))
-            Dim cut = False
-            For j = Count - 2 To i + 2 Step -1
-                Dim x, y, t1, t2 As Double
-                If segA.IntersectPoint(New SegmentM(Me(j), Me(j + 1)), x, y, t1, t2) Then
-                    RemoveRange(i + 1, j - i)
-                    Insert(i + 1, New PointM(x, y))
-                    cut = True
-                    Exit For
-                End If
-            Next
-            If Not cut Then i += 1
-        Loop
-    End Sub
-
-    ''' <summary>
-    ''' Reprojects the points in place (X and Y; Z and M are kept).
-    ''' </summary>
-    Public Sub Project(fromProjection As Geospatial.GDALAssist.Projection, toProjection As Geospatial.GDALAssist.Projection)
-        If Count = 0 Then Return
-        Dim xy(2 * Count - 1) As Double
-        For i = 0 To Count - 1
-            xy(2 * i) = Me(i).X
-            xy(2 * i + 1) = Me(i).Y
-        Next
-        Geospatial.GDALAssist.Projector.TransformPoints(fromProjection, toProjection, xy)
-        For i = 0 To Count - 1
-            Dim p = Me(i)
-            p.X = xy(2 * i)
-            p.Y = xy(2 * i + 1)
-            Me(i) = p
-        Next
-    End Sub
-
-    ''' <summary>
-    ''' Points along the line every spacing, from the first point to the last (always kept), into
-    ''' output (cleared first).
-    ''' </summary>
-    Public Sub Resample(spacing As Double, output As PointMs)
-        output.Clear()
-        If Count = 0 Then Return
-        output.Add(Me(0))
-        If spacing <= 0 OrElse Double.IsNaN(spacing) Then
-            If Count > 1 Then output.Add(Me(Count - 1))
-            Return
-        End If
-        Dim carried As Double = 0
-        For i = 0 To Count - 2
-            Dim a = Me(i), b = Me(i + 1)
-            Dim len = a.DistanceTo(b)
-            Dim pos = spacing - carried
-            Do While pos < len
-                Dim f = pos / len
-                output.Add(New PointM(a.X + (b.X - a.X) * f, a.Y + (b.Y - a.Y) * f, a.Z + (b.Z - a.Z) * f, a.M + (b.M - a.M) * f))
-                pos += spacing
-            Loop
-            carried = len - (pos - spacing)
-        Next
-        If Not output(output.Count - 1).EqualXY(Me(Count - 1)) Then output.Add(Me(Count - 1))
-    End Sub
-
     Public Sub ToImmediateWindow(label As String)
         Debug.WriteLine(label)
         For Each p In Me
@@ -291,10 +194,6 @@ Public Class PointMs
         Add(New PointM(x, y))
     End Sub
 
-    ''' <summary>
-    ''' Adds points, leaving out the first and/or the last: used to join pieces that share their
-    ''' end points.
-    ''' </summary>
     Public Overloads Sub Add(x As Double, y As Double, z As Double, m As Double)
         Add(New PointM(x, y, z, m))
     End Sub
@@ -336,9 +235,6 @@ Public Class PointMs
         Next
     End Sub
 
-    ''' <summary>
-    ''' Adds points, leaving out each one that lies within tolerance (XY) of the last point held.
-    ''' </summary>
     ''' <summary>
     ''' Adds the point unless it lies within tolerance of the last one.
     ''' </summary>
@@ -385,10 +281,6 @@ Public Class PointMs
         Add(fromPop.PointM)
     End Sub
 
-    ''' <summary>
-    ''' Drops points closer than tolerance (XY) to the previous point kept. The last point always
-    ''' stays, taking the place of the previous one kept if that one is too close.
-    ''' </summary>
     ''' <summary>
     ''' Every crossing of these points' segments (A) with the other's (B), in segment order; result
     ''' is cleared first.

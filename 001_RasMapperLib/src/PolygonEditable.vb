@@ -116,7 +116,7 @@ Public Class PolygonEditable
         End If
     End Sub
     Public Sub DeletePoints(indexes As IList(Of Integer)) Implements IEditableFeature.DeletePoints
-        Dim deleteMap As New ByteBitArray(Count)
+        Dim deleteMap As New BitArray(Count)
         For Each i In indexes
             deleteMap(i) = True
         Next

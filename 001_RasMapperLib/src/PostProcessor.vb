@@ -832,7 +832,7 @@ Public Class PostProcessor
             ' Velocity and shear are computed for the whole mesh, and then only magnitudes are
             ' folded into max and min.
             Dim faceShear As RasMapperLib.Mesh.Vector2D() = mFV.ComputeFaceTrueShear(faceVels, tBl, fHr)
-            Dim faceShearMag() As Single = faceShear.Select(Function(vec) vec.Magnitude).ToArray
+            Dim faceShearMag() As Single = faceShear.Select(Function(vec) CSng(vec.Magnitude)).ToArray
 
             Utility.Parallel.SmartFor(mFV.FaceCount,
                       Sub(start, finish)

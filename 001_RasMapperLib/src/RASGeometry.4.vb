@@ -542,7 +542,10 @@ Partial Public Class RASGeometry
             'Add Georeference 
             prog = reporter.WithProgressModifier(75, 0.25F)
             Dim addoProgress As New GDALProgressTracker
-            Dim addoProgressAction As Action(Of Char) = AddressOf reporter.ReportProgress
+            Dim addoProgressAction As Action(Of Char) = Sub(c)
+                                                            Dim p = addoProgress.ParseGDALStdOut(c)
+                                                            If p.HasValue Then reporter.ReportProgress(p.Value)
+                                                        End Sub
             ' Georeferencing uses the pixel counts and the top-left corner, not the tile-padded
             ' bounds, so padding pixels lie outside the declared raster.
             InterpolatedLayer.AddSRSGeorefAddo(newFilename, NumTileColumns, NumTileRows, tlz, tlm, cellSize, False, addoProgressAction, Nothing, Nothing)

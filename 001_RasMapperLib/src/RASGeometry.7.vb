@@ -658,7 +658,7 @@ Partial Public Class RASGeometry
     ' group.
     Dim tST As String = sGeometry
     Try
-      If IO.File.Exists(hdfFilename) AndAlso H5Reader.IsValid(hdfFilename) Then
+      If System.IO.File.Exists(hdfFilename) AndAlso H5Reader.IsValid(hdfFilename) Then
         Using tR As New H5Reader(hdfFilename)
           If tR.ExistsAsGroup(sGeometry) Then
             ' A Geometry group without a Title attribute yields "Invalid Geometry".

@@ -10,6 +10,10 @@ Public Structure SegmentM
     Public A As PointM
     Public B As PointM
     ''' <summary>
+    ''' Length below which two points on a line count as one (the TIN tolerance of perimeter tests).
+    ''' </summary>
+    Public Const eps As Double = 0.000001
+    ''' <summary>
     ''' Index is set only by the three-argument constructor and the three-argument Assign. Every
     ''' other constructor and every derived segment (Reverse, Translate, Offset, Portion,
     ''' StepForward and the like) leaves it 0.
