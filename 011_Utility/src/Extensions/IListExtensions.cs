@@ -41,6 +41,13 @@ public static class IListExtensions
 			collection.Add(item);
 	}
 
+	/// <summary>Removes the first occurrence of each of <paramref name="items"/>.</summary>
+	public static void RemoveRange<T>(this ICollection<T> collection, IEnumerable<T> items)
+	{
+		foreach (T item in items)
+			collection.Remove(item);
+	}
+
 	/// <summary>
 	/// The range that is left when the elements failing <paramref name="keep"/> are trimmed from both
 	/// ends: the first kept index and the count up to the last kept one. With none kept, start is -1

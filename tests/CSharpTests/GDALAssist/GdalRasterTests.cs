@@ -153,4 +153,16 @@ public class GdalRasterTests : IDisposable
 		var values = banded.SamplePoints(new List<Point> { new Point(500005, 4000025), new Point(400000, 0), new Point(500025, 4000005) }, 0);
 		Assert.Equal(new float[] { 1, -9999, 11 }, values);
 	}
+
+	[Fact]
+	public void RasterWithoutProjectionIsLacking()
+	{
+		string asc = GdalInputs.WriteGrid(_dir, "bare"), bare = Path.ChangeExtension(asc, ".tif");
+		File.Delete(Path.ChangeExtension(asc, ".prj"));
+		GdalInputs.Run("gdal_translate", "-of GTiff \"" + asc + "\" \"" + bare + "\"");
+		using var r = new GDALRaster(bare);
+		Assert.Equal(SRSValidation.Lacking, r.GetProjection().IsValid());
+		using var p = new GDALRaster(_tif);
+		Assert.Equal(SRSValidation.NONE, p.GetProjection().IsValid());
+	}
 }

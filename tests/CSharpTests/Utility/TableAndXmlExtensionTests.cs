@@ -58,4 +58,12 @@ public class TableAndXmlExtensionTests
 		Assert.Equal([5, 7], kept);
 		Assert.Equal([0, -1, 1, -1], map);
 	}
+
+	[Fact]
+	public void RemoveRangeOfItemsRemovesOneOccurrenceEach()
+	{
+		var files = new List<string> { "a", "b", "a", "c" };
+		files.RemoveRange(new[] { "a", "c", "x" });
+		Assert.Equal(new[] { "b", "a" }, files);
+	}
 }
