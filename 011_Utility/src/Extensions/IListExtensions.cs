@@ -41,6 +41,10 @@ public static class IListExtensions
 			collection.Add(item);
 	}
 
+	/// <summary>Adds the pair (<paramref name="item1"/>, <paramref name="item2"/>).</summary>
+	public static void Add<T1, T2>(this ICollection<Tuple<T1, T2>> collection, T1 item1, T2 item2) =>
+		collection.Add(Tuple.Create(item1, item2));
+
 	/// <summary>Removes the first occurrence of each of <paramref name="items"/>.</summary>
 	public static void RemoveRange<T>(this ICollection<T> collection, IEnumerable<T> items)
 	{

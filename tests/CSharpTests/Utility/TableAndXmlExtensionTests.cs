@@ -60,10 +60,14 @@ public class TableAndXmlExtensionTests
 	}
 
 	[Fact]
-	public void RemoveRangeOfItemsRemovesOneOccurrenceEach()
+	public void ListsRemoveItemsAndTakePairs()
 	{
 		var files = new List<string> { "a", "b", "a", "c" };
 		files.RemoveRange(new[] { "a", "c", "x" });
 		Assert.Equal(new[] { "b", "a" }, files);
+
+		var bands = new List<Tuple<int, DateTime>>();
+		bands.Add(3, DateTime.MinValue);
+		Assert.Equal(Tuple.Create(3, DateTime.MinValue), bands.Single());
 	}
 }
