@@ -1,0 +1,20 @@
+using CSharpTests.H5Assist;
+
+namespace CSharpTests.PipeClient;
+
+/// <summary>Each test starts the real PipeServer.exe from 005's client and checks what comes back.</summary>
+public class PipeServerTests
+{
+    [Fact]
+    public void ReadHDF5ServesRowsUntilDisposed()
+    {
+        using var tmp = new TempH5();
+        using (var w = new global::H5Assist.H5Writer(tmp.File()))
+            w.WriteArray("Results/Depth", new float[,] { { 1, 2 }, { 3, 4 }, { 5, 6 } });
+        using (var reader = global::PipeClient.ReadHDF5.Launch(tmp.File(), "Results/Depth"))
+        {
+            Assert.Equal(new float[] { 3, 4, 5, 6 }, reader.ReadRows(1, 2));
+            Assert.Equal(new float[] { 1, 2 }, reader.ReadRows(0, 1));
+        }
+    }
+}
