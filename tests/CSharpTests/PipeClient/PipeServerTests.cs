@@ -17,4 +17,21 @@ public class PipeServerTests
             Assert.Equal(new float[] { 1, 2 }, reader.ReadRows(0, 1));
         }
     }
+
+    [Fact]
+    public void MissingServerFailsBeforeStartWithItsPath()
+    {
+        string dir = Directory.CreateTempSubdirectory("noserver").FullName;
+        global::PipeClient.Client.OverrideServerDirectory = dir;
+        try
+        {
+            var ex = Assert.Throws<Exception>(() => global::PipeClient.ReadHDF5.Launch("x.h5", "d"));
+            Assert.Contains(Path.Combine(dir, "PipeServer.exe"), ex.Message);
+        }
+        finally
+        {
+            global::PipeClient.Client.OverrideServerDirectory = null;
+            Directory.Delete(dir);
+        }
+    }
 }
