@@ -44,7 +44,7 @@ Public Structure TileCacheComputeOptions
 			ElseIf p = "Min" Then
 				dp.Add(New Tuple(Of String, Integer)(p, Integer.MinValue))
 			Else
-				dp.Add(New Tuple(Of String, Integer)(p, ArrayExtensionMethods.IndexOf(res.ProfileNames, p)))
+				dp.Add(New Tuple(Of String, Integer)(p, Array.IndexOf(res.ProfileNames, p)))
 			End If
 		Next
 
