@@ -133,7 +133,7 @@ Public Class RasterFileInfo
         ' Priority is optional and keeps -1 when the attribute is absent.
         If (hr.ExistsAsAttribute(Me.Groupname, "Priority")) Then hr.ReadAttributeScalar(Of Integer)(Me.Groupname, "Priority", Priority)
         If IO.File.Exists(Me.Filename) Then
-            Dim fullExtent As Extent = GDALRaster.GetFullNativeExtents(Me.Filename)
+            Dim fullExtent = GDALRaster.GetFullNativeExtents(Me.Filename)
             Extent = Converter.Convert(fullExtent)
             Using reader As New FloatTiffReader(Me.Filename)
                 Me.Cols = reader.GetImageWidth(0)
