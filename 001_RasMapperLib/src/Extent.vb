@@ -340,7 +340,7 @@ Public Class Extent
     ''' <summary>
     ''' Grown by its own amount on each side.
     ''' </summary>
-    Public Function Extend(left As Double, right As Double, bottom As Double, top As Double) As Extent
+    Public Function Extend(left As Double, right As Double, top As Double, bottom As Double) As Extent
         Return New Extent(_maxX + right, _minX - left, _maxY + top, _minY - bottom, MaxZ, MinZ, MaxM, MinM)
     End Function
 

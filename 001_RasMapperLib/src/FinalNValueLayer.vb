@@ -234,7 +234,7 @@ Public Class FinalNValueLayer
   End Sub
 
   ''' <summary>
-  ''' The n value of a land cover ID outside every calibration region.
+  ''' The base n value of a land cover, outside any region.
   ''' </summary>
   Public Function GetManningsN(landCoverID As Integer) As Single
     Return GetManningsFromTable(landCoverID, -1)

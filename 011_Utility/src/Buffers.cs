@@ -36,7 +36,7 @@ namespace Utility
 		}
 		//Fills array a with with value v
 		public static void ArraySetAll<T>(ref T[] a, T v, int count)
-			where T : unmanaged
+			where T : struct
 		{
 			EnsureArraySize(ref a, count);
 			IListExtensions.Fill(a, v);
@@ -369,7 +369,7 @@ namespace Utility
 		}
 
 		public static void ReplaceValue<T>(Span<T> sp, T from, T to)
-			where T : unmanaged, IEquatable<T>
+			where T : struct, IEquatable<T>
 		{
 			for (int i = 0; i < sp.Length; i++)
 			{
