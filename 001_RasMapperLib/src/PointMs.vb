@@ -295,38 +295,6 @@ Public Class PointMs
     ''' Adds points, leaving out the first and/or the last: used to join pieces that share their
     ''' end points.
     ''' </summary>
-    Public Overloads Sub Add(x As Double, y As Double, z As Double, m As Double)
-        Add(New PointM(x, y, z, m))
-    End Sub
-
-    ''' <summary>
-    ''' Reprojects the points in place (X and Y; Z and M are kept).
-    ''' </summary>
-    Public Sub Project(fromProjection As Geospatial.GDALAssist.Projection, toProjection As Geospatial.GDALAssist.Projection)
-        If Count = 0 OrElse fromProjection Is Nothing OrElse toProjection Is Nothing Then Return
-        Dim xy(Count * 2 - 1) As Double
-        For i = 0 To Count - 1
-            xy(2 * i) = Me(i).X
-            xy(2 * i + 1) = Me(i).Y
-        Next
-        Geospatial.GDALAssist.Projector.TransformPoints(fromProjection, toProjection, xy)
-        For i = 0 To Count - 1
-            Dim p = Me(i)
-            p.X = xy(2 * i)
-            p.Y = xy(2 * i + 1)
-            Me(i) = p
-        Next
-    End Sub
-
-    ''' <summary>
-    ''' Adds the first count points of parallel X and Y lists.
-    ''' </summary>
-    Public Overloads Sub AddRange(count As Integer, xs As IList(Of Double), ys As IList(Of Double))
-        For i = 0 To count - 1
-            Add(New PointM(xs(i), ys(i)))
-        Next
-    End Sub
-
     Public Overloads Sub AddRange(points As IList(Of PointM), skipFirst As Boolean, skipLast As Boolean)
         If points Is Nothing Then Return
         Dim first = If(skipFirst, 1, 0)
@@ -339,14 +307,6 @@ Public Class PointMs
     ''' <summary>
     ''' Adds points, leaving out each one that lies within tolerance (XY) of the last point held.
     ''' </summary>
-    ''' <summary>
-    ''' Adds the point unless it lies within tolerance of the last one.
-    ''' </summary>
-    Public Overloads Sub Add(pt As PointM, tolerance As Double)
-        If Count > 0 AndAlso Me(Count - 1).DistanceTo(pt) <= tolerance Then Return
-        Add(pt)
-    End Sub
-
     Public Overloads Sub AddRange(points As IList(Of PointM), tolerance As Double)
         If points Is Nothing Then Return
         For Each p In points
@@ -389,67 +349,6 @@ Public Class PointMs
     ''' Drops points closer than tolerance (XY) to the previous point kept. The last point always
     ''' stays, taking the place of the previous one kept if that one is too close.
     ''' </summary>
-    ''' <summary>
-    ''' Every crossing of these points' segments (A) with the other's (B), in segment order; result
-    ''' is cleared first.
-    ''' </summary>
-    Public Sub Intersections(other As IList(Of PointM), result As List(Of PointIntersect))
-        result.Clear()
-        For i = 0 To Count - 2
-            Dim a As New SegmentM(Me(i), Me(i + 1))
-            For j = 0 To other.Count - 2
-                Dim x, y, t1, t2 As Double
-                If a.IntersectPoint(New SegmentM(other(j), other(j + 1)), x, y, t1, t2, 0) Then
-                    result.Add(New PointIntersect(x, y, i, t1, j, t2))
-                End If
-            Next
-        Next
-    End Sub
-
-    ''' <summary>
-    ''' Cuts out the loops where the line crosses itself: the points between two crossing segments
-    ''' give way to the crossing point.
-    ''' </summary>
-    Public Sub TrimSelfIntersections()
-        Dim i = 0
-        While i < Count - 3
-            Dim a As New SegmentM(Me(i), Me(i + 1))
-            Dim cut = False
-            For j = Count - 2 To i + 2 Step -1
-                Dim x, y, t1, t2 As Double
-                If a.IntersectPoint(New SegmentM(Me(j), Me(j + 1)), x, y, t1, t2, 0) AndAlso t1 > 0 AndAlso t1 < 1 Then
-                    RemoveRange(i + 1, j - i)
-                    Insert(i + 1, New PointM(x, y))
-                    cut = True
-                    Exit For
-                End If
-            Next
-            If Not cut Then i += 1
-        End While
-    End Sub
-
-    ''' <summary>
-    ''' Points every spacing along the line, from its first point to its last, into result.
-    ''' </summary>
-    Public Sub Resample(spacing As Double, result As PointMs)
-        result.Clear()
-        If Count = 0 Then Return
-        result.Add(Me(0))
-        If spacing > 0 Then
-            Dim nextAt = spacing, walked = 0.0
-            For i = 0 To Count - 2
-                Dim seg As New SegmentM(Me(i), Me(i + 1))
-                Dim len = seg.Length
-                While len > 0 AndAlso nextAt < walked + len
-                    result.Add(seg.PointAtFraction((nextAt - walked) / len))
-                    nextAt += spacing
-                End While
-                walked += len
-            Next
-        End If
-        If Count > 1 AndAlso Not result(result.Count - 1).EqualXY(Me(Count - 1)) Then result.Add(Me(Count - 1))
-    End Sub
-
     Public Sub FilterXY(tolerance As Double)
         If Count < 3 Then Return
         Dim kept As New List(Of PointM)(Count) From {Me(0)}
