@@ -15,6 +15,7 @@ namespace Geospatial.Rasters
         public int PixelCount => Width * Height;
         static public bool IsNull(BlockSize b) { return b.Width == -1 && b.Height == -1; }
         public bool IsNull() { return IsNull(this); }
+        public bool IsSquare() { return Width == Height; }
 
         /// <summary>
         /// Height (rows) comes before width (columns) here, but the debugger shows width first.
