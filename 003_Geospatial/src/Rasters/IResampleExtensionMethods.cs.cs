@@ -99,6 +99,23 @@ namespace Geospatial.Rasters
             // Only float resamplers can be wrapped.
             return new TransformedResampler(ts, transformer);
         }
+
+        public static IResample<T> WithTransformer<T>(this IResample<T> res, ISpatialTransformer transformer) where T : unmanaged, IEquatable<T>
+        {
+            return new TransformedResampler<T>(res, transformer);
+        }
+
+        public static IResample<T> WithTransformer<T>(this IResample<T> res, IValueTransformer<T> transformer) where T : unmanaged, IEquatable<T>
+        {
+            return new ValueTransformedResampler<T>(res, transformer);
+        }
+        #endregion
+
+        #region Clipping
+        public static IResample<T> ClipTo<T>(this IResample<T> res, Extent validExtent) where T : unmanaged, IEquatable<T>
+        {
+            return new ClippedResampler<T>(res, validExtent);
+        }
         #endregion
     }
 }

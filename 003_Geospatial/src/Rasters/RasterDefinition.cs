@@ -1212,6 +1212,42 @@ namespace Geospatial.Rasters
             var ret = new RasterDefinition(Extent.UpperLeft, newCellSize, numTilesHigh, numTilesWide);
             return ret;
         }
+
+        /// <summary>
+        /// The overview levels below this raster, base level left out: level i has cell size
+        /// CellSize * 2^(i + 1) and the same upper-left corner, as the overview builders of
+        /// ExportEngine expect. The levels stop once one fits in a single tile of
+        /// Constants.DefaultTileSize cells; CreateFullPyramid goes on down to a single cell.
+        /// </summary>
+        public List<RasterDefinition> DefaultOverviews(OverviewBehavior behavior = OverviewBehavior.ModifyExtentAlwaysGrow)
+        {
+            var ret = new List<RasterDefinition>();
+            int stopSize = behavior == OverviewBehavior.CreateFullPyramid ? 1 : Constants.DefaultTileSize;
+            int rows = Rows, cols = Cols;
+            double cellSize = CellSize;
+            while (rows > stopSize || cols > stopSize)
+            {
+                rows = HalfCount(rows, behavior);
+                cols = HalfCount(cols, behavior);
+                cellSize *= 2;
+                // ModifyCellsize keeps the extent: the cells stretch over it instead of doubling.
+                double levelCellSize = behavior == OverviewBehavior.ModifyCellsize
+                    ? Math.Max(Width / cols, Height / rows) : cellSize;
+                ret.Add(new RasterDefinition(Extent.UpperLeft, levelCellSize, rows, cols));
+            }
+            return ret;
+        }
+
+        static int HalfCount(int count, OverviewBehavior behavior)
+        {
+            int half = behavior switch
+            {
+                OverviewBehavior.ModifyExtent => (int)Math.Round(count / 2.0, MidpointRounding.AwayFromZero),
+                OverviewBehavior.ModifyExtentAlwaysShrink => count / 2,
+                _ => (count + 1) / 2,
+            };
+            return Math.Max(1, half);
+        }
         #endregion
         #region "--------------- Metadata ---------------------------"
         public RasterDefinition Transform(ISpatialTransformer transformer)

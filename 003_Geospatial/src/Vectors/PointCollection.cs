@@ -376,6 +376,12 @@ namespace Geospatial.Vectors
             AssignBuffers(pts, null, null);
         }
 
+        /// <summary>Arrays read from a file: they are taken into lists once; z and m may be null.</summary>
+        protected void AssignBuffers(Point[] pts, double[] z, double[] m)
+        {
+            AssignBuffers(new List<Point>(pts), z == null ? null : new List<double>(z), m == null ? null : new List<double>(m));
+        }
+
         /// <summary>
         /// The point storage itself, not a copy. It is valid only until the collection next grows
         /// or shrinks, and it cannot be pinned.
@@ -407,6 +413,13 @@ namespace Geospatial.Vectors
         {
             PointCollection pc = new PointCollection(false, false);
             pc.AssignBuffers(points);
+            return pc;
+        }
+
+        public static PointCollection CreateWithBuffer(Point[] points, double[] z, double[] m)
+        {
+            PointCollection pc = new PointCollection(false, false);
+            pc.AssignBuffers(points, z, m);
             return pc;
         }
 

@@ -55,6 +55,13 @@ namespace Geospatial.Vectors
 			return pg;
 		}
 
+		public static Polygon CreateWithBuffer(Point[] points, double[] z, double[] m)
+		{
+			var pg = new Polygon();
+			pg.AssignBuffers(points, z, m);
+			return pg;
+		}
+
 		protected override void PointDataModified()
 		{
 			base.PointDataModified();

@@ -118,6 +118,13 @@ namespace Geospatial.Vectors
       return pl;
     }
 
+    public static Polyline CreateWithBuffer (Point[] points, double[] z, double[] m)
+    {
+      var pl = new Polyline ();
+      pl.AssignBuffers (points, z, m);
+      return pl;
+    }
+
     protected override void PointDataModified ()
     {
       base.PointDataModified ();
