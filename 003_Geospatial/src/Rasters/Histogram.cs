@@ -38,6 +38,8 @@ namespace Geospatial.Rasters
         /// Area per bin.
         /// </summary>
         public IReadOnlyList<double> BinArea { get { return _bins; } }
+        /// <summary>Area of one bin, as BinArea[index].</summary>
+        public double Bin(int index) { return _bins[index]; }
         public int BinCount { get { return _bins.Length; } }
 
         /// <summary>

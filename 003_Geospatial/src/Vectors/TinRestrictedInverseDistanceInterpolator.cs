@@ -139,6 +139,13 @@ namespace Geospatial.Vectors
 				return;
 			}
 
+			if (ExtrapolationMethod == TinExtrapolationMethod.NearestNeighbor)
+			{
+				bool aNearer = queryPoint.DistanceSquaredTo(_tin.Points[ed.APointIndex]) <= queryPoint.DistanceSquaredTo(_tin.Points[ed.BPointIndex]);
+				indexes = new[] { aNearer ? ed.APointIndex : ed.BPointIndex };
+				weights = new[] { 1.0 };
+				return;
+			}
 			if (ExtrapolationMethod == TinExtrapolationMethod.NearestSegmentLinear)
 			{
 				indexes = new[] { ed.APointIndex, ed.BPointIndex };

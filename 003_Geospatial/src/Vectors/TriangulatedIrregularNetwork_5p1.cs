@@ -18,6 +18,7 @@ namespace Geospatial.Vectors
         None,
         NearestSegmentLinear, // interpolate shortest path between nearest 2 points, or returns NoData
         NearestTriangleInverseDistance,  // interpolate nearest triangle to point, or returns NoData
+        NearestNeighbor, // takes the nearer end of the nearest perimeter edge, or returns NoData
     }
 
     /// <summary>
