@@ -634,6 +634,7 @@ namespace Geospatial.Vectors {
 			return new Segment(_points[ed.APointIndex], _points[ed.BPointIndex]);
 		}
 		public Segment GetEdgeSegment(int t, int e012) { return Edge(t, e012); }
+		public Segment GetEdgeSegment(EdgeDefinition ed) { return new Segment(_points[ed.APointIndex], _points[ed.BPointIndex]); }
 		public Segment Edge(int t, int e012) {
 			this.TriangleDefinition[t].EdgePoints(e012, out int p1, out int p2);
 			return new Segment(_points[p1], _points[p2]);
