@@ -302,16 +302,11 @@ namespace Geospatial.GDALAssist
         /// </summary>
         public SRSValidation IsValid()
         {
-            // Only these three validation codes are expected; any other code throws. GDAL also calls
-            // an SRS without any definition corrupt, but it has no WKT to export: that one is Lacking.
+            // Only these three validation codes are expected; any other code throws.
             int result = _srs.Validate();
             if (result == 0) return SRSValidation.Valid;
             else if (result == Ogr.OGRERR_UNSUPPORTED_SRS) return SRSValidation.Unsupported;
-            else if (result == Ogr.OGRERR_CORRUPT_DATA)
-            {
-                try { _srs.ExportToWkt(out _, null); } catch { return SRSValidation.Lacking; }
-                return SRSValidation.Corrupt;
-            }
+            else if (result == Ogr.OGRERR_CORRUPT_DATA) return SRSValidation.Corrupt;
             else throw new Exception("SpatialReference.Validate() produced an unexpected result.");
         }
 

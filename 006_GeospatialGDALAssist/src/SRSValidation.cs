@@ -2,18 +2,18 @@ namespace Geospatial.GDALAssist
 {
     /// <summary>
     /// The outcome of validating a projection's spatial reference (see <see cref="Projection.IsValid"/>).
-    /// NONE, Invalid and MISMATCH are the names some callers use for Valid (OGR's "no error"),
-    /// Corrupt and Unsupported.
+    /// The other names are those callers use: NONE is OGR's "no error"; Lacking and Invalid are an SRS
+    /// with no usable definition (GDAL judges an empty SRS corrupt); MISMATCH is one GDAL parsed with
+    /// warnings.
     /// </summary>
     public enum SRSValidation
     {
         Valid,
         Unsupported,
         Corrupt,
-        /// <summary>The spatial reference holds no definition at all (e.g. a raster without projection).</summary>
-        Lacking,
         NONE = Valid,
-        Invalid = Corrupt,
-        MISMATCH = Unsupported
+        MISMATCH = Unsupported,
+        Lacking = Corrupt,
+        Invalid = Corrupt
     }
 }

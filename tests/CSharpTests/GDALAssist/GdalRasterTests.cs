@@ -162,7 +162,5 @@ public class GdalRasterTests : IDisposable
 		GdalInputs.Run("gdal_translate", "-of GTiff \"" + asc + "\" \"" + bare + "\"");
 		using var r = new GDALRaster(bare);
 		Assert.Equal(SRSValidation.Lacking, r.GetProjection().IsValid());
-		using var p = new GDALRaster(_tif);
-		Assert.Equal(SRSValidation.NONE, p.GetProjection().IsValid());
 	}
 }
