@@ -78,6 +78,14 @@ public class DynamicMesh
 		return CellFaces.Count - 1;
 	}
 
+	/// <summary>Adds a cell bounded by the half edges, in order, putting it on the left of each.</summary>
+	public int AddCell(List<HalfEdge> halfEdges)
+	{
+		int c = AddCell();
+		foreach (var he in halfEdges) SetFaceCell(he, c, true);
+		return c;
+	}
+
 	/// <summary>Flags the node deleted; its faces must already be gone (see DeleteNodeCascade).</summary>
 	public virtual void DeleteNode(int nIdx)
 	{
@@ -110,6 +118,14 @@ public class DynamicMesh
 			if (HalfEdgeToCell(he) == cIdx) SetFaceCell(he, -1, false);
 		CellFaces[cIdx].Clear();
 		CellDeleted[cIdx] = true;
+	}
+
+	/// <summary>As DeleteCell, adding the cell's half edges, now without a cell, to exposed.</summary>
+	public void DeleteCell(int cIdx, ICollection<HalfEdge> exposed)
+	{
+		foreach (var he in CellFaces[cIdx])
+			if (HalfEdgeToCell(he) == cIdx) exposed?.Add(he);
+		DeleteCell(cIdx);
 	}
 
 	/// <summary>Deletes a face and then any node left without faces; the deleted half edges are added to removed.</summary>
@@ -150,6 +166,13 @@ public class DynamicMesh
 	{
 		for (int n = 0; n < NodeCount; n++)
 			if (!NodeDeleted[n] && _nodeFaces[n].Count == 0) DeleteNode(n);
+	}
+
+	/// <summary>Deletes those of the face's two nodes that no face uses any more.</summary>
+	public void DeleteNakedNodes(Duple<int> nodes)
+	{
+		if (!NodeDeleted[nodes.A] && _nodeFaces[nodes.A].Count == 0) DeleteNode(nodes.A);
+		if (!NodeDeleted[nodes.B] && _nodeFaces[nodes.B].Count == 0) DeleteNode(nodes.B);
 	}
 	#endregion
 
@@ -277,6 +300,9 @@ public class DynamicMesh
 	/// <summary>Puts cell on the left of he; with addToCell the half edge is also appended to the cell's list.</summary>
 	public void SetFaceCell(HalfEdge he, int cell, bool addToCell) => SetFaceCell(he.fIdx, he.orient, cell, addToCell);
 
+	/// <summary>Puts cell (or a negative tag) on the left of he without adding he to the cell's list.</summary>
+	public void SetFaceCell(HalfEdge he, int cell) => SetFaceCell(he, cell, false);
+
 	public void SetFaceCell(int fIdx, int side, int cell, bool addToCell)
 	{
 		var fc = FaceCells[fIdx];
@@ -377,6 +403,29 @@ public class DynamicMesh
 		}
 		return new Polygon(pts);
 	}
+
+	/// <summary>
+	/// Circumcentre of the cell: the mean of the circumcentres of each three consecutive corners
+	/// (exact for a cell whose corners lie on one circle, a triangle giving its own).
+	/// </summary>
+	public Point CellCircumcenter(int cIdx)
+	{
+		var pts = CellToNodes(cIdx).Select(n => NodePoints[n]).ToList();
+		int count = pts.Count;
+		if (count < 3) return new Point(pts.Average(p => p.X), pts.Average(p => p.Y));
+		int triangles = count == 3 ? 1 : count;
+		double x = 0, y = 0;
+		for (int i = 0; i < triangles; i++)
+		{
+			var c = Triangle.ComputeCircumCircle(pts[i], pts[(i + 1) % count], pts[(i + 2) % count]).Center;
+			x += c.X;
+			y += c.Y;
+		}
+		return new Point(x / triangles, y / triangles);
+	}
+
+	/// <summary>Segment of a half-edge, from the node it leaves to the node it reaches.</summary>
+	public Segment FaceSegment(HalfEdge he) => new Segment(NodePoints[HalfEdgeNodeBack(he)], NodePoints[HalfEdgeNodeForward(he)]);
 
 	/// <summary>Circumcentre of a cell's first three corners, pulled toward the centroid until it lies clearance of the cell's size inside it.</summary>
 	public Point CellNudgedCircumcenter(int cIdx, double clearance)
