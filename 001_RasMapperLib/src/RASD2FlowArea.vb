@@ -1307,7 +1307,7 @@ Public Class RASD2FlowArea
 		End If
 
 		Dim h5Variables = mannValueResampler.BaseVariables
-		Dim mannVegTypeVarIdx As Integer = h5Variables.IndexOf(Function(v) Geospatial.Rasters.Classifications.Classification.NameMatches(v.VariableName, "ManningsN"))
+		Dim mannVegTypeVarIdx As Integer = h5Variables.FirstIndexOf(Function(v) Geospatial.Rasters.Classifications.Classification.NameMatches(v.VariableName, "ManningsN"))
 		If mannVegTypeVarIdx = -1 Then
 			reporter.ReportError($"Could not load Manning's n information for associated layer {lcLayer.SourceFilename.InDoubleQuotes}")
 			Return False
@@ -1318,7 +1318,7 @@ Public Class RASD2FlowArea
 			faceMidsidePnts(i) = Utilities.Converter.Convert(mesh.FaceSegment(i).MidPoint)
 		Next
 		Dim mannFaceValues As Single() = New Single(faceMidsidePnts.Length - 1) {}
-		mannValueResampler.SamplePoints(faceMidsidePnts, mannVegTypeVarIdx, mannFaceValues)
+		mannFaceValues = mannValueResampler.SamplePoints(faceMidsidePnts, mannVegTypeVarIdx)
 		For i As Integer = 0 To faceMannN.Length - 1
 			Dim mannV = mannFaceValues(i)
 			' -9999, NaN and Single.MaxValue are all treated as no value and fall back to the
@@ -1337,7 +1337,7 @@ Public Class RASD2FlowArea
 		Next
 		' mannFaceValues, sized by face count, is reused as the output buffer for the cell
 		' samples.
-		mannValueResampler.SamplePoints(cellMidspointPnts, mannVegTypeVarIdx, mannFaceValues)
+		mannFaceValues = mannValueResampler.SamplePoints(cellMidspointPnts, mannVegTypeVarIdx)
 		For i As Integer = 0 To cellCenterMannN.Length - 1
 			Dim mannV = mannFaceValues(i)
 			If mannV = -9999 OrElse Single.IsNaN(mannV) OrElse mannV = Single.MaxValue Then
@@ -1773,7 +1773,7 @@ Public Class RASD2FlowArea
 				Dim mesh As MeshFV2D = Me.Mesh(meshIDX)
 				For cellIndex As Integer = 0 To mesh.NonVirtualCellCount - 1
 					Dim cell = mesh.Cell(cellIndex)
-					Dim newRow = meshPointTable.AddFeature(New Geospatial.Vectors.Point(cell.Point.X, cell.Point.Y))
+					Dim newRow = meshPointTable.AddFeature(New Point(cell.Point.X, cell.Point.Y))
 					newRow.Item(sMeshName) = meshName
 					newRow.Item(sindex) = cellIndex
 					newRow.Item(sminE) = cell.MinimumElevation
@@ -1799,7 +1799,7 @@ Public Class RASD2FlowArea
 				Dim cell = mesh.Cell(cellIndex)
 				pointms.Add(cell.Point.X, cell.Point.Y)
 			Next
-			Dim mp = New Geospatial.Vectors.MultiPoint(pointms)
+			Dim mp = New MultiPoint(pointms)
 			Dim newRow = meshPointTable.AddFeature(mp)
 			newRow.Item(sMeshName) = meshName
 		Next
@@ -2505,7 +2505,7 @@ Public Class RASD2FlowArea
 			Dim mesh = Me.Mesh(fid)
 			Dim pgon = Geometry.MeshPerimeters.Polygon(fid)
 
-			If Not Geospatial.Vectors.Polygon.IsValidPolygon(pgon) Then Continue For
+			If Not Geospatial.Vectors.Polygon.IsValidPolygon(Utilities.Converter.Convert(pgon)) Then Continue For
 			Dim tin = Geometry.MeshPerimeters.GetDevelopmentTin(fid)
 
 			' One contained point is enough to flag the mesh.

@@ -26,6 +26,11 @@ Namespace Utilities
         End Function
 
         <Extension()>
+        Public Function Convert(pt As Point2Double) As GV.Point
+            Return New GV.Point(pt.X, pt.Y)
+        End Function
+
+        <Extension()>
         Public Function Convert(pt As GV.Point) As PointM
             Return New PointM(pt.X, pt.Y)
         End Function

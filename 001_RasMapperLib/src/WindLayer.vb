@@ -401,7 +401,7 @@ Public Class WindLayer
                 End If
 
                 Select Case src1
-                  Case MeteorologyGriddedSource.DssFile
+                  Case MeteorologyGriddedSource.DSS
                         Dim dssFilename As String = h5r.TryReadStringAttributeScalar(HDFWindDirectionGroupName, "DSS Filename", "")
                         ' A relative DSS filename is resolved against the RAS Mapper file's
                         ' location.
