@@ -261,9 +261,9 @@ Public Class DSSRasterLayer
                 Else
                     Geospatial.Rasters.RasterOperations.Resample(
                         dssGridNativeRaster.Convert(),
-                        gridd.AsMemory,
+                        gridd,
                         New ResampleArgs(raster.Convert),
-                        values.AsMemory)
+                        values)
                 End If
             Next
         End Using
