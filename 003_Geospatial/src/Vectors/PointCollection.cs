@@ -1148,6 +1148,21 @@ namespace Geospatial.Vectors
                 AddRange(streamed);
         }
 
+        /// <summary>Writes the X,Y pairs as StreamIn reads them (see Stream).</summary>
+        public void StreamOut(BinaryWriter bw)
+        {
+            Stream(bw);
+        }
+
+        /// <summary>A hash of the X,Y values in order.</summary>
+        public int GetDataHash()
+        {
+            int code = Count;
+            for (int i = 0; i < Count; i++)
+                code = HashCode.Combine(code, this[i].X, this[i].Y);
+            return code;
+        }
+
         public static void StreamIn(BinaryReader br, IList<Point> points)
         {
             double[] buffer = Pipe.ReadArray<double>(br);
@@ -1226,6 +1241,15 @@ namespace Geospatial.Vectors
         /// This equals the point count, because the wrapper reads the same list.
         /// </summary>
         public int Count => Points.Count;
+
+        /// <summary>True when both hold the same number of points, equal in X and Y in order.</summary>
+        public bool EqualsXY(PointCollection other)
+        {
+            if (other == null || other.Count != Count) return false;
+            for (int i = 0; i < Count; i++)
+                if (!this[i].EqualXY(other[i])) return false;
+            return true;
+        }
 
         public bool IsReadOnly => ((IList<Point>)Points).IsReadOnly;
 
