@@ -8,6 +8,10 @@ public class OperationResult
 {
 	public bool Result { get; set; } = true;
 
+	public OperationResult() { }
+
+	public OperationResult(bool result) => Result = result;
+
 	public List<Message> Messages { get; private set; } = [];
 
 	public void AddMessage(Message message) => Messages.Add(message);

@@ -28,8 +28,13 @@ public class NoHandlePool<T>
 
 	public T Rent() => Acquire();
 
+	/// <summary>
+	/// Returns an item for reuse; a null item (what a failed cast hands back) is not kept.
+	/// </summary>
 	public void Return(T item)
 	{
+		if (item is null)
+			return;
 		if (_items.Count < MaxResidentAllowed)
 			_items.Add(item);
 		else
@@ -50,6 +55,11 @@ public class Pool<T>
 	}
 
 	public int MaxResidentAllowed { get => _items.MaxResidentAllowed; set => _items.MaxResidentAllowed = value; }
+
+	/// <summary>
+	/// Called with each returned object that the pool does not keep.
+	/// </summary>
+	public Action<T> OnEvicted { get => _items.OnEvicted; set => _items.OnEvicted = value; }
 
 	public PoolHandle<T> Acquire() => new(this, _items.Acquire());
 
