@@ -1,0 +1,29 @@
+''' <summary>
+''' The wind layer of a plan that has been run: the wind comes with its results, so the
+''' meteorology groups of the plan are not read.
+''' </summary>
+Public Class ResultWindLayer
+    Inherits WindLayerNew
+
+    Public ReadOnly Property Results As RASResults
+
+    Public Sub New(res As RASResults)
+        Results = res
+    End Sub
+End Class
+
+''' <summary>
+''' A wind layer that blows the same velocity (vx, vy) everywhere and at all times.
+''' </summary>
+Public Class ConstantWindLayer
+    Inherits WindLayer
+
+    Public ReadOnly Property Vx As Single
+    Public ReadOnly Property Vy As Single
+
+    Public Sub New(name As String, vx As Single, vy As Single)
+        SetDisplayName(name)
+        Me.Vx = vx
+        Me.Vy = vy
+    End Sub
+End Class
