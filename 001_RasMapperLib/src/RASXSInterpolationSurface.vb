@@ -694,11 +694,11 @@ Public Class RASXSInterpolationSurface
     End Function
 
     ''' <summary>
-    ''' Only the outer ring of the first hull part is kept; holes and further parts are dropped.
+    ''' The ring of the TIN's perimeter edges; holes are not kept.
     ''' </summary>
     Private Function InterpolationSurfaceAsPolygon(ByVal surfaceTin As Tin) As Polygon
         Dim hull = Utilities.Converter.Convert(surfaceTin).GetPolygonHull()
-        Dim underlying = Utilities.Converter.Convert(hull(0).OuterRing.Polygon)
+        Dim underlying = Utilities.Converter.Convert(hull)
         Return underlying
     End Function
 

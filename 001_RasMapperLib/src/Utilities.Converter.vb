@@ -25,6 +25,18 @@ Namespace Utilities
             Return New GV.Point(pt.X, pt.Y)
         End Function
 
+        ''' <summary>
+        ''' The same triangles over the same points (X and Y).
+        ''' </summary>
+        <Extension()>
+        Public Function Convert(tin As Tin) As GV.Tin
+            Dim tris(tin.TriangleCount() - 1, 2) As Integer
+            For t = 0 To tin.TriangleCount() - 1
+                tin.TrianglePoints(t, tris(t, 0), tris(t, 1), tris(t, 2))
+            Next
+            Return New GV.Tin(Convert(tin.Points()), tris)
+        End Function
+
         <Extension()>
         Public Function Convert(pt As Point2Double) As GV.Point
             Return New GV.Point(pt.X, pt.Y)
