@@ -925,7 +925,7 @@ Public Class RASD2FlowArea
 						Return False
 					End If
 
-					Dim faceProfileHydraulicTable = New Geospatial.MeshTools.ProfileHydraulicPropertiesTable(faceInternalProfile,
+					Dim faceProfileHydraulicTable = New ProfileHydraulicPropertiesTable(faceInternalProfile,
 								FaceElevAreaTol,
 								FaceAreaConveyanceRatioTol, faceLaminarDepth,
 								False)

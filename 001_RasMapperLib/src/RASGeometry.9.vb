@@ -53,7 +53,7 @@ Partial Public Class RASGeometry
 
         ' Without a project projection, no points are transformed, and the raster is read as if it
         ' shares the geometry's coordinates.
-        If GDALAssist.SharedData.SRSProjection Is Nothing Then
+        If SharedData.SRSProjection Is Nothing Then
             'We should assume that the raster is actually in the same projection system, and write
             'a message if there is no overlap with the raster.
             projectingTo = Nothing
@@ -61,7 +61,7 @@ Partial Public Class RASGeometry
             prog.ReportWarning("No RasMapper projection set. Cannot warp input data, treating it like it's in the same projection as your project/geometry.")
         Else
             readFromProj = nativeProjection
-            projectingTo = GDALAssist.SharedData.SRSProjection
+            projectingTo = SharedData.SRSProjection
             ' Both projections are cleared together, so each later transform runs only when both
             ' are set.
             If readFromProj Is Nothing OrElse readFromProj.IsValid = SRSValidation.Invalid Then

@@ -404,11 +404,11 @@ Public Class TerrainComputable
 
         If _projectProjection Is Nothing OrElse fileProjection Is Nothing Then Return zScaleFactor
 
-        Dim projectUnitsString = _projectProjection.GetSanitizedLinearUnitName.ToLowerInvariant
+        Dim projectUnitsString = _projectProjection.GetHorizDatumUnits.ToLowerInvariant
         Dim projectIsMeters = CheckForMeters(projectUnitsString)
         Dim projectIsFt = CheckForFeet(projectUnitsString)
 
-        Dim fileProjectUnitsString = fileProjection.GetSanitizedLinearUnitName.ToLowerInvariant
+        Dim fileProjectUnitsString = fileProjection.GetHorizDatumUnits.ToLowerInvariant
         Dim fileIsMeters = CheckForMeters(fileProjectUnitsString)
         Dim fileIsFt = CheckForFeet(fileProjectUnitsString)
 

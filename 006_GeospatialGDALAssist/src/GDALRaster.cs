@@ -1817,6 +1817,12 @@ namespace Geospatial.GDALAssist
             }
         }
 
+        public static Projection GetProjection(string filename) => Metadata.GetProjectionInfo(filename);
+        public static void SetProjection(string filename, Projection projection) => Metadata.SetProjectionInfo(filename, projection);
+        public static double[] GetLocation(string filename) => Metadata.GetLocationInfo(filename);
+        public static void SetLocation(string filename, double[] geoTransform) => Metadata.SetLocationInfo(filename, geoTransform);
+        public static void SetLocation(string filename, RasterDefinition rdef) => Metadata.SetLocationInfo(filename, rdef.MinX, rdef.MaxY, rdef.CellSize);
+
         public static void TransferProjectionInformation(string fromFile, string toFile)
         {
             using (GDALRaster fromRas = new GDALRaster(fromFile, Access.GA_ReadOnly))
