@@ -57,6 +57,7 @@ namespace Geospatial
         /// 3.14159.
         /// </summary>
         public const double RadiansPerDegree = 0.01745329252;
+        public const string DEFAULT_ROOT_DIRECTORY = "/";
     }
 
     /// <summary>
