@@ -12,6 +12,31 @@ namespace Geospatial.Rasters
         /// Uses the integer blend, not the float one, so results can differ from the float
         /// overloads by rounding.
         /// </summary>
+        /// <summary>
+        /// Copies ARGB pixels (alpha in the high byte) from source to destination with red, green
+        /// and blue multiplied by alpha / 255, rounded, as a premultiplied BGRA image wants them.
+        /// </summary>
+        public static void CopyAndPremultiply(Span<int> source, Span<int> destination)
+        {
+            if (destination.Length < source.Length)
+                throw new ArgumentException("Destination is smaller than source.");
+
+            for (int i = 0; i < source.Length; i++)
+            {
+                uint px = (uint)source[i];
+                uint a = px >> 24;
+                if (a == 255)
+                {
+                    destination[i] = (int)px;
+                    continue;
+                }
+                uint r = ((px >> 16) & 0xFF) * a + 127;
+                uint g = ((px >> 8) & 0xFF) * a + 127;
+                uint b = (px & 0xFF) * a + 127;
+                destination[i] = (int)((a << 24) | ((r / 255) << 16) | ((g / 255) << 8) | (b / 255));
+            }
+        }
+
         public static void MergeColorBuffers(int[] bufA, int[] bufBInOut)
         {
             MergeColorBuffers_IntegerSpace(bufA, bufBInOut);

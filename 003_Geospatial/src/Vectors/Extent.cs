@@ -49,6 +49,14 @@ namespace Geospatial.Vectors
 		}
 
 		/// <summary>
+		/// True when any bound is an infinity, as in Infinite, which a selection takes for "everything".
+		/// </summary>
+		public bool IsInfinite()
+		{
+			return double.IsInfinity(MinX) || double.IsInfinity(MaxX) || double.IsInfinity(MinY) || double.IsInfinity(MaxY);
+		}
+
+		/// <summary>
 		/// The MinX bound of this Extent.
 		/// </summary>
 		public readonly double MinX;
@@ -227,6 +235,14 @@ namespace Geospatial.Vectors
 			: this(upperLeft.X, lowerRight.X, lowerRight.Y, upperLeft.Y) { }
 
 		/// <summary>
+		/// The extent spanned by two opposite corners given in any order (a dragged rectangle).
+		/// </summary>
+		public static Extent FromUnsortedPoints(Point a, Point b)
+		{
+			return new Extent(Math.Min(a.X, b.X), Math.Max(a.X, b.X), Math.Min(a.Y, b.Y), Math.Max(a.Y, b.Y));
+		}
+
+		/// <summary>
 		/// Extent with Left = 0, Right = 1, Bot = 0, Top = 1
 		/// </summary>
 		public static Extent UnitExtent()
@@ -388,6 +404,15 @@ namespace Geospatial.Vectors
 		public bool Overlaps(Extent other)
 		{
 			return Overlaps(other.MinX, other.MaxX, other.MinY, other.MaxY);
+		}
+
+		/// <summary>
+		/// True when some part of the segment lies inside or on this extent; a segment whose box
+		/// overlaps but which passes by a corner is false. The segment is not changed.
+		/// </summary>
+		public bool Overlaps(ref Segment segment)
+		{
+			return segment.Intersects(this);
 		}
 
 		public bool MBROverlaps(IExtent other)

@@ -16,7 +16,7 @@ namespace Geospatial.Vectors
     /// Provides a way to specify 2D point lists 
     /// </summary>
     [System.Diagnostics.DebuggerDisplay("{Count} Points")]
-    public class PointCollection : IList<Point>, IReadOnlyList<Point>, IExtent, IMutableSpatialVersion
+    public class PointCollection : IList<Point>, IReadOnlyList<Point>, IExtent, IMutableSpatialVersion, IPointCollection, ISpatiallyIndexedPointCollection
     {
         #region Construction
 
@@ -71,6 +71,19 @@ namespace Geospatial.Vectors
         public PointCollection(IEnumerable<Point> points)
         {
             this._points = points.ToList();
+            Initialize();
+        }
+
+        /// <summary>
+        /// Construct a collection from paired coordinate lists: point i is (xs[i], ys[i]).
+        /// </summary>
+        public PointCollection(IReadOnlyList<double> xs, IReadOnlyList<double> ys)
+        {
+            if (xs.Count != ys.Count)
+                throw new ArgumentException("The x and y lists differ in length.");
+            _points = new List<Point>(xs.Count);
+            for (int i = 0; i < xs.Count; i++)
+                _points.Add(new Point(xs[i], ys[i]));
             Initialize();
         }
 
@@ -1271,6 +1284,23 @@ namespace Geospatial.Vectors
         public IReadOnlyList<Point4D> Point4D => LazyThreadsafe<IReadOnlyList<Point4D>>.AllocateOnce(ref _p4d, this, () => new VirtualPoint4DCollection(this));
 
         public virtual Extent Extent => this.ComputeExtent();
+
+        /// <summary>
+        /// The point indices binned by location, built from the points as they are now.
+        /// </summary>
+        public Geospatial.DataStructures.SpatialIndex<int> PointSpatialIndex
+        {
+            get
+            {
+                Extent ext = Extent;
+                if (Count == 0 || ext.IsNull())
+                    return Geospatial.DataStructures.SpatialIndex<int>.DefaultSpatialIndex();
+                var index = new Geospatial.DataStructures.SpatialIndex<int>(ext, Count);
+                for (int i = 0; i < Count; i++)
+                    index.Add(this[i], i);
+                return index;
+            }
+        }
 
         #endregion IList<Point> Members
     }
