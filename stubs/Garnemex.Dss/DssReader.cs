@@ -30,6 +30,11 @@ namespace Garnemex.Dss
 
         public string Filename { get; }
 
+        /// <summary>This stand-in's text format has one version.</summary>
+        public const int FileFormatVersion = 1;
+
+        public int GetDSSFileVersion() => FileFormatVersion;
+
         public DssReader(string filename, MethodID method, LevelID level) : this(filename, 0)
         {
         }

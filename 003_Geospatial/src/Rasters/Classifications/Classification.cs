@@ -46,6 +46,9 @@ namespace Geospatial.Rasters.Classifications
             _classes[id] = name;
         }
 
+        /// <summary>Adds the class at id, or replaces the name already there.</summary>
+        public void Set(int id, string name) => _classes[id] = name;
+
         public static void AddRangeAsAvailableIDs(IClassification cls, IList<string> classNames)
         {
             // Upper limit for the search. idTest carries over between names, so each search

@@ -560,15 +560,3 @@ public class SlopingMeshMap : MeshMap
 	}
 	#endregion
 }
-
-
-
-/// <summary>
-/// Destination rasters for the x and y components and the magnitude of a vector result.
-/// </summary>
-public class VectorMeshOutputs
-{
-	public Memory<float> OutputVx { get; set; }
-	public Memory<float> OutputVy { get; set; }
-	public Memory<float> OutputMagnitude { get; set; }
-}
