@@ -634,7 +634,7 @@ Public Class InterpolatedLayer
             End Using
             Dim compressed(mergedHist.BinCount - 1) As Long 'Counts converted to floating point integers per unit area
             For i = 0 To mergedHist.BinCount - 1
-                compressed(i) = CLng(mergedHist.Bin(i) / destCellArea)
+                compressed(i) = CLng(mergedHist(i) / destCellArea)
             Next
             Dim destBucket(mergedHist.BinCount - 1) As Integer 'Final output bucket counts (this will have been rescaled to the size of Int32
             Dim maxCount As Long = compressed.Max

@@ -25,6 +25,27 @@ Public Class Profile
         MyBase.New(capacity)
     End Sub
 
+    ''' <summary>
+    ''' Cut line the profile lies along (RASXS.GetProfile sets it). Its stations are read as the
+    ''' distance along this line from its start.
+    ''' </summary>
+    Public Property MainCutLine As Polyline
+
+    ''' <summary>Length of the cut line from end to end.</summary>
+    Public Function GetObsveredXSEndToEndDistanceFromInterpolatedPoint(pt As PointM) As Double
+        Return MainCutLine.CumulativeSegmentLengths().Last()
+    End Function
+
+    ''' <summary>Elevation of the profile at the station of the cut line's point nearest pt.</summary>
+    Public Function GetHeightOnLeafs(pt As PointM) As Double
+        Return InterpolateY(MainCutLine.DistanceAlong(MainCutLine.NearestPointOnPolyline(pt)))
+    End Function
+
+    ''' <summary>Distance from pt to the cut line.</summary>
+    Public Function GetDistanceOnLeaf(pt As PointM) As Double
+        Return BreakLine.Offset(MainCutLine, pt)
+    End Function
+
     Public Overloads Function MinElevation() As Single
         Return MinY()
     End Function

@@ -283,7 +283,7 @@ Public Class RASEventConditions
         Else
             If SharedData.DebugMode Then prog.ReportMessage("DEBUG: No Wind data found to process.")
             Using hf As New H5Writer(SourceFilename)
-                RasMapperLib.WindLayer.EnsureClean(hf)
+                WindLayerNew.EnsureClean(hf)
             End Using
         End If
 

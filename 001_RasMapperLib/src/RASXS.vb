@@ -2686,7 +2686,9 @@ Public Class RASXS
     Public Function GetProfile(xsid As Integer) As Profile Implements IHasProfileProperties.GetProfile
         Dim pi As IProfileInfo = GetProfileProperties(xsid)
         If pi Is Nothing Then Return Nothing
-        Return pi.GetProfile()
+        Dim pf As Profile = pi.GetProfile()
+        If pf IsNot Nothing Then pf.MainCutLine = GetPolyline(xsid)
+        Return pf
     End Function
 
     ''' <summary>

@@ -19,6 +19,11 @@ namespace Geospatial.Vectors
         NearestSegmentLinear, // interpolate shortest path between nearest 2 points, or returns NoData
         NearestTriangleInverseDistance,  // interpolate nearest triangle to point, or returns NoData
         NearestNeighbor, // takes the nearer end of the nearest perimeter edge, or returns NoData
+        /// <summary>
+        /// Named by the met-station layer; nothing in this library defines it, so the TIN
+        /// interpolators throw NotSupportedException for points outside the triangulation.
+        /// </summary>
+        MaximumUpstreamElevation,
     }
 
     /// <summary>
