@@ -187,6 +187,25 @@ namespace Geospatial.Rasters
         public static unsafe void ComputeHillShadeUnsafe(RasterDefinition raster, float[] values, byte alpha, float altitude_deg, float azimuth_deg, float zfactor, int[] outputGreyscaleBuffer,
             Utility.ParallelizationIntent intent = Utility.ParallelizationIntent.ParallelFor)
         {
+            fixed (float* ptrV = values)
+            fixed (int* ptrO = outputGreyscaleBuffer)
+                ComputeHillShadeUnsafe(raster, ptrV, alpha, altitude_deg, azimuth_deg, zfactor, RasterExtensionMethods.DefaultNoDataValue, ptrO, intent);
+        }
+
+        /// <summary>
+        /// The same shading over memory buffers, with noDataValue marking the cells without data.
+        /// </summary>
+        public static unsafe void ComputeHillShadeUnsafe(RasterDefinition raster, Memory<float> values, byte alpha, float altitude_deg, float azimuth_deg, float zfactor, float noDataValue, Memory<int> outputGreyscaleBuffer,
+            Utility.ParallelizationIntent intent = Utility.ParallelizationIntent.ParallelFor)
+        {
+            using var pinV = values.Pin();
+            using var pinO = outputGreyscaleBuffer.Pin();
+            ComputeHillShadeUnsafe(raster, (float*)pinV.Pointer, alpha, altitude_deg, azimuth_deg, zfactor, noDataValue, (int*)pinO.Pointer, intent);
+        }
+
+        private static unsafe void ComputeHillShadeUnsafe(RasterDefinition raster, float* ptrV, byte alpha, float altitude_deg, float azimuth_deg, float zfactor, float noDataValue, int* ptrO,
+            Utility.ParallelizationIntent intent)
+        {
             float cellSize = (float)raster.CellSize;
 
             float invcellsize8 = (1.0f / cellSize) * 0.125f;
@@ -205,15 +224,14 @@ namespace Geospatial.Rasters
 
             int rows = raster.Rows;
             int cols = raster.Cols;
+            var outputGreyscaleBuffer = new Span<int>(ptrO, rows * cols);
 
             // Same little-endian packing as in ComputeHillShade: alpha ends up in the top byte.
             byte* bPtr = stackalloc byte[4] { 0, 0, 0, alpha };
 
             int alphaBlack = *((int*)bPtr);
 
-            fixed (float* ptrV = values)
             {
-                fixed (int* ptrO = outputGreyscaleBuffer)
                 {
                     // A lambda cannot use locals declared by fixed, so the pointers are copied
                     // into ordinary locals. They stay valid only inside the fixed blocks, and both
@@ -236,14 +254,14 @@ namespace Geospatial.Rasters
                             float cell8 = tmpV[cellIdx + cols];
                             float cell9 = tmpV[cellIdx + cols + 1];
 
-                            if (cell1 != RasterExtensionMethods.DefaultNoDataValue &&
-                                cell2 != RasterExtensionMethods.DefaultNoDataValue &&
-                                cell3 != RasterExtensionMethods.DefaultNoDataValue &&
-                                cell4 != RasterExtensionMethods.DefaultNoDataValue &&
-                                cell6 != RasterExtensionMethods.DefaultNoDataValue &&
-                                cell7 != RasterExtensionMethods.DefaultNoDataValue &&
-                                cell8 != RasterExtensionMethods.DefaultNoDataValue &&
-                                cell9 != RasterExtensionMethods.DefaultNoDataValue)
+                            if (cell1 != noDataValue &&
+                                cell2 != noDataValue &&
+                                cell3 != noDataValue &&
+                                cell4 != noDataValue &&
+                                cell6 != noDataValue &&
+                                cell7 != noDataValue &&
+                                cell8 != noDataValue &&
+                                cell9 != noDataValue)
                             {
                                 float nw_x = cell3 + cell6 + cell6 + cell9 - (cell1 + cell4 + cell4 + cell7);
                                 float nw_y = cell7 + cell8 + cell8 + cell9 - (cell1 + cell2 + cell2 + cell3);
@@ -322,8 +340,8 @@ namespace Geospatial.Rasters
 
             if (rows > 2)
             {
-                System.Buffer.BlockCopy(outputGreyscaleBuffer, (cols) * sizeof(int), outputGreyscaleBuffer, 0, cols * sizeof(int));
-                System.Buffer.BlockCopy(outputGreyscaleBuffer, (cols) * (rows - 2) * sizeof(int), outputGreyscaleBuffer, (cols) * (rows - 1) * sizeof(int), cols * sizeof(int));
+                outputGreyscaleBuffer.Slice(cols, cols).CopyTo(outputGreyscaleBuffer.Slice(0, cols));
+                outputGreyscaleBuffer.Slice(cols * (rows - 2), cols).CopyTo(outputGreyscaleBuffer.Slice(cols * (rows - 1), cols));
             }
 
             if (cols > 2)

@@ -1186,6 +1186,16 @@ namespace Geospatial.Vectors
       return new PointOnPolyline (Points.First (), 0, 0);
     }
 
+    /// <summary>
+    /// The end of the line nearer to pt; the first end when both are as near.
+    /// </summary>
+    public PointOnPolyline NearestEndpoint (Point pt)
+    {
+      var first = FirstPointOnPolyline ();
+      var last = LastPointOnPolyline ();
+      return last.Point.DistanceTo (pt) < first.Point.DistanceTo (pt) ? last : first;
+    }
+
     public PointOnPolyline LastPointOnPolyline ()
     {
       // The end is expressed as fraction 1 of the last segment, since there is no segment that

@@ -242,6 +242,9 @@ namespace Geospatial.Vectors
             return Math.Atan2(sin, cos);
         }
 
+        /// <summary>Signed angle in degrees from this vector to other, counter-clockwise positive.</summary>
+        public double AngleBetween(Vector other) { return AngleBetween(this, other); }
+
         /// <summary>Signed angle in radians from this vector to other, counter-clockwise positive.</summary>
         public double AngleBetweenRads(Vector other) { return AngleBetweenRads(this, other); }
 

@@ -39,6 +39,22 @@ namespace CSharpTests.Geospatial
         }
 
         [Fact]
+        public void Hillshade_over_memory_takes_the_given_no_data_value()
+        {
+            // 5 x 5 slope rising to the east; the corner cell holds the no-data value -1.
+            var raster = new RasterDefinition(new Point(0, 5), 1, 5, 5);
+            var values = new float[25];
+            for (int i = 0; i < 25; i++) values[i] = i % 5;
+            values[0] = -1;
+            var shade = new int[25];
+            HillshadeOperations.ComputeHillShadeUnsafe(raster, values.AsMemory(), 200, 45, 315, 1, -1f, shade.AsMemory(),
+                global::Utility.ParallelizationIntent.Serial);
+            Assert.Equal(0, shade[1 * 5 + 1]);   // touches the no-data corner
+            Assert.NotEqual(0, shade[3 * 5 + 3] >>> 24);
+            Assert.Equal(shade[3 * 5 + 3], shade[4 * 5 + 4]); // border copies the interior
+        }
+
+        [Fact]
         public void PointSpatialIndex_finds_points_after_an_edit_through_IPointCollection()
         {
             var line = new Polyline(new PointCollection(new[] { 0.0, 10, 20 }, new[] { 0.0, 0, 5 }));
