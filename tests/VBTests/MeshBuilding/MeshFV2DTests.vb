@@ -1,0 +1,27 @@
+Imports RasMapperLib
+Imports Xunit
+
+Namespace MeshBuilding
+
+    Public Class MeshFV2DTests
+
+        <Fact>
+        Public Sub MeshFromPerimeterAndCellCentresCoversThePerimeter()
+            Dim perimeter As New Polygon(New PointMs({New PointM(0, 0), New PointM(30, 0), New PointM(30, 20), New PointM(0, 20), New PointM(0, 0)}))
+            Dim centres As New PointMs()
+            For Each y In {5.0, 15.0}
+                For Each x In {5.0, 15.0, 25.0}
+                    centres.Add(New PointM(x, y))
+                Next
+            Next
+            Dim mesh As New MeshFV2D(perimeter, centres)
+            Assert.True(mesh.MeshCompletionState = RasMapperLib.Mesh.MeshStatus.Complete, mesh.StatusMessage)
+            Assert.Equal(6, mesh.NonVirtualCellCount)
+            Dim areas = mesh.ComputeAllCellAreas()
+            Assert.Equal(600.0, areas.Take(6).Sum(Function(a) CDbl(a)), 3)
+            Assert.All(areas.Take(6), Sub(a) Assert.Equal(100.0, a, 3))
+        End Sub
+
+    End Class
+
+End Namespace
