@@ -20,6 +20,22 @@ Namespace MeshBuilding
             Dim areas = mesh.ComputeAllCellAreas()
             Assert.Equal(600.0, areas.Take(6).Sum(Function(a) CDbl(a)), 3)
             Assert.All(areas.Take(6), Sub(a) Assert.Equal(100.0, a, 3))
+
+            ' Saved to a geometry .hdf and read back, the mesh keeps its cells and faces.
+            Dim dir = IO.Directory.CreateTempSubdirectory("vbmesh").FullName
+            Try
+                Dim file = IO.Path.Combine(dir, "g01.hdf")
+                Using hw As New H5Assist.VB.H5Writer(file)
+                    mesh.SaveMesh(hw, "Area 1", "15Dec2026 05:00:00")
+                End Using
+                Dim back As New MeshFV2D(file, "Area 1")
+                Assert.True(back.MeshCompletionState = RasMapperLib.Mesh.MeshStatus.Complete, back.StatusMessage)
+                Assert.Equal(mesh.CellCount, back.CellCount)
+                Assert.Equal(mesh.FaceCount, back.FaceCount)
+                Assert.Equal(areas, back.ComputeAllCellAreas())
+            Finally
+                IO.Directory.Delete(dir, True)
+            End Try
         End Sub
 
     End Class
