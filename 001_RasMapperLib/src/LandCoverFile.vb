@@ -92,7 +92,7 @@ Partial Public Class LandCoverFile
 #End Region
 
     Public Sub New(fileName As String, restrictToExtent As Extent, projectProjection As Projection)
-        Filename = fileName
+        Me.Filename = fileName
         ShortName = System.IO.Path.GetFileName(fileName)
         _projectProjection = projectProjection
         If Extent.IsValid(restrictToExtent) Then
