@@ -106,9 +106,9 @@ Partial Public Class RASGeometry
     Private _terrainLayername As String
     Private _terrain As TerrainLayer
 
-    Public Layers As List(Of Layer)
-    Public OnlyDataLayers As HashSet(Of Layer)
-    Public Groups As List(Of GroupLayer)
+    Public Layers As New List(Of Layer)
+    Public OnlyDataLayers As New HashSet(Of Layer)
+    Public Groups As New List(Of GroupLayer)
 
     Private Shared RenderRank As IList(Of Type)
 
