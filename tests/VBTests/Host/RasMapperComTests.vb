@@ -1,0 +1,120 @@
+Imports System.Text
+Imports RasMapperLib
+Imports RasMapperLib.Scripting
+Imports Utility.Progress
+Imports Xunit
+
+Namespace Host
+
+    ''' <summary>
+    ''' The entry points a host application calls, each through RasMapperCom on files the test makes.
+    ''' </summary>
+    Public Class RasMapperComTests
+
+        Private Shared Function NewDir() As String
+            Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), $"host_{Guid.NewGuid():N}")
+            IO.Directory.CreateDirectory(dir)
+            Return dir
+        End Function
+
+        Private Shared Function MakeGeometry(dir As String) As String
+            Dim g = IO.Path.Combine(dir, "g.g01.hdf")
+            Command.ParseExecute({"CreateGeometry", "GeometryFilename=" & g, "Title=Demo", "UnitSystem=si"}, ProgressReporter.BuildString(New StringBuilder))
+            Return g
+        End Function
+
+        <Fact>
+        Public Sub CopyGeometryGroupCopiesRootAndGeometry()
+            Dim dir = NewDir()
+            Try
+                Dim src = MakeGeometry(dir)
+                IO.Directory.CreateDirectory(IO.Path.Combine(dir, "b"))
+                Dim dst = IO.Path.Combine(dir, "b", "copy.g02.hdf")
+                Assert.True(RasMapperCom.H5_CopyGeometryGroup(src, dst))
+                Using hr As New H5Assist.VB.H5Reader(dst)
+                    Assert.Equal("SI Units", hr.ReadAttributeScalar(Of String)("/", "Units System"))
+                    Assert.Equal("Demo", hr.ReadAttributeScalar(Of String)("Geometry", "Title"))
+                End Using
+                Assert.False(RasMapperCom.H5_CopyGeometryGroup(IO.Path.Combine(dir, "missing.hdf"), dst))
+            Finally
+                IO.Directory.Delete(dir, True)
+            End Try
+        End Sub
+
+        <Fact>
+        Public Sub CopyGeometryH5OnlyDataCopiesGeometryAttributes()
+            Dim dir = NewDir()
+            Try
+                Dim src = MakeGeometry(dir)
+                Dim dst = IO.Path.Combine(dir, "copy.g02.hdf")
+                Assert.True(RasMapperCom.H5_CopyGeometryH5OnlyData(src, dst))
+                Using hr As New H5Assist.VB.H5Reader(dst)
+                    Assert.Equal("Demo", hr.ReadAttributeScalar(Of String)("Geometry", "Title"))
+                End Using
+            Finally
+                IO.Directory.Delete(dir, True)
+            End Try
+        End Sub
+
+        <Fact>
+        Public Sub RasmapQueriesReadTerrainsAndProjection()
+            Dim dir = NewDir()
+            Try
+                Dim rasmap = IO.Path.Combine(dir, "p.rasmap")
+                IO.File.WriteAllText(rasmap,
+                    "<RASMapper><RASProjectionFilename Filename=""proj.prj"" />" &
+                    "<Terrains><Layer Name=""T1"" Type=""TerrainLayer"" Filename=""./Terrain/T1.hdf"" /><Layer Name=""Empty"" Type=""TerrainLayer"" Filename="""" /></Terrains></RASMapper>")
+                Dim doc As New Xml.XmlDocument
+                doc.Load(rasmap)
+                Assert.Equal(IO.Path.Combine(dir, "proj.prj"), RasMapperCom.GetSRSFromRasmapDoc(doc, rasmap))
+                Assert.Equal("", RasMapperCom.GetSRSFromRasmapDoc(New Xml.XmlDocument, rasmap))
+
+                Dim t = RasMapperCom.GetTerrainFromXML(doc, "T1")
+                Assert.Equal("T1", t.Name)
+                Assert.Null(RasMapperCom.GetTerrainFromXML(doc, "None"))
+
+                SharedData.RefreshXMLDoc(rasmap)
+                Assert.Equal({IO.Path.Combine(dir, "Terrain", "T1.hdf")}, RasMapperCom.TerrainFilesAvailable())
+            Finally
+                IO.Directory.Delete(dir, True)
+            End Try
+        End Sub
+
+        <Fact>
+        Public Sub ImportRasterKeepsFilesWithBands()
+            Dim dir = NewDir()
+            Try
+                Dim tif = IO.Path.Combine(dir, "t.tif")
+                Using p = Diagnostics.Process.Start("gdal_create", $"-of GTiff -outsize 4 4 -bands 1 -ot Float32 -burn 1 ""{tif}""")
+                    p.WaitForExit()
+                End Using
+                Dim bad = IO.Path.Combine(dir, "bad.tif")
+                IO.File.WriteAllText(bad, "not a raster")
+                Dim count As Integer, names As String() = Nothing, subCount As Integer, subs As String() = Nothing
+                Call New RasMapperCom().ImportRasterFilesAndSubDataSets({tif, bad}, count, names, False, subCount, subs, ProgressReporter.None())
+                Assert.Equal({tif}, names)
+                Assert.Equal(1, count)
+                Assert.Equal(0, subCount)
+            Finally
+                IO.Directory.Delete(dir, True)
+            End Try
+        End Sub
+
+        <Fact>
+        Public Sub LoadRasMapGoesOnPastTextItCannotParse()
+            Dim dir = NewDir()
+            Try
+                Dim rasmap = IO.Path.Combine(dir, "bad.rasmap")
+                IO.File.WriteAllText(rasmap, "<RASMapper><Unclosed>")
+                RasMapperCom.LoadRasMap(rasmap, "<RAS><Options><Units>SI Units</Units>")
+                Assert.Equal(SharedData.EnumUnits.USCustomary, SharedData.Units)
+                Assert.Empty(SharedData.PlanStructures)
+                Assert.Null(SharedData.RasMapDoc)
+            Finally
+                IO.Directory.Delete(dir, True)
+            End Try
+        End Sub
+
+    End Class
+
+End Namespace
