@@ -14,7 +14,7 @@ Public MustInherit Class TreeNode
     End Property
     Private _Name As String
 
-    Public Nodes As New TreeNodeCollection
+    Public Nodes As New TreeNodeCollection With {.OwnerNode = Me}
     Public Parent As TreeNode
     Public IsVisible As Boolean
     Public Checked As Boolean
@@ -74,7 +74,7 @@ Public Class Bounds
 End Class
 
 Public Class TreeView
-    Public Nodes As New TreeNodeCollection
+    Public Nodes As New TreeNodeCollection With {.OwnerView = Me}
     Public TopNode As TreeNode
     Public SelectedNode As TreeNode
 End Class
@@ -87,6 +87,8 @@ Public Class TreeNodeCollection
     Implements IList(Of TreeNode)
 
     Public Nodes As New List(Of TreeNode)
+    ' A node added here takes the tree view of the view or node that holds this collection.
+    Friend OwnerNode As TreeNode, OwnerView As TreeView
 
     Public Property Item(index As Integer) As TreeNode Implements IList(Of TreeNode).Item
         Get
@@ -111,6 +113,7 @@ Public Class TreeNodeCollection
 
     Public Sub Insert(index As Integer, item As TreeNode) Implements IList(Of TreeNode).Insert
         Nodes.Insert(index, item)
+        item.TreeView = If(OwnerView, OwnerNode?.TreeView)
     End Sub
 
     Public Sub RemoveAt(index As Integer) Implements IList(Of TreeNode).RemoveAt
@@ -119,6 +122,7 @@ Public Class TreeNodeCollection
 
     Public Sub Add(item As TreeNode) Implements ICollection(Of TreeNode).Add
         Nodes.Add(item)
+        item.TreeView = If(OwnerView, OwnerNode?.TreeView)
     End Sub
 
     Public Sub Clear() Implements ICollection(Of TreeNode).Clear

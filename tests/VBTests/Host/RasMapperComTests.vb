@@ -115,6 +115,26 @@ Namespace Host
             End Try
         End Sub
 
+        <Fact>
+        Public Sub LoadRasMapLoadsTheCurrentGeometry()
+            Dim dir = NewDir()
+            Try
+                Dim g = MakeGeometry(dir)
+                Dim rasmap = IO.Path.Combine(dir, "good.rasmap")
+                IO.File.WriteAllText(rasmap, "<RASMapper><Units>SI Units</Units></RASMapper>")
+                Dim geom = g.Substring(0, g.Length - 4)
+                RasMapperCom.LoadRasMap(rasmap, "<RAS><Options><Units>SI Units</Units></Options>" &
+                    $"<Geometries><Geometry Filename=""{geom}"" Title=""Demo"" Current=""True"" /></Geometries></RAS>")
+                Assert.Equal(SharedData.EnumUnits.SIUnits, SharedData.Units)
+                Assert.Equal(rasmap, SharedData.RasMapFilename)
+                Assert.NotNull(SharedData.RasMapDoc)
+                Dim loaded = SharedData.RasMapper.GeometriesGroup.Nodes.OfType(Of RASGeometry).Single(Function(x) x.SourceFilename = g)
+                Assert.Same(loaded, SharedData.RasMapper.tvw.SelectedNode)
+            Finally
+                IO.Directory.Delete(dir, True)
+            End Try
+        End Sub
+
     End Class
 
 End Namespace
