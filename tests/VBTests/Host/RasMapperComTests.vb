@@ -135,6 +135,44 @@ Namespace Host
             End Try
         End Sub
 
+        <Fact>
+        Public Sub Get2DFlowAreaMeshesAndStoresTheMesh()
+            Dim dir = NewDir()
+            Try
+                Dim g = MakeGeometry(dir)
+                Dim geom = g.Substring(0, g.Length - 4)
+                Dim cx As New List(Of Double), cy As New List(Of Double)
+                For i = 0 To 2
+                    For j = 0 To 2
+                        cx.Add(15 + 30 * i) : cy.Add(15 + 30 * j)
+                    Next
+                Next
+                Dim facePointsX As New List(Of Double())
+                For pass = 1 To 2
+                    Dim si = True, status As Integer, message As String = Nothing
+                    Dim bsi As Integer() = {}, bx As Double() = {}, by As Double() = {}
+                    Dim cfc As Integer() = Nothing, cfs As Integer() = Nothing, cf As Integer() = Nothing, fpc As Integer, fpx As Double() = Nothing, fpy As Double() = Nothing, fpp As Boolean() = Nothing
+                    Dim fc As Integer, fa As Integer() = Nothing, fb As Integer() = Nothing, ca As Integer() = Nothing, cb As Integer() = Nothing, fp As Boolean() = Nothing
+                    Dim fis As Integer() = Nothing, fic As Integer() = Nothing, fix As Double() = Nothing, fiy As Double() = Nothing
+                    Dim cmi As Integer, cmax As Single, cmin As Single, cavg As Single, badCount As Integer, bad As Integer() = Nothing
+                    RasMapperCom.Get2DFlowArea(-1, -1, geom, "Demo", "Area", "01JAN2020 0000", si, 4, {0, 90, 90, 0}, {0, 0, 90, 90}, bsi, bx, by,
+                        9, cx.Select(Function(x) x + 5 * (pass - 1)).ToArray(), cy.ToArray(), cfc, cfs, cf, fpc, fpx, fpy, fpp, fc, fa, fb, ca, cb, fp, fis, fic, fix, fiy,
+                        cmi, cmax, cmin, cavg, status, badCount, bad, message)
+                    Assert.True(status = ErrorCodes.ErrorCodeNone, message)
+                    Assert.Equal(9, cfc.Length)
+                    Assert.Equal(900.0F, cavg, 1.0F)
+                    facePointsX.Add(fpx)
+                Next
+                ' The second call, with moved cell centres and the same date, reuses the mesh stored by the first.
+                Assert.Equal(facePointsX(0), facePointsX(1))
+                Using hr As New H5Assist.VB.H5Reader(g)
+                    Assert.True(hr.ExistsAsGroup(MeshFV2D.MakeMeshGroupName("Area")))
+                End Using
+            Finally
+                IO.Directory.Delete(dir, True)
+            End Try
+        End Sub
+
     End Class
 
 End Namespace
