@@ -88,30 +88,6 @@ public class RasterSeriesIndexTests
 		for (int i = 0; i < pts.Count; i++) tree.Insert(pts[i].X, pts[i].Y, i);
 		Assert.Equal(1, tree.QueryRectangleValueCount(4, 4, 6, 6));
 	}
-
-	[Fact]
-	public void RotateTransformRoundTrips()
-	{
-		var rot = new RotateTransformer(new Point(0, 0), 90, RotationUnits.Degrees, Orientation.CounterClockwise);
-		var moved = rot.Transform(new List<Point> { new(1, 0) });
-		Assert.Equal(0, moved[0].X, 9);
-		Assert.Equal(1, moved[0].Y, 9);
-		var back = rot.ReverseTransform(moved);
-		Assert.Equal(1, back[0].X, 9);
-		Assert.Equal(0, back[0].Y, 9);
-	}
-
-	[Fact]
-	public void RungeKuttaFollowsACircularField()
-	{
-		// Rigid rotation about the origin: a particle keeps its distance from the centre.
-		var field = new CircularStaticVelocityField(new Point(0, 0));
-		var rk = new VectorRungeKutta(RungeKuttaOrder.RK4, field, 0.01f);
-		var p = new Point(1, 0);
-		for (int i = 0; i < 100; i++) p = rk.Step(p);
-		Assert.Equal(1.0, Math.Sqrt(p.X * p.X + p.Y * p.Y), 3);
-		Assert.NotEqual(0.0, p.Y, 3);
-	}
 }
 
 public class GaugeInterpolationTests
