@@ -53,8 +53,24 @@ Public Class GenerateMeshCommand
         End If
     End Sub
 
+    ''' <summary>
+    ''' Meshes the first polygon of the perimeter shapefile with cell centres on a regular grid of
+    ''' CellSize and saves the mesh in the geometry file as the 2D flow area MeshName.
+    ''' </summary>
     Private Function ExecuteInternal(ByVal prog As ProgressReporter) As Boolean
-        Throw New NotImplementedException
+        Dim perim As Polygon = New PolygonFeatureLayer(MeshName, PerimeterFilename).Polygon(0)
+        Dim cells As New PointMs()
+        For x = perim.MinX + CellSize / 2 To perim.MaxX Step CellSize
+            For y = perim.MinY + CellSize / 2 To perim.MaxY Step CellSize
+                If perim.Contains(x, y) Then cells.Add(New PointM(x, y))
+            Next
+        Next
+        Dim m As New MeshFV2D(perim, cells, Nothing, prog)
+        If m.MeshCompletionState <> Mesh.MeshStatus.Complete Then Throw New Exception("Mesh " + MeshName.InSingleQuotes + " could not be completed: " + m.MeshCompletionState.ToString())
+        Using h5 As New H5Assist.VB.H5Writer(GeometryFilename)
+            m.SaveMesh(h5, MeshName, Date.Now.ToString("ddMMMyyyy HH:mm:ss"), prog)
+        End Using
+        Return True
     End Function
 
     Protected Overrides Sub XMLSaveTags(ele As XElement)
