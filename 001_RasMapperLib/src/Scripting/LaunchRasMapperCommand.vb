@@ -4,7 +4,7 @@ Imports Utility.Progress
 
 Namespace Scripting
 ''' <summary>
-''' Starts rasmapper.exe with the listed files as its arguments.
+''' Starts rasmapper.exe, found beside this assembly, with the listed files as its arguments.
 ''' </summary>
 Public Class LaunchRasMapperCommand
     Inherits Command
@@ -21,7 +21,7 @@ Public Class LaunchRasMapperCommand
         Dim pro As New Process
         ' Each file is quoted and joined with single spaces. An empty list starts the program with
         ' no arguments. The process is not waited on.
-        pro.StartInfo = New ProcessStartInfo("C:\Programs\6.x Development\rasmapper.exe", String.Join(" ", Files.Select(Function(str) str.InDoubleQuotes)))
+        pro.StartInfo = New ProcessStartInfo(IO.Path.Combine(IO.Path.GetDirectoryName(RASProcessEXE), If(OperatingSystem.IsWindows(), "rasmapper.exe", "rasmapper")), String.Join(" ", Files.Select(Function(str) str.InDoubleQuotes)))
         pro.StartInfo.CreateNoWindow = True
         pro.StartInfo.UseShellExecute = False
         pro.Start()
