@@ -38,14 +38,19 @@ Namespace Commands
                     Dim terrain = hr.ReadAttributeScalar(Of String)("Geometry", "Terrain Filename")
                     Assert.Equal(Path.Combine(dir, "terrain.hdf"), Path.GetFullPath(Path.Combine(dir, "sub", terrain)))
                 End Using
-
-                Dim sb As New StringBuilder
-                Command.ParseExecute({"RemoveResults", "Source=" & Path.Combine(dir, "none.hdf"), "Destination=" & Path.Combine(dir, "x.hdf")}, ProgressReporter.BuildString(sb))
-                Assert.Contains("Error executing: RemoveResults", sb.ToString())
-                Assert.False(File.Exists(Path.Combine(dir, "x.hdf")))
             Finally
                 Directory.Delete(dir, True)
             End Try
+        End Sub
+
+        <Fact>
+        Public Sub MissingSourceIsReportedAndNothingWritten()
+            Dim src = Path.Combine(Path.GetTempPath(), $"rr_{Guid.NewGuid():N}.hdf")
+            Dim dst = Path.ChangeExtension(src, ".copy.hdf")
+            Dim sb As New StringBuilder
+            Command.ParseExecute({"RemoveResults", "Source=" & src, "Destination=" & dst}, ProgressReporter.BuildString(sb))
+            Assert.Contains("Error executing: RemoveResults", sb.ToString())
+            Assert.False(File.Exists(dst))
         End Sub
 
     End Class
