@@ -446,6 +446,7 @@ public static class FileHelpers {
 
 
         string output;
+        filename = filename.Replace('\\', Path.DirectorySeparatorChar); // names stored with Windows separators
 
         string d1 = Path.GetDirectoryName(baseFilename);
         string[] list1 = d1.Split(Path.DirectorySeparatorChar);
