@@ -34,4 +34,25 @@ public class PipeServerTests
             Directory.Delete(dir);
         }
     }
+
+    [Fact]
+    public void StreamGeometryReturnsTheGeometryFileItWasAskedFor()
+    {
+        string dir = Directory.CreateTempSubdirectory("streamgeom").FullName;
+        try
+        {
+            string g = Path.Combine(dir, "g.g01.hdf");
+            RasMapperLib.RASGeometry.CreateEmpty(g, "Demo", RasMapperLib.SharedData.EnumUnits.SIUnits);
+            var streamed = new RasMapperLib.RASGeometry();
+            using (var reader = global::PipeClient.GeometryStreamer.Launch())
+                reader.ReadGeometry(g, streamed);
+            Assert.Equal(g, streamed.SourceFilename);
+            Assert.False(streamed.IsResultFile);
+            Assert.NotNull(streamed.D2FlowArea);
+        }
+        finally
+        {
+            Directory.Delete(dir, true);
+        }
+    }
 }
