@@ -55,4 +55,33 @@ public class PipeServerTests
             Directory.Delete(dir, true);
         }
     }
+
+    [Fact]
+    public void GenerateMeshMeshesThePerimeterAroundTheCellCentres()
+    {
+        string dir = Directory.CreateTempSubdirectory("genmesh").FullName;
+        try
+        {
+            string g = Path.Combine(dir, "g.g01.hdf");
+            RasMapperLib.RASGeometry.CreateEmpty(g, "Demo", RasMapperLib.SharedData.EnumUnits.SIUnits);
+            var cells = Enumerable.Range(0, 9).Select(k => (X: 15.0 + 30 * (k / 3), Y: 15.0 + 30 * (k % 3))).ToArray();
+            var outputs = global::PipeClient.GenerateMesh.Launch(Guid.NewGuid().ToString(), new global::PipeClient.MeshInputs
+            {
+                GeomFilename = g[..^4], GeomTitle = "Demo", MeshName = "Area", MeshDate = "01JAN2020 0000",
+                ProgXLocation = -1, ProgYLocation = -1, IsSIUnits = true,
+                PerimeterX = [0, 90, 90, 0], PerimeterY = [0, 0, 90, 90],
+                BreaklinesStartIndex = [], BreaklineX = [], BreaklineY = [],
+                CellCount = 9, CellX = cells.Select(c => c.X).ToArray(), CellY = cells.Select(c => c.Y).ToArray(),
+            });
+            Assert.True(outputs.Status == 0, outputs.StatusMsg);
+            Assert.Equal(9, outputs.CellFacesCount.Length);
+            Assert.Equal(900f, outputs.CellAvgSize, 1f);
+            Assert.Equal(outputs.FacePointX.Length, outputs.FacePointIsPerim.Length);
+            Assert.Equal(outputs.FaceFPA.Length, outputs.FaceIsPerimeter.Length);
+        }
+        finally
+        {
+            Directory.Delete(dir, true);
+        }
+    }
 }
