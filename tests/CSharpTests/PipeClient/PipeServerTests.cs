@@ -84,4 +84,24 @@ public class PipeServerTests
             Directory.Delete(dir, true);
         }
     }
+
+    [Fact]
+    public void StreamResultReturnsTheResultFileItWasAskedFor()
+    {
+        string dir = Directory.CreateTempSubdirectory("streamres").FullName;
+        try
+        {
+            // A plan file that holds only its geometry: every streamed part is read back in order up to it.
+            string p = Path.Combine(dir, "p.p01.hdf");
+            RasMapperLib.RASGeometry.CreateEmpty(p, "Demo", RasMapperLib.SharedData.EnumUnits.SIUnits);
+            var streamed = new RasMapperLib.RASResults();
+            using (var reader = global::PipeClient.ResultStreamer.Launch())
+                reader.ReadResult(p, streamed);
+            Assert.Equal(p, streamed.Geometry.SourceFilename);
+        }
+        finally
+        {
+            Directory.Delete(dir, true);
+        }
+    }
 }
