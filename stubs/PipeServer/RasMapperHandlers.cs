@@ -114,6 +114,8 @@ public static partial class Program
 		string subDatasetName = Pipe.ReadString(br), title = Pipe.ReadString(br);
 		try
 		{
+			// This program is the host, so it sets GDAL up before the importer opens any raster.
+			GDALSetup.InitializeMultiplatform();
 			int fileCount = 0, subCount = 0;
 			string[] files = null, subDatasets = null;
 			new RasMapperCom().ImportRasterFilesAndSubDataSets(ref candidates, ref fileCount, ref files, false, ref subCount, ref subDatasets,

@@ -104,4 +104,29 @@ public class PipeServerTests
             Directory.Delete(dir, true);
         }
     }
+
+    [Fact]
+    public void ImportMetRasterDataWritesTheRasterFilesBandsAsRows()
+    {
+        string dir = CSharpTests.GDALAssist.GdalInputs.NewFolder();
+        try
+        {
+            string tif = Path.Combine(dir, "p.tif"), h5 = Path.Combine(dir, "met.hdf");
+            CSharpTests.GDALAssist.GdalInputs.Run("gdal_create", $"-of GTiff -outsize 4 3 -bands 2 -ot Float32 -burn 1 -burn 2 \"{tif}\"");
+            var outputs = global::PipeClient.ImportMetData.Launch(Guid.NewGuid().ToString(), new global::PipeClient.MetImporterInputs
+            {
+                OutputFilename = h5, OutputDataset = "Met/Precipitation", Variable = "Precipitation",
+                CandidateFiles = [tif, Path.Combine(dir, "notes.txt")], SubDatasetName = "", Title = "Demo",
+            });
+            Assert.True(outputs.Success, outputs.Summary);
+            float[] rows = null;
+            using (var r = new global::H5Assist.H5Reader(h5))
+                r.ReadRows("Met/Precipitation", 0, 2, ref rows);
+            Assert.Equal(Enumerable.Repeat(1f, 12).Concat(Enumerable.Repeat(2f, 12)), rows);
+        }
+        finally
+        {
+            Directory.Delete(dir, true);
+        }
+    }
 }
