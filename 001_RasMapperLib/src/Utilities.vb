@@ -226,27 +226,24 @@ Namespace Utilities
         End Function
 
         Public Function DataRowItemToInteger(row As DataRow, col As Integer, defaultValue As Integer) As Integer
-            Dim v = Item(row, col)
-            Try
-                Return If(v Is Nothing, defaultValue, System.Convert.ToInt32(v, CultureInfo.InvariantCulture))
-            Catch ex As Exception
-                Return defaultValue
-            End Try
+            Return ItemAs(row, col, defaultValue)
         End Function
 
         Public Function DataRowItemToSingle(row As DataRow, col As Integer, defaultValue As Single) As Single
-            Dim v = Item(row, col)
-            Try
-                Return If(v Is Nothing, defaultValue, System.Convert.ToSingle(v, CultureInfo.InvariantCulture))
-            Catch ex As Exception
-                Return defaultValue
-            End Try
+            Return ItemAs(row, col, defaultValue)
         End Function
 
         Public Function DataRowItemToDouble(row As DataRow, col As Integer, defaultValue As Double) As Double
+            Return ItemAs(row, col, defaultValue)
+        End Function
+
+        ''' <summary>
+        ''' The cell converted to T; an empty cell, a missing column or a value that won't convert gives the default.
+        ''' </summary>
+        Private Function ItemAs(Of T)(row As DataRow, col As Integer, defaultValue As T) As T
             Dim v = Item(row, col)
             Try
-                Return If(v Is Nothing, defaultValue, System.Convert.ToDouble(v, CultureInfo.InvariantCulture))
+                Return If(v Is Nothing, defaultValue, CType(System.Convert.ChangeType(v, GetType(T), CultureInfo.InvariantCulture), T))
             Catch ex As Exception
                 Return defaultValue
             End Try
