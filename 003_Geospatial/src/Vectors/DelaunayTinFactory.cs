@@ -16,7 +16,7 @@ namespace Geospatial.Vectors
     /// are then forced in by splitting the edges they cross, and triangles outside the perimeter
     /// are marked deleted.
     /// </summary>
-    public class DelaunayTinFactory : TinFactory
+    public partial class DelaunayTinFactory : TinFactory
     {
         /// <summary>
         /// Number of octagon points added first in every TIN; point indexes below it are super
@@ -25,9 +25,9 @@ namespace Geospatial.Vectors
         public const int SUPER_POINT_COUNT = 8;
 
         Polygon _perimeter;
-        IList<Polyline> _delaunayBreaklines;
+        protected List<Polyline> _delaunayBreaklines = new();
 
-        PointCollection _delaunayPoints;
+        protected PointCollection _delaunayPoints = new();
         double _maxEdgeLen = double.NaN;
 
         /// <summary>
@@ -215,7 +215,7 @@ namespace Geospatial.Vectors
             if (hasM) _tin.TrackM();
 
             _perimeter = perimeter;
-            _delaunayBreaklines = breaklines;
+            _delaunayBreaklines = breaklines?.ToList();
             _delaunayPoints = massPoints;
 
             if (_perimeter == null &&

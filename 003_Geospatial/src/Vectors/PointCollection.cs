@@ -303,6 +303,35 @@ namespace Geospatial.Vectors
             _mWrap = new ArrayWrapper<double>(_m);
             HasM = true;
         }
+        /// <summary>
+        /// Supply M values from an array of the point count (e.g. Z).
+        /// </summary>
+        public void TrackM(IArray<double> mValues)
+        {
+            var m = new double[mValues.Count];
+            for (int i = 0; i < m.Length; i++) m[i] = mValues[i];
+            TrackM(m);
+        }
+
+        /// <summary>
+        /// Appends the points, with their Z and M where this collection tracks them; an empty
+        /// collection first takes on the tracking of the other.
+        /// </summary>
+        public void AddRange(PointCollection points)
+        {
+            if (Count == 0)
+            {
+                if (points.HasZ) TrackZ();
+                if (points.HasM) TrackM();
+            }
+            for (int i = 0; i < points.Count; i++)
+            {
+                if (HasZ && HasM) Add(points.Point4D[i]);
+                else if (HasZ) Add(points.Point3D[i]);
+                else Add(points[i]);
+            }
+        }
+
         public unsafe void TrackM(double* mValues, int start, int count)
         {
             if (mValues == null || count != Count)

@@ -979,6 +979,11 @@ namespace Geospatial.Vectors {
 		/// return it is a triangle that has the edge. When no triangle joins the two points this
 		/// throws, or with throwOnNotFound false returns the null edge definition.
 		/// </summary>
+		public EdgeDefinition FindEdge(int pA, int pB, bool throwOnNotFound = true) {
+			int t = -1;
+			return FindEdge(pA, pB, ref t, throwOnNotFound);
+		}
+
 		public EdgeDefinition FindEdge(int pA, int pB, ref int t, bool throwOnNotFound = true) {
 			if (t < 0 || t >= TriangleDefinition.Count || TriangleDefinition[t].Point012ByGlobalIdx(pA) < 0) {
 				if (t < 0 || t >= TriangleDefinition.Count) { t = 0; }
@@ -1073,16 +1078,21 @@ namespace Geospatial.Vectors {
 		/// This method looks CCW around a point to get the triangles.
 		/// So the points are stored as CCW.
 		/// </summary>
-		public List<int> PointsAroundPointCCW(int ptIdx, int startingTriangle) {
+		public List<(int point, bool isBoundary)> PointsAroundPointCCW(int ptIdx, int startingTriangle) {
 			var triIdxs = TrianglesAroundPointCCW(ptIdx, startingTriangle);
-			List<int> arr = new List<int>(triIdxs.Count);
+			List<(int, bool)> arr = new List<(int, bool)>(triIdxs.Count + 1);
+			int last = triIdxs.Count - 1;
+			bool closed = _triangleDefinition[triIdxs[last]].GetCounterClockwiseTriangleAroundPoint(ptIdx, out _) == triIdxs[0];
+			// The edge to a neighbour is a boundary when a triangle on either side of it is deleted
+			// or missing.
+			bool Gone(int i) => i < 0 || i > last ? !closed || Gone(i < 0 ? last : 0) : _triangleDefinition[triIdxs[i]].IsDeleted;
 			for (int i = 0; i < triIdxs.Count; i++) {
 				// The result has one more point than there are triangles. For an interior point
 				// the last entry repeats the first.
-				arr.Add(_triangleDefinition[triIdxs[i]].GetClockwisePointWithinTriangle(ptIdx));
+				arr.Add((_triangleDefinition[triIdxs[i]].GetClockwisePointWithinTriangle(ptIdx), Gone(i) || Gone(i - 1)));
 			}
 			//Establish the final corner, which doesn't have an orientation
-			arr.Add(_triangleDefinition[triIdxs.Last()].GetCounterClockwisePointWithinTriangle(ptIdx));
+			arr.Add((_triangleDefinition[triIdxs[last]].GetCounterClockwisePointWithinTriangle(ptIdx), Gone(last) || Gone(last + 1)));
 			return arr;
 		}
 		public bool TriangleIsPerimeter(int t) {

@@ -66,6 +66,14 @@ namespace Geospatial.Vectors
         }
 
         /// <summary>
+        /// A triangle whose only known neighbour is the one across p0→p1.
+        /// </summary>
+        protected int AddTriangle(int p0, int p1, int p2, int at0)
+        {
+            return AddTriangle(p0, p1, p2, at0, -1, -1);
+        }
+
+        /// <summary>
         /// False means break line. There is no way to set neither flag.
         /// </summary>
         protected void SetEdgeType(int t, int pA, int pB, bool isPerimeter)

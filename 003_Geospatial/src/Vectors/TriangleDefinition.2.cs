@@ -63,6 +63,11 @@ namespace Geospatial.Vectors
             _flags = flags;
         }
 
+        public TriangleDefinition(int p0, int p1, int p2, int at0, int at1, int at2, bool isDeleted)
+            : this(p0, p1, p2, at0, at1, at2, isDeleted ? TriangleFlags.Deleted : TriangleFlags.None)
+        {
+        }
+
         /// <summary>
         /// Replaces only the first matching slot, checked in at0, at1, at2 order. Throws when
         /// fromIdx is not a neighbour.

@@ -18,6 +18,9 @@ namespace Geospatial.Vectors
             Weight1 = w1;
             Weight2 = w2;
         }
+        /// <summary>Weight i belongs to point i.</summary>
+        public double this[int i] => i == 0 ? Weight0 : i == 1 ? Weight1 : Weight2;
+
         public double Interpolate(double v0, double v1, double v2)
         {
             return Weight0 * v0 + Weight1 * v1 + Weight2 * v2;

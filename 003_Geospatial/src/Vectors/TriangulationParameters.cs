@@ -9,5 +9,9 @@ namespace Geospatial.Vectors
         public double Tolerance { get; set; } = DefaultNearPointTolerance;
         public Vector? NormalizedOffset { get; set; }
         public Extent? EnforcedMBR { get; set; }
+        /// <summary>
+        /// Which input's index an edge keeps when two inputs constrain it.
+        /// </summary>
+        public ConstrainedEdgeMode ConstrainedEdgeMode { get; set; } = ConstrainedEdgeMode.UseLastConstraining;
     }
 }
