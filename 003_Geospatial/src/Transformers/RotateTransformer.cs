@@ -51,6 +51,11 @@ namespace Geospatial.Transformers
             return RotatePoints(points, _origin, -_rotationAngle);
         }
 
+        public void Transform(Memory<Point> points, Memory<Point> transformed)
+        {
+            RotatePoints(points.ToArray(), _origin, _rotationAngle).ToArray().CopyTo(transformed);
+        }
+
         private static List<Point> RotatePoints(IList<Point> points, Point origin, double angle)
         {
             var ret = new List<Point>(points.Count);

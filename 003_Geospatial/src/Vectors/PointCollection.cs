@@ -1241,6 +1241,17 @@ namespace Geospatial.Vectors
             _points.Insert(index, item);
         }
 
+        /// <summary>
+        /// Inserts count points of points, from start, at index; tracked Z and M get NaN there.
+        /// </summary>
+        public void InsertRange(int index, IList<Point> points, int start, int count)
+        {
+            _points.InsertRange(index, Enumerable.Range(start, count).Select(i => points[i]));
+            if (HasZ) _z.InsertRange(index, Enumerable.Repeat(double.NaN, count));
+            if (HasM) _m.InsertRange(index, Enumerable.Repeat(double.NaN, count));
+            PointDataModified();
+        }
+
         public List<Point> GetRange(int index, int count)
         {
             return _points.GetRange(index, count);

@@ -731,6 +731,13 @@ namespace Geospatial.Vectors
 		}
 
 
+		/// <summary>Reverses a clockwise ring so that it runs counter-clockwise.</summary>
+		public void EnsureCounterClockwise()
+		{
+			if (PolygonOrientation() == Orientation.Clockwise)
+				Reverse();
+		}
+
 		public Orientation PolygonOrientation()
 		{
 			// positive signed area is clockwise

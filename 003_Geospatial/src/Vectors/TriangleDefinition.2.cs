@@ -150,6 +150,7 @@ namespace Geospatial.Vectors
         public bool IsDeleted
         {
             get => (_flags & TriangleFlags.Deleted) > 0;
+            set => _flags = value ? _flags | TriangleFlags.Deleted : _flags & ~TriangleFlags.Deleted;
         }
 
         public void MarkDeleted()

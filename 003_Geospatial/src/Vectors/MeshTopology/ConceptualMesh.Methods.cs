@@ -884,7 +884,7 @@ public partial class ConceptualMesh
                         // start.
                         if (visited.Contains(halfEdge.fIdx))
                         {
-                            var z = CheckMesh(out _);
+                            var z = CheckMesh(out var checkErrors);
                             throw new Exception($"Visited face {fIdx} twice, around {perimeter.Last().X},{perimeter.Last().Y}");
                         }
 
@@ -938,7 +938,7 @@ public partial class ConceptualMesh
                     sizeParams.stretchRate = 0.0;
                 else if (metadata.PatchType == PatchType.TrianglePaver)
                 {
-                    if (metadata.SizeFunction == SizeFunctionType.Constant)
+                    if (metadata.SizeFunction == SizeFunction.Constant)
                         sizeParams.target = metadata.ConstantSize;
 
                     sizeParams.stretchRate = metadata.StretchRate;
@@ -1287,15 +1287,15 @@ public partial class ConceptualMesh
         var minDist = double.MaxValue;
         var minFaceIdx = -1;
         var minSpot = PointOnPolyline.NullPointOnPolyline;
-        foreach (var fIdx in FaceIterator())
+        foreach (var f in FaceIterator())
         {
-            var spot = FaceRawLine[fIdx].NearestPointOnPolyline(point, out var dst);
+            var spot = FaceRawLine[f].NearestPointOnPolyline(point, out var dst);
             // Only arcs within tolerance qualify, and the nearest wins. On ties the first one
             // found is kept.
             if (dst < minDist && dst < tolerance)
             {
                 minDist = dst;
-                minFaceIdx = fIdx;
+                minFaceIdx = f;
                 minSpot = spot;
             }
         }

@@ -1,10 +1,12 @@
 namespace Geospatial.Vectors.MeshTopology;
 
 /// <summary>
-/// Both values are explicitly negative. Changing them alters any stored or compared numbers.
+/// All values are explicitly negative (constraint indices are 0 and up). Changing them alters any
+/// stored or compared numbers.
 /// </summary>
 public enum ConstraintState
 {
     FREE=-1,
-    FIXED=-2
+    FIXED=-2,
+    FIXED_ANGLE=-3
 }

@@ -18,7 +18,7 @@ namespace Geospatial.Vectors.MeshTopology;
 /// step through the virtual Add/Delete methods.
 /// </para>
 /// </summary>
-public class DynamicMesh
+public partial class DynamicMesh
 {
 	public List<Point> NodePoints = new();
 	public List<bool> NodeDeleted = new();

@@ -99,7 +99,7 @@ public class OneDJunction : PatchCommon, IRegionGenerator
                 {
                     var cellLine = cmesh.FaceRawLine[cellHedge.fIdx];
 
-                    var intxs = subLine.GetAllIntersections(cellLine);
+                    var intxs = subLine.GetAllIntersections(cellLine).ToList();
                     if (intxs.Count > 0)
                     {
                         // Cuts at the first reported crossing. If several boundary faces cross,

@@ -109,7 +109,7 @@ namespace Geospatial.Vectors.MeshTopology
 
 	        // With no constraint of its own or on a neighbour, nothing can be crossed, so only the
 	        // scale term applies.
-	        if (constraintCached.IsNullOrEmpty())
+	        if (constraintCached == null || constraintCached.Count == 0)
 		        return loss;
 
 	        // Retrieve other points for the same face BESIDES our own

@@ -179,7 +179,7 @@ namespace Geospatial.Vectors.MeshTopology
 					ring.Add(mesh.NodePoints[nIdx1]);
 				}
 				ring.AddRange(other);
-				if (mesh.CellTypes[cIdx] == SlidingMesh.CellType.CELL_2D_NORMAL)	// Only optimize polygon meshes
+				if (mesh.CellTypes[cIdx] == SlidingMesh.CellType.CELL_2D)	// Only optimize polygon meshes
 				{
 					var poly = new Polygon(ring);
 					CacheCellPolygons.Add(poly);

@@ -141,10 +141,10 @@ namespace Geospatial.Vectors.MeshTopology
 
 			UnivariateMinimizer minimizer = new UnivariateMinimizer( 
 				s => Loss(xFoot + s * vector), 
-				initial: 0.0, 
-				min: tMin,
-				max: tMax,
-				absTolerance: xTolerance);
+				xInitial: 0.0, 
+				xLower: tMin,
+				xUpper: tMax,
+				absXTolerance: xTolerance);
 
 			bool rv = minimizer.Minimize(out double tOpt);
 			// These are overwritten on every line search, so they reflect the last one only.

@@ -38,14 +38,14 @@ namespace Geospatial.Vectors.MeshTopology
 
 			currentVector = p[2] - p[0];
 			currentVector = currentVector.UnitVector();
-			Vector v0 = currentVector.Perpendicular(CCW: false);
+			Vector v0 = currentVector.Perpendicular(clockwise: true);
 			currentVector = center[2] - center[0];
 			// This is a signed distance across the diagonal, so a negative value never passes.
 			double m0 = currentVector.Dot(v0);
 
 			currentVector = p[3] - p[1];
 			currentVector = currentVector.UnitVector();
-			Vector v1 = currentVector.Perpendicular(CCW: false);
+			Vector v1 = currentVector.Perpendicular(clockwise: true);
 			currentVector = center[3] - center[1];
 			double m1 = currentVector.Dot(v1);
 

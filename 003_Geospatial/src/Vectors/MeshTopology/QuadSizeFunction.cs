@@ -63,7 +63,7 @@ namespace Geospatial.Vectors.MeshTopology
 			int nodeForward = -1;
 			foreach (HalfEdge he in cmesh.CellFaces[cIdx])
 			{
-				Polyline canvas = cmesh.OrientedArcWithScale(he, fromNodes, fromNodes, overflow: true);
+				Polyline canvas = cmesh.OrientedArcWithScale(he, fromNodes, fromNodes);
 				for (int i = 0; i < canvas.Count; i++)
 				{
 					int node;
@@ -116,9 +116,9 @@ namespace Geospatial.Vectors.MeshTopology
 			// Each function is built while NodeScale holds its own list, so sizeMesh is left
 			// holding valuesEW.
 			sizeMesh.NodeScale = valuesNS;
-			sizeNS = new TinSizeFunction(sizeMesh, alpha: 0.7);
+			sizeNS = new TinSizeFunction(sizeMesh, fillBias: 0.7);
 			sizeMesh.NodeScale = valuesEW;
-			sizeEW = new TinSizeFunction(sizeMesh, alpha: 0.7);
+			sizeEW = new TinSizeFunction(sizeMesh, fillBias: 0.7);
 		}
 	}
 }

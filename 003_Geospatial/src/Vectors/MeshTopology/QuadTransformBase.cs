@@ -11,7 +11,8 @@ namespace Geospatial.Vectors.MeshTopology
 			SIMPLE_QUAD,
 			LENGTH,
 			SMOOTH,
-			SMOOTH_ADAPTIVE
+			SMOOTH_ADAPTIVE,
+			SIMPLE_QUAD_LINEAR
 		}
 		public QuadTransformBase(ConceptualMesh mesh, int cIdx, PatchSide.SkewMethod skewMethod) : base(mesh, cIdx)
 		{
@@ -81,7 +82,7 @@ namespace Geospatial.Vectors.MeshTopology
 			else
 				sizeFunction = null;
 
-			if ( mode == NodeMode.SIMPLE_QUAD)
+			if ( mode == NodeMode.SIMPLE_QUAD || mode == NodeMode.SIMPLE_QUAD_LINEAR)
 			{
 				double scx0 = Math.Max(sidesIn[0].Smooth.Length, sidesIn[2].Smooth.Length);
 				double scy0 = Math.Max(sidesIn[1].Smooth.Length, sidesIn[3].Smooth.Length);

@@ -121,8 +121,8 @@ public class QuadTransformLaplacian : QuadTransformBase,
 
 		// Z carries the WE solution and M the SN solution, and both transform directions read
 		// them.
-		tin.TrackZ(xw.AsSpan());
-		tin.TrackM(ye.AsSpan());
+		tin.TrackZ(xw);
+		tin.TrackM(ye);
 		result = tinMaker.result;
 	}
 

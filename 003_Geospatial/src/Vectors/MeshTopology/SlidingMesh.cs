@@ -21,7 +21,7 @@ namespace Geospatial.Vectors.MeshTopology
     /// Writing goes through SimpleRepr; Read always throws, so loading uses UpdateFromJson.
     /// </summary>
     [JsonConverter(typeof(SlidingMeshJsonConverter))]
-    public class SlidingMesh : DynamicMesh
+    public partial class SlidingMesh : DynamicMesh
     {
         private const ConstraintState MinNodeConstraint = ConstraintState.FIXED;
         private const ConstraintState MinFaceConstraint = ConstraintState.FREE;
@@ -928,11 +928,8 @@ namespace Geospatial.Vectors.MeshTopology
             Mesh toReturn = new Mesh();
 
             toReturn.Cells = new Cell[cellCount];
-            toReturn.CellCenters = new Point[cellCount];
-            toReturn.Faces = new Face[faceCount];
-            toReturn.Faces.Fill(Face.NullFace);
-            toReturn.FacePoints = new FacePoint[nodeCount];
-            toReturn.FaceInternalPoints = new List<Point>[faceCount];
+            toReturn.Faces = new Face[faceCount].ToList();
+            toReturn.FacePoints = new FacePoint[nodeCount].ToList();
             for (int cIdx = 0; cIdx < cellCount; cIdx++)
             {
                 var cell = new Cell();
@@ -958,7 +955,7 @@ namespace Geospatial.Vectors.MeshTopology
                 var line = otherMesh.FaceSmoothLine[fIdx];
                 if (line != null && line.Count > 2)
                 {
-                    toReturn.FaceInternalPoints[fIdx] = line.GetRange(1, line.Count - 2);
+                    newFace.InternalPoints = line.GetRange(1, line.Count - 2);
                 }
                 // The output Face always has a real cellA. A face whose A side is empty is turned
                 // around: its cells and end points are swapped, and its internal points reversed,
@@ -969,7 +966,7 @@ namespace Geospatial.Vectors.MeshTopology
                     newFace.cellA = fNum.B;
                     newFace.fpA = fNodes.B;
                     newFace.fpB = fNodes.A;
-                    toReturn.FaceInternalPoints[fIdx]?.Reverse();
+                    newFace.InternalPoints?.Reverse();
                 }
                 else
                 {
@@ -1041,15 +1038,15 @@ namespace Geospatial.Vectors.MeshTopology
                 // only once.
                 if (cSize < 0) //We are making assumption that a cell's area greater than 0 means it's CCW
                 {
-                    cell.Faces.Span.Reverse();
+                    Array.Reverse((int[])cell.Faces);
                     //Iterate over cfIdx and reverse again the ones which have yet to be reversed
-                    for (int i = 0; i < cell.Faces.Span.Length; i++)
+                    for (int i = 0; i < cell.Faces.Count; i++)
                     {
-                        var fIdx = cell.Faces.Span[i];
+                        var fIdx = cell.Faces[i];
                         reversedFaces.Add(fIdx);
                     }
                 }
-                toReturn.CellCenters[cIdx] = otherMesh.ComputeCellCenter(cIdx);
+                toReturn.Cells[cIdx].Point = otherMesh.ComputeCellCenter(cIdx);
             }
             foreach (var fIdx in reversedFaces)
             {
@@ -1073,6 +1070,8 @@ namespace Geospatial.Vectors.MeshTopology
             {
                 toReturn.Perimeter = Polygon.FromExtent(Extent.Union(otherMesh.NodePoints));
             }
+            toReturn.MeshCompletionState = MeshStatus.Complete;
+            toReturn.Init();
 
             return toReturn;
         }
@@ -2144,7 +2143,7 @@ namespace Geospatial.Vectors.MeshTopology
         private Polyline ComputeInteriorSubFaceGeometry(int fIdx)
         {
             Point[] rawPoints = { NodePoints[FaceNodes[fIdx].A], NodePoints[FaceNodes[fIdx].B] };
-            Point[] transPoints = transform.ReverseTransform(rawPoints);
+            Point[] transPoints = transform.ReverseTransform(rawPoints).ToArray();
             var toReturn = new Polyline();
             toReturn.Add(rawPoints[0]);
             // Ten points: the two exact end nodes, plus eight points that are straight in
@@ -2231,7 +2230,7 @@ namespace Geospatial.Vectors.MeshTopology
                 }
                 DeleteCell(cIdx);
             }
-            DeleteNakedFaces();
+            DeleteNakedFaces(false);
             DeleteNakedNodes();
         }
 

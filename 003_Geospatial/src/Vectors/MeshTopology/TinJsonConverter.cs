@@ -34,9 +34,9 @@ public class TinJsonConverter : JsonConverter<Tin>
         for (int s = 0; s < tin.TriangleDefinition.Count; s++)
         {
             TriangleDefinition tri = tin.TriangleDefinition[s];
-            // Deleted triangles are tagged EXTERIOR so readers can drop them; all others are
-            // INTERIOR.
-            TrianglePaver.TriState state = tri.IsDeleted ? TrianglePaver.TriState.EXTERIOR : TrianglePaver.TriState.INTERIOR;
+            // Deleted triangles are tagged EXTERNAL so readers can drop them; all others are
+            // INTERNAL.
+            TrianglePaver.TriState state = tri.IsDeleted ? TrianglePaver.TriState.EXTERNAL : TrianglePaver.TriState.INTERNAL;
             cells[s]["state"] = state;
         }
         List<Dictionary<string, object>> simpleRepNodes = (List<Dictionary<string, object>>)simpleRepr["Nodes"];

@@ -329,6 +329,21 @@ public class TinLaplacian
         }
     }    
 
+    /// <summary>
+    /// Solves the Laplacian in place: nodes with a finite value keep it, nodes in gradients take
+    /// the flux condition, and every other node gets the value that makes the field harmonic.
+    /// </summary>
+    public void SolveLaplacian(double[] nodeValues, Dictionary<int, double> gradients)
+    {
+        if (!BuildMatrix(nodeValues, gradients, out var A, out var b, out var x))
+            return;
+        double range = 0;
+        foreach (double v in nodeValues)
+            if (double.IsFinite(v)) range = Math.Max(range, Math.Abs(v));
+        SolveByFixedPoint(A, b, x, 1e-9 * Math.Max(range, 1.0));
+        Array.Copy(x, nodeValues, nodeValues.Length);
+    }
+
     public void DumpMatrixProblem(SparseMatrix<double> A, double[] b, string label, double[] x, int[]? indexMap, double[] rhsBound)
     {
         // System.Text.Json does not serialize multidimensional arrays, so the dense matrix is

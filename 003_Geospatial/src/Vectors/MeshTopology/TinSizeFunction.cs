@@ -419,7 +419,7 @@ namespace Geospatial.Vectors.MeshTopology
             Extent myAllExtents = _tin.Extent;
             Extent rasterExtent = raster.Extent;
             // With no overlap, outBuffer is left untouched.
-            if (!myAllExtents.Overlaps(in rasterExtent))
+            if (!myAllExtents.Overlaps(rasterExtent))
             {
                 return;
             }

@@ -75,7 +75,7 @@ namespace Geospatial.Vectors.MeshTopology {
 		public SlidingMesh Generate( Action<SlidingMesh> Progress = null, Utility.Progress.ProgressReporter reporter=null ) {
 			if ( reporter is null ) reporter = Utility.Progress.ProgressReporter.None();
 
-			DTin = InitializeTin( reporter.WithProgressModifier( 0f, 0.5f ) );
+			DTin = InitializeTin( reporter.WithProgressModifier( 0, 0.5f ) );
 			if ( reporter.CancelRequested ) return null;
 
 			// Must run before DoRebay, because TargetRadius reads the per-node lengths this stores
@@ -83,11 +83,11 @@ namespace Geospatial.Vectors.MeshTopology {
 			InitializePointScale( DTin );
 			reporter.ReportProgress( 70 );
 
-			DoRebay( reporter.WithProgressModifier( 70f, 0.2f ) );
+			DoRebay( reporter.WithProgressModifier( 70, 0.2f ) );
 			if ( reporter.CancelRequested ) return null;
 
 			reporter.ReportProgress( 90 );
-			result = TinToSlidingMesh( reporter.WithProgressModifier( 90f, 0.1f ) );
+			result = TinToSlidingMesh( reporter.WithProgressModifier( 90, 0.1f ) );
 			if ( reporter.CancelRequested ) return null;
 
 			return result;
@@ -128,7 +128,7 @@ namespace Geospatial.Vectors.MeshTopology {
 			return dynTin;
 		}
 
-		public ISizeFunction GetRegionSizeFunction( bool secondary, DynamicTINFactory<NativePredicates> dynTin = null ) {
+		public ISizeFunction GetRegionSizeFunction( bool secondary = false, DynamicTINFactory<NativePredicates> dynTin = null ) {
 			if ( dynTin is null )
 				dynTin = InitializeTin();
 
@@ -608,7 +608,7 @@ ax.axis('equal')
 		/// </summary>
 		public int InsertAndUpdateMarks( Point xNew, int triIdx, double radius ) {
 
-			bool onEdge = DTin.DynInsertPoint( xNew, ref triIdx, markTravel: false, out int pNew );
+			bool onEdge = DTin.DynInsertPoint( xNew, ref triIdx, false, out int pNew );
 			// Stores an edge length, not a radius: radius 2 gives Z ≈ 3.46, matching the lengths
 			// InitializePointScale writes.
 			DTin.Tin.Z[pNew] = radius * Math.Sqrt( 3.0 );
