@@ -15,6 +15,19 @@ namespace Geospatial.DataStructures
     {
         #region Static
 
+        /// <summary>
+        /// Segment rasterizing operator for FeatureSegmentSubset indexes. state is (index, feature
+        /// id, segment index); a cell whose last entry is the same feature gets the segment merged
+        /// into that entry, any other cell a new entry.
+        /// </summary>
+        public static void RasterizeFSSOperator(int cell, (SpatialIndex<FeatureSegmentSubset> index, int fid, int segIdx) state)
+        {
+            var bin = state.index.Bins[cell];
+            var fss = new FeatureSegmentSubset(state.segIdx, state.segIdx) { Fid = state.fid };
+            if (bin.Count > 0 && bin[^1].Fid == state.fid) bin[^1] = bin[^1].Merge(fss);
+            else bin.Add(fss);
+        }
+
         public static int ReasonableBinCount(int numValues)
         {
             // The bin count is a thirty-second of the value count, clamped to 1..4096. For

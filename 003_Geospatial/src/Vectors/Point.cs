@@ -201,7 +201,7 @@ namespace Geospatial.Vectors
             bw.Write(Y);
         }
 
-        public bool EqualXY(Point other)
+        public bool EqualXY(in Point other)
         {
             return X == other.X && Y == other.Y;
         }

@@ -16,7 +16,7 @@ namespace Geospatial.Vectors
     /// Provides a way to specify 2D point lists 
     /// </summary>
     [System.Diagnostics.DebuggerDisplay("{Count} Points")]
-    public class PointCollection : IList<Point>, IReadOnlyList<Point>, IExtent, IMutableSpatialVersion, IPointCollection, ISpatiallyIndexedPointCollection
+    public partial class PointCollection : IList<Point>, IReadOnlyList<Point>, IExtent, IMutableSpatialVersion, IPointCollection, ISpatiallyIndexedPointCollection
     {
         #region Construction
 

@@ -928,6 +928,14 @@ namespace Geospatial.Vectors {
 			}
 			return o;
 		}
+		/// <summary>
+		/// EdgesAroundPointCCW written into edges, which is cleared first and returned.
+		/// </summary>
+		public List<EdgeDefinition> EdgesAroundPointCCW(int ptIdx, int triIdx, List<EdgeDefinition> edges, List<int> triangles) {
+			edges.Clear();
+			edges.AddRange(EdgesAroundPointCCW(ptIdx, triIdx));
+			return edges;
+		}
 		public List<EdgeDefinition> EdgesAroundPointCCW(int ptIdx, int triIdx) {
 			var triArr = TrianglesAroundPointCCW(ptIdx, triIdx);
 			List<EdgeDefinition> retn = new List<EdgeDefinition>();

@@ -488,6 +488,19 @@ namespace Geospatial.Vectors
 
         #endregion triangulation
 
+        /// <summary>
+        /// The next corner (or edge) counter-clockwise within the triangle: 0 → 1 → 2 → 0.
+        /// </summary>
+        public int GetCounterClockwiseE012(int e012)
+        {
+            return (e012 + 1) % 3;
+        }
+
+        public int GetClockwiseTriangleAroundPoint(int ptIdx)
+        {
+            return GetClockwiseTriangleAroundPoint(ptIdx, out _);
+        }
+
         public static int RotateClockwiseE012(int e012)
         {
             if (e012 == 0)

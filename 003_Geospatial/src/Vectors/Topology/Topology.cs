@@ -173,10 +173,7 @@ public class Topology :
 
     /// Get the global size function.
     public TinSizeFunction? GlobalSizeFunction {
-        get => _sizeFunctionCache.Get(
-            key: _globalVersion,
-            factory: ComputeGlobalSizeFunction
-        );
+        get => _sizeFunctionCache.Get(_globalVersion, ComputeGlobalSizeFunction);
     }
 
     private readonly Versioned<TinSizeFunction> _sizeFunctionCache = new();
@@ -1344,7 +1341,7 @@ public class Topology :
 
         // A flood fill from the hull, stopping at constraints, covers the area outside the map.
         // Held-back rings seeded there form the map's outer boundary and are not holes.
-        var visited = tinflood.Start([startIdx], areConstraints: true);
+        var visited = tinflood.Start([startIdx], true);
 
         foreach (int i in ringIdxToPolygonAreas) {
             RegionRingPackage package = generatedRegionRings[i];
@@ -1358,8 +1355,8 @@ public class Topology :
             // Every other held-back ring is a hole. The search runs from its seed triangle until
             // it reaches a triangle that seeded a region, and the ring is added to that region.
             bool foundInnerTri = tinflood.TryFind(
-                start: triIndex,
-                function: (tri) => triangleIdxToArcOuterRing.ContainsKey(tri),
+                triIndex,
+                (tri) => triangleIdxToArcOuterRing.ContainsKey(tri),
                 out int innerTri
             );
 
@@ -2487,7 +2484,7 @@ public class Topology :
         Point endNodePt = _nodes[arc.EndNode].Point;
 
         if (arc.InternalPoints.IsNullOrEmpty()) {
-            return Polyline.CreateWithBuffer([startNodePt, endNodePt], null, null);
+            return Polyline.CreateWithBuffer(new List<Point> { startNodePt, endNodePt }, null, null);
         }
 
         List<Point> points = new(arc.InternalPointCount + 2);
@@ -3400,7 +3397,7 @@ public class Topology :
         // The query area is a square with sides twice the radius, not a circle. The first node
         // found in index order is returned, not the nearest.
         Extent queryExt = Extent.CenteredOn(queryPt, hitTestRadius * 2);
-        var nodes = nidx.GetElements(queryExt, strictlyWithin: true);
+        var nodes = nidx.GetElements(queryExt, true);
         // Shouldn't be more than 1 or 2...
         for (int i = 0; i < nodes.Count; ++i) {
             int nIdx = nodes[i];
@@ -3446,7 +3443,7 @@ public class Topology :
         var queryExtSeg = Extent.CenteredOn(queryPt, segmentHitTestRadius * 2);
         var queryExtPt = Extent.CenteredOn(queryPt, internalPointHitTestRadius * 2);
         var queryExt = queryExtSeg.Union(queryExtPt);
-        var arcs = ArcSpatialIndex.GetElements(queryExt, strictlyWithin: true);
+        var arcs = ArcSpatialIndex.GetElements(queryExt, true);
 
         int minElementFid = -1;
         int minSubElementFid = -1;
@@ -3517,7 +3514,7 @@ public class Topology :
         var queryExtSeg = Extent.CenteredOn(queryPt, segmentHitTestRadius * 2);
         var queryExtPt = Extent.CenteredOn(queryPt, internalPointHitTestRadius * 2);
         var queryExt = queryExtSeg.Union(queryExtPt);
-        var arcs = sIdx.GetElements(queryExt, strictlyWithin: true);
+        var arcs = sIdx.GetElements(queryExt, true);
 
         for (int i = 0; i < arcs.Count; ++i) {
             var fss = arcs[i];
