@@ -207,49 +207,51 @@ public partial class DynamicMesh
 	}
 
 	/// <summary>
-	/// The loops of half edges that have no cell on their left but one on their right, as node
-	/// lists (the outer outline runs clockwise, holes counter-clockwise); null when a loop does not
-	/// close.
+	/// The loops of the faces with a cell on one side only, as node lists, each walked along the
+	/// half edges without a cell (whichever way round the mesh's cells run); null when a loop does
+	/// not close.
 	/// </summary>
 	private List<List<int>> BoundaryLoops()
 	{
+		bool Open(HalfEdge he) => !FaceDeleted[he.fIdx] && HalfEdgeToCell(he) < 0 && HalfEdgeToOppositeCell(he) >= 0;
 		var loops = new List<List<int>>();
 		var visited = new HashSet<HalfEdge>();
 		foreach (int f in FaceIterator())
 		{
-			var fc = FaceCells[f];
-			if ((fc.A >= 0) == (fc.B >= 0)) continue;
-			var start = new HalfEdge(f, (byte)(fc.A < 0 ? 0 : 1));   // the side with no cell
-			if (visited.Contains(start)) continue;
-			var nodes = new List<int>();
-			var he = start;
-			while (visited.Add(he))
+			for (byte o = 0; o < 2; o++)
 			{
-				nodes.Add(HalfEdgeNodeBack(he));
-				he = HalfEdgeNextByNode(he);
+				var start = new HalfEdge(f, o);
+				if (!Open(start) || visited.Contains(start)) continue;
+				var nodes = new List<int>();
+				var he = start;
+				while (visited.Add(he))
+				{
+					nodes.Add(HalfEdgeNodeBack(he));
+					// The next open half edge at the head: the first clockwise from the way back.
+					var next = NodeToSortedHalfEdges(HalfEdgeNodeForward(he), HalfEdgeFlip(he)).Where(Open).ToList();
+					if (next.Count == 0) return null;
+					he = next[^1];
+				}
+				if (he != start || nodes.Count < 3) return null;
+				loops.Add(nodes);
 			}
-			if (he != start || nodes.Count < 3) return null;
-			loops.Add(nodes);
 		}
 		return loops;
 	}
 
 	/// <summary>
-	/// The outline of the mesh's cells as a complex polygon: each loop of half edges with a cell on
-	/// one side only becomes a ring. False when there is no valid outline.
+	/// The outline of the mesh's cells as a complex polygon, one ring per boundary loop: the
+	/// largest clockwise (the positive area that ComplexPolygon asks of its root), the others, its
+	/// holes, counter-clockwise. False when there is no valid outline.
 	/// </summary>
 	public bool TryExtractBoundaryComplexPolygon(out ComplexPolygon polygon)
 	{
 		polygon = null;
 		var loops = BoundaryLoops();
 		if (loops == null || loops.Count == 0) return false;
-		var rings = new List<Polygon>();
-		foreach (var loop in loops)
-		{
-			var ring = new Polygon(loop.Select(n => NodePoints[n]).ToList());
-			ring.EnsureCounterClockwise();
-			rings.Add(ring);
-		}
+		var rings = loops.Select(l => new Polygon(l.Select(n => NodePoints[n]).ToList())).OrderByDescending(r => Math.Abs(r.Area)).ToList();
+		for (int i = 0; i < rings.Count; i++)
+			if ((rings[i].Area > 0) != (i == 0)) rings[i].Reverse();
 		return ComplexPolygon.TryCreateComplexPolygon(rings, out polygon);
 	}
 
