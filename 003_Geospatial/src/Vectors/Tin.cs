@@ -1092,15 +1092,15 @@ namespace Geospatial.Vectors {
 			int last = triIdxs.Count - 1;
 			bool closed = _triangleDefinition[triIdxs[last]].GetCounterClockwiseTriangleAroundPoint(ptIdx, out _) == triIdxs[0];
 			// The edge to a neighbour is a boundary when a triangle on either side of it is deleted
-			// or missing.
+			// or missing. Triangle i shares its clockwise point's edge with triangle i + 1.
 			bool Gone(int i) => i < 0 || i > last ? !closed || Gone(i < 0 ? last : 0) : _triangleDefinition[triIdxs[i]].IsDeleted;
+			//Establish the first corner, which doesn't have an orientation: the far side of the first
+			//triangle. For an interior point the last entry repeats it.
+			arr.Add((_triangleDefinition[triIdxs[0]].GetCounterClockwisePointWithinTriangle(ptIdx), Gone(0) || Gone(-1)));
 			for (int i = 0; i < triIdxs.Count; i++) {
-				// The result has one more point than there are triangles. For an interior point
-				// the last entry repeats the first.
-				arr.Add((_triangleDefinition[triIdxs[i]].GetClockwisePointWithinTriangle(ptIdx), Gone(i) || Gone(i - 1)));
+				// The result has one more point than there are triangles.
+				arr.Add((_triangleDefinition[triIdxs[i]].GetClockwisePointWithinTriangle(ptIdx), Gone(i) || Gone(i + 1)));
 			}
-			//Establish the final corner, which doesn't have an orientation
-			arr.Add((_triangleDefinition[triIdxs[last]].GetCounterClockwisePointWithinTriangle(ptIdx), Gone(last) || Gone(last + 1)));
 			return arr;
 		}
 		public bool TriangleIsPerimeter(int t) {
