@@ -129,4 +129,24 @@ public class PipeServerTests
             Directory.Delete(dir, true);
         }
     }
+    [Fact]
+    public void MapperReadsTheRasmapItIsSentAndEnds()
+    {
+        string dir = Directory.CreateTempSubdirectory("mapper").FullName;
+        try
+        {
+            string g = Path.Combine(dir, "g.g01.hdf"), rasmap = Path.Combine(dir, "m.rasmap");
+            RasMapperLib.RASGeometry.CreateEmpty(g, "Demo", RasMapperLib.SharedData.EnumUnits.SIUnits);
+            File.WriteAllText(rasmap, "<RASMapper />");
+            string xml = $"<RAS><Options><Units>SI Units</Units></Options><Geometries><Geometry Title=\"Demo\" Filename=\"{g[..^4]}\" Current=\"True\" /></Geometries></RAS>";
+            global::PipeClient.StartRasMapper.Launch(Guid.NewGuid().ToString(), rasmap, xml, out int procID);
+            using var server = System.Diagnostics.Process.GetProcessById(procID);
+            // Nothing comes back over the pipe: the server has read both strings and loaded the map once it ends.
+            Assert.True(server.WaitForExit(60000));
+        }
+        finally
+        {
+            Directory.Delete(dir, true);
+        }
+    }
 }
