@@ -53,7 +53,7 @@ Public Module FlowHydrographExtensions
             time(i) = i * secondsPerTimestep
         Next
 
-        Dim fdp As New Geospatial.PairedData.FunctionalPairedDataF(flow, time)
+        Dim fdp As New Geospatial.PairedData.FunctionalPairedDataF(time, flow)
 
         Dim cmputFunc = New System.Action(Of FunctionalPairedDataF.Shape)(
             Sub(shape)
