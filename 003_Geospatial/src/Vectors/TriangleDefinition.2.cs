@@ -63,6 +63,11 @@ namespace Geospatial.Vectors
             _flags = flags;
         }
 
+        public TriangleDefinition(int p0, int p1, int p2, int at0, int at1, int at2, bool isDeleted)
+            : this(p0, p1, p2, at0, at1, at2, isDeleted ? TriangleFlags.Deleted : TriangleFlags.None)
+        {
+        }
+
         /// <summary>
         /// Replaces only the first matching slot, checked in at0, at1, at2 order. Throws when
         /// fromIdx is not a neighbour.
@@ -482,6 +487,19 @@ namespace Geospatial.Vectors
         }
 
         #endregion triangulation
+
+        /// <summary>
+        /// The next corner (or edge) counter-clockwise within the triangle: 0 → 1 → 2 → 0.
+        /// </summary>
+        public int GetCounterClockwiseE012(int e012)
+        {
+            return (e012 + 1) % 3;
+        }
+
+        public int GetClockwiseTriangleAroundPoint(int ptIdx)
+        {
+            return GetClockwiseTriangleAroundPoint(ptIdx, out _);
+        }
 
         public static int RotateClockwiseE012(int e012)
         {
