@@ -3,7 +3,11 @@ using Utility.Units;
 
 namespace Geospatial.PairedData
 {
-    public partial class AccumulatedTimeSeries : TimeSeries, IAccumulatedTimeSeries
+    /// <summary>
+    /// A series whose values are the running totals themselves; the accumulated queries are those
+    /// of <see cref="CumulativeTimeSeries"/>.
+    /// </summary>
+    public partial class AccumulatedTimeSeries : CumulativeTimeSeries, IAccumulatedTimeSeries
     {
         /// <summary>
         /// Initializes a new instance of the <see cref="AccumulatedTimeSeries"/> class.

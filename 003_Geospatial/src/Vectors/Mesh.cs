@@ -514,6 +514,9 @@ namespace Geospatial.Vectors
             this.Velocity = vel;
         }
 
+        /// <summary>Holds a copy of the given velocities.</summary>
+        public FacePointVels(Memory<Vector> vel) : this(vel.ToArray()) { }
+
 
         public FacePointVels Copy()
         {
