@@ -678,7 +678,7 @@ public partial class HydraulicMeshComputer
                 int fIdx = cellFIdxs[i];
                 Face f = _hmc.Faces[fIdx];
                 int fpIdx = f.GetFPNext(cIdx);
-                float nVal = nodeValues[fIdx];
+                float nVal = nodeValues[fpIdx];
                 if (nVal != (float)FaceValues.InvalidValue)
                 {
                     FacePoint fp = _hmc.FacePoints[fpIdx];

@@ -220,6 +220,15 @@ namespace Geospatial.Vectors.Meshes {
             float[] sampledElevations = new float[opts.SampledPointsPerCell];
             for (int cIdx = 0; cIdx < mesh.CellCount; cIdx++) {
                 Cell cell = mesh.Cells[cIdx];
+                if (mesh.CellIsVirtual(cIdx)) {
+                    // A virtual cell outside the perimeter covers no terrain: one row, volume 0 at
+                    // the minimum elevation of its face.
+                    var virtualRow = new ProfileBuilder();
+                    virtualRow.Add(0.0, tables.FaceMinElevation(cell.Faces[0]));
+                    cellProfiles[cIdx] = virtualRow.Build();
+                    cellCount += 1;
+                    continue;
+                }
                 Extent extent = mesh.CellExtent(cIdx);
 
                 //This returns actual samples, at non-subpixel resolution.
@@ -1599,17 +1608,16 @@ namespace Geospatial.Vectors.Meshes {
 
             var vols = areas.Span;
             var elevs = elevArr.Span;
-            var wets = wetPerim.Span;
             var lastElev = elevs[^1];
             // At or below the bottom row, the face area is 0.
             if (elev <= elevs[0]) {
                 return 0;
             }
             if (elev >= lastElev) {
+                // Above the table the whole face is wet, so the area grows by the face length per
+                // unit rise, as in UpdateFaceONE.
                 var lastVol = vols[^1];
-                var lastWet = wets[^1];
-
-                return lastVol + (elev - lastElev) * lastWet;
+                return lastVol + (elev - lastElev) * Mesh.MetadataCache.FaceSimpleLengths[fIdx];
             }
 
 

@@ -125,6 +125,57 @@ namespace Geospatial.Vectors.Rasterizers
 			}
 		}
 
+		/// <summary>
+		/// Paints from the values at the cell's facepoints alone (slot i the facepoint before face
+		/// i). Face i runs from facepoint i to facepoint i + 1, so its midpoint takes their mean and
+		/// the full stencil is applied. With a depth buffer, pixels whose depth is not above 0 are
+		/// left as they are.
+		/// </summary>
+		public void PaintByFacepoints(float[] fpLocalValues, float[] output, Memory<float> clipPixelDepths)
+		{
+			var n = fpLocalValues.Length;
+			var weights = FullStencilWeights.Span;
+			var depths = clipPixelDepths.Span;
+			foreach (var pxRange in PixelRanges.Span)
+			{
+				var weightPos = pxRange.LocalStartIndex * 2 * n;
+				for (int px = pxRange.QueryStartIndex; px <= pxRange.QueryEndIndex; px++, weightPos += 2 * n)
+				{
+					if (!depths.IsEmpty && !(depths[px] > 0)) { continue; }
+					double sum = 0;
+					for (int q = 0; q < n; q++)
+						sum += fpLocalValues[q] * weights[weightPos + q]
+							+ 0.5 * (fpLocalValues[q] + fpLocalValues[(q + 1) % n]) * weights[weightPos + n + q];
+					output[px] = (float)sum;
+				}
+			}
+		}
+
+		/// <summary>Vector form of <see cref="PaintByFacepoints(float[], float[], Memory{float})"/>.</summary>
+		public void PaintByFacepoints(Vector[] fpLocalValues, Vector[] output, Memory<float> clipPixelDepths)
+		{
+			var n = fpLocalValues.Length;
+			var weights = FullStencilWeights.Span;
+			var depths = clipPixelDepths.Span;
+			foreach (var pxRange in PixelRanges.Span)
+			{
+				var weightPos = pxRange.LocalStartIndex * 2 * n;
+				for (int px = pxRange.QueryStartIndex; px <= pxRange.QueryEndIndex; px++, weightPos += 2 * n)
+				{
+					if (!depths.IsEmpty && !(depths[px] > 0)) { continue; }
+					double x = 0, y = 0;
+					for (int q = 0; q < n; q++)
+					{
+						Vector a = fpLocalValues[q], b = fpLocalValues[(q + 1) % n];
+						double wp = weights[weightPos + q], wf = 0.5 * weights[weightPos + n + q];
+						x += a.X * wp + (a.X + b.X) * wf;
+						y += a.Y * wp + (a.Y + b.Y) * wf;
+					}
+					output[px] = new Vector(x, y);
+				}
+			}
+		}
+
 		public void PaintCell_8Stencil(Span<float> fpLocalValues, Span<float> fLocalValues, Span<float> output)
 		{
 			// The half length comes from the face values, so the facepoint span must be at least

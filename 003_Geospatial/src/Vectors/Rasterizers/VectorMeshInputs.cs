@@ -12,7 +12,7 @@ namespace Geospatial.Vectors.Rasterizers;
 public class VectorMeshInputs
 {
    public Mesh Mesh { get; set; }
-   public HydraulicMeshComputer HydraulicMesh => Mesh.MetadataCache;
+   public Meshes.HydraulicMeshComputer HydraulicMesh => Mesh.MetadataCache;
    public WaterSurfaceMeshInputs WaterSurfaceInputs { get; set; }
    public IDisposable Cleanup { get; set; }
    /// <summary>Velocity component perpendicular to each face in the mesh.</summary>
@@ -70,7 +70,7 @@ public class VectorMeshInputs
             // SmartFor ranges are inclusive of finish.
             for (int i = start; i <= finish; i++)
             {
-               faceVels[i] = HydraulicMesh.ComputeFaceVelocity_CAveragedStencil(i, perps, ws);
+               faceVels[i] = HydraulicMesh.FaceComputes.Vector_CAveragedStencil(i, perps, ws);
             }
          });
       });
@@ -83,7 +83,7 @@ public class VectorMeshInputs
             Span<FacePointVels> fpVels = FacepointVectors.Span;
             for (int i = start; i <= finish; i++)
             {
-               HydraulicMesh.ComputeFacePointVelocity_FacePerpLeastSquares_Weighted(i, perps, ws, fpVels[i].Velocity.Span);
+               HydraulicMesh.NodeComputes.Velocity_FacePerpLeastSquares_Weighted(i, perps, ws, fpVels[i].Velocity.Span);
             }
          });
       });
@@ -153,7 +153,7 @@ public class VectorMeshInputs
    /// </summary>
    public Vector ComputeCellValue_FacePerpLeastSquares(int c)
    {
-      FaceVelocityCoef mpLocalCoef = HydraulicMesh.GetCellVelocityCoef(c);
+      FaceVelocityCoef mpLocalCoef = HydraulicMesh.CellComputes.VelocityCoef(c);
       // Face perpendicular coefficients.
       double qy = 0, qx = 0;
       Span<float> faceVels = FacePerpendicularValues.Span;
