@@ -1,3 +1,4 @@
+using Geospatial.GDALAssist;
 using Geospatial.Rasters;
 using Geospatial.Vectors;
 using System;
@@ -148,6 +149,38 @@ namespace Geospatial.IO
             int cols = (int)dir.Metadata.ImageWidth;
 
             return new RasterDefinition(new Point(left, top), cellsize, rows, cols);
+        }
+
+        /// <summary>
+        /// Opens band 1 of a raster file as T, or gives null when GDAL cannot open it. A float GeoTIFF
+        /// that the native TIFF reader can read is read by it (tiles in parallel: canFit is true) unless
+        /// the GDAL driver is suggested; anything else is read through GDAL, one call at a time.
+        /// cleanup holds what must stay open while the raster is read.
+        /// </summary>
+        public static IRaster<T> TryGetBestRasterizer<T>(string filename, out bool canFit, out IDisposable cleanup, string suggestedDriver = null)
+            where T : unmanaged, IEquatable<T>
+        {
+            canFit = false;
+            cleanup = GDALRaster.TryOpen(filename);
+            if (cleanup is not GDALRaster gdr)
+                return null;
+
+            bool native = false;
+            if (suggestedDriver != RasterFileConverterConfig.GDALDriver && typeof(T) == typeof(float)
+                && gdr.DriverShortName == "GTiff" && gdr.GetDataType() == typeof(float))
+                using (var tif = new TiffFile(filename))
+                    native = tif.Directories[0].CanReadData;
+            if (native)
+            {
+                gdr.Dispose();
+                var tds = new FloatTiffDataSource(filename);
+                cleanup = tds;
+                canFit = true;
+                return (IRaster<T>)tds.PyramidLevel[0].AsRasterizer();
+            }
+
+            var bands = new GdalBandedRaster<T>(gdr);
+            return bands.AsResampler(0).AsRaster(bands.RasterDefinition);
         }
 
         /// <summary>

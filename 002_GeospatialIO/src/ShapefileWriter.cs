@@ -596,11 +596,11 @@ namespace Geospatial.IO
 
             // Edges
             string edgesFilename = Path.Combine(directory, "TIN Edges.shp");
-            WriteShapefile(edgesFilename, "TIN Edges", tin.GetAllEdgeDefinitions().Select(ed => tin.GetEdgeSegment(ed).ToPolyline()).ToArray());
+            WriteShapefile(edgesFilename, "TIN Edges", tin.GetAllEdgeDefinitions().Select(ed => tin.GetEdgeSegment(ed).AsPolyline()).ToArray());
 
             // All Triangles
             string allTrisFilename = Path.Combine(directory, "TIN Triangles (All).shp");
-            WriteShapefile(allTrisFilename, "TIN Triangles", tin.Triangles.Select(t => t.AsPolygon()).ToArray());
+            WriteShapefile(allTrisFilename, "TIN Triangles", tin.Triangles.Select(t => t.AsPolygon()).ToArray().AsMemory());
 
             // Deleted triangles
             string deletedTrisFilename = Path.Combine(directory, "TIN Triangles (Deleted).shp");

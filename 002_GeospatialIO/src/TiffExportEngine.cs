@@ -332,7 +332,7 @@ namespace Geospatial.IO
 				}
 
 
-				if (config.OverrideExportRaster != null) rasterDef = config.OverrideExportRaster.Value;
+				if (config.OverrideExportRaster != null) rasterDef = config.OverrideExportRaster;
 
 				if (config.RoundingBase != null)
 				{
@@ -434,7 +434,7 @@ namespace Geospatial.IO
 				}
 
 
-				if (config.OverrideExportRaster != null) rasterDef = config.OverrideExportRaster.Value;
+				if (config.OverrideExportRaster != null) rasterDef = config.OverrideExportRaster;
 
 				var sw = Stopwatch.StartNew();
 				ExportWithOverviews(destinationFilename, resampler, rasterDef, destProjection, pr, canFit ? ParallelizationIntent.WeakParallelism : ParallelizationIntent.Single);

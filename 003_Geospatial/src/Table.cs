@@ -11,6 +11,8 @@ namespace Geospatial
     {
         public string Name { get; }
         public Type Type { get; internal set; }
+        /// <summary>A read-only column is not filled when a file's attributes are read into the table.</summary>
+        public bool IsReadOnly { get; set; }
 
         public TableColumn(string name, Type type)
         {
@@ -183,6 +185,13 @@ namespace Geospatial
             if (values.Length != _columns.Count)
                 throw new ArgumentException("Expected " + _columns.Count + " values, got " + values.Length + ".", nameof(values));
             _rows[index].ItemArray = values;
+        }
+
+        /// <summary>Appends rows of nulls (no defaults, no OnNewRow) until there are count, for SetRow to fill.</summary>
+        public void PresizeNull(int count)
+        {
+            while (_rows.Count < count)
+                _rows.Add(new TableRow(this, new object[_columns.Count]));
         }
 
         public void RemoveRow(int index) { _rows.RemoveAt(index); }

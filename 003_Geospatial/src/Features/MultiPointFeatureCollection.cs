@@ -9,6 +9,8 @@ namespace Geospatial.Features
             : base() { }
         public MultiPointFeatureCollection(IList<PointCollection> points)
             : base(points) { }
+        public MultiPointFeatureCollection(IList<PointCollection> points, Table attrTable)
+            : base(points, attrTable) { }
 
         /// <summary>
         /// Supplies the placeholder multipoint that the base collection uses for a feature with no

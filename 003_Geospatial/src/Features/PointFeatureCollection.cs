@@ -1,4 +1,5 @@
 using System.Collections.Generic;
+using System.Linq;
 using Utility.Memory;
 using Geospatial.Vectors;
 
@@ -23,6 +24,8 @@ namespace Geospatial.Features
             : base(points) { }
         public PointFeatureCollection(IList<Point4D> points, Table attrTable)
             : base(points, attrTable) { }
+        public PointFeatureCollection(PointCollection points, Table attrTable)
+            : base(points.Point4D.ToArray(), attrTable) { }
 
         protected override Point4D NullFeature() {
             return Point4D.NullPoint;
