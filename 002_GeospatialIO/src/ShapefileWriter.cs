@@ -1358,7 +1358,7 @@ namespace Geospatial.IO
                             row[rowBufferCol] = (int)fld.ParseInteger(s.Slice(pos, fld.Length));
                         else
                         {
-                            Span<byte> sub = s.Slice(pos, fld.Length);
+                            Span<byte> sub = s.Slice(pos, fld.Length).TrimEnd((byte)' ');
                             int firstChar = FirstNonSpaceCharacter(sub);
                             if (firstChar == 0)
                                 row[rowBufferCol] = Encoding.UTF8.GetString(sub);
