@@ -596,11 +596,11 @@ namespace Geospatial.IO
 
             // Edges
             string edgesFilename = Path.Combine(directory, "TIN Edges.shp");
-            WriteShapefile(edgesFilename, "TIN Edges", tin.GetAllEdgeDefinitions().Select(ed => tin.GetEdgeSegment(ed).ToPolyline()).ToArray());
+            WriteShapefile(edgesFilename, "TIN Edges", tin.GetAllEdgeDefinitions().Select(ed => tin.GetEdgeSegment(ed).AsPolyline()).ToArray());
 
             // All Triangles
             string allTrisFilename = Path.Combine(directory, "TIN Triangles (All).shp");
-            WriteShapefile(allTrisFilename, "TIN Triangles", tin.Triangles.Select(t => t.AsPolygon()).ToArray());
+            WriteShapefile(allTrisFilename, "TIN Triangles", tin.Triangles.Select(t => t.AsPolygon()).ToArray().AsMemory());
 
             // Deleted triangles
             string deletedTrisFilename = Path.Combine(directory, "TIN Triangles (Deleted).shp");
@@ -1358,7 +1358,7 @@ namespace Geospatial.IO
                             row[rowBufferCol] = (int)fld.ParseInteger(s.Slice(pos, fld.Length));
                         else
                         {
-                            Span<byte> sub = s.Slice(pos, fld.Length);
+                            Span<byte> sub = s.Slice(pos, fld.Length).TrimEnd((byte)' ');
                             int firstChar = FirstNonSpaceCharacter(sub);
                             if (firstChar == 0)
                                 row[rowBufferCol] = Encoding.UTF8.GetString(sub);
