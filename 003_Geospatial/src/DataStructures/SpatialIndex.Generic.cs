@@ -18,7 +18,6 @@ namespace Geospatial.DataStructures
         private List<T>[] _bins; // row * colcount + col
         private PolygonRasterizer _polyRasterizer;
 
-        public RasterDefinition Raster { get; private set; }
         RasterDefinition IRasterDefinition.RasterDefinition => Raster;
         /// <summary>
         /// This extent changes when the index is resized.

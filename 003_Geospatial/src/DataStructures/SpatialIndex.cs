@@ -13,6 +13,8 @@ namespace Geospatial.DataStructures
     /// </summary>
     public abstract class SpatialIndex
     {
+        public RasterDefinition Raster { get; protected set; }
+
         #region Static
 
         public static int ReasonableBinCount(int numValues)

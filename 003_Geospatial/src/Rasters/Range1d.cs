@@ -19,6 +19,10 @@ namespace Geospatial.Rasters
         {
             return Start == NullValue && End == NullValue;
         }
+
+        /// <summary>The number of integers in the range, both ends counted.</summary>
+        public int Count => End - Start + 1;
+
         public Range1D(int start, int end)
         {
             Start = start;

@@ -21,6 +21,11 @@ namespace Geospatial.Vectors
         // the point at which the two lines intersect
         public readonly LineIntersection Intersection;
 
+        /// <summary>
+        /// A marker for no intersection between two line collections.
+        /// </summary>
+        public static readonly LineCollectionIntersection NullIntersection = new LineCollectionIntersection(LineIntersection.NullIntersection, -1, -1);
+
 
         /// <summary>
         /// Constructor.

@@ -1356,6 +1356,26 @@ namespace Geospatial.Vectors
       return new PointOnPolyline (Segments [index].NearestPoint (pt, out r), index, r);
     }
 
+    /// <summary>
+    /// The nearest point on the segments that the ranges name (segment indices, both ends counted);
+    /// the null point and NaN when they name no segment of the line.
+    /// </summary>
+    public PointOnPolyline NearestPointOnPolyline (Point pt, IList<Range1D> segmentRanges, out double actualDistance)
+    {
+      actualDistance = double.NaN;
+      var retn = PointOnPolyline.NullPointOnPolyline;
+      for (int i = 0; i < segmentRanges.Count; i++) {
+        for (int s = Math.Max (0, segmentRanges [i].Start); s <= Math.Min (SegmentCount - 1, segmentRanges [i].End); s++) {
+          var d = Segments [s].DistanceToPoint (pt);
+          if (!(d >= actualDistance)) {
+            actualDistance = d;
+            retn = new PointOnPolyline (Segments [s].NearestPoint (pt, out double r), s, r);
+          }
+        }
+      }
+      return retn;
+    }
+
     public PointOnPolyline NearestPointOnPolyline (Point pt, Vector vec, double tolerance = 1e-6)
     {
       // The vector is turned into a very long segment starting at pt, which acts as a forward ray.

@@ -119,6 +119,43 @@ namespace Geospatial.Vectors
         }
 
         /// <summary>
+        /// Crossings between the given segments of the given lines (getLine(state, Fid) gives a
+        /// subset's line). Two segments of one line are tested only with selfIntersections, and
+        /// never when they are neighbours. A crossing counts where it lies within intersectTolerance
+        /// of each segment's length from its start and from its end (1 takes the ends too); one
+        /// crossing met through two segments is listed once.
+        /// </summary>
+        public static List<LineCollectionIntersection> GetAllIntersections<TState>(IList<FeatureSegmentSubset> subsets, TState state,
+            Func<TState, int, Polyline> getLine, bool selfIntersections, double intersectTolerance)
+        {
+            const double eps = 1e-6;
+            bool within(double t) => t >= 1 - intersectTolerance - eps && t <= intersectTolerance + eps;
+            var retn = new List<LineCollectionIntersection>();
+            for (int a = 0; a < subsets.Count; a++)
+            {
+                var la = getLine(state, subsets[a].Fid);
+                for (int b = selfIntersections ? a : a + 1; b < subsets.Count; b++)
+                {
+                    bool same = subsets[a].Fid == subsets[b].Fid;
+                    if (same && !selfIntersections) continue;
+                    var lb = getLine(state, subsets[b].Fid);
+                    foreach (var ra in subsets[a].Ranges)
+                    for (int sa = ra.Start; sa <= ra.End; sa++)
+                    foreach (var rb in subsets[b].Ranges)
+                    for (int sb = rb.Start; sb <= rb.End; sb++)
+                    {
+                        if (same && (sb <= sa || sb == la.NextSegmentIndex(sa) || sb == la.PreviousSegmentIndex(sa))) continue;
+                        if (!la.Segments[sa].Intersects(lb.Segments[sb], out double x, out double y, out double ta, out double tb, eps) || !within(ta) || !within(tb)) continue;
+                        var pt = new Point(x, y);
+                        if (retn.Any(r => r.APolylineIndex == subsets[a].Fid && r.BPolylineIndex == subsets[b].Fid && r.Intersection.Point.DistanceTo(pt) <= eps)) continue;
+                        retn.Add(new LineCollectionIntersection(new LineIntersection(x, y, sa, ta, sb, tb), subsets[a].Fid, subsets[b].Fid));
+                    }
+                }
+            }
+            return retn;
+        }
+
+        /// <summary>
         /// Returns a reasonable raster for computing the spatial index for the given polyline arrays. 
         /// </summary>
         /// <param name="plCollections"></param>

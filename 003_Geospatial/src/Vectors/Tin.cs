@@ -1043,10 +1043,10 @@ namespace Geospatial.Vectors {
 		/// <summary>The spatial index of the triangles, built on first use.</summary>
 		public SpatialIndex<int> TriangleSpatialIndex => GetTriangleSpatialIndex();
 
-		public List<int> TrianglesAroundPointCCW(int point, int startingTriangle) {
+		public List<int> TrianglesAroundPointCCW(int point, int startingTriangle, List<int> o = null) {
 			// Walks counter-clockwise first. Returning to the start means the point is interior
-			// and the list is a full ring.
-			List<int> o = new List<int>();
+			// and the list is a full ring. A given list is cleared and reused.
+			(o ??= new List<int>()).Clear();
 			int nextTriIdx = startingTriangle;
 			TriangleDefinition tri;
 			do {

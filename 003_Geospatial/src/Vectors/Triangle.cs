@@ -8,7 +8,7 @@ namespace Geospatial.Vectors
     /// <summary>
     /// Triangle 
     /// </summary>
-    public readonly partial struct Triangle : ITriangle<Vectors.Point>
+    public readonly partial struct Triangle : ITriangle<Vectors.Point>, IExtent
     {
         /// <summary>
         /// Vertex order fixes the edges (Edge0 is A to B, Edge1 B to C, Edge2 C to A) and ties

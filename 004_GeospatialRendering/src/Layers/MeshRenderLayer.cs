@@ -5,7 +5,7 @@ using Geospatial.Vectors;
 using Utility;
 using Utility.Extensions;
 using Utility.Memory;
-using DistinctSpatialIndex = RasMapperLib.DistinctSpatialIndex;
+using DistinctSpatialIndex = Geospatial.DataStructures.SpatialIndex<int>;
 
 namespace Geospatial.Rendering.Layers
 {
