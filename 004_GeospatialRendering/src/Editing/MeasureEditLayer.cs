@@ -7,7 +7,7 @@ using Geospatial.Rendering.Systems.Vector;
 using Geospatial.Vectors;
 using System;
 using System.Collections.Generic;
-using Color = System.Windows.Media.Color;
+using System.Windows.Media;
 using Utility;
 using Point = Geospatial.Vectors.Point;
 

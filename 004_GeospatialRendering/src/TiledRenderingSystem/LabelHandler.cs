@@ -2,7 +2,7 @@ using Geospatial.Rendering.Systems;
 using Geospatial.Rendering.Systems.Vector;
 using Geospatial.Shapes;
 using System.Collections.Generic;
-using Color = System.Windows.Media.Color;
+using System.Windows.Media;
 
 namespace Geospatial.Rendering.TiledRenderingSystem
 {

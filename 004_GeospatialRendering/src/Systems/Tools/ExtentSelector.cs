@@ -1,7 +1,7 @@
 using Geospatial.Rendering.Layers;
 using Geospatial.Rendering.Systems.Vector;
 using Geospatial.Vectors;
-using Color = System.Windows.Media.Color;
+using System.Windows.Media;
 using Microsoft.Extensions.Logging;
 using Utility.Logging;
 

@@ -2,7 +2,7 @@ using Geospatial.Rendering.Layers;
 using Geospatial.Rendering.Systems.Vector;
 using Geospatial.Rendering.TiledRenderingSystem;
 using Geospatial.Vectors;
-using Color = System.Windows.Media.Color;
+using System.Windows.Media;
 using Utility.Systems;
 
 namespace Geospatial.Rendering.Systems.Tools;

@@ -1,5 +1,5 @@
 using System;
-using Color = System.Windows.Media.Color;
+using System.Windows.Media;
 using Utility.VisualElements;
 
 namespace Geospatial.Systems.Shapes
