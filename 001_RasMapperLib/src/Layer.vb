@@ -278,9 +278,10 @@ Public MustInherit Class Layer
 
     ''' <summary>
     ''' A layer of type T for the file: found among the group's children, else made by create and
-    ''' added to the group (when there is one).
+    ''' added to the group (when there is one). An empty file name gives Nothing.
     ''' </summary>
     Public Shared Function TryFindOrCreateLayer(Of T As Layer)(filename As String, group As TreeNode, create As Func(Of T)) As T
+        If String.IsNullOrEmpty(filename) Then Return Nothing
         If group IsNot Nothing Then
             For Each lyr In group.Nodes.OfType(Of T)()
                 If String.Equals(lyr.SourceFilename, filename, StringComparison.OrdinalIgnoreCase) Then Return lyr

@@ -67,8 +67,17 @@ Public Class GenerateMeshCommand
         Next
         Dim m As New MeshFV2D(perim, cells, Nothing, prog)
         If m.MeshCompletionState <> Mesh.MeshStatus.Complete Then Throw New Exception("Mesh " + MeshName.InSingleQuotes + " could not be completed: " + m.MeshCompletionState.ToString())
-        Using h5 As New H5Assist.VB.H5Writer(GeometryFilename)
-            m.SaveMesh(h5, MeshName, Date.Now.ToString("ddMMMyyyy HH:mm:ss"), prog)
+        ' The perimeter row is shared with the 2D flow area layer, which then holds the mesh and writes it.
+        Dim geo As New RASGeometry(GeometryFilename)
+        Dim fid = geo.MeshPerimeters.FeatureCount()
+        geo.MeshPerimeters.AddFeature(perim)
+        geo.MeshPerimeters.SetFeatureName(fid, MeshName)
+        geo.MeshPerimeters.SetCellSize(fid, CellSize)
+        geo.D2FlowArea.SetFeature(fid, m)
+        geo.D2FlowArea.SetMeshUpToDate(fid, True)
+        Using New MultiLayerReloadSuppressor(New List(Of FeatureLayer) From {geo.D2FlowArea, geo.MeshPerimeters})
+            geo.D2FlowArea.Save()
+            geo.MeshPerimeters.Save()
         End Using
         Return True
     End Function
