@@ -224,6 +224,11 @@ namespace TiffAssist
                 writer._tiffImage.SetField((TiffTag)tag, new object[] { value });
                 writer._tiffImage.RewriteDirectory();
             }
+            // LibTiff.NET's RewriteDirectory writes a 4-byte zero over a BigTIFF header's offset size (bytes 4-7): it is put back.
+            using var fs = System.IO.File.Open(tiffFilename, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite);
+            var head = new byte[4];
+            if (fs.Read(head, 0, 4) == 4 && (head[2] == 0x2B || head[3] == 0x2B))
+                fs.Write(head[0] == (byte)'I' ? new byte[] { 8, 0, 0, 0 } : new byte[] { 0, 8, 0, 0 }, 0, 4);
         }
 
         /// <summary>

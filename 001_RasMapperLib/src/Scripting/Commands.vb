@@ -463,7 +463,7 @@ Namespace Scripting
                     End Using
                 Catch ex As Exception ' Eat error
                 End Try
-                If prj IsNot Nothing AndAlso prj.IsValid <> SRSValidation.Valid Then
+                If prj IsNot Nothing AndAlso prj.IsValid = SRSValidation.Valid Then
                     ' This temp file is owned by the helper and deleted in Dispose.
                     _tempSRSFilename = IO.Path.GetTempFileName
                     prj.ExportEsri(_tempSRSFilename)

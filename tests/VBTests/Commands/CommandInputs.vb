@@ -32,6 +32,78 @@ Namespace Commands
             Return g
         End Function
 
+        ''' <summary>
+        ''' The plan g.p01.hdf: the geometry with three hourly outputs on Area1's 16 cells, the water surface 100.5, 101.5
+        ''' and 102.5 m, and a face velocity of 1 m/s at each face; the maximum is the last output.
+        ''' </summary>
+        Function MakePlan(dir As String, g As String) As String
+            Const ts = "Results/Unsteady/Output/Output Blocks/Base Output/Unsteady Time Series"
+            Const sm = "Results/Unsteady/Output/Output Blocks/Base Output/Summary Output/2D Flow Areas/Area1"
+            Dim p = IO.Path.Combine(dir, "g.p01.hdf")
+            IO.File.Copy(g, p)
+            Using hw As New H5Assist.VB.H5Writer(p)
+                hw.WriteAttribute(Of String)("/", "File Type", "GARNEMEX-RAS Results")
+                hw.CreateGroup("Plan Data/Plan Information")
+                hw.WriteAttribute(Of String)("Plan Data/Plan Information", "Plan ShortID", "p01")
+                hw.WriteAttribute(Of String)("Plan Data/Plan Information", "Plan Title", "Plan 01")
+                hw.WriteAttribute(Of String)("Plan Data/Plan Information", "Simulation Start Time", "01JAN2020 00:00:00")
+                hw.CreateGroup("Results/Unsteady/Summary")
+                hw.WriteAttribute(Of String)("Results/Unsteady/Summary", "Solution", "Unsteady Finished Successfully")
+                hw.CreateGroup(ts & "/2D Flow Areas/Area1")
+                hw.WriteArray(ts & "/Time Date Stamp", {"01JAN2020 00:00:00", "01JAN2020 01:00:00", "01JAN2020 02:00:00"})
+                hw.WriteArray(ts & "/Time", {0.0, 1 / 24.0, 2 / 24.0})
+                Dim ws(2, 31) As Single, vel(2, 39) As Single
+                For t = 0 To 2
+                    For c = 0 To 31
+                        ws(t, c) = 100.5F + t
+                    Next
+                    For f = 0 To 39
+                        vel(t, f) = 1
+                    Next
+                Next
+                hw.WriteArray(ts & "/2D Flow Areas/Area1/Water Surface", ws)
+                hw.WriteArray(ts & "/2D Flow Areas/Area1/Face Velocity", vel)
+                hw.CreateGroup(sm)
+                Dim wsMax(1, 31) As Single, velMax(1, 39) As Single
+                For c = 0 To 31
+                    wsMax(0, c) = 102.5F : wsMax(1, c) = 2 / 24.0F
+                Next
+                For f = 0 To 39
+                    velMax(0, f) = 1 : velMax(1, f) = 2 / 24.0F
+                Next
+                hw.WriteArray(sm & "/Maximum Water Surface", wsMax)
+                hw.WriteArray(sm & "/Maximum Face Velocity", velMax)
+            End Using
+            Return p
+        End Function
+
+        ''' <summary>
+        ''' g.rasmap beside the plan, in UTM zone 15 (proj.prj), naming the geometry, the terrain and the plan with one
+        ''' stored depth map of the last output.
+        ''' </summary>
+        Function MakeRasMap(dir As String) As String
+            Dim rasmap = IO.Path.Combine(dir, "g.rasmap")
+            Call New Geospatial.GDALAssist.EPSGProjection(32615).ExportEsri(IO.Path.Combine(dir, "proj.prj"))
+            IO.File.WriteAllText(rasmap,
+                "<RASMapper><RASProjectionFilename Filename="".\proj.prj"" />" &
+                "<Geometries><Layer Name=""g"" Type=""RASGeometry"" Filename="".\g.g01.hdf"" /></Geometries>" &
+                "<Results><Layer Name=""p01"" Type=""RASResults"" Filename="".\g.p01.hdf"">" &
+                "<Layer Name=""Depth"" Type=""RASResultsMap""><MapParameters MapType=""depth"" OutputMode=""Stored Current Terrain"" ProfileIndex=""2"" ProfileName=""01JAN2020 02:00:00"" /></Layer>" &
+                "</Layer></Results><Terrains><Layer Name=""Terrain"" Type=""TerrainLayer"" Filename="".\Terrain.hdf"" /></Terrains></RASMapper>")
+            Return rasmap
+        End Function
+
+        ''' <summary>The value of a single-tile float GeoTIFF at the cell holding (x, y).</summary>
+        Function TiffValue(tif As String, x As Double, y As Double) As Single
+            Using r As New FloatTiffReader(tif)
+                Dim tile As Single() = Nothing
+                r.GetTile(0, 0, tile)
+                Dim minX, maxY, cell As Double
+                r.TryGetGeoLocation(0, minX, maxY, cell)
+                Return tile(CInt(Math.Floor((maxY - y) / cell)) * r.GetTileWidth(0) + CInt(Math.Floor((x - minX) / cell)))
+            End Using
+        End Function
+
     End Module
 
 End Namespace

@@ -1,0 +1,37 @@
+Imports System.IO
+Imports RasMapperLib.Scripting
+Imports Xunit
+
+Namespace Commands
+
+    ''' <summary>
+    ''' StoreMap run from a command file the way RasProcess hands it to Command.ParseExecute.
+    ''' </summary>
+    Public Class StoreMapTests
+
+        <Fact>
+        Public Sub StoresTheDepthOfAnOutputTimeAndRefusesAnUnknownResult()
+            Dim dir = Directory.CreateTempSubdirectory("vbsm").FullName
+            Try
+                Dim p = MakePlan(dir, MakeGeometry(dir))
+                Dim cmdFile = Path.Combine(dir, "cmd.xml")
+                StoreMapCommand.Depth(p, "01JAN2020 02:00:00", Path.Combine(dir, "depth")).XMLSave().Save(cmdFile)
+                Command.ParseExecute({Command.ArgCommandFile & cmdFile})
+                ' Water at 102.5 m over ground at 100 m + 0.1 x: 1.95 m deep at x = 5.5, dry from x = 25.
+                Dim tif = Path.Combine(dir, "depth.dem.tif")
+                Assert.True(File.Exists(Path.Combine(dir, "depth.vrt")))
+                Assert.Equal(1.95F, TiffValue(tif, 5.5, 5.5), 0.001F)
+                Assert.Equal(0.45F, TiffValue(tif, 20.5, 30.5), 0.001F)
+                Assert.Equal(-9999.0F, TiffValue(tif, 30.5, 30.5))
+
+                StoreMapCommand.Depth(Path.Combine(dir, "none.hdf"), "01JAN2020 02:00:00").XMLSave().Save(cmdFile)
+                Dim ex = Assert.Throws(Of Exception)(Sub() Command.ParseExecute({Command.ArgCommandFile & cmdFile}))
+                Assert.Contains("Result could not be identified", ex.Message)
+            Finally
+                Directory.Delete(dir, True)
+            End Try
+        End Sub
+
+    End Class
+
+End Namespace
