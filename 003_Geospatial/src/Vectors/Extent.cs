@@ -685,8 +685,10 @@ namespace Geospatial.Vectors
 		/// </summary>
 		public Extent Union(Extent other)
 		{
-			// Unlike the static Union, null extents are not skipped here. Math.Min and Math.Max
-			// return NaN when either argument is NaN, so a null operand gives a null result.
+			// Like the static Union, a null extent is skipped, so a union grown from NullExtent
+			// holds what was added to it.
+			if (IsNull()) return other;
+			if (other.IsNull()) return this;
 			return new Extent(Math.Min(MinX, other.MinX), Math.Max(MaxX, other.MaxX),
 				Math.Min(MinY, other.MinY), Math.Max(MaxY, other.MaxY));
 		}

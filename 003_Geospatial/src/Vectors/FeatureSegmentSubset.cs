@@ -91,6 +91,13 @@ public class FeatureSegmentSubsetIterator : IEnumerator<int>
     }
     public bool MoveNext()
     {
+        if (_currentRange < 0)
+        {
+            if (_featureSegmentSubset.Ranges == null || _featureSegmentSubset.Ranges.Count == 0) return false;
+            _currentRange = 0;
+            _currentFeature = _featureSegmentSubset.Ranges[0].Start;
+            return true;
+        }
         var range = _featureSegmentSubset.Ranges[_currentRange];
         if(_currentFeature == range.End)
         {

@@ -12,7 +12,7 @@ namespace Geospatial.Vectors.Topology;
 #endif
 public class Region : IEquatable<Region>, IStreamableObject
 {
-    public CompactList<int> ControlPointIndices;
+    public CompactList<int> ControlPointIndices = new();
 
     public RegionRing OuterRing;
     public List<RegionRing> InnerRings = new List<RegionRing>();
