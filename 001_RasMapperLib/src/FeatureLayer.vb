@@ -294,6 +294,7 @@ Public Class FeatureLayer
 
                         If _watcher IsNot Nothing Then
                             RemoveHandler _watcher.Changed, AddressOf OnSourceFileChanged
+                            _watcher.Dispose()
                         End If
                         ' A watcher is created only for an existing source file and only when
                         ' source-file listening is enabled. The filter limits events to that one
