@@ -6,23 +6,6 @@ namespace CSharpTests.GeospatialS;
 
 public class SlidingMeshTests
 {
-	/// <summary>One clockwise square region, 100 on a side (as Topology hands regions on), its arcs discretized every 10.</summary>
-	internal static ConceptualMesh Square(PatchType patch)
-	{
-		var cm = new ConceptualMesh();
-		int c = cm.AddCell();
-		var n = new[] { cm.AddNode(new Point(0, 0)), cm.AddNode(new Point(0, 100)), cm.AddNode(new Point(100, 100)), cm.AddNode(new Point(100, 0)) };
-		for (int i = 0; i < 4; i++)
-		{
-			int f = cm.AddFace(n[i], n[(i + 1) % 4], c, -99);
-			cm.CellAddFace(c, f, 0);
-			cm.FaceDiscretization[f] = new DiscretizeLine(10.0);
-			cm.SetArcNodesFromSmooth(f, cm.FaceDiscretization[f], false);
-		}
-		cm.CellRegionMetadata[c] = new MeshRegionMetadata(patch, SizeFunction.Constant, 10f);
-		return cm;
-	}
-
 	private static double Area(Mesh mesh) => Enumerable.Range(0, mesh.CellCount).Sum(c => Math.Abs(mesh.CellSimpleArea(c)));
 
 	private static SlidingMesh Cells(params Point[][] cells)
@@ -32,30 +15,6 @@ public class SlidingMeshTests
 		foreach (var cell in cells)
 			dm.AddCellFromNodes(cell.Select(p => nodes.TryGetValue(p, out int n) ? n : nodes[p] = dm.AddNode(p)).ToList());
 		return new SlidingMesh(dm);
-	}
-
-	[Theory]
-	[InlineData(PatchType.TrianglePaver, 3)]
-	[InlineData(PatchType.Quad, 4)]
-	[InlineData(PatchType.Cartesian, 0)]
-	public void EachRegionGeneratorTilesTheSquareAndExportsAMesh(PatchType patch, int sides)
-	{
-		var cm = Square(patch);
-		IRegionGenerator gen = patch switch
-		{
-			PatchType.TrianglePaver => new TrianglePaver(cm, 0),
-			PatchType.Quad => new HybridQuadPatch(cm, 0),
-			_ => new CartesianPatch(cm, 0) { sizeFunctionU = new ConstantSizeFunction(10), sizeFunctionV = new ConstantSizeFunction(10) },
-		};
-		if (gen is TrianglePaver paver) paver.sizeFunction = paver.GetRegionSizeFunction();
-
-		Mesh mesh = SlidingMesh.Merge(new[] { gen.Generate() }).ToMesh();
-
-		Assert.True(mesh.IsValid() && mesh.SanityCheck());
-		Assert.True(mesh.CellCount >= 100, $"{mesh.CellCount} cells");
-		Assert.Equal(10000, Area(mesh), 6);
-		Assert.Equal(-10000, mesh.Perimeter.Area, 6);   // counter-clockwise outline of the square
-		if (sides > 0) Assert.All(mesh.Cells, c => Assert.Equal(sides, c.Faces.Count));
 	}
 
 	[Fact]

@@ -994,7 +994,10 @@ public partial class ConceptualMesh
         var isTransPermit = (patchTypeA == PatchType.TrianglePaver && !controlA) || (patchTypeB == PatchType.TrianglePaver && !controlB);
 
         var arcHalf = new HalfEdge(fIdx, 0); //Upsample defaults
-        var c = OrientedArcWithScale(arcHalf, isTransPermit, globalSizeFnUsesNodes && isTransPermit);
+        // An arc with no node string yet (a paver's arcs are discretized by this size function)
+        // takes its scale from its own discretization.
+        var fromNodes = isTransPermit && FaceNodeString[fIdx] != null;
+        var c = OrientedArcWithScale(arcHalf, fromNodes, globalSizeFnUsesNodes && fromNodes);
         c.TrackM();
 
         if (brk4Bathy)

@@ -82,7 +82,7 @@ public partial class DynamicMesh
 	public int AddCell(List<HalfEdge> halfEdges)
 	{
 		int c = AddCell();
-		foreach (var he in halfEdges) SetFaceCell(he, c, true);
+		foreach (var he in halfEdges) CellAddFace(c, he.fIdx, he.orient);
 		return c;
 	}
 
@@ -115,7 +115,7 @@ public partial class DynamicMesh
 	public virtual void DeleteCell(int cIdx)
 	{
 		foreach (var he in CellFaces[cIdx])
-			if (HalfEdgeToCell(he) == cIdx) SetFaceCell(he, -1, false);
+			if (HalfEdgeToCell(he) == cIdx) SetFaceCell(he, -1);
 		CellFaces[cIdx].Clear();
 		CellDeleted[cIdx] = true;
 	}
@@ -128,10 +128,16 @@ public partial class DynamicMesh
 		DeleteCell(cIdx);
 	}
 
-	/// <summary>Deletes a face and then any node left without faces; the deleted half edges are added to removed.</summary>
+	/// <summary>
+	/// Deletes a face with the cells on either side of it (they no longer close), then any node
+	/// left without faces; the deleted half edges are added to removed.
+	/// </summary>
 	public void DeleteFaceCascade(int fIdx, ICollection<HalfEdge> removed = null)
 	{
 		var nodes = FaceNodes[fIdx];
+		var cells = FaceCells[fIdx];
+		if (cells.A >= 0 && !CellDeleted[cells.A]) DeleteCell(cells.A);
+		if (cells.B >= 0 && !CellDeleted[cells.B]) DeleteCell(cells.B);
 		removed?.Add(new HalfEdge(fIdx, 0));
 		removed?.Add(new HalfEdge(fIdx, 1));
 		DeleteFace(fIdx);
@@ -297,26 +303,30 @@ public partial class DynamicMesh
 	#endregion
 
 	#region Cells
-	/// <summary>Puts cell on the left of he; with addToCell the half edge is also appended to the cell's list.</summary>
-	public void SetFaceCell(HalfEdge he, int cell, bool addToCell) => SetFaceCell(he.fIdx, he.orient, cell, addToCell);
+	/// <summary>
+	/// Puts cell (or a negative tag) on the left of he, without touching any cell's list of half
+	/// edges: a breakline or the outer side of an island is tagged with its cell this way, and
+	/// stays out of the list. With overwrite false a cell already there is kept.
+	/// </summary>
+	public void SetFaceCell(HalfEdge he, int cell, bool overwrite) => SetFaceCell(he.fIdx, he.orient, cell, overwrite);
 
-	/// <summary>Puts cell (or a negative tag) on the left of he without adding he to the cell's list.</summary>
-	public void SetFaceCell(HalfEdge he, int cell) => SetFaceCell(he, cell, false);
+	public void SetFaceCell(HalfEdge he, int cell) => SetFaceCell(he, cell, true);
 
-	public void SetFaceCell(int fIdx, int side, int cell, bool addToCell)
+	public void SetFaceCell(int fIdx, int side, int cell, bool overwrite)
 	{
 		var fc = FaceCells[fIdx];
+		if (!overwrite && fc[side] >= 0) return;
 		fc[side] = cell;
 		FaceCells[fIdx] = fc;
-		if (addToCell && cell >= 0)
-		{
-			var he = new HalfEdge(fIdx, (byte)side);
-			if (!CellFaces[cell].Contains(he)) CellFaces[cell].Add(he);
-		}
 	}
 
 	/// <summary>Appends a half edge to a cell and puts the cell on its left.</summary>
-	public void CellAddFace(int cIdx, int fIdx, byte orient) => SetFaceCell(fIdx, orient, cIdx, true);
+	public void CellAddFace(int cIdx, int fIdx, byte orient)
+	{
+		SetFaceCell(fIdx, orient, cIdx, true);
+		var he = new HalfEdge(fIdx, orient);
+		if (!CellFaces[cIdx].Contains(he)) CellFaces[cIdx].Add(he);
+	}
 
 	/// <summary>Appends a face to a cell on its free side (A first).</summary>
 	public void CellAddFace(int cIdx, int fIdx) => CellAddFace(cIdx, fIdx, (byte)(FaceCells[fIdx].A < 0 ? 0 : 1));
@@ -328,7 +338,7 @@ public partial class DynamicMesh
 	public void SetCellNodes(int cIdx, IList<int> nodes, ElementMode mode)
 	{
 		foreach (var old in CellFaces[cIdx])
-			if (HalfEdgeToCell(old) == cIdx) SetFaceCell(old, -1, false);
+			if (HalfEdgeToCell(old) == cIdx) SetFaceCell(old, -1);
 		CellFaces[cIdx].Clear();
 		for (int i = 0; i < nodes.Count; i++)
 		{
@@ -386,7 +396,8 @@ public partial class DynamicMesh
 
 	/// <summary>
 	/// The cell's outline built from a line per face (faceLine gives it from node A to node B, or
-	/// null for the straight face), walked in the cell's order.
+	/// null for the straight face), walked in the cell's order and turned clockwise if need be: the
+	/// positive area that polygons are valid with here (ComplexPolygon's root, the region checks).
 	/// </summary>
 	public Polygon CellGenericPolygon(int cIdx, Func<int, Polyline> faceLine)
 	{
@@ -401,7 +412,9 @@ public partial class DynamicMesh
 			if (he.orient == 1) list.Reverse();
 			pts.AddRange(list.Take(list.Count - 1));
 		}
-		return new Polygon(pts);
+		var polygon = new Polygon(pts);
+		if (polygon.Area < 0) polygon.Reverse();
+		return polygon;
 	}
 
 	/// <summary>
@@ -469,9 +482,9 @@ public partial class DynamicMesh
 			newCell = AddCell();
 			list.Clear();
 			list.AddRange(partB);
-			SetFaceCell(f, 1, c, true);            // nodeA -> nodeB closes partB
+			CellAddFace(c, f, 1);                  // nodeA -> nodeB closes partB
 			foreach (var h in partA) CellAddFace(newCell, h.fIdx, h.orient);
-			SetFaceCell(f, 0, newCell, true);      // nodeB -> nodeA closes partA
+			CellAddFace(newCell, f, 0);            // nodeB -> nodeA closes partA
 			return true;
 		}
 		return false;

@@ -42,7 +42,7 @@ namespace Geospatial.Vectors.MeshTopology
                 DeleteFace(f);
                 CellFaces[cA].Clear();
                 foreach (var he in loop)
-                    SetFaceCell(he, cA, true);
+                    CellAddFace(cA, he.fIdx, he.orient);
                 merged++;
             }
             return merged;
