@@ -7,7 +7,7 @@ namespace CSharpTests.GeospatialS;
 public class TopologyMeshTests
 {
 	/// <summary>A 100 x 100 square region of the given patch type, cell size 10, ready to mesh.</summary>
-	private static Topology Square(PatchType patch)
+	private static Topology Square(PatchType patch, float multipointPrecision = 0)
 	{
 		var topo = new Topology();
 		int[] n = new int[4];
@@ -19,7 +19,7 @@ public class TopologyMeshTests
 		topo.AddRegionControlPoint(new Point(50, 50), out int cp);
 		Assert.True(topo.Complete().Result);
 		topo.EnsureMeshMetadataColumns();
-		topo.SetControlPointData(cp, patch, SizeFunction.Constant, 10f);
+		topo.SetControlPointData(cp, patch, SizeFunction.Constant, 10f, multipointPrecision: multipointPrecision);
 		for (int a = 0; a < topo.Arcs.Count; a++) topo.SetArcConstantSize(a, 10f);
 		return topo;
 	}
@@ -42,5 +42,20 @@ public class TopologyMeshTests
 		var sides = mesh.Cells.Select(c => c.Faces.Count).ToList();
 		if (patch == PatchType.TrianglePaver) Assert.All(sides, s => Assert.Equal(3, s));
 		else Assert.Contains(4, sides);
+	}
+
+	[Fact]
+	public void MultipointConflictsOfAQuadPatchAreClearedAndMeshedAgain()
+	{
+		var topo = Square(PatchType.Quad, multipointPrecision: 2f);
+		topo.BuildConceptualMesh(out ConceptualMesh cmesh);
+		topo.BuildMesh(cmesh, out SlidingMesh[] parts);
+		var mesh = SlidingMesh.Merge(parts);
+
+		Assert.True(new RepairMultipointConflicts(mesh, cmesh).Process());
+
+		Mesh result = SlidingMesh.Merge(new[] { mesh }).ToMesh();
+		Assert.True(result.IsValid() && result.SanityCheck());
+		Assert.Equal(10000, Enumerable.Range(0, result.CellCount).Sum(c => Math.Abs(result.CellSimpleArea(c))), 6);
 	}
 }

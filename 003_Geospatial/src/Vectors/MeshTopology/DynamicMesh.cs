@@ -130,16 +130,16 @@ public partial class DynamicMesh
 
 	/// <summary>
 	/// Deletes a face with the cells on either side of it (they no longer close), then any node
-	/// left without faces; the deleted half edges are added to removed.
+	/// left without faces; the half edges those cells leave exposed are added to removed.
 	/// </summary>
 	public void DeleteFaceCascade(int fIdx, ICollection<HalfEdge> removed = null)
 	{
 		var nodes = FaceNodes[fIdx];
 		var cells = FaceCells[fIdx];
-		if (cells.A >= 0 && !CellDeleted[cells.A]) DeleteCell(cells.A);
-		if (cells.B >= 0 && !CellDeleted[cells.B]) DeleteCell(cells.B);
-		removed?.Add(new HalfEdge(fIdx, 0));
-		removed?.Add(new HalfEdge(fIdx, 1));
+		if (cells.A >= 0 && !CellDeleted[cells.A]) DeleteCell(cells.A, removed);
+		if (cells.B >= 0 && !CellDeleted[cells.B]) DeleteCell(cells.B, removed);
+		removed?.Remove(new HalfEdge(fIdx, 0));
+		removed?.Remove(new HalfEdge(fIdx, 1));
 		DeleteFace(fIdx);
 		if (!NodeDeleted[nodes.A] && NodeDegree(nodes.A) == 0) DeleteNode(nodes.A);
 		if (nodes.B != nodes.A && !NodeDeleted[nodes.B] && NodeDegree(nodes.B) == 0) DeleteNode(nodes.B);
