@@ -6,39 +6,61 @@ namespace CSharpTests.GeospatialS;
 
 public class TopologyMeshTests
 {
-	/// <summary>A 100 x 100 square region of the given patch type, cell size 10, ready to mesh.</summary>
-	private static Topology Square(PatchType patch, float multipointPrecision = 0)
+	/// <summary>
+	/// A 100 x 100 square region of the given patch type, cell size 10, ready to mesh; with
+	/// islandAndBreakline also an empty 20 x 20 region in its middle and a free arc from (10, 10) to
+	/// (30, 20) inside it.
+	/// </summary>
+	private static Topology Square(PatchType patch, bool islandAndBreakline = false, float multipointPrecision = 0)
 	{
 		var topo = new Topology();
-		int[] n = new int[4];
-		topo.AddNode(0, 0, out n[0]);
-		topo.AddNode(100, 0, out n[1]);
-		topo.AddNode(100, 100, out n[2]);
-		topo.AddNode(0, 100, out n[3]);
-		for (int i = 0; i < 4; i++) topo.AddArc(n[i], n[(i + 1) % 4]);
-		topo.AddRegionControlPoint(new Point(50, 50), out int cp);
+		void Ring(double x0, double x1)
+		{
+			int[] n = new int[4];
+			topo.AddNode(x0, x0, out n[0]);
+			topo.AddNode(x1, x0, out n[1]);
+			topo.AddNode(x1, x1, out n[2]);
+			topo.AddNode(x0, x1, out n[3]);
+			for (int i = 0; i < 4; i++) topo.AddArc(n[i], n[(i + 1) % 4]);
+		}
+		Ring(0, 100);
+		topo.AddRegionControlPoint(new Point(20, 80), out int cp);
+		int island = -1;
+		if (islandAndBreakline)
+		{
+			Ring(40, 60);
+			topo.AddNode(10, 10, out int b0);
+			topo.AddNode(30, 20, out int b1);
+			topo.AddArc(b0, b1);
+			topo.AddRegionControlPoint(new Point(50, 50), out island);
+		}
 		Assert.True(topo.Complete().Result);
 		topo.EnsureMeshMetadataColumns();
-		topo.SetControlPointData(cp, patch, SizeFunction.Constant, 10f, multipointPrecision: multipointPrecision);
+		topo.SetControlPointData(cp, patch, SizeFunction.Constant, 10f, recipeSource: "Default()", multipointPrecision: multipointPrecision);
+		if (island >= 0) topo.SetControlPointData(island, PatchType.Empty, SizeFunction.Constant, 10f);
 		for (int a = 0; a < topo.Arcs.Count; a++) topo.SetArcConstantSize(a, 10f);
 		return topo;
 	}
+
+	private static double Area(Mesh mesh) => Enumerable.Range(0, mesh.CellCount).Sum(c => Math.Abs(mesh.CellSimpleArea(c)));
 
 	// Paver: arcs discretized by the global size function, then an advancing front of triangles.
 	// Cartesian: a grid clipped ragged to the region, with the gap to its outline paved.
 	[Theory]
 	[InlineData(PatchType.TrianglePaver)]
 	[InlineData(PatchType.Cartesian)]
-	public void SquareRegionMeshesIntoCellsThatTileIt(PatchType patch)
+	public void RegionWithAHoleAndABreaklineMeshesIntoCellsThatTileIt(PatchType patch)
 	{
-		var res = Square(patch).BuildConceptualMesh(out ConceptualMesh cmesh, out Mesh mesh);
+		var res = Square(patch, islandAndBreakline: true).BuildConceptualMesh(out ConceptualMesh cmesh, out Mesh mesh);
 
 		Assert.True(res.Success, res.GetDiagnosticString());
 		Assert.True(cmesh.CheckMesh(out _));
 		Assert.True(mesh.IsValid() && mesh.SanityCheck());
 		Assert.True(mesh.CellCount > 100, $"{mesh.CellCount} cells");
-		Assert.Equal(10000, Enumerable.Range(0, mesh.CellCount).Sum(c => Math.Abs(mesh.CellSimpleArea(c))), 6);
+		Assert.Equal(100 * 100 - 20 * 20, Area(mesh), 6);
 		Assert.Equal(-10000, mesh.Perimeter.Area, 6);   // the square's outline, counter-clockwise
+		var breakline = new Segment(new Point(10, 10), new Point(30, 20));
+		Assert.True(mesh.Faces.Count(f => breakline.DistanceToPoint(mesh.FacePoints[f.fpA].Point) < 1e-6 && breakline.DistanceToPoint(mesh.FacePoints[f.fpB].Point) < 1e-6) >= 2);
 		var sides = mesh.Cells.Select(c => c.Faces.Count).ToList();
 		if (patch == PatchType.TrianglePaver) Assert.All(sides, s => Assert.Equal(3, s));
 		else Assert.Contains(4, sides);
@@ -56,6 +78,6 @@ public class TopologyMeshTests
 
 		Mesh result = SlidingMesh.Merge(new[] { mesh }).ToMesh();
 		Assert.True(result.IsValid() && result.SanityCheck());
-		Assert.Equal(10000, Enumerable.Range(0, result.CellCount).Sum(c => Math.Abs(result.CellSimpleArea(c))), 6);
+		Assert.Equal(10000, Area(result), 6);
 	}
 }

@@ -744,7 +744,7 @@ public partial class DynamicMesh
 				int c = HalfEdgeToCell(new HalfEdge(f, o));
 				if (c < 0) continue;
 				if (c >= CellCount || CellDeleted[c]) errors.Add(new DynamicMeshError(DynamicMeshErrorType.FACE_INVALID_CELL, f));
-				else if (!CellFaces[c].Contains(new HalfEdge(f, o))) errors.Add(new DynamicMeshError(DynamicMeshErrorType.FACE_CELL_MISMATCH, f));
+				else if (!CellFaces[c].Contains(new HalfEdge(f, o))) errors.Add(new DynamicMeshError(DynamicMeshErrorType.FACE_CELL_MISMATCH, f) { orient = (sbyte)o });
 			}
 		}
 		for (int c = 0; c < CellCount; c++)
