@@ -136,9 +136,12 @@ namespace Geospatial.Vectors
                 return false;
             }
         }
+        /// <summary>
+        /// Symmetric in the two sides, as == is, so an edge and its Flip() hash alike.
+        /// </summary>
         public override int GetHashCode()
         {
-            return base.GetHashCode();
+            return System.HashCode.Combine(ATriangleIndex, AEdge012) ^ System.HashCode.Combine(BTriangleIndex, BEdge012);
         }
 
         /// <summary>

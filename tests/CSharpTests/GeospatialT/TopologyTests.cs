@@ -47,4 +47,37 @@ public class TopologyTests
 		Assert.Equal(50, mesh.CellCount);
 		Assert.Equal(200, Enumerable.Range(0, mesh.CellCount).Sum(c => Math.Abs(mesh.CellPolygon(c).Area)), 3);
 	}
+
+	[Fact]
+	public void ImportedLinesBecomeArcsSplitWhereTheyCross()
+	{
+		// A plus sign inside a square: nodes at the crossing and where the plus meets the square.
+		var topo = new Topo();
+		topo.ImportPolylines(new[]
+		{
+			new Polyline(new[] { new Point(0, 5), new Point(10, 5) }),
+			new Polyline(new[] { new Point(5, 0), new Point(5, 10) }),
+			new Polygon(new[] { new Point(0, 0), new Point(10, 0), new Point(10, 10), new Point(0, 10), new Point(0, 0) }),
+		}, new TopologyHelpers.TopologyImportOptions());
+
+		Assert.Equal(5, topo.Nodes.Count);
+		Assert.Equal(8, topo.Arcs.Count);
+		Assert.Contains(topo.Nodes, n => n.Point.X == 5 && n.Point.Y == 5);
+		Assert.True(topo.Complete().Result);
+		Assert.Equal(4, topo.CompletedRegions.Count);
+	}
+
+	[Fact]
+	public void ArcLeftOutsideEveryRegionIsReportedAndTheRegionsStay()
+	{
+		var topo = TwoSquares();
+		topo.AddNode(30, 5);
+		topo.AddArc(3, 6);
+
+		var res = topo.Complete();
+
+		Assert.False(res.Result);
+		Assert.Contains(res.Messages, m => m.ToString() == "Arc 7 is outside of all regions.");
+		Assert.Equal(2, topo.CompletedRegions.Count);
+	}
 }
