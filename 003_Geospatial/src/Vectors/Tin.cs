@@ -1852,6 +1852,31 @@ namespace Geospatial.Vectors {
 			for (int i = 0; i < points.Count; i++) { if (!ContainsPoint(points[i])) { return false; } }
 			return true;
 		}
+		/// <summary>
+		/// How much of the extent the live triangles cover: none of it, part of it, or all of it
+		/// (every corner inside and no edge of the live area crossing it).
+		/// </summary>
+		public SpatialCoverage ExtentCoverage(Extent extent) {
+			if (TriangleCount == 0 || !Extent.Overlaps(extent)) { return SpatialCoverage.None; }
+			bool any = false, boundaryCrosses = false;
+			foreach (int t in GetTriangleSpatialIndex().GetElements(extent)) {
+				var td = _triangleDefinition[t];
+				if (td.IsDeleted) { continue; }
+				var tri = Triangle[t];
+				if (tri.Contains(extent.Center)) { any = true; }
+				for (int e = 0; e < 3; e++) {
+					var seg = Edge(t, e);
+					if (!seg.Intersects(extent)) { continue; }
+					any = true;
+					int at = td.AdjacentTriangleIdx(e);
+					if (at == -1 || _triangleDefinition[at].IsDeleted) { boundaryCrosses = true; }
+				}
+			}
+			if (!any) { return SpatialCoverage.None; }
+			bool cornersIn = ContainsPoint(extent.LowerLeft) && ContainsPoint(extent.LowerRight) &&
+				ContainsPoint(extent.UpperLeft) && ContainsPoint(extent.UpperRight);
+			return cornersIn && !boundaryCrosses ? SpatialCoverage.CompleteCoverage : SpatialCoverage.PartialCoverage;
+		}
 		public bool ContainsPoint(Point point) {
 			//Test for triangle containment first.
 			if (!this.Extent.Contains(point)) { return false; }

@@ -1,3 +1,4 @@
+using Geospatial;
 using Geospatial.Vectors;
 
 namespace CSharpTests.GeospatialT;
@@ -60,5 +61,22 @@ public class ConstrainedTinTests
 		Assert.Equal(new[] { (0, 1) }, reported.Distinct());
 		Assert.True(f.FindConstrainedEdge(0, false, true, out _));
 		Assert.False(f.FindConstrainedEdge(1, false, true, out _));
+	}
+}
+
+public class SurfaceQueryTests
+{
+	[Fact]
+	public void PolygonLayerCoversTheBinsInsideIt()
+	{
+		var square = new Polygon(new[] { new Point(0, 0), new Point(0, 100), new Point(100, 100), new Point(100, 0) });
+		Assert.True(ComplexPolygon.TryCreateComplexPolygon(new[] { square }, out var cpg));
+		var q = new SurfaceQuery();
+		q.Add(cpg);
+
+		var idx = q.SpatialIndex;
+		Assert.Equal(SpatialCoverage.CompleteCoverage, Assert.Single(idx.GetElements(new Point(50, 50))).Coverage);
+		var edgeBin = idx.Raster.CellIndex(new Point(99.9, 50));
+		Assert.Equal(SpatialCoverage.PartialCoverage, Assert.Single(idx.Bins[edgeBin]).Coverage);
 	}
 }
