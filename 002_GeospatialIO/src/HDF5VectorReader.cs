@@ -116,6 +116,20 @@ namespace Geospatial.IO
             }
         }
 
+        /// <summary>
+        /// The point collections stored under datasetPrefix, each built by constructFrom. The points are
+        /// stored as X and Y only, so the z and m lists handed to it are null.
+        /// </summary>
+        public static List<T> TryReadPointCollectionSubtype<T>(H5Reader hr, string datasetPrefix, Func<IList<Point>, IList<double>, IList<double>, T> constructFrom) =>
+            TryReadPointCollectionSubtype(hr, datasetPrefix, pts => constructFrom(pts, null, null));
+
+        /// <summary>TryReadPoints as an array; the points are stored as X and Y only, so z and m are null.</summary>
+        public static Point[] TryReadPoints(H5Reader hr, string dataset, out double[] z, out double[] m)
+        {
+            z = m = null;
+            return TryReadPoints(hr, dataset)?.ToArray();
+        }
+
         public static List<Point> TryReadPoints(H5Reader hr, string dataset)
         {
             if (!hr.ExistsAsDataset(dataset))
@@ -219,6 +233,17 @@ namespace Geospatial.IO
 
                     buf[0] = pt.X;
                     buf[1] = pt.Y;
+                });
+        }
+
+        /// <summary>Point lists (null for an empty one) in the layout TryReadPointCollectionSubtype reads.</summary>
+        public static void Write(H5Writer hw, IList<IList<Point>> pointLists, string datasetPrefix)
+        {
+            hw.WriteJagged(InfoDataset(datasetPrefix), PointsDataset(datasetPrefix), pointLists, 2,
+                pl => pl?.Count ?? 0, (pl, ptIdx, buf) =>
+                {
+                    buf[0] = pl[ptIdx].X;
+                    buf[1] = pl[ptIdx].Y;
                 });
         }
 

@@ -73,7 +73,7 @@ namespace Geospatial.IO.Vectors
 
 
 				var arcPoints = ArcInternalPointDataset(group);
-				if (hr.ExistsAsDataset(arcPoints))
+				if (hr.ExistsAsDataset(arcPoints + " Info"))
 				{
 					// Indexed by arc position, so this dataset must have at least one entry per
 					// arc, empty where an arc has no internal points.
@@ -175,7 +175,7 @@ namespace Geospatial.IO.Vectors
 			}
 
 			var arcPointsPath = ArcInternalPointDataset(group);
-			hw.Delete(arcPointsPath);
+			HDF5VectorReader.DeletePolyDataset(hw, arcPointsPath);
 
 			var arcPoints = new List<IList<Point>>();
 			arcPoints.AddRange(topo.Arcs.Select(a => a.InternalPoints));
@@ -197,7 +197,7 @@ namespace Geospatial.IO.Vectors
 			hw.Delete(np);
 			if (topo.Nodes.Count > 0)
 			{
-				HDF5VectorReader.Write(hw, topo.Nodes.Select(n => n.Point).ToArray(), np);
+				HDF5VectorReader.Write(hw, topo.Nodes.Select(n => n.Point).ToList(), np);
 			}
 
 			var nattrTablePath = NodeAttributeDataset(group);
@@ -211,7 +211,7 @@ namespace Geospatial.IO.Vectors
 			hw.Delete(cps);
 			if (topo.RegionControlPoints.Count > 0)
 			{
-				HDF5VectorReader.Write(hw, topo.RegionControlPoints.ToArray(), cps);
+				HDF5VectorReader.Write(hw, topo.RegionControlPoints.ToList(), cps);
 			}
 
 			var cpAttrTable = ControlPointAttributeDataset(group);
