@@ -58,6 +58,14 @@ public class GeoTiffExportTests : IDisposable
 			Assert.Equal(new Point(500000, 4000030), raster.RasterDefinition.Extent.UpperLeft);
 		}
 		Assert.True(GDALRaster.GetProjection(second).IsEqual(new EPSGProjection(32615)));
+
+		// Asked for GDAL, the same file is read through it, one call at a time.
+		var viaGdal = RasterReader.TryGetBestRasterizer<float>(second, out native, out cleanup, RasterFileConverterConfig.GDALDriver);
+		using (cleanup)
+		{
+			Assert.False(native);
+			Assert.Equal(GdalInputs.GridValues, viaGdal.Resample(viaGdal.RasterDefinition));
+		}
 	}
 
 	[Fact]
