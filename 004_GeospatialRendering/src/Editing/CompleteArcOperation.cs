@@ -168,7 +168,7 @@ namespace Geospatial.Rendering.Editing
             // The node's point is appended to the open feature's vector before reconnecting, so
             // the drawn geometry ends exactly on the node.
             _layer.OpenFeature.Vector.Add(_layer.Topology.Nodes[nodeId].Point);
-            _layer.Topology.ReconnectArc(_layer.OpenFeatureIndex, nodeId);
+            _layer.Topology.ReconnectArc(_layer.OpenFeatureIndex, nodeId, false);
 
             _layer.OpenFeature.CommitInternalPoints();
         }
@@ -192,7 +192,7 @@ namespace Geospatial.Rendering.Editing
             _layer.Topology.AddNode(pt, out _createdNodeFID);
             fid = _createdNodeFID;
             _layer.OnNodeAdded(_createdNodeFID);
-            _layer.Topology.ReconnectArc(_layer.OpenFeatureIndex, _createdNodeFID);
+            _layer.Topology.ReconnectArc(_layer.OpenFeatureIndex, _createdNodeFID, false);
 
         }
 
@@ -218,7 +218,7 @@ namespace Geospatial.Rendering.Editing
 
             _layer.OnNodeAdded(_createdNodeFID);
             SplitArcOperation.NotifyArcsAdded(_layer, _splitArcs);
-            _layer.Topology.ReconnectArc(_layer.OpenFeatureIndex, _createdNodeFID);
+            _layer.Topology.ReconnectArc(_layer.OpenFeatureIndex, _createdNodeFID, false);
 
             return true;
         }
@@ -249,7 +249,7 @@ namespace Geospatial.Rendering.Editing
             var arc = _layer.OpenFeature;
             // Passing -1 leaves the open arc without an end node, so the node can be removed
             // without arcs still pointing at it.
-            _layer.Topology.ReconnectArc(_openFeature, -1);
+            _layer.Topology.ReconnectArc(_openFeature, -1, false);
 
             _layer.IsAdding = true;
             switch (_completeOperation)

@@ -65,12 +65,12 @@ namespace Geospatial.Rendering.Editing
 
             // The arc is removed before its start node so the node is no longer referenced when it
             // is deleted.
-            _topo.RemoveArc(_arcFID, resolveErrors: true);
+            _topo.RemoveArc(_arcFID, true);
             _layer.OnArcRemoved(_arcFID);
 
             if (_addedNode)
             {
-                _topo.RemoveNode(_nodeFID, resolveErrors: true);
+                _topo.RemoveNode(_nodeFID, true);
                 _layer.OnNodeRemoved(_nodeFID);
             }
 

@@ -97,13 +97,13 @@ namespace Geospatial.Rendering.Editing
             // references a node being removed and removals do not shift the FIDs still pending.
             foreach (int arcFID in _addedArcs.OrderDescending())
             {
-                topo.RemoveArc(arcFID, resolveErrors: true);
+                topo.RemoveArc(arcFID, true);
                 _layer.OnArcRemoved(arcFID);
             }
 
             foreach (int nodeFID in _addedNodes.OrderDescending())
             {
-                topo.RemoveNode(nodeFID, resolveErrors: true);
+                topo.RemoveNode(nodeFID, true);
                 _layer.OnNodeRemoved(nodeFID);
             }
 

@@ -387,7 +387,7 @@ public class TopologyEditLayer : EditLayer
                     }
                     // One error-severity message is enough to skip all repairs. Warnings alone
                     // still let repairs run.
-                    if (cls.RegionCompletionSeverity == Geospatial.Vectors.Topology.Topology.RegionCompletionSeverity.Error)
+                    if (cls.RegionCompletionSeverity == Geospatial.Vectors.Topology.Topology.RegionCompletionSeverity.Fatal)
                     {
                         errorFound = true;
                         break;

@@ -192,14 +192,14 @@ namespace Geospatial.Rendering.Editing
 					nodesToDelete.Add(connectedArc.StartNode);
 					DeleteArcsOperation.TryDeleteArc(connectedArcIdx, _layer,
 						in _deletedArcs, in _deletedNodes,
-						in _deletedControlPoints, addToBufferForMassEdits: false, computeENs: false);
+						in _deletedControlPoints, false, false);
 				}
 			}
 			// The count before deletion lets the check below confirm the removed node was actually
 			// deleted.
 			int nodeStackCount = _deletedNodes.Count;
 			nodesToDelete.Add(removeNodeIdx);
-			DeleteNodesOperation.TryDeleteNodes(nodesToDelete,_layer, _deletedNodes, addToBufferForMassEdits: false);
+			DeleteNodesOperation.TryDeleteNodes(nodesToDelete,_layer, _deletedNodes, _deletedArcs, false);
 			_combinedNodes.Add(savedNode);
 			if (_deletedNodes.Count < nodeStackCount + 1)
 			{

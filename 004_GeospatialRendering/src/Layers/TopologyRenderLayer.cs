@@ -78,7 +78,7 @@ namespace Geospatial.Rendering.Layers
         public RasterSymbology SizeFunctionRasterSymbology(Tin sizeFunctionTin)
         {
             var output = _sizeFunctionSymbologyCache.Get(
-                sizeFunctionTin.FullVersion,
+                sizeFunctionTin.UpdateVersion,
                 () =>
                 {
                     return ComputeSizeFunctionSymbology(sizeFunctionTin);
@@ -211,7 +211,7 @@ namespace Geospatial.Rendering.Layers
 
                 var arcs = Topology.ArcSpatialIndex.GetElements(
                     request.RasterQuery.Extent,
-                    noFalsePositives: false
+                    false
                 );
                 // The spatial index may list one arc in several bins, and with false positives
                 // allowed; duplicates are removed so each arc is drawn once.
@@ -233,7 +233,7 @@ namespace Geospatial.Rendering.Layers
             {
                 // Nodes are queried without false positives, so only nodes inside the query extent
                 // get sized and drawn.
-                var nodes = Topology.NodeSpatialIndex.GetElements(request.RasterQuery.Extent, noFalsePositives: true);
+                var nodes = Topology.NodeSpatialIndex.GetElements(request.RasterQuery.Extent, true);
                 
                 // Node marker size scales with the longest adjacent arc in pixels: at or above 50
                 // px the full PointSize is used, below 2 px the node is hidden. Example: PointSize
@@ -605,7 +605,7 @@ namespace Geospatial.Rendering.Layers
                 ArcSegmentPixelHitDistance * args.Window.CellSize,
                 out element,
                 out hitArcs,
-                searchCellPixelWidth: 5);
+                5);
             
             return results;
         }
@@ -658,7 +658,7 @@ namespace Geospatial.Rendering.Layers
             }
 
             // select any ones that intersect the line
-            var arcBins = Topology.ArcSpatialIndex.GetElements(lineIntersection.Extent, noFalsePositives: true);
+            var arcBins = Topology.ArcSpatialIndex.GetElements(lineIntersection.Extent, true);
             foreach (var bin in arcBins)
             {
                 var polyline = Topology.GetArcPolyline(bin.Fid);
@@ -668,7 +668,7 @@ namespace Geospatial.Rendering.Layers
                 }
             }
             
-            var regBins = Topology.RegionSpatialIndex.GetElements(lineIntersection.Extent, noFalsePositives: true);
+            var regBins = Topology.RegionSpatialIndex.GetElements(lineIntersection.Extent, true);
             foreach (var regBin in regBins)
             {
                 // A region's control points are selected when its outer ring touches or contains
@@ -792,7 +792,7 @@ namespace Geospatial.Rendering.Layers
             
             // Control Points
             {
-                var regBinIndices = Topology.RegionSpatialIndex.GetElements(selectExt, noFalsePositives: true);
+                var regBinIndices = Topology.RegionSpatialIndex.GetElements(selectExt, true);
                 foreach (var regIdx in regBinIndices)
                 {
                     var polygonOuterRing = Topology.GetRegionOuterRingPolygon(regIdx);
