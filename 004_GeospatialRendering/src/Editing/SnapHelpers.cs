@@ -12,7 +12,7 @@ public static class SnapHelpers
 {
     /// <summary>
     /// Reports which ends of the hit segment lie within the duplicate-point tolerance of the point;
-    /// both may match on a short segment.
+    /// both may match on a short segment. The line's own ends are no internal vertices and never match.
     /// </summary>
     public static bool TrySnapToInternalVertice(PointOnPolyline pop, double cellSize, Polyline pl, out SplitLineResult splitRes)
     {
@@ -26,12 +26,12 @@ public static class SnapHelpers
 
         CompactList<int> verticesSnappedTo = new CompactList<int>();
 
-        if (EditableVectorHelpers.IsHitTestWithinDuplicatePointTolerance(prev, pt, cellSize))
+        if (seg > 0 && EditableVectorHelpers.IsHitTestWithinDuplicatePointTolerance(prev, pt, cellSize))
         {
             verticesSnappedTo.Add(seg);
         }
 
-        if (EditableVectorHelpers.IsHitTestWithinDuplicatePointTolerance(next, pt, cellSize))
+        if (nxt < pl.Count - 1 && EditableVectorHelpers.IsHitTestWithinDuplicatePointTolerance(next, pt, cellSize))
         {
             verticesSnappedTo.Add(nxt);
         }
@@ -331,9 +331,9 @@ public struct SplitLineResult
     };
 
     /// <summary>
-    /// Throws if SnappedVertices was never set, as with NullResult or results built without it.
+    /// False where SnappedVertices was never set, as with NullResult or a slide along a line.
     /// </summary>
-    public bool IsSnappedToVertice => SnappedVertices.Count > 0;
+    public bool IsSnappedToVertice => SnappedVertices?.Count > 0;
 
     public SplitLineResult()
     {
