@@ -1,5 +1,4 @@
-using Color = System.Windows.Media.Color;
-using Colors = System.Windows.Media.Colors;
+using System.Windows.Media;
 using Geospatial.Rasters;
 using Geospatial.Vectors; 
 
