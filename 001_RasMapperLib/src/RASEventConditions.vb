@@ -379,9 +379,9 @@ Public Class RASEventConditions
                 Dim profile As String = writer.TryReadStringAttributeScalar(ICGroupName, "Prior WS Profile", "")
                 Dim wsFilename As String = writer.TryReadStringAttributeScalar(ICGroupName, "Prior WS Filename", "")
                 ' A relative prior filename is resolved against the results file's folder. For
-                ' example, "prior.hdf" with results in folder D becomes D & "\prior.hdf".
+                ' example, "prior.hdf" with results in folder D becomes D/prior.hdf.
                 If IO.Path.IsPathRooted(wsFilename) = False Then
-                    wsFilename = IO.Path.GetDirectoryName(Me.Results.SourceFilename) & "\" & wsFilename
+                    wsFilename = IO.Path.Combine(IO.Path.GetDirectoryName(Me.Results.SourceFilename), wsFilename)
                 End If
                 Dim oldRes As New RASResults(wsFilename)
                 Dim pIndex As Integer = oldRes.ClosestProfileIndex(profile)
