@@ -153,7 +153,7 @@ Partial Public Class MeshFV2D
     End Sub
     Private Sub ComputeFacePointVelocityCoefficients_Weighted()
         Dim Gs(FacePoints.Count - 1) As Mesh.FaceVelocityCoef
-        Parallel.SmartFor(FacePoints.Count, Sub(ifp, threadIdx)
+        ForEachIndex(FacePoints.Count, Sub(ifp, threadIdx)
                                                 Dim fp = FacePoints(ifp)
                                                 Dim G As New Mesh.FaceVelocityCoef
                                                 'Compute weighted face normal average
@@ -535,12 +535,12 @@ Partial Public Class MeshFV2D
         ' With a face point list, only the listed entries are filled and the rest stay unset. Each
         ' task writes a distinct index as long as the list has no duplicates.
         If Not uniqueFacePts.IsNullOrEmpty Then
-            Parallel.SmartFor(uniqueFacePts.Count, Sub(ifp, threadIdx)
+            ForEachIndex(uniqueFacePts.Count, Sub(ifp, threadIdx)
                                                        Dim fp = uniqueFacePts(ifp)
                                                        results(fp) = ComputeFacePointVelocity_FacePerpLeastSquares_Weighted(fp, perpendicularFaceVelocities, faceWSs)
                                                    End Sub, 4000)
         Else
-            Parallel.SmartFor(Me.FacePoints.Count, Sub(ifp, threadIdx)
+            ForEachIndex(Me.FacePoints.Count, Sub(ifp, threadIdx)
                                                        Dim fp = ifp
                                                        results(fp) = ComputeFacePointVelocity_FacePerpLeastSquares_Weighted(fp, perpendicularFaceVelocities, faceWSs)
                                                    End Sub, 4000)
@@ -576,12 +576,12 @@ Partial Public Class MeshFV2D
         EnsureFaceVelocityParameters()
 
         If Not uniqueFacePts.IsNullOrEmpty Then
-            Parallel.SmartFor(uniqueFacePts.Count, Sub(ifp, threadIdx)
+            ForEachIndex(uniqueFacePts.Count, Sub(ifp, threadIdx)
                                                        Dim fp = uniqueFacePts(ifp)
                                                        results(fp) = ComputeFacePointVelocity_FaceTrueVelAvg_Weighted(fp, faceTrueVels, faceWSs)
                                                    End Sub, 4000)
         Else
-            Parallel.SmartFor(Me.FacePoints.Count, Sub(ifp, threadIdx)
+            ForEachIndex(Me.FacePoints.Count, Sub(ifp, threadIdx)
                                                        Dim fp = ifp
                                                        results(fp) = ComputeFacePointVelocity_FaceTrueVelAvg_Weighted(fp, faceTrueVels, faceWSs)
                                                    End Sub, 4000)
@@ -598,13 +598,13 @@ Partial Public Class MeshFV2D
         ' With a mapped area, only its unique faces get tuples. All other entries stay Nothing, so
         ' readers must check for it.
         If mapped2DArea IsNot Nothing AndAlso Not mapped2DArea.UniqueFaces.IsNullOrEmpty Then
-            Parallel.SmartFor(mapped2DArea.UniqueFaces.Count, Sub(ifidx, threadIdx)
+            ForEachIndex(mapped2DArea.UniqueFaces.Count, Sub(ifidx, threadIdx)
                                                                   Dim fidx = mapped2DArea.UniqueFaces(ifidx)
                                                                   Dim VelTup = ComputeFaceVelocity_CAveragedStencil(fidx, facePerpVelocities, faceWSValues)
                                                                   faceVelocities(fidx) = VelTup
                                                               End Sub, 4000)
         Else
-            Parallel.SmartFor(FaceCount, Sub(fidx, threadIdx)
+            ForEachIndex(FaceCount, Sub(fidx, threadIdx)
                                              Dim VelTup = ComputeFaceVelocity_CAveragedStencil(fidx, facePerpVelocities, faceWSValues)
                                              faceVelocities(fidx) = VelTup
                                          End Sub, 4000)
@@ -779,7 +779,7 @@ Partial Public Class MeshFV2D
         ' Only the sloped area's unique faces are computed when it has any. The other entries keep
         ' their default.
         If slopedArea IsNot Nothing AndAlso Not slopedArea.UniqueFaces.IsNullOrEmpty Then
-            Parallel.SmartFor(slopedArea.UniqueFaces.Count, Sub(ifidx, threadIdx)
+            ForEachIndex(slopedArea.UniqueFaces.Count, Sub(ifidx, threadIdx)
                                                                 Dim faceIdx = slopedArea.UniqueFaces(ifidx)
 
                                                                 Dim vel = ComputeFaceVelocity_LocalLevelPool(faceIdx, fpVels, faceWSValues, 0, slopedArea)
@@ -787,7 +787,7 @@ Partial Public Class MeshFV2D
 
                                                             End Sub, 4000)
         Else
-            Parallel.SmartFor(FaceCount, Sub(faceIdx, threadIdx)
+            ForEachIndex(FaceCount, Sub(faceIdx, threadIdx)
                                              Dim vel = ComputeFaceVelocity_LocalLevelPool(faceIdx, fpVels, faceWSValues, 0, slopedArea)
                                              faceVelocities(faceIdx) = vel
 
@@ -812,7 +812,7 @@ Partial Public Class MeshFV2D
             Throw New NotImplementedException
         End If
         If slopedArea IsNot Nothing AndAlso Not slopedArea.UniqueFaces.IsNullOrEmpty Then
-            Parallel.SmartFor(slopedArea.UniqueFaces.Count, Sub(ifidx, threadIdx)
+            ForEachIndex(slopedArea.UniqueFaces.Count, Sub(ifidx, threadIdx)
                                                                 Dim faceIdx = slopedArea.UniqueFaces(ifidx)
                                                                 Dim fshear As New Mesh.Vector2D()
                                                                 Dim N = faceMann(faceIdx)
@@ -838,7 +838,7 @@ Partial Public Class MeshFV2D
 
                                                             End Sub, 4000)
         Else
-            Parallel.SmartFor(FaceCount, Sub(faceIdx, threadIdx)
+            ForEachIndex(FaceCount, Sub(faceIdx, threadIdx)
 
                                              Dim fshear As New Mesh.Vector2D()
                                              Dim N = faceMann(faceIdx)
@@ -887,5 +887,17 @@ Partial Public Class MeshFV2D
 
         Return fpHs
     End Function
+
+    ''' <summary>
+    ''' The loops above take each index (and a thread index, unused) in turn; Utility.Parallel.SmartFor hands a block its
+    ''' first and last index, so each block is walked here.
+    ''' </summary>
+    Private Shared Sub ForEachIndex(count As Integer, body As Action(Of Integer, Integer), loopSize As Integer)
+        Utility.Parallel.SmartFor(count, Sub(first, last)
+                                             For i = first To last
+                                                 body(i, 0)
+                                             Next
+                                         End Sub, loopSize)
+    End Sub
 
 End Class

@@ -38,7 +38,7 @@ Namespace Commands
 
         ''' <summary>
         ''' The plan g.p01.hdf: the geometry with three hourly outputs on Area1's 16 cells, the water surface 100.5, 101.5
-        ''' and 102.5 m, and a face velocity of 1 m/s at each face; the maximum is the last output.
+        ''' and 102.5 m, flowing east at 1 m/s; the maximum is the last output.
         ''' </summary>
         Function MakePlan(dir As String, g As String) As String
             Const ts = "Results/Unsteady/Output/Output Blocks/Base Output/Unsteady Time Series"
@@ -56,13 +56,14 @@ Namespace Commands
                 hw.CreateGroup(ts & "/2D Flow Areas/Area1")
                 hw.WriteArray(ts & "/Time Date Stamp", {"01JAN2020 00:00:00", "01JAN2020 01:00:00", "01JAN2020 02:00:00"})
                 hw.WriteArray(ts & "/Time", {0.0, 1 / 24.0, 2 / 24.0})
-                Dim ws(2, 31) As Single, vel(2, 39) As Single
+                Dim ws(2, 31) As Single, vel(2, 39) As Single, normals As Single(,) = Nothing
+                hw.ReadDataset("Geometry/2D Flow Areas/Area1/Faces NormalUnitVector and Length", normals)
                 For t = 0 To 2
                     For c = 0 To 31
                         ws(t, c) = 100.5F + t
                     Next
                     For f = 0 To 39
-                        vel(t, f) = 1
+                        vel(t, f) = normals(f, 0)
                     Next
                 Next
                 hw.WriteArray(ts & "/2D Flow Areas/Area1/Water Surface", ws)
@@ -82,8 +83,8 @@ Namespace Commands
         End Function
 
         ''' <summary>
-        ''' g.rasmap beside the plan, in UTM zone 15 (proj.prj), naming the geometry, the terrain and the plan with one
-        ''' stored depth map of the last output.
+        ''' g.rasmap beside the plan, in UTM zone 15 (proj.prj), naming the geometry, the terrain and the plan with
+        ''' stored depth and velocity maps of the last output.
         ''' </summary>
         Function MakeRasMap(dir As String) As String
             Dim rasmap = IO.Path.Combine(dir, "g.rasmap")
@@ -92,7 +93,7 @@ Namespace Commands
                 "<RASMapper><RASProjectionFilename Filename="".\proj.prj"" />" &
                 "<Geometries><Layer Name=""g"" Type=""RASGeometry"" Filename="".\g.g01.hdf"" /></Geometries>" &
                 "<Results><Layer Name=""p01"" Type=""RASResults"" Filename="".\g.p01.hdf"">" &
-                "<Layer Name=""Depth"" Type=""RASResultsMap""><MapParameters MapType=""depth"" OutputMode=""Stored Current Terrain"" ProfileIndex=""2"" ProfileName=""01JAN2020 02:00:00"" /></Layer>" &
+                String.Concat({"depth", "velocity"}.Select(Function(m) $"<Layer Name=""{m}"" Type=""RASResultsMap""><MapParameters MapType=""{m}"" OutputMode=""Stored Current Terrain"" ProfileIndex=""2"" ProfileName=""01JAN2020 02:00:00"" /></Layer>")) &
                 "</Layer></Results><Terrains><Layer Name=""Terrain"" Type=""TerrainLayer"" Filename="".\Terrain.hdf"" /></Terrains></RASMapper>")
             Return rasmap
         End Function

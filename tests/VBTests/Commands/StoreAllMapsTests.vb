@@ -19,11 +19,14 @@ Namespace Commands
                 Dim rasmap = MakeRasMap(dir)
                 Dim sb As New StringBuilder
                 Command.ParseExecute({"StoreAllMaps", "RasMapFilename=" & rasmap}, ProgressReporter.BuildString(sb))
-                Assert.Contains("1 Maps generated for 'g.p01.hdf'", sb.ToString())
-                ' Water at 102.5 m over ground at 100 m + 0.1 x, in the folder named by the plan's short ID.
-                Dim tif = Path.Combine(dir, "p01", "Depth (01JAN2020 02 00 00).dem.tif")
-                Assert.Equal(1.95F, TiffValue(tif, 5.5, 5.5), 0.001F)
-                Assert.Equal(-9999.0F, TiffValue(tif, 30.5, 30.5))
+                Assert.Contains("2 Maps generated for 'g.p01.hdf'", sb.ToString())
+                ' Water at 102.5 m over ground at 100 m + 0.1 x, flowing east at 1 m/s, in the folder named by the plan's short ID.
+                Dim depth = Path.Combine(dir, "p01", "Depth (01JAN2020 02 00 00).dem.tif"), vel = Path.Combine(dir, "p01", "Velocity (01JAN2020 02 00 00).dem.tif")
+                Assert.Equal(1.95F, TiffValue(depth, 5.5, 5.5), 0.001F)
+                Assert.Equal(-9999.0F, TiffValue(depth, 30.5, 30.5))
+                Assert.Equal(1.0F, TiffValue(vel, 5.5, 5.5), 0.001F)
+                Assert.Equal(1.0F, TiffValue(vel, 24.5, 39.5), 0.001F)
+                Assert.Equal(-9999.0F, TiffValue(vel, 30.5, 30.5))
 
                 sb.Clear()
                 Command.ParseExecute({"StoreAllMaps", "RasMapFilename=" & Path.Combine(dir, "none.rasmap")}, ProgressReporter.BuildString(sb))
