@@ -928,6 +928,14 @@ namespace Geospatial.Vectors {
 			}
 			return o;
 		}
+		/// <summary>
+		/// EdgesAroundPointCCW written into edges, which is cleared first and returned.
+		/// </summary>
+		public List<EdgeDefinition> EdgesAroundPointCCW(int ptIdx, int triIdx, List<EdgeDefinition> edges, List<int> triangles) {
+			edges.Clear();
+			edges.AddRange(EdgesAroundPointCCW(ptIdx, triIdx));
+			return edges;
+		}
 		public List<EdgeDefinition> EdgesAroundPointCCW(int ptIdx, int triIdx) {
 			var triArr = TrianglesAroundPointCCW(ptIdx, triIdx);
 			List<EdgeDefinition> retn = new List<EdgeDefinition>();
@@ -979,6 +987,11 @@ namespace Geospatial.Vectors {
 		/// return it is a triangle that has the edge. When no triangle joins the two points this
 		/// throws, or with throwOnNotFound false returns the null edge definition.
 		/// </summary>
+		public EdgeDefinition FindEdge(int pA, int pB, bool throwOnNotFound = true) {
+			int t = -1;
+			return FindEdge(pA, pB, ref t, throwOnNotFound);
+		}
+
 		public EdgeDefinition FindEdge(int pA, int pB, ref int t, bool throwOnNotFound = true) {
 			if (t < 0 || t >= TriangleDefinition.Count || TriangleDefinition[t].Point012ByGlobalIdx(pA) < 0) {
 				if (t < 0 || t >= TriangleDefinition.Count) { t = 0; }
@@ -1043,10 +1056,10 @@ namespace Geospatial.Vectors {
 		/// <summary>The spatial index of the triangles, built on first use.</summary>
 		public SpatialIndex<int> TriangleSpatialIndex => GetTriangleSpatialIndex();
 
-		public List<int> TrianglesAroundPointCCW(int point, int startingTriangle) {
+		public List<int> TrianglesAroundPointCCW(int point, int startingTriangle, List<int> o = null) {
 			// Walks counter-clockwise first. Returning to the start means the point is interior
-			// and the list is a full ring.
-			List<int> o = new List<int>();
+			// and the list is a full ring. A given list is cleared and reused.
+			(o ??= new List<int>()).Clear();
 			int nextTriIdx = startingTriangle;
 			TriangleDefinition tri;
 			do {
@@ -1073,16 +1086,21 @@ namespace Geospatial.Vectors {
 		/// This method looks CCW around a point to get the triangles.
 		/// So the points are stored as CCW.
 		/// </summary>
-		public List<int> PointsAroundPointCCW(int ptIdx, int startingTriangle) {
+		public List<(int point, bool isBoundary)> PointsAroundPointCCW(int ptIdx, int startingTriangle) {
 			var triIdxs = TrianglesAroundPointCCW(ptIdx, startingTriangle);
-			List<int> arr = new List<int>(triIdxs.Count);
+			List<(int, bool)> arr = new List<(int, bool)>(triIdxs.Count + 1);
+			int last = triIdxs.Count - 1;
+			bool closed = _triangleDefinition[triIdxs[last]].GetCounterClockwiseTriangleAroundPoint(ptIdx, out _) == triIdxs[0];
+			// The edge to a neighbour is a boundary when a triangle on either side of it is deleted
+			// or missing. Triangle i shares its clockwise point's edge with triangle i + 1.
+			bool Gone(int i) => i < 0 || i > last ? !closed || Gone(i < 0 ? last : 0) : _triangleDefinition[triIdxs[i]].IsDeleted;
+			//Establish the first corner, which doesn't have an orientation: the far side of the first
+			//triangle. For an interior point the last entry repeats it.
+			arr.Add((_triangleDefinition[triIdxs[0]].GetCounterClockwisePointWithinTriangle(ptIdx), Gone(0) || Gone(-1)));
 			for (int i = 0; i < triIdxs.Count; i++) {
-				// The result has one more point than there are triangles. For an interior point
-				// the last entry repeats the first.
-				arr.Add(_triangleDefinition[triIdxs[i]].GetClockwisePointWithinTriangle(ptIdx));
+				// The result has one more point than there are triangles.
+				arr.Add((_triangleDefinition[triIdxs[i]].GetClockwisePointWithinTriangle(ptIdx), Gone(i) || Gone(i + 1)));
 			}
-			//Establish the final corner, which doesn't have an orientation
-			arr.Add(_triangleDefinition[triIdxs.Last()].GetCounterClockwisePointWithinTriangle(ptIdx));
 			return arr;
 		}
 		public bool TriangleIsPerimeter(int t) {
