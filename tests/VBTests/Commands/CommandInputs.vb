@@ -16,10 +16,8 @@ Namespace Commands
         Function MakeGeometry(dir As String) As String
             Dim g = IO.Path.Combine(dir, "g.g01.hdf"), shp = IO.Path.Combine(dir, "perimeter.shp")
             Dim tif = IO.Path.Combine(dir, "dem.tif"), terrain = IO.Path.Combine(dir, "Terrain.hdf")
-            ' As in RasProcess, no map window is open (a test before may have left one); and the layers do not watch
-            ' their files, which in one test process would pass Linux's inotify limit (128).
+            ' As in RasProcess, no map window is open (a test before may have left one).
             SharedData.RasMapper = Nothing
-            SharedData.ListenForSourceFileChanges = False
             Dim sb As New StringBuilder
             Dim lyr As New PolygonFeatureLayer("perimeter")
             lyr.AddFeature(New Polygon(New PointMs({New PointM(0, 0), New PointM(40, 0), New PointM(40, 40), New PointM(0, 40), New PointM(0, 0)})))
