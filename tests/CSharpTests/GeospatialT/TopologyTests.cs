@@ -81,3 +81,25 @@ public class TopologyTests
 		Assert.Equal(2, topo.CompletedRegions.Count);
 	}
 }
+
+public class LabelPointTests
+{
+	[Fact]
+	public void LabelPointIsTheInsidePointFarthestFromTheEdges()
+	{
+		// An L of 10-wide arms: the largest circle sits in the corner, touching both outer walls
+		// and the inner corner, radius 10√2 / (1 + √2).
+		var l = new Polygon(new[] { new Point(0, 0), new Point(30, 0), new Point(30, 10), new Point(10, 10), new Point(10, 30), new Point(0, 30) });
+		var p = l.BestLabelPoint(0, 0.01);
+		Assert.True(l.Contains(p));
+		double r = 10 * Math.Sqrt(2) / (1 + Math.Sqrt(2));
+		Assert.InRange(l.Segments.Min(s => s.DistanceToPoint(p, out _)), r - 0.02, r + 0.02);
+
+		// A square with a square hole in its middle: the point stays out of the hole.
+		var outer = new Polygon(new[] { new Point(0, 0), new Point(0, 30), new Point(30, 30), new Point(30, 0) });
+		var hole = new Polygon(new[] { new Point(10, 10), new Point(20, 10), new Point(20, 20), new Point(10, 20) });
+		Assert.True(ComplexPolygon.TryCreateComplexPolygon(new[] { outer, hole }, out var ring));
+		var q = ring.BestLabelPoint(0, 0.01);
+		Assert.True(outer.Contains(q) && !hole.Contains(q));
+	}
+}
