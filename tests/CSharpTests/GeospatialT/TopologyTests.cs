@@ -36,7 +36,7 @@ public class TopologyTests
 	{
 		var topo = TwoSquares();
 		topo.EnsureMeshMetadataColumns();
-		topo.SetControlPointData(0, PatchType.Quad, SizeFunction.Constant, 2f);
+		topo.SetControlPointData(0, PatchType.TrianglePaver, SizeFunction.Constant, 2f);
 		topo.SetControlPointData(1, PatchType.Quad, SizeFunction.Constant, 2f);
 		for (int i = 0; i < topo.Arcs.Count; i++) topo.SetArcConstantSize(i, 2f);
 		Assert.True(topo.Complete().Result);
@@ -44,7 +44,8 @@ public class TopologyTests
 		var meshRes = topo.BuildConceptualMesh(out _, out Mesh mesh);
 
 		Assert.True(meshRes.Success, meshRes.GetDiagnosticString());
-		Assert.Equal(50, mesh.CellCount);
+		// 25 quads of 2 x 2 on the right; more, smaller triangles on the left.
+		Assert.True(mesh.CellCount > 50, $"{mesh.CellCount} cells");
 		Assert.Equal(200, Enumerable.Range(0, mesh.CellCount).Sum(c => Math.Abs(mesh.CellPolygon(c).Area)), 3);
 	}
 
