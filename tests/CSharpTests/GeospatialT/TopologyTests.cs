@@ -69,6 +69,23 @@ public class TopologyTests
 	}
 
 	[Fact]
+	public void CrossingAndCoincidentElementsAreReported()
+	{
+		var topo = TwoSquares();
+		// An arc across the shared arc x = 10 with no node where they cross, a node on top of
+		// node 0, and an arc lying along arc 0.
+		topo.AddNode(5, 3); topo.AddNode(15, 3); topo.AddNode(0, 0);
+		topo.AddArc(6, 7);
+		topo.AddArc(8, 1);
+
+		var messages = topo.Complete().Messages.Select(m => m.ToString()).ToList();
+
+		Assert.Contains(messages, m => m is "Arc 6 intersects arc 7." or "Arc 7 intersects arc 6.");
+		Assert.Contains("Node 0 is coincident with node 8.", messages);
+		Assert.Contains(messages, m => m is "Arc 0 overlaps Arc 8." or "Arc 8 overlaps Arc 0.");
+	}
+
+	[Fact]
 	public void ArcLeftOutsideEveryRegionIsReportedAndTheRegionsStay()
 	{
 		var topo = TwoSquares();
