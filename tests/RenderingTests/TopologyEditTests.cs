@@ -72,4 +72,19 @@ public class TopologyEditTests
         Assert.Equal((TopologyElementType.ArcSegment, 0, 1), (element, index, segment));
         Assert.False(TopologyRenderLayer.HitTest(t, At(5, 2), out _, out _, out _));
     }
+
+    [Fact]
+    public void ASquareWithASplitSideCompletesIntoOneRegion()
+    {
+        var t = new Topology();
+        t.AddNode(new Point(0, 0), out int a);
+        t.AddNode(new Point(10, 0), out int b);
+        t.AddNode(new Point(10, 10), out int c);
+        t.AddNode(new Point(0, 10), out int d);
+        t.AddArc(a, b); t.AddArc(b, c); t.AddArc(c, d); t.AddArc(d, a);
+        Assert.True(Split(t, At(5, 0.05), out _, out _));
+
+        Assert.True(t.Complete().Result);
+        Assert.Equal((5, 1), (t.Arcs.Count, t.CompletedRegions.Count));
+    }
 }

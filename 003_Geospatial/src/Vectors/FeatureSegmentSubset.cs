@@ -91,6 +91,12 @@ public class FeatureSegmentSubsetIterator : IEnumerator<int>
     }
     public bool MoveNext()
     {
+        // The first move steps onto the start of the first range.
+        if (_currentRange < 0)
+        {
+            _currentRange = 0;
+            _currentFeature = _featureSegmentSubset.Ranges[0].Start - 1;
+        }
         var range = _featureSegmentSubset.Ranges[_currentRange];
         if(_currentFeature == range.End)
         {
