@@ -1,8 +1,6 @@
-Imports System.Text
 Imports RasMapperLib
 Imports RasMapperLib.Scripting
 Imports TiffAssist
-Imports Utility.Progress
 
 Namespace Commands
 
@@ -18,7 +16,6 @@ Namespace Commands
             Dim tif = IO.Path.Combine(dir, "dem.tif"), terrain = IO.Path.Combine(dir, "Terrain.hdf")
             ' As in RasProcess, no map window is open (a test before may have left one).
             SharedData.RasMapper = Nothing
-            Dim sb As New StringBuilder
             Dim lyr As New PolygonFeatureLayer("perimeter")
             lyr.AddFeature(New Polygon(New PointMs({New PointM(0, 0), New PointM(40, 0), New PointM(40, 40), New PointM(0, 40), New PointM(0, 0)})))
             ShapefileStorage.WriteShapefile(lyr, shp)
@@ -28,9 +25,9 @@ Namespace Commands
             End Using
             FloatTiffWriter.ComputeSetHistogram(tif, 64, Nothing, Nothing)
             Geospatial.Terrain.Terrain.GenerateTerrain(terrain, {tif})
-            Command.ParseExecute({"CreateGeometry", "GeometryFilename=" & g, "Title=Demo", "UnitSystem=si"}, ProgressReporter.BuildString(sb))
-            Command.ParseExecute({"GenerateMesh", "PerimeterFilename=" & shp, "GeometryFilename=" & g, "CellSize=10", "Name=Area1"}, ProgressReporter.BuildString(sb))
-            Command.ParseExecute({"SetGeometryAssociation", "GeometryFilename=" & g, "TerrainFilename=" & terrain}, ProgressReporter.BuildString(sb))
+            Command.ParseExecute({"CreateGeometry", "GeometryFilename=" & g, "Title=Demo", "UnitSystem=si"})
+            Command.ParseExecute({"GenerateMesh", "PerimeterFilename=" & shp, "GeometryFilename=" & g, "CellSize=10", "Name=Area1"})
+            Command.ParseExecute({"SetGeometryAssociation", "GeometryFilename=" & g, "TerrainFilename=" & terrain})
             Return g
         End Function
 
@@ -47,33 +44,25 @@ Namespace Commands
                 hw.WriteAttribute(Of String)("/", "File Type", "GARNEMEX-RAS Results")
                 hw.CreateGroup("Plan Data/Plan Information")
                 hw.WriteAttribute(Of String)("Plan Data/Plan Information", "Plan ShortID", "p01")
-                hw.WriteAttribute(Of String)("Plan Data/Plan Information", "Plan Title", "Plan 01")
                 hw.WriteAttribute(Of String)("Plan Data/Plan Information", "Simulation Start Time", "01JAN2020 00:00:00")
                 hw.CreateGroup("Results/Unsteady/Summary")
                 hw.WriteAttribute(Of String)("Results/Unsteady/Summary", "Solution", "Unsteady Finished Successfully")
                 hw.CreateGroup(ts & "/2D Flow Areas/Area1")
                 hw.WriteArray(ts & "/Time Date Stamp", {"01JAN2020 00:00:00", "01JAN2020 01:00:00", "01JAN2020 02:00:00"})
                 hw.WriteArray(ts & "/Time", {0.0, 1 / 24.0, 2 / 24.0})
-                Dim ws(2, 31) As Single, vel(2, 39) As Single, normals As Single(,) = Nothing
+                Dim ws(2, 31) As Single, vel(2, 39) As Single, wsMax(1, 31) As Single, velMax(1, 39) As Single, normals As Single(,) = Nothing
                 hw.ReadDataset("Geometry/2D Flow Areas/Area1/Faces NormalUnitVector and Length", normals)
-                For t = 0 To 2
-                    For c = 0 To 31
-                        ws(t, c) = 100.5F + t
-                    Next
-                    For f = 0 To 39
-                        vel(t, f) = normals(f, 0)
-                    Next
+                For c = 0 To 31
+                    wsMax(0, c) = 102.5F : wsMax(1, c) = 2 / 24.0F
+                    For t = 0 To 2 : ws(t, c) = 100.5F + t : Next
+                Next
+                For f = 0 To 39
+                    velMax(0, f) = normals(f, 0) : velMax(1, f) = 2 / 24.0F
+                    For t = 0 To 2 : vel(t, f) = normals(f, 0) : Next
                 Next
                 hw.WriteArray(ts & "/2D Flow Areas/Area1/Water Surface", ws)
                 hw.WriteArray(ts & "/2D Flow Areas/Area1/Face Velocity", vel)
                 hw.CreateGroup(sm)
-                Dim wsMax(1, 31) As Single, velMax(1, 39) As Single
-                For c = 0 To 31
-                    wsMax(0, c) = 102.5F : wsMax(1, c) = 2 / 24.0F
-                Next
-                For f = 0 To 39
-                    velMax(0, f) = 1 : velMax(1, f) = 2 / 24.0F
-                Next
                 hw.WriteArray(sm & "/Maximum Water Surface", wsMax)
                 hw.WriteArray(sm & "/Maximum Face Velocity", velMax)
             End Using
