@@ -24,6 +24,7 @@ Namespace Commands
                 Assert.True(ShapefileStorage.WriteShapefile(lyr, shp))
 
                 Command.ParseExecute({"GenerateMesh", "PerimeterFilename=" & shp, "GeometryFilename=" & g, "CellSize=10", "Name=Area1"}, ProgressReporter.BuildString(sb))
+                Assert.Equal("Area1", New RASGeometry(g).D2FlowArea.GetFeatureName(0))
                 Dim m As New MeshFV2D(g, "Area1")
                 Assert.Equal(16, m.NonVirtualCellCount)
                 Assert.All(m.ComputeAllCellAreas().Take(16), Sub(a) Assert.Equal(100, a, 0.01))
