@@ -59,6 +59,23 @@ namespace Geospatial.GDALAssist
             return TryOpen(id.ConnectionString);
         }
 
+        /// <summary>Opens an image held in memory (a downloaded tile) through a GDAL in-memory file, which goes
+        /// with the raster when it is disposed.</summary>
+        public static GDALRaster FromMemory(ReadOnlySpan<byte> data)
+        {
+            var file = VirtualFile.CreateInMemory();
+            try
+            {
+                file.WriteBytes(data.ToArray());
+                return new GDALRaster(file.VirtualFilename) { _memoryFile = file };
+            }
+            catch
+            {
+                file.Dispose();
+                throw;
+            }
+        }
+
         public GDALRaster(string filename):this(filename, Access.GA_ReadOnly)
         {
 
@@ -637,6 +654,18 @@ namespace Geospatial.GDALAssist
         public string GetGDALInfo()
         {
             return Gdal.GDALInfo(_srcDs, new GDALInfoOptions(null));
+        }
+
+        /// <summary>Reads every band whole into buffer, one after another.</summary>
+        public void ReadRaster<T>(T[] buffer) where T : struct, IEquatable<T>
+        {
+            int size = PixelsWide * PixelsTall;
+            T[] band = null;
+            for (int b = 1; b <= GetBandCount(); b++)
+            {
+                ReadBand(b, ref band);
+                Array.Copy(band, 0, buffer, (b - 1) * size, size);
+            }
         }
 
         public void ReadBand<T>(int band, ref T[] buffer) where T : struct, IEquatable<T>
@@ -1565,6 +1594,7 @@ namespace Geospatial.GDALAssist
             // The dataset is released before its driver handle.
             _srcDs.Dispose();
             _srcDrv.Dispose();
+            _memoryFile?.Dispose();
         }
 
         void NextTemp()
@@ -1575,6 +1605,7 @@ namespace Geospatial.GDALAssist
 
         const string VrtTimestampTag = "Timestamp";
         string _cropTempFile;
+        VirtualFile _memoryFile;
         Dataset _srcDs;
         Driver _srcDrv;
         Projection _overwrittenProjection;
