@@ -36,7 +36,7 @@ public class TopologyTests
 	{
 		var topo = TwoSquares();
 		topo.EnsureMeshMetadataColumns();
-		topo.SetControlPointData(0, PatchType.Quad, SizeFunction.Constant, 2f);
+		topo.SetControlPointData(0, PatchType.TrianglePaver, SizeFunction.Constant, 2f);
 		topo.SetControlPointData(1, PatchType.Quad, SizeFunction.Constant, 2f);
 		for (int i = 0; i < topo.Arcs.Count; i++) topo.SetArcConstantSize(i, 2f);
 		Assert.True(topo.Complete().Result);
@@ -44,7 +44,80 @@ public class TopologyTests
 		var meshRes = topo.BuildConceptualMesh(out _, out Mesh mesh);
 
 		Assert.True(meshRes.Success, meshRes.GetDiagnosticString());
-		Assert.Equal(50, mesh.CellCount);
+		// 25 quads of 2 x 2 on the right; more, smaller triangles on the left.
+		Assert.True(mesh.CellCount > 50, $"{mesh.CellCount} cells");
 		Assert.Equal(200, Enumerable.Range(0, mesh.CellCount).Sum(c => Math.Abs(mesh.CellPolygon(c).Area)), 3);
+	}
+
+	[Fact]
+	public void ImportedLinesBecomeArcsSplitWhereTheyCross()
+	{
+		// A plus sign inside a square: nodes at the crossing and where the plus meets the square.
+		var topo = new Topo();
+		topo.ImportPolylines(new[]
+		{
+			new Polyline(new[] { new Point(0, 5), new Point(10, 5) }),
+			new Polyline(new[] { new Point(5, 0), new Point(5, 10) }),
+			new Polygon(new[] { new Point(0, 0), new Point(10, 0), new Point(10, 10), new Point(0, 10), new Point(0, 0) }),
+		}, new TopologyHelpers.TopologyImportOptions());
+
+		Assert.Equal(5, topo.Nodes.Count);
+		Assert.Equal(8, topo.Arcs.Count);
+		Assert.Contains(topo.Nodes, n => n.Point.X == 5 && n.Point.Y == 5);
+		Assert.True(topo.Complete().Result);
+		Assert.Equal(4, topo.CompletedRegions.Count);
+	}
+
+	[Fact]
+	public void CrossingAndCoincidentElementsAreReported()
+	{
+		var topo = TwoSquares();
+		// An arc across the shared arc x = 10 with no node where they cross, a node on top of
+		// node 0, and an arc lying along arc 0.
+		topo.AddNode(5, 3); topo.AddNode(15, 3); topo.AddNode(0, 0);
+		topo.AddArc(6, 7);
+		topo.AddArc(8, 1);
+
+		var messages = topo.Complete().Messages.Select(m => m.ToString()).ToList();
+
+		Assert.Contains(messages, m => m is "Arc 6 intersects arc 7." or "Arc 7 intersects arc 6.");
+		Assert.Contains("Node 0 is coincident with node 8.", messages);
+		Assert.Contains(messages, m => m is "Arc 0 overlaps Arc 8." or "Arc 8 overlaps Arc 0.");
+	}
+
+	[Fact]
+	public void ArcLeftOutsideEveryRegionIsReportedAndTheRegionsStay()
+	{
+		var topo = TwoSquares();
+		topo.AddNode(30, 5);
+		topo.AddArc(3, 6);
+
+		var res = topo.Complete();
+
+		Assert.False(res.Result);
+		Assert.Contains(res.Messages, m => m.ToString() == "Arc 7 is outside of all regions.");
+		Assert.Equal(2, topo.CompletedRegions.Count);
+	}
+}
+
+public class LabelPointTests
+{
+	[Fact]
+	public void LabelPointIsTheInsidePointFarthestFromTheEdges()
+	{
+		// An L of 10-wide arms: the largest circle sits in the corner, touching both outer walls
+		// and the inner corner, radius 10√2 / (1 + √2).
+		var l = new Polygon(new[] { new Point(0, 0), new Point(30, 0), new Point(30, 10), new Point(10, 10), new Point(10, 30), new Point(0, 30) });
+		var p = l.BestLabelPoint(0, 0.01);
+		Assert.True(l.Contains(p));
+		double r = 10 * Math.Sqrt(2) / (1 + Math.Sqrt(2));
+		Assert.InRange(l.Segments.Min(s => s.DistanceToPoint(p, out _)), r - 0.02, r + 0.02);
+
+		// A square with a square hole in its middle: the point stays out of the hole.
+		var outer = new Polygon(new[] { new Point(0, 0), new Point(0, 30), new Point(30, 30), new Point(30, 0) });
+		var hole = new Polygon(new[] { new Point(10, 10), new Point(20, 10), new Point(20, 20), new Point(10, 20) });
+		Assert.True(ComplexPolygon.TryCreateComplexPolygon(new[] { outer, hole }, out var ring));
+		var q = ring.BestLabelPoint(0, 0.01);
+		Assert.True(outer.Contains(q) && !hole.Contains(q));
 	}
 }
