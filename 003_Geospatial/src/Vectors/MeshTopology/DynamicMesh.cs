@@ -396,8 +396,9 @@ public partial class DynamicMesh
 
 	/// <summary>
 	/// The cell's outline built from a line per face (faceLine gives it from node A to node B, or
-	/// null for the straight face), walked in the cell's order and turned clockwise if need be: the
-	/// positive area that polygons are valid with here (ComplexPolygon's root, the region checks).
+	/// null for the straight face), walked against the cell's order: a cell's half edges run
+	/// counter-clockwise, so the outline runs clockwise, with the positive area that polygons are
+	/// valid with here (ComplexPolygon's root, ConceptualMesh's area check).
 	/// </summary>
 	public Polygon CellGenericPolygon(int cIdx, Func<int, Polyline> faceLine)
 	{
@@ -412,9 +413,8 @@ public partial class DynamicMesh
 			if (he.orient == 1) list.Reverse();
 			pts.AddRange(list.Take(list.Count - 1));
 		}
-		var polygon = new Polygon(pts);
-		if (polygon.Area < 0) polygon.Reverse();
-		return polygon;
+		pts.Reverse();
+		return new Polygon(pts);
 	}
 
 	/// <summary>
