@@ -131,7 +131,17 @@ namespace Geospatial.Vectors.Rasterizers
 		/// the full stencil is applied. With a depth buffer, pixels whose depth is not above 0 are
 		/// left as they are.
 		/// </summary>
-		public void PaintByFacepoints(float[] fpLocalValues, float[] output, Memory<float> clipPixelDepths)
+		public void PaintByFacepoints(float[] fpLocalValues, float[] output, Memory<float> clipPixelDepths) =>
+			PaintByFacepoints(Array.ConvertAll(fpLocalValues, v => (double)v), clipPixelDepths, (px, v) => output[px] = (float)v);
+
+		/// <summary>Vector form of <see cref="PaintByFacepoints(float[], float[], Memory{float})"/>, a component at a time.</summary>
+		public void PaintByFacepoints(Vector[] fpLocalValues, Vector[] output, Memory<float> clipPixelDepths)
+		{
+			PaintByFacepoints(Array.ConvertAll(fpLocalValues, v => v.X), clipPixelDepths, (px, x) => output[px] = new Vector(x, 0));
+			PaintByFacepoints(Array.ConvertAll(fpLocalValues, v => v.Y), clipPixelDepths, (px, y) => output[px] = new Vector(output[px].X, y));
+		}
+
+		private void PaintByFacepoints(double[] fpLocalValues, Memory<float> clipPixelDepths, Action<int, double> paint)
 		{
 			var n = fpLocalValues.Length;
 			var weights = FullStencilWeights.Span;
@@ -146,32 +156,7 @@ namespace Geospatial.Vectors.Rasterizers
 					for (int q = 0; q < n; q++)
 						sum += fpLocalValues[q] * weights[weightPos + q]
 							+ 0.5 * (fpLocalValues[q] + fpLocalValues[(q + 1) % n]) * weights[weightPos + n + q];
-					output[px] = (float)sum;
-				}
-			}
-		}
-
-		/// <summary>Vector form of <see cref="PaintByFacepoints(float[], float[], Memory{float})"/>.</summary>
-		public void PaintByFacepoints(Vector[] fpLocalValues, Vector[] output, Memory<float> clipPixelDepths)
-		{
-			var n = fpLocalValues.Length;
-			var weights = FullStencilWeights.Span;
-			var depths = clipPixelDepths.Span;
-			foreach (var pxRange in PixelRanges.Span)
-			{
-				var weightPos = pxRange.LocalStartIndex * 2 * n;
-				for (int px = pxRange.QueryStartIndex; px <= pxRange.QueryEndIndex; px++, weightPos += 2 * n)
-				{
-					if (!depths.IsEmpty && !(depths[px] > 0)) { continue; }
-					double x = 0, y = 0;
-					for (int q = 0; q < n; q++)
-					{
-						Vector a = fpLocalValues[q], b = fpLocalValues[(q + 1) % n];
-						double wp = weights[weightPos + q], wf = 0.5 * weights[weightPos + n + q];
-						x += a.X * wp + (a.X + b.X) * wf;
-						y += a.Y * wp + (a.Y + b.Y) * wf;
-					}
-					output[px] = new Vector(x, y);
+					paint(px, sum);
 				}
 			}
 		}
