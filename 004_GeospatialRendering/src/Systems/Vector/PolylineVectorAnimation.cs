@@ -1,5 +1,5 @@
 using Geospatial.Systems.Shapes;
-using System.Windows.Media;
+using Color = System.Windows.Media.Colors;
 using Geospatial.Vectors;
 using System.Collections.Generic;
 using Point = Geospatial.Vectors.Point;
@@ -11,7 +11,7 @@ namespace Geospatial.Rendering.Systems.Vector;
 /// </summary>
 public class PolylineVectorAnimation
 {
-    public static readonly VectorSymbology DefaultAnimationSymb = new(Colors.Black, 1.0, Colors.Blue)
+    public static readonly VectorSymbology DefaultAnimationSymb = new(Color.Black, 1.0, Color.Blue)
     {
         PointSize = 12
     };
@@ -26,7 +26,7 @@ public class PolylineVectorAnimation
     public double PointSeparation { get; set; } = 600;
     public double TravelSpeed { get; set; } = 600;
     public long StartTick { get; } = DateTime.Now.Ticks;
-    public VectorSymbology Symbology { get; } = new(Colors.Black, 1.0, Colors.LightBlue)
+    public VectorSymbology Symbology { get; } = new(Color.Black, 1.0, Color.LightBlue)
     {
         PointSize = 12
     };
