@@ -1,18 +1,11 @@
 using Geospatial.Vectors;
 using Geospatial.Vectors.MeshTopology;
+using static CSharpTests.GeospatialT.ConstrainedTinTests;
 
 namespace CSharpTests.GeospatialT;
 
 public class DynamicTinTests
 {
-	private static Polygon Rect(double x0, double y0, double x1, double y1) =>
-		new Polygon(new[] { new Point(x0, y0), new Point(x1, y0), new Point(x1, y1), new Point(x0, y1) });
-
-	private static Polyline Line(double x0, double y0, double x1, double y1) =>
-		new Polyline(new[] { new Point(x0, y0), new Point(x1, y1) });
-
-	private static int IndexOf(Tin tin, double x, double y) => tin.Points.ToList().FindIndex(p => p.X == x && p.Y == y);
-
 	[Fact]
 	public void RetriangulatedBreaklineIsOneConstrainedDelaunayEdge()
 	{
