@@ -60,7 +60,7 @@ public static class BinaryReaderWriterExtensions {
         } else {
             T[] itemBuf = new T[itemCount];
             Span<byte> dest = itemBuf.AsMemory().Cast<T, byte>().Span;
-            br.Read(dest);
+            br.BaseStream.ReadExactly(dest);
             return itemBuf;
         }
     }

@@ -41,7 +41,7 @@ public class StructureTests
             w.WriteArray("Geometry/Big", Enumerable.Range(0, 50000).Select(i => Math.Sin(i)).ToArray());
             w.WriteArray("Geometry/Tail", new[] { 1 });
             w.WriteArray("Geometry/Keep", new[] { 1, 2, 3 });
-            w.WriteAttribute("/", "File Type", "HEC-RAS Geometry");
+            w.WriteAttribute("/", "File Type", "GARNEMEX-RAS Geometry");
             w.WriteAttribute("Geometry", "Title", "g1");
         }
         using (var r = new global::H5Assist.H5Reader(a))
@@ -61,7 +61,7 @@ public class StructureTests
             int[] keep = null; r.ReadDataset(g + "/Keep", ref keep);
             Assert.Equal(new[] { 1, 2, 3 }, keep);
             Assert.Equal("g1", r.TryReadStringAttributeScalar(g, "Title"));
-            Assert.Equal("HEC-RAS Geometry", r.TryReadStringAttributeScalar("/", "File Type"));
+            Assert.Equal("GARNEMEX-RAS Geometry", r.TryReadStringAttributeScalar("/", "File Type"));
         }
     }
 

@@ -1,3 +1,4 @@
+using Utility.Extensions;
 using Utility.Systems;
 
 namespace CSharpTests.Utility;
@@ -33,5 +34,21 @@ public class PipeTests
 		Assert.Equal(new[] { true, false, true }, Pipe.ReadArray<bool>(r));
 		Assert.Equal(when, Pipe.ReadArray<DateTime>(r));
 		Assert.Empty(Pipe.ReadArray<int>(r));
+	}
+
+	// A pipe hands out a few bytes a read, as TrickleStream does.
+	private class TrickleStream(byte[] data) : MemoryStream(data)
+	{
+		public override int Read(Span<byte> buffer) => base.Read(buffer[..Math.Min(3, buffer.Length)]);
+		public override int Read(byte[] buffer, int offset, int count) => base.Read(buffer, offset, Math.Min(3, count));
+	}
+
+	[Fact]
+	public void BufferReadsEveryItemFromAStreamThatHandsOutAFewBytesARead()
+	{
+		var ms = new MemoryStream();
+		var values = Enumerable.Range(0, 1000).Select(i => i * 0.5).ToArray();
+		new BinaryWriter(ms).WriteBuffer(values.AsMemory());
+		Assert.Equal(values, new BinaryReader(new TrickleStream(ms.ToArray())).ReadBuffer<double>());
 	}
 }
