@@ -8,7 +8,7 @@ Module Program
 
     Function Main(args As String()) As Integer
         If args.Length < 3 Then
-            Console.WriteLine("usage: HostExample <project.rasmap> <geometry.hdf> <output folder> [raster files...]")
+            Console.WriteLine("usage: HostExample <project.rasmap> <geometry.hdf> <output folder> [-Plan=<plan.hdf>] [raster files...]")
             Return 1
         End If
         Dim rasmap = IO.Path.GetFullPath(args(0)), geometry = IO.Path.GetFullPath(args(1)), outFolder = args(2)
@@ -33,7 +33,33 @@ Module Program
         Console.WriteLine($"H5_CopyGeometryGroup -> {copy}: {RasMapperCom.H5_CopyGeometryGroup(geometry, copy)}")
         Console.WriteLine($"H5_CopyGeometryH5OnlyData -> {h5Only}: {RasMapperCom.H5_CopyGeometryH5OnlyData(geometry, h5Only)}")
 
-        Dim rasters = args.Skip(3).ToArray(), fileCount As Integer, files As String() = Nothing, subCount As Integer, subs As String() = Nothing
+        ' The pipe client, as the host starts it: PipeServer.exe beside PipeClient.dll serves each reader.
+        Using reader = PipeClient.ReadHDF5.Launch(geometry, "Geometry/2D Flow Areas/Polygon Points")
+            Console.WriteLine($"ReadHDF5(Polygon Points, rows 0-2): {String.Join(", ", reader.ReadRows(0, 3))}")
+        End Using
+        Dim geo As New RASGeometry(), areas = Function(g As RASGeometry) String.Join(", ", Enumerable.Range(0, g.D2FlowArea.FeatureCount()).Select(Function(i) $"{g.D2FlowArea.GetFeatureName(i)} ({g.D2FlowArea.Mesh(i).NonVirtualCellCount} cells, {g.D2FlowArea.Mesh(i).FaceCount} faces)"))
+        Using reader = PipeClient.GeometryStreamer.Launch()
+            reader.ReadGeometry(geometry, geo)
+        End Using
+        Console.WriteLine($"GeometryStreamer: 2D flow areas {areas(geo)}")
+        Dim plan = args.Skip(3).FirstOrDefault(Function(a) a.StartsWith("-Plan="))?.Substring(6)
+        If plan IsNot Nothing Then
+            Dim result As New RASResults()
+            Using reader = PipeClient.ResultStreamer.Launch()
+                reader.ReadResult(IO.Path.GetFullPath(plan), result)
+            End Using
+            Console.WriteLine($"ResultStreamer: 2D flow areas {areas(result.Geometry)}, profiles [{String.Join(", ", If(result.ProfileNames, {}))}]")
+        End If
+
+        ' Get2DFlowArea meshes the perimeter and cell centres of the first 2D flow area again and stores the mesh in the copy.
+        Dim mesh = geo.D2FlowArea.Mesh(0), perim = mesh.Perimeter.Points(), cells = Enumerable.Range(0, mesh.NonVirtualCellCount).Select(Function(i) mesh.Cell(i).Point).ToArray()
+        Dim cellFaces As Integer() = Nothing, facePoints, faces, status As Integer, message As String = Nothing
+        RasMapperCom.Get2DFlowArea(-1, -1, copy.Substring(0, copy.Length - 4), "Geometry", geo.D2FlowArea.GetFeatureName(0), Now.ToString("ddMMMyyyy HH:mm:ss"), SharedData.Units = SharedData.EnumUnits.SIUnits,
+            perim.Count, perim.Select(Function(p) p.X).ToArray(), perim.Select(Function(p) p.Y).ToArray(), {}, {}, {}, cells.Length, cells.Select(Function(p) p.X).ToArray(), cells.Select(Function(p) p.Y).ToArray(),
+            cellFaces, Nothing, Nothing, facePoints, Nothing, Nothing, Nothing, faces, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, status, Nothing, Nothing, message)
+        Console.WriteLine($"Get2DFlowArea({geo.D2FlowArea.GetFeatureName(0)}): status {status} ""{message}"", {cellFaces?.Length} cells, {faces} faces, {facePoints} face points")
+
+        Dim rasters = args.Skip(3).Where(Function(a) Not a.StartsWith("-Plan=")).ToArray(), fileCount As Integer, files As String() = Nothing, subCount As Integer, subs As String() = Nothing
         Call New RasMapperCom().ImportRasterFilesAndSubDataSets(rasters, fileCount, files, False, subCount, subs, Utility.Progress.ProgressReporter.None())
         Console.WriteLine($"ImportRasterFilesAndSubDataSets: {fileCount} file(s) [{String.Join(", ", files)}], {subCount} sub-dataset(s) [{String.Join(", ", subs)}]")
         Return 0
