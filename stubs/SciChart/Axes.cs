@@ -49,6 +49,10 @@ namespace SciChart.Charting.Visuals.Axes
         public static readonly DependencyProperty VisibleRangeProperty = DependencyProperty.Register(
             nameof(VisibleRange), typeof(IRange), typeof(AxisBase), new PropertyMetadata(null));
 
+        private ILabelProvider _labelProvider;
+
+        public AxisBase() { VisibleRange = new DoubleRange(0, 10); }
+
         public string Id { get; set; } = "DefaultAxisId";
         public string AxisTitle { get; set; }
         public bool FlipCoordinates { get; set; }
@@ -60,7 +64,14 @@ namespace SciChart.Charting.Visuals.Axes
         public bool DrawMinorGridLines { get; set; } = true;
         public bool IsLabelCullingEnabled { get; set; } = true;
         public ITickProvider TickProvider { get; set; }
-        public ILabelProvider LabelProvider { get; set; }
+
+        /// <summary>The label provider set, else one that formats with the axis's text format.</summary>
+        public ILabelProvider LabelProvider
+        {
+            get => _labelProvider ?? new NumericLabelProvider { TextFormatting = TextFormatting };
+            set => _labelProvider = value;
+        }
+
         public Thickness AxisTitleOffset { get; set; }
         public AxisAlignment AxisAlignment { get; set; }
         public Brush TickTextBrush { get; set; }
@@ -83,9 +94,10 @@ namespace SciChart.Charting.Visuals.Axes
             set => SetValue(VisibleRangeProperty, value);
         }
 
-        private double Length => IsHorizontalAxis ? ActualWidth : ActualHeight;
+        /// <summary>The axis spans the render surface, the area the series are drawn on (the stand-in lays out no axis).</summary>
+        private double Length => (IsHorizontalAxis ? RenderSurface?.ActualWidth : RenderSurface?.ActualHeight) ?? 0;
 
-        /// <summary>Linear over the axis size; a vertical axis, or a flipped one, counts from the far end.</summary>
+        /// <summary>Linear over the axis length; a vertical axis, or a flipped one, counts from the far end.</summary>
         public virtual ICoordinateCalculator<double> GetCurrentCoordinateCalculator()
         {
             DoubleRange range = (VisibleRange ?? new DoubleRange(0, 10)).AsDoubleRange();
@@ -99,7 +111,7 @@ namespace SciChart.Charting.Visuals.Axes
         /// <summary>The range the axis would show all its data in; its own limit when it has no data range.</summary>
         public IRange GetMaximumRange()
         {
-            IRange range = CalculateDataRange() ?? VisibleRangeLimit ?? VisibleRange;
+            IRange range = DataRange ?? VisibleRangeLimit ?? VisibleRange;
             if (range != null && GrowBy != null)
             {
                 DoubleRange grow = GrowBy.AsDoubleRange();

@@ -33,7 +33,7 @@ namespace SciChart.Charting.ChartModifiers
             IsEnabledChanged += (s, e) => OnIsEnabledChanged();
         }
 
-        public SciChartSurface ParentSurface { get; set; }
+        public virtual SciChartSurface ParentSurface { get; set; }
         public ChartModifierSurface ModifierSurface => ParentSurface?.ModifierSurface;
         public UIElement RootGrid => ParentSurface;
         public bool ReceiveHandledEvents { get; set; }
@@ -68,9 +68,30 @@ namespace SciChart.Charting.ChartModifiers
         public virtual void OnParentSurfaceResized(SciChartResizedMessage e) { }
     }
 
+    /// <summary>A group of modifiers: the surface of the group is the surface of each of them.</summary>
     public class ModifierGroup : ChartModifierBase
     {
+        public ModifierGroup()
+        {
+            ChildModifiers.CollectionChanged += (s, e) =>
+            {
+                foreach (IChartModifier modifier in e.NewItems ?? Array.Empty<object>())
+                    modifier.ParentSurface = ParentSurface;
+            };
+        }
+
         public ObservableCollection<IChartModifier> ChildModifiers { get; } = new();
+
+        public override SciChartSurface ParentSurface
+        {
+            get => base.ParentSurface;
+            set
+            {
+                base.ParentSurface = value;
+                foreach (IChartModifier modifier in ChildModifiers)
+                    modifier.ParentSurface = value;
+            }
+        }
 
         public string MouseEventGroup
         {

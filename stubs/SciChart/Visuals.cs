@@ -1,5 +1,5 @@
-// Plain stand-in for the commercial chart renderer's surface, renderable series and point markers: WPF elements
-// that keep their axes, series and modifiers; nothing is drawn and no mouse input is passed on.
+// Plain stand-in for the commercial chart renderer's surface, renderable series, annotations and point markers: WPF
+// elements that keep their axes, series and modifiers; nothing is drawn and no mouse input is passed on.
 using System.Collections.ObjectModel;
 using System.Windows;
 using System.Windows.Controls;
@@ -8,6 +8,7 @@ using System.Windows.Media.Imaging;
 using SciChart.Charting.ChartModifiers;
 using SciChart.Charting.Model;
 using SciChart.Charting.Model.DataSeries;
+using SciChart.Charting.Visuals.Annotations;
 using SciChart.Charting.Visuals.RenderableSeries;
 using SciChart.Charting.Visuals.Axes;
 using SciChart.Core;
@@ -17,6 +18,8 @@ using SciChart.Drawing.Common;
 using SciChart.Drawing.HighSpeedRasterizer;
 
 [assembly: System.Windows.Markup.XmlnsDefinition("http://schemas.abtsoftware.co.uk/scichart", "SciChart.Charting.Visuals")]
+[assembly: System.Windows.Markup.XmlnsDefinition("http://schemas.abtsoftware.co.uk/scichart", "SciChart.Charting.Visuals.RenderableSeries")]
+[assembly: System.Windows.Markup.XmlnsDefinition("http://schemas.abtsoftware.co.uk/scichart", "SciChart.Charting.Model.ChartSeries")]
 
 namespace SciChart.Charting.Visuals
 {
@@ -67,29 +70,54 @@ namespace SciChart.Charting.Visuals
         }
     }
 
-    public class SciChartSurface : Control
+    /// <summary>The chart: its content is the render surface under the modifier surface, on a background that takes the mouse.</summary>
+    public class SciChartSurface : ContentControl
     {
         public static readonly DependencyProperty RenderableSeriesProperty = DependencyProperty.Register(
             nameof(RenderableSeries), typeof(ObservableCollection<IRenderableSeries>), typeof(SciChartSurface),
             new PropertyMetadata(null));
 
+        /// <summary>The modifier set on the surface gets the surface as its parent.</summary>
+        public static readonly DependencyProperty ChartModifierProperty = DependencyProperty.Register(
+            nameof(ChartModifier), typeof(IChartModifier), typeof(SciChartSurface),
+            new PropertyMetadata(null, (d, e) => { if (e.NewValue is IChartModifier modifier) modifier.ParentSurface = (SciChartSurface)d; }));
+
+        private readonly Grid _root = new Grid { Background = Brushes.Transparent };
+        private IRenderSurface _renderSurface;
+        private AxisCollection _xAxes;
+        private AxisCollection _yAxes;
         private int _suspendCount;
 
         public SciChartSurface()
         {
+            _root.Children.Add(ModifierSurface);
+            Content = _root;
+            RenderSurface = new HighSpeedRenderSurface();
             RenderableSeries = new ObservableCollection<IRenderableSeries>();
-            XAxes.CollectionChanged += (s, e) => AttachAxes(e.NewItems);
-            YAxes.CollectionChanged += (s, e) => AttachAxes(e.NewItems);
+            XAxes = new AxisCollection();
+            YAxes = new AxisCollection();
         }
 
-        public AxisCollection XAxes { get; } = new AxisCollection();
-        public AxisCollection YAxes { get; } = new AxisCollection();
+        public AxisCollection XAxes { get => _xAxes; set => _xAxes = AttachAxes(value, true); }
+        public AxisCollection YAxes { get => _yAxes; set => _yAxes = AttachAxes(value, false); }
+        public ObservableCollection<AnnotationBase> Annotations { get; set; } = new();
         public AxisArea AxisAreaLeft { get; } = new AxisArea();
         public AxisArea AxisAreaRight { get; } = new AxisArea();
         public AxisArea AxisAreaTop { get; } = new AxisArea();
         public AxisArea AxisAreaBottom { get; } = new AxisArea();
         public ChartModifierSurface ModifierSurface { get; } = new ChartModifierSurface();
-        public IRenderSurface RenderSurface { get; set; } = new HighSpeedRenderSurface();
+
+        public IRenderSurface RenderSurface
+        {
+            get => _renderSurface;
+            set
+            {
+                if (_renderSurface is UIElement old) _root.Children.Remove(old);
+                _renderSurface = value;
+                _root.Children.Insert(0, (UIElement)value);
+            }
+        }
+
         public ZoomHistoryManager ZoomHistoryManager { get; set; } = new ZoomHistoryManager();
 
         public ObservableCollection<IRenderableSeries> RenderableSeries
@@ -98,10 +126,24 @@ namespace SciChart.Charting.Visuals
             set => SetValue(RenderableSeriesProperty, value);
         }
 
-        private void AttachAxes(System.Collections.IList axes)
+        public IChartModifier ChartModifier
         {
-            foreach (AxisBase axis in axes?.OfType<AxisBase>() ?? Enumerable.Empty<AxisBase>())
-                axis.ParentSurface = this;
+            get => (IChartModifier)GetValue(ChartModifierProperty);
+            set => SetValue(ChartModifierProperty, value);
+        }
+
+        /// <summary>An axis added to the collection belongs to this surface, as an X axis or a Y axis.</summary>
+        private AxisCollection AttachAxes(AxisCollection axes, bool isXAxis)
+        {
+            axes.CollectionChanged += (s, e) =>
+            {
+                foreach (AxisBase axis in e.NewItems?.OfType<AxisBase>() ?? Enumerable.Empty<AxisBase>())
+                {
+                    axis.ParentSurface = this;
+                    axis.IsXAxis = isXAxis;
+                }
+            };
+            return axes;
         }
 
         public IUpdateSuspender SuspendUpdates()
@@ -186,8 +228,8 @@ namespace SciChart.Charting.Visuals.RenderableSeries
         bool IsSelected { get; set; }
         Style SelectedSeriesStyle { get; set; }
         event EventHandler SelectionChanged;
-        IAxis XAxis { get; set; }
-        IAxis YAxis { get; set; }
+        IAxis XAxis { get; }
+        IAxis YAxis { get; }
         string XAxisId { get; set; }
         string YAxisId { get; set; }
     }
@@ -200,8 +242,9 @@ namespace SciChart.Charting.Visuals.RenderableSeries
         public IDataSeries DataSeries { get; set; }
         public IHitTestProvider HitTestProvider => this;
         public Style SelectedSeriesStyle { get; set; }
-        public IAxis XAxis { get; set; }
-        public IAxis YAxis { get; set; }
+        public SciChartSurface ParentSurface { get; set; }
+        public IAxis XAxis => ParentSurface?.XAxes.GetAxisById(XAxisId);
+        public IAxis YAxis => ParentSurface?.YAxes.GetAxisById(YAxisId);
         public string XAxisId { get; set; } = "DefaultAxisId";
         public string YAxisId { get; set; } = "DefaultAxisId";
 
@@ -242,6 +285,10 @@ namespace SciChart.Charting.Visuals.RenderableSeries
                 XValue = (IComparable)DataSeries.XValues[best], YValue = (IComparable)DataSeries.YValues[best],
             };
         }
+    }
+
+    public class FastLineRenderableSeries : BaseRenderableSeries
+    {
     }
 
     public class FastBandRenderableSeries : BaseRenderableSeries
@@ -286,6 +333,22 @@ namespace SciChart.Charting.Visuals.RenderableSeries
             }
             return -1;
         }
+    }
+
+    public class FastUniformHeatmapRenderableSeries : BaseHeatmapRenderableSeries
+    {
+    }
+
+    public class FastNonUniformHeatmapRenderableSeries : BaseHeatmapRenderableSeries
+    {
+    }
+}
+
+namespace SciChart.Charting.Visuals.Annotations
+{
+    /// <summary>An annotation as an element that keeps its view model; it is never drawn.</summary>
+    public class AnnotationBase : FrameworkElement
+    {
     }
 }
 
