@@ -48,7 +48,8 @@ Module Program
             Using reader = PipeClient.ResultStreamer.Launch()
                 reader.ReadResult(IO.Path.GetFullPath(plan), result)
             End Using
-            Console.WriteLine($"ResultStreamer: 2D flow areas {areas(result.Geometry)}, profiles [{String.Join(", ", If(result.ProfileNames, {}))}]")
+            Console.WriteLine(If(result.Geometry Is Nothing, $"ResultStreamer: no result read from {plan}",
+                $"ResultStreamer: 2D flow areas {areas(result.Geometry)}, profiles [{String.Join(", ", If(result.ProfileNames, {}))}]"))
         End If
 
         ' Get2DFlowArea meshes the perimeter and cell centres of the first 2D flow area again and stores the mesh in the copy.
