@@ -258,7 +258,7 @@ namespace Geospatial.Terrain
             int lastTileRow = tileHeight * (tY + 1) - 1;
             // This handles partial tiles on the right or bottom edge. Cells past the image size
             // are forced to NoData so they stay off in the mask.
-            if (tileWidth * (tX + 1) - 1 > numCols || lastTileRow > numRows)
+            if (tileWidth * (tX + 1) - 1 >= numCols || lastTileRow >= numRows)
             {
                 //cells beyond the image are treated as no data.
                 int tileStartRow = tileHeight * tY;
@@ -397,8 +397,8 @@ namespace Geospatial.Terrain
                                 if (tx == startTX && startTX != 0)
                                 {
                                     // On strips after the first, the left column's edge was
-                                    // already handled. The 255 offset assumes 256-wide tiles.
-                                    cellStartY += 255;
+                                    // already handled, so only its last column is revisited.
+                                    cellStartY += tileWidth - 1;
                                 }
                                 int cellStopY = (tx + 1) * tileWidth;
                                 for (int c = cellStartX; c < cellStopX; c++)
@@ -484,8 +484,8 @@ namespace Geospatial.Terrain
                                             //Also mark the edges of the overall maskst in any perimeter case.
                                             bool isTopEdge = c == 0;
                                             bool isLeftEdge = r == 0;
-                                            bool isRightEdge = r == numCols;
-                                            bool isBotEdge = c == numRows;
+                                            bool isRightEdge = r == numCols - 1;
+                                            bool isBotEdge = c == numRows - 1;
                                             if (isTopEdge) { val |= (byte)(1 << 4); }
                                             if (isLeftEdge) { val |= (byte)(1 << 3); }
                                             if (isRightEdge) { val |= (byte)(1 << 2); }
@@ -767,18 +767,21 @@ namespace Geospatial.Terrain
                     
                     FinishedTile = (tileIdx, changesMade) =>
                     {
-                        tileComplete[tileIdx] = true;
-                        tileChanged[tileIdx] = changesMade;
                         var chunkIdx = ChunkIndexFromTileIndex(tileIdx);
                         var tResInc = GetLocalRowCountFromChunk(chunkIdx);
-                        for (int tResInd = 0; tResInd < tResInc; tResInd++)
+                        lock (chunkLocks[chunkIdx])
                         {
-                            int tInd = chunkIdx * rowsPerChunk + tResInd;
-                            // The chunk becomes complete only when every tile in it has finished.
-                            // The last tile to finish is the one that triggers the unload attempt.
-                            if (!tileComplete[tInd]) { return; } //tile still being computed.
+                            tileComplete[tileIdx] = true;
+                            tileChanged[tileIdx] = changesMade;
+                            for (int tResInd = 0; tResInd < tResInc; tResInd++)
+                            {
+                                int tInd = chunkIdx * rowsPerChunk + tResInd;
+                                // The chunk becomes complete only when every tile in it has finished.
+                                // The last tile to finish is the one that triggers the unload attempt.
+                                if (!tileComplete[tInd]) { return; } //tile still being computed.
+                            }
+                            chunksComplete[chunkIdx] = true;
                         }
-                        chunksComplete[chunkIdx] = true;
                         UnloadChunkIfPossible(chunkIdx);
                     };
 
@@ -799,11 +802,11 @@ namespace Geospatial.Terrain
                             var test2 = tileStats[tileIdx + 1];
                             var test3 = tileStats[tileIdx - tilesWide];
                             var test4 = tileStats[tileIdx + tilesWide];
-                            if ((test1 | 1) == 1 && (test2 | 1) == 1 && (test3 | 1) == 1 && (test4 | 1) == 1)
+                            if (test1 == 1 && test2 == 1 && test3 == 1 && test4 == 1)
                             {
                                 // The stats array is shared with other threads working on
-                                // neighbouring tiles. Those threads test neighbour stats with (x |
-                                // 1) == 1, and 129 fails that test, so a neighbour that was
+                                // neighbouring tiles. Those threads test neighbour stats with x ==
+                                // 1, and 129 fails that test, so a neighbour that was
                                 // already promoted makes them fall through to the full check
                                 // instead of taking the shortcut.
                                 tileStats[tileIdx] = TILE_STATS_ALL_INTERNAL_DATA;
@@ -1052,7 +1055,11 @@ namespace Geospatial.Terrain
                     for (int tileInd = 0; tileInd < actualRowsPerChunk; tileInd++)
                     {
                         var fullTileInd = chunkNum * rowsPerChunk + tileInd;
-                        byte[,] mask = this.CreateNaiiveRenderBlockMask(fullTileInd, pyramidLevel);
+                        byte[,] mask;
+                        lock (h5lock)
+                        {
+                            mask = this.CreateNaiiveRenderBlockMask(fullTileInd, pyramidLevel);
+                        }
                         chunk[tileInd] = mask;
                         var tileCorners = GetTileExtents(pyramidLevel, fullTileInd % tilesWide, fullTileInd / tilesWide);
                         tileCorners = tileCorners.MoveDown(0.5*curCellSize);
@@ -1255,10 +1262,10 @@ namespace Geospatial.Terrain
                         this._h5w.ReadRows(dataset, tileIdx, 1, ref TILE);
                         // The BIL is row-major over the whole image. A tile starts at row
                         // tileHeight * ty and column tileWidth * tx, so each line after the first
-                        // skips numCols - x bytes. The offset is cast to int for Seek, so it must
-                        // fit in an int.
-                        long offset = (numCols * tileHeight * ty + tileWidth * tx);
-                        bw.Seek((int)offset, System.IO.SeekOrigin.Begin);
+                        // skips numCols - x bytes. The offset is computed in 64 bits and applied
+                        // to the underlying stream.
+                        long offset = ((long)numCols * tileHeight * ty + tileWidth * tx);
+                        bw.BaseStream.Seek(offset, System.IO.SeekOrigin.Begin);
                         for (int j = 0; j < y; j++)
                         {
                             byte[] line = new byte[x];
