@@ -97,8 +97,7 @@ namespace Geospatial.IO
 
 			using (var dset = hw.OpenDataset(dataset))
 		    {
-			    // Only the sequential path below applies the NoData replacement; in this branch
-			    // profiles are written as the raster returns them.
+			    // Both paths apply the NoData replacement to each profile before it is written.
 			    if (raster.CanResampleInParallel)
 			    {
 				    // Set the extent to support writing "out of order"
@@ -113,6 +112,10 @@ namespace Geospatial.IO
 				    {
 					    T[] buffer = tlBuffer.Value;
 					    raster.GetProfile(pfIdx, ref buffer);
+					    if (canReplace)
+					    {
+						    Utility.Buffers.ReplaceValue(buffer, raster.NoDataValue.Value, replaceNoDataValue.Value);
+					    }
 					    return buffer;
 				    }, prog);
 				    // The sequential loop must not run after the parallel write, or every row
@@ -186,7 +189,7 @@ namespace Geospatial.IO
 
 			if (rasterizer.NoDataValue.HasValue)
 			{
-				if (replaceNoDataValue.HasValue)
+				if (replaceNoDataValue.HasValue && desiredWriteType != TimeSeriesDataType.Amount)
 				{
 					WriteNoData(hw, dataset, replaceNoDataValue.Value);
 					prog.ReportMessage($"Replacing NoData value: {rasterizer.NoDataValue.Value} to {replaceNoDataValue.Value}", MessageType.Warning);
@@ -214,8 +217,8 @@ namespace Geospatial.IO
 						Utility.Buffers.ArrayCopyAll(data, ref tmp, rasterizer.NoDataValue.Value, replaceNoDataValue.Value);
 					}
 
-					// The row written is data itself; the copy in tmp is not what gets stored.
-					hw.AddRow(dset, data);
+					// When replacing, the copy in tmp is what gets stored; otherwise data itself.
+					hw.AddRow(dset, canReplace ? tmp : data);
 					prog.ReportProgress((int)(100 * ((float)(pfIdx + 1) / pfCount)));
 				});
 			}
