@@ -70,7 +70,14 @@ public class H5MultiBandRasterProvider<T> : IDisposable, IMultiBandRasterProvide
             datasetName,
             out H5MultiBandRasterProvider<T>? output);
 
-        if (!result.Result) throw new Exception("Could not open target dataset.");
+        if (!result.Result) {
+            if (output != null) {
+                output._vertDset?.Dispose();
+                output._hzDset?.Dispose();
+                GC.SuppressFinalize(output);
+            }
+            throw new Exception("Could not open target dataset.");
+        }
 
         return output!;
     }
