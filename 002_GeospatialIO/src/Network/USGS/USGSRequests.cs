@@ -2,6 +2,7 @@ using Geospatial.GDALAssist;
 using Geospatial.Vectors;
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Linq;
 using System.Net;
 using System.Net.Http;
@@ -110,7 +111,7 @@ namespace Geospatial.IO.Network.USGS
             // The service takes the box in WGS84, so the extent is reprojected first.
             Extent wgsExtent = Projector.GetBoundingBox(extent, projection, WellKnownProjections.WGS84, 6);
             // The box order sent is min X, min Y, max X, max Y.
-            queryUrlString += "&bbox=" + wgsExtent.LowerLeft.X + "," + wgsExtent.LowerLeft.Y + "," + wgsExtent.UpperRight.X + "," + wgsExtent.UpperRight.Y;
+            queryUrlString += "&bbox=" + wgsExtent.LowerLeft.X.ToString(CultureInfo.InvariantCulture) + "," + wgsExtent.LowerLeft.Y.ToString(CultureInfo.InvariantCulture) + "," + wgsExtent.UpperRight.X.ToString(CultureInfo.InvariantCulture) + "," + wgsExtent.UpperRight.Y.ToString(CultureInfo.InvariantCulture);
             queryUrlString += "&max=" + _numberFilesToQuery;
 
             // Unknown adds no format or dataset filter, so every product type in the box is
