@@ -150,7 +150,9 @@ namespace Geospatial.IO.ORM
                         string nextPrefix = cc.ColumnNamePrefix;
                         // The nested object gets the outer prefix plus the column prefix and a
                         // space, e.g. prefix "" and column prefix "A" give keys like "A Key".
-                        Write(property.GetValue(instance), hw, rootH5Group, prefix + nextPrefix + " ");
+                        object nested = property.GetValue(instance);
+                        if (nested != null)
+                            Write(nested, hw, rootH5Group, prefix + nextPrefix + " ");
                     }
                 }
             }
@@ -263,9 +265,9 @@ namespace Geospatial.IO.ORM
                             }
                             else if (t == typeof(long) && valueType == typeof(DateTime))
                             {
-                                // A long stored for a DateTime is read as ticks.
+                                // A long stored for a DateTime is read as its binary form.
                                 long v = (allData[name] as long?).GetValueOrDefault();
-                                property.SetValue(instance, new DateTime(v));
+                                property.SetValue(instance, DateTime.FromBinary(v));
                             }
                             else
                                 KeyTypeError(rootH5Group, name, valueType, t);
