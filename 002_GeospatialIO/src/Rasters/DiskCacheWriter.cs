@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Concurrent;
 using System.IO;
 using System.Runtime.InteropServices;
 using Geospatial.Rasters;
@@ -21,6 +22,7 @@ public class DiskCacheWriter<T> : ITileReaderWriter<T>
     private bool disposedValue;
     private readonly string _tempFile;
     private readonly Pool<Stream> _fsPool;
+    private readonly ConcurrentBag<Stream> _streams = new ConcurrentBag<Stream>();
 
     public BlockSize BlockSize { get; }
     public int TileSize => DefaultTileSize;
@@ -104,7 +106,12 @@ public class DiskCacheWriter<T> : ITileReaderWriter<T>
             tiledWidth);
         // Every pooled stream opens the same file with FileShare.ReadWrite, so several handles can
         // be open at once, each with its own position.
-        _fsPool = new Pool<Stream>(() => new FileStream(_tempFile, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite));
+        _fsPool = new Pool<Stream>(() =>
+        {
+            Stream fs = new FileStream(_tempFile, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite);
+            _streams.Add(fs);
+            return fs;
+        });
 
     }
 
@@ -114,6 +121,13 @@ public class DiskCacheWriter<T> : ITileReaderWriter<T>
         // explicit Dispose.
         if (!disposedValue)
         {
+            if (disposing)
+            {
+                foreach (var stream in _streams)
+                {
+                    stream.Dispose();
+                }
+            }
             // Remove the cache file.
             FileHelpers.TryDelete(_tempFile, 1000);
             disposedValue = true;
