@@ -39,7 +39,7 @@ namespace Geospatial.IO
         {
             // The last decimal digit gives the geometry kind, for example 13 % 10 = 3 is a
             // polyline and 25 % 10 = 5 is a polygon.
-            return shpType % 10 == Point;
+            return shpType % 10 == Point && shpType != Multipatch;
         }
 
         public static bool IsPolylineType(int shpType)
@@ -75,8 +75,8 @@ namespace Geospatial.IO
             {
                 return ShapeType.Multipoint;
             }
-            // Null shape 0 and multipatch 31 have last digits matching no kind above, so they fall
-            // through to Unknown.
+            // Null shape 0 matches no kind above and multipatch 31 is excluded from the point kind,
+            // so both fall through to Unknown.
             return ShapeType.Unknown;
         }
 
