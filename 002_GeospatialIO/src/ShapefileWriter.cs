@@ -695,6 +695,8 @@ namespace Geospatial.IO
                 for (int n = intLen + 1; n < Length; n++)       // +1 for the decimal point.
                 {
                     byte b = buf[pos + n];
+                    if (b == SPACE)
+                        continue;
                     int bInt = b - ASCZERO;
                     rv = rv + (bInt * SubBase10[n - intLen]);   // Note we're mod'ing against SubBase10, not Base10
                 }
@@ -1028,8 +1030,8 @@ namespace Geospatial.IO
 
                 int zmPadding = numPoints * 16;
                 int subBytes = numPoints * 8;
-                Span<byte> zBytes = TrySlice(ptBytes, zmPadding, subBytes);
-                Span<byte> mBytes = TrySlice(ptBytes, zmPadding + subBytes, subBytes);
+                Span<byte> zBytes = TrySlice(ptBytes, zmPadding + 16, subBytes);
+                Span<byte> mBytes = TrySlice(ptBytes, zmPadding + 16 + subBytes + 16, subBytes);
                 for (int subN = 0; subN < nParts; subN++)
                 {
                     int offset = partOffsets[subN];
@@ -1356,6 +1358,14 @@ namespace Geospatial.IO
                             row[rowBufferCol] = (float)fld.ParseNumeric(dbfBytes, pos);
                         else if (fld.Type == typeof(int))
                             row[rowBufferCol] = (int)fld.ParseInteger(s.Slice(pos, fld.Length));
+                        else if (fld.Type == typeof(bool))
+                        {
+                            byte lb = s[pos];
+                            if (lb == (byte)'T' || lb == (byte)'t' || lb == (byte)'Y' || lb == (byte)'y')
+                                row[rowBufferCol] = true;
+                            else if (lb == (byte)'F' || lb == (byte)'f' || lb == (byte)'N' || lb == (byte)'n')
+                                row[rowBufferCol] = false;
+                        }
                         else
                         {
                             Span<byte> sub = s.Slice(pos, fld.Length).TrimEnd((byte)' ');
