@@ -58,8 +58,8 @@ namespace Geospatial.IO
 				return false;
 			}
 			var flines = File.ReadAllLines(filename);
-			// Six lines is the minimum checked here; a file shorter than its declared counts still
-			// throws IndexOutOfRange in the loops below.
+			// Six lines is the minimum checked here; the declared counts are checked against the
+			// line count once they are parsed.
 			if (flines.Length < 6)
 			{
 				reporter.ReportError("Malformed SMS Grid File");
@@ -85,6 +85,12 @@ namespace Geospatial.IO
 
 			int numPt;
 			if (!int.TryParse(split[1], out numPt))
+			{
+				reporter.ReportError("Malformed SMS Grid File");
+				return false;
+			}
+
+			if (flines.Length < 2 + numPt + numTri)
 			{
 				reporter.ReportError("Malformed SMS Grid File");
 				return false;
@@ -440,9 +446,9 @@ namespace Geospatial.IO
 							double value;
 							if (MatchesPointValueLine(split, out ptIdx, out value))
 							{
-								// ptIdx is used as a 0-based index as written; an id at or past
-								// pointCount throws, and the catch reports it.
-								values[currTS][ptIdx] = (float)value;
+								// ptIdx is 1-based as written; an id of zero or past pointCount
+								// throws, and the catch reports it.
+								values[currTS][ptIdx - 1] = (float)value;
 							}
 						}
 
