@@ -54,8 +54,7 @@ public static class MercatorTiledRegion
 
     /// <summary>
     /// Tile indices come from the box's fractional position across the world times the tile count;
-    /// a coordinate exactly on the right or bottom world edge yields an index equal to the tile
-    /// count.
+    /// a coordinate exactly on the right or bottom world edge yields the last tile index.
     /// </summary>
     public static int GetLeftTileIdx(int zoom, Extent mercatorBBox)
     {
@@ -67,7 +66,7 @@ public static class MercatorTiledRegion
     {
         int wide = NumTilesWide(zoom);
         double rightProportion = (mercatorBBox.UpperRight.X + MERCATOR_EDGE) / (MERCATOR_EDGE * 2);
-        return (int)Math.Floor(rightProportion * wide);
+        return Math.Min((int)Math.Floor(rightProportion * wide), wide - 1);
     }
     public static int GetTopTileIdx(int zoom, Extent mercatorBBox)
     {
@@ -81,7 +80,7 @@ public static class MercatorTiledRegion
     {
         int wide = NumTilesWide(zoom);
         double botProportion = (MERCATOR_EDGE - mercatorBBox.LowerRight.Y) / (MERCATOR_EDGE * 2);
-        return (int)Math.Floor(botProportion * wide);
+        return Math.Min((int)Math.Floor(botProportion * wide), wide - 1);
     }
 
     /// <summary>
