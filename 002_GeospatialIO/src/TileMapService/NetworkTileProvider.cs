@@ -324,8 +324,8 @@ public class NetworkTileProvider : IMultiBandPyramidTileProvider<byte>
                 return false;
             }
 
-            // The key is built with Y first, so TileIndex.X holds the row; the URL below passes
-            // TileIndex.X as x, giving the service the row in that slot.
+            // Pixel takes the row first, so TileIndex.X is the column x and TileIndex.Y the row y,
+            // matching the x and y that the URL below passes to the service.
             Geospatial.Rendering.TiledRenderingSystem.TileKey key = new Geospatial.Rendering.TiledRenderingSystem.TileKey(level, new Pixel(y, x));
 
 
@@ -385,8 +385,12 @@ public class NetworkTileProvider : IMultiBandPyramidTileProvider<byte>
 
             if (tileData.Success)
             {
-                // Copies one 65536-byte band plane; profileIndex must be below the decoded band
-                // count or the slice throws.
+                // Copies one 65536-byte band plane; a profileIndex at or beyond the decoded band
+                // count reads nothing.
+                if (profileIndex >= tileData.BandCount)
+                {
+                    return false;
+                }
                 tileData.TileData.Slice(MercatorTiledRegion.TileWidth * MercatorTiledRegion.TileHeight * profileIndex, MercatorTiledRegion.TileWidth * MercatorTiledRegion.TileHeight).CopyTo(block);
             }
             else
