@@ -85,10 +85,9 @@ public class SQLiteDataTMS : SQLiteTiledRegion
                 command.Parameters.AddWithValue("@row", tileRow);
                 using (SQLiteDataReader reader = command.ExecuteReader())
                 {
-                    // The result of Read is not checked, so asking for a tile that is absent makes
-                    // the following indexer throw rather than return null.
+                    // Asking for a tile that is absent, or whose data is null, returns null.
                     bool read = reader.Read();
-                    data = (byte[])reader[DataColumnName];
+                    data = read && !reader.IsDBNull(0) ? (byte[])reader[DataColumnName] : null;
                 }
             }
 
