@@ -184,6 +184,7 @@ namespace Geospatial.IO.TileMapService
         public void DeleteTableAndMetadata(string tableName)
         {
             DropTable(_con, tableName);
+            _tiles.RemoveAll(t => t.TableName == tableName);
 
             MetadataInfo info = _metadata.FirstOrDefault(m => m.Name == tableName);
             if (info != null) _metadata.Remove(info);
@@ -240,7 +241,7 @@ namespace Geospatial.IO.TileMapService
 
                         foreach (ByteTile tile in _tiles.Where(tile => tile.TableName == tableName))
                         {
-                            com.Parameters["@time"].Value = tile.Time;
+                            com.Parameters["@time"].Value = tile.Time ?? "";
                             com.Parameters["@zoom"].Value = tile.Zoom;
                             com.Parameters["@col"].Value = tile.TileX;
                             com.Parameters["@row"].Value = tile.TileY;
