@@ -154,7 +154,7 @@ namespace Geospatial.IO.TileMapService
                     using (SQLiteDataReader reader = com.ExecuteReader())
                     {
                         bool n = reader.Read();
-                        value = (string)reader["value"];
+                        if (n) value = (string)reader["value"];
                     }
                 }
                 tr.Commit();
