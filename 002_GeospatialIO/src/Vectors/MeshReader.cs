@@ -505,7 +505,7 @@ namespace Geospatial.IO.Vectors
                         int safetyLimit2 = face2sort[i].Count;
 
                         // The loop moves the head to the tail until both ends are perimeter faces.
-                        while ((!face2sort[i].First().isPerimeter || !face2sort[i].Last().isPerimeter) | safetyLimit == safetyLimit2)
+                        while ((!face2sort[i].First().isPerimeter || !face2sort[i].Last().isPerimeter) && safetyLimit < safetyLimit2)
                         {
                             face2sort[i].Add(face2sort[i].First());
                             face2sort[i].RemoveAt(0);
@@ -523,9 +523,8 @@ namespace Geospatial.IO.Vectors
             for (int i = 0; i < mesh.FacePointCount; i++)
             {
                 List<FaceAroundFacePoint> fp2search = face2sort[i];
-                // The count written is the number of faces at the facepoint. The values appended
-                // below come from the cells around it, so the count and the number of rows can
-                // differ.
+                // The count is first set to the number of faces at the facepoint and then replaced
+                // by the number of rows appended below from the cells around it.
                 fp2faceNameValue[i, 0] = faceOrient.Count;
                 fp2faceNameValue[i, 1] = fp2search.Count;
 
@@ -539,6 +538,7 @@ namespace Geospatial.IO.Vectors
                     var idxOrientValue = fp2search.FirstIndexOf(f => f.faceIndex == ccwFaceIdx);
                     faceOrient.Add(new Tuple<int, int>(ccwFaceIdx, fp2search[idxOrientValue].faceOrientation));
                 }
+                fp2faceNameValue[i, 1] = faceOrient.Count - fp2faceNameValue[i, 0];
 
                 FacePoint fp = mesh.FacePoints[i];
 
