@@ -61,7 +61,7 @@ namespace Geospatial.DataStructures
             }
 
             // Quick exit check
-            if (value > Values[LastValidIndex])
+            if (value >= Values[LastValidIndex])
             {
                 // There is still space
                 if (LastValidIndex < Values.Length - 1)
