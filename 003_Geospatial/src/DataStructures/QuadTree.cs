@@ -22,6 +22,7 @@ namespace Geospatial.DataStructures
             // between. Use PeekDirty to look without clearing.
             get 
             { 
+                if (_grid == null) return false;
                 bool ret = _grid.Dirty;
                 _grid.Dirty = false;
                 return ret;
@@ -49,7 +50,7 @@ namespace Geospatial.DataStructures
 
         public bool PeekDirty()
         {
-            return _grid.Dirty;
+            return _grid != null && _grid.Dirty;
         }
 
         /// <summary>
@@ -206,16 +207,16 @@ namespace Geospatial.DataStructures
                     newGridSize = (oldWidth - 1) / NewColCount;
                 }
 
-                if (WorkingRow % 2 != 0)
+                if (NewRowCount % 2 != 0)
                 {
-                    NewMaxY = _grid.MaxY + newGridSize;
+                    NewMaxY = NewMaxY + newGridSize;
                     NewRowCount++;
                     NewBinCount += NewColCount;
                 }
 
-                if (WorkingCol % 2 != 0)
+                if (NewColCount % 2 != 0)
                 {
-                    NewMaxX = _grid.MaxX + newGridSize;
+                    NewMaxX = NewMaxX + newGridSize;
                     NewColCount++;
                     NewBinCount += NewRowCount;
                 }
@@ -242,7 +243,7 @@ namespace Geospatial.DataStructures
         public void QueryRectangle(double Left, double Bottom, double Right, double Top, out List<Bin<T>> partialCover, out List<Bin<T>> fullyCovered)
         {
             // NaN in any edge returns two empty lists rather than throwing.
-            if (this == NullQuadTree || double.IsNaN(Left) || double.IsNaN(Right) || double.IsNaN(Top) || double.IsNaN(Bottom))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(Left) || double.IsNaN(Right) || double.IsNaN(Top) || double.IsNaN(Bottom))
             {
                 partialCover = new List<Bin<T>>();
                 fullyCovered = new List<Bin<T>>();
@@ -262,7 +263,7 @@ namespace Geospatial.DataStructures
         /// <returns>List of values within rectangle</returns>
         public List<T> GetAllValuesWithinRectangle(double Left, double Bottom, double Right, double Top)
         {
-            if (this == NullQuadTree || double.IsNaN(Left) || double.IsNaN(Right) || double.IsNaN(Top) || double.IsNaN(Bottom))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(Left) || double.IsNaN(Right) || double.IsNaN(Top) || double.IsNaN(Bottom))
             {
                 return new List<T>();
             }
@@ -272,7 +273,7 @@ namespace Geospatial.DataStructures
 
         public List<Point> GetAllCoordinatesWithinRectangle(double Left, double Bottom, double Right, double Top)
         {
-            if (this == NullQuadTree || double.IsNaN(Left) || double.IsNaN(Right) || double.IsNaN(Top) || double.IsNaN(Bottom))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(Left) || double.IsNaN(Right) || double.IsNaN(Top) || double.IsNaN(Bottom))
             {
                 return new List<Point>();
             }
@@ -282,7 +283,7 @@ namespace Geospatial.DataStructures
 
         public List<Tuple<T,Point>> GetAllValuesAndCoordinatesWithinRectangle(double Left, double Bottom, double Right, double Top)
         {
-            if (this == NullQuadTree || double.IsNaN(Left) || double.IsNaN(Right) || double.IsNaN(Top) || double.IsNaN(Bottom))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(Left) || double.IsNaN(Right) || double.IsNaN(Top) || double.IsNaN(Bottom))
             {
                 return new List<Tuple<T,Point>>();
             }
@@ -292,7 +293,7 @@ namespace Geospatial.DataStructures
 
         public int QueryRectangleValueCount(double Left, double Bottom, double Right, double Top)
         {
-            if (this == NullQuadTree || double.IsNaN(Left) || double.IsNaN(Right) || double.IsNaN(Top) || double.IsNaN(Bottom))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(Left) || double.IsNaN(Right) || double.IsNaN(Top) || double.IsNaN(Bottom))
             {
                 return 0;
             }
@@ -302,7 +303,7 @@ namespace Geospatial.DataStructures
 
         public int QueryRectangleValueRoughCount(double Left, double Bottom, double Right, double Top)
         {
-            if (this == NullQuadTree || double.IsNaN(Left) || double.IsNaN(Right) || double.IsNaN(Top) || double.IsNaN(Bottom))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(Left) || double.IsNaN(Right) || double.IsNaN(Top) || double.IsNaN(Bottom))
             {
                 return 0;
             }
@@ -312,7 +313,7 @@ namespace Geospatial.DataStructures
 
         public bool CoordinateExists(double xCart, double yCart)
         {
-            if (this == NullQuadTree || double.IsNaN(xCart) || double.IsNaN(yCart))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(xCart) || double.IsNaN(yCart))
             {
                 return false;
             }
@@ -331,7 +332,7 @@ namespace Geospatial.DataStructures
         /// <param name="fullyCovered">Returned fully covered bins</param>
         public void QueryCircle(double xCenter, double yCenter, double radius, out List<Bin<T>> partialCover, out List<Bin<T>> fullyCovered)
         {
-            if (this == NullQuadTree || double.IsNaN(xCenter) || double.IsNaN(yCenter) || double.IsNaN(radius))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(xCenter) || double.IsNaN(yCenter) || double.IsNaN(radius))
             {
                 partialCover = new List<Bin<T>>();
                 fullyCovered = new List<Bin<T>>();
@@ -348,7 +349,7 @@ namespace Geospatial.DataStructures
         /// <param name="radius">Radius of query circle</param>
         public List<T> GetAllValuesWithinCircle(double xCenter, double yCenter, double radius)
         {
-            if (this == NullQuadTree || double.IsNaN(xCenter) || double.IsNaN(yCenter) || double.IsNaN(radius))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(xCenter) || double.IsNaN(yCenter) || double.IsNaN(radius))
             {
                 return new List<T>();
             }
@@ -358,7 +359,7 @@ namespace Geospatial.DataStructures
 
         public List<Point> GetAllCoordinatesWithinCircle(double xCenter, double yCenter, double radius)
         {
-            if (this == NullQuadTree || double.IsNaN(xCenter) || double.IsNaN(yCenter) || double.IsNaN(radius))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(xCenter) || double.IsNaN(yCenter) || double.IsNaN(radius))
             {
                 return new List<Point>();
             }
@@ -368,7 +369,7 @@ namespace Geospatial.DataStructures
 
         public List<Tuple<T, Point>> GetAllValuesAndCoordinatesWithinCircle(double xCenter, double yCenter, double radius)
         {
-            if (this == NullQuadTree || double.IsNaN(xCenter) || double.IsNaN(yCenter) || double.IsNaN(radius))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(xCenter) || double.IsNaN(yCenter) || double.IsNaN(radius))
             {
                 return new List<Tuple<T, Point>>();
             }
@@ -378,7 +379,7 @@ namespace Geospatial.DataStructures
 
         public void QueryCircleNearestPointToCenter(double xCenter, double yCenter, double radius, out double distanceBetweenPts, out List<T> keys, out Point coords)
         {
-            if (this == NullQuadTree || double.IsNaN(xCenter) || double.IsNaN(yCenter) || double.IsNaN(radius))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(xCenter) || double.IsNaN(yCenter) || double.IsNaN(radius))
             {
                 distanceBetweenPts = 0.0;
                 keys = new List<T>();
@@ -393,7 +394,7 @@ namespace Geospatial.DataStructures
 
         public List<T> GetAllValuesFromPoint( double xCart, double yCart)
         {
-            if (this == NullQuadTree || double.IsNaN(xCart) || double.IsNaN(yCart))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(xCart) || double.IsNaN(yCart))
             {
                 return new List<T>();
             }
@@ -403,7 +404,7 @@ namespace Geospatial.DataStructures
 
         public List<T> GetValueFromPoint(double xCart, double yCart)
         {
-            if (this == NullQuadTree || double.IsNaN(xCart) || double.IsNaN(yCart))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(xCart) || double.IsNaN(yCart))
             {
                 return new List<T>();
             }
@@ -413,7 +414,7 @@ namespace Geospatial.DataStructures
 
         public List<T> GetAllValuesFromLine(double xCart1, double yCart1, double xCart2, double yCart2)
         {
-            if (this == NullQuadTree || double.IsNaN(xCart1) || double.IsNaN(yCart1) || double.IsNaN(xCart2) || double.IsNaN(yCart2))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(xCart1) || double.IsNaN(yCart1) || double.IsNaN(xCart2) || double.IsNaN(yCart2))
             {
                 return new List<T>();
             }
@@ -422,7 +423,7 @@ namespace Geospatial.DataStructures
 
         public List<Point> GetAllCoordinatesFromLine(double xCart1, double yCart1, double xCart2, double yCart2)
         {
-            if (this == NullQuadTree || double.IsNaN(xCart1) || double.IsNaN(yCart1) || double.IsNaN(xCart2) || double.IsNaN(yCart2))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(xCart1) || double.IsNaN(yCart1) || double.IsNaN(xCart2) || double.IsNaN(yCart2))
             {
                 return new List<Point>();
             }
@@ -432,7 +433,7 @@ namespace Geospatial.DataStructures
 
         public List<Tuple<T,Point>> GetAllValuesAndCoordinatesFromLine(double xCart1, double yCart1, double xCart2, double yCart2)
         {
-            if (this == NullQuadTree || double.IsNaN(xCart1) || double.IsNaN(yCart1) || double.IsNaN(xCart2) || double.IsNaN(yCart2))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(xCart1) || double.IsNaN(yCart1) || double.IsNaN(xCart2) || double.IsNaN(yCart2))
             {
                 return new List<Tuple<T,Point>>();
             }
@@ -442,7 +443,7 @@ namespace Geospatial.DataStructures
 
         public Bin<T> QueryPoint(double xCart, double yCart)
         {
-            if (this == NullQuadTree || double.IsNaN(xCart) || double.IsNaN(yCart))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(xCart) || double.IsNaN(yCart))
             {
                 return new Bin<T>();
             }
@@ -452,7 +453,7 @@ namespace Geospatial.DataStructures
 
         public List<Bin<T>> GetAllLeafBins(double Left, double Bottom, double Right, double Top)
         {
-            if (this == NullQuadTree || double.IsNaN(Left) || double.IsNaN(Right) || double.IsNaN(Top) || double.IsNaN(Bottom))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(Left) || double.IsNaN(Right) || double.IsNaN(Top) || double.IsNaN(Bottom))
             {
                 return new List<Bin<T>>();
             }
@@ -462,14 +463,14 @@ namespace Geospatial.DataStructures
 
         public List<Bin<T>> GetAllLeafBins()
         {
-            if (this == NullQuadTree) return new List<Bin<T>>();
+            if (this == NullQuadTree || _grid == null) return new List<Bin<T>>();
             // The query spans the whole grid extent, so every leaf bin is returned.
             return _grid.GetAllLeafBins(_grid.MinX, _grid.MinY, _grid.MaxX, _grid.MaxY);
         }
 
         public Dictionary<Bin<T>, List<Bin<T>>> GetAllNeighborsOfBins()
         {
-            if (this == NullQuadTree)
+            if (this == NullQuadTree || _grid == null)
             {
                 return new Dictionary<Bin<T>, List<Bin<T>>>();
             }
@@ -479,7 +480,7 @@ namespace Geospatial.DataStructures
 
         public List<Bin<T>> QueryLine(double xCart1, double yCart1, double xCart2, double yCart2)
         {
-            if (this == NullQuadTree)
+            if (this == NullQuadTree || _grid == null)
             {
                 return new List<Bin<T>>();
             }
@@ -489,7 +490,7 @@ namespace Geospatial.DataStructures
 
         public List<T> RemoveCoordinate(double xCart, double yCart)
         {
-            if (this == NullQuadTree || double.IsNaN(xCart) || double.IsNaN(yCart))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(xCart) || double.IsNaN(yCart))
             {
                 return new List<T>();
             }
@@ -498,7 +499,7 @@ namespace Geospatial.DataStructures
 
         public List<T> RemoveCoordinate(double xCart, double yCart, double error)
         {
-            if (this == NullQuadTree || double.IsNaN(xCart) || double.IsNaN(yCart) || double.IsNaN(error))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(xCart) || double.IsNaN(yCart) || double.IsNaN(error))
             {
                 return new List<T>();
             }
@@ -507,7 +508,7 @@ namespace Geospatial.DataStructures
 
         public bool RemoveCoordinate(double xCart, double yCart, double error, T value)
         {
-            if (this == NullQuadTree || double.IsNaN(xCart) || double.IsNaN(yCart) || double.IsNaN(error))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(xCart) || double.IsNaN(yCart) || double.IsNaN(error))
             {
                 return false;
             }
@@ -517,7 +518,7 @@ namespace Geospatial.DataStructures
 
         public bool RemoveCoordinate(double xCart, double yCart, T value)
         {
-            if (this == NullQuadTree || double.IsNaN(xCart) || double.IsNaN(yCart))
+            if (this == NullQuadTree || _grid == null || double.IsNaN(xCart) || double.IsNaN(yCart))
             {
                 return false;
             }
@@ -527,7 +528,7 @@ namespace Geospatial.DataStructures
 
         public List<T> GetAllValuesFromBin(Bin<T> bin)
         {
-            if (this == NullQuadTree)
+            if (this == NullQuadTree || _grid == null)
             {
                 return new List<T>();
             }
@@ -544,7 +545,7 @@ namespace Geospatial.DataStructures
 
         public void ModifyKeysParallel(Func<T, T> modification)
         {
-            if (this == NullQuadTree)
+            if (this == NullQuadTree || _grid == null)
             {
                 return;
             }
@@ -554,7 +555,7 @@ namespace Geospatial.DataStructures
 
         public void ModifyKeys(Func<T, T> modification)
         {
-            if (this == NullQuadTree)
+            if (this == NullQuadTree || _grid == null)
             {
                 return;
             }
@@ -568,7 +569,7 @@ namespace Geospatial.DataStructures
         /// </summary>
         public double Left()
         {
-            if (this == NullQuadTree)
+            if (this == NullQuadTree || _grid == null)
             {
                 return double.NaN;
             }
@@ -578,7 +579,7 @@ namespace Geospatial.DataStructures
 
         public double Bottom()
         {
-            if(this == NullQuadTree)
+            if(this == NullQuadTree || _grid == null)
             {
                 return double.NaN;
             }
@@ -588,7 +589,7 @@ namespace Geospatial.DataStructures
 
         public double Right()
         {
-            if(this == NullQuadTree)
+            if(this == NullQuadTree || _grid == null)
             {
                 return double.NaN;
             }
@@ -598,7 +599,7 @@ namespace Geospatial.DataStructures
 
         public double Top()
         {
-            if(this == NullQuadTree)
+            if(this == NullQuadTree || _grid == null)
             {
                 return double.NaN;
             }
