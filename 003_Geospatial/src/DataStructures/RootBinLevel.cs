@@ -1451,7 +1451,7 @@ namespace Geospatial.DataStructures
                 numberOfRows = Math.Ceiling(numberOfRows);
                 newMaxY = MaxY + ((newRowCount - RowCount) * BinSideLen);
             }
-            newBinCount = (long)newRowCount * (long)newColCount - ((RowCount - ColCount) + BinCount);
+            newBinCount = (long)newRowCount * (long)newColCount - BinCount;
             RootBinLevel<T> returnRBL = null;
             // If the enlarged grid would hold more root bins than maxRootBins, the grid is
             // coarsened instead. Rows and columns are halved repeatedly, so each new bin covers a
