@@ -519,6 +519,8 @@ namespace Geospatial.DataStructures
                     var center = seg_si.Raster.CellCenter(b);
                     if (tin.ContainsPoint(center))
                         completelyCoveredBins.Add(b);
+                    else if (buffer > 0 && seg_si.GetElements(center.X, center.Y, seg_si.Raster.CellSize / 2 + buffer, false).Count > 0)
+                        partiallyCoveredBins.Add(b);
                 }
             }
             return;
@@ -645,6 +647,7 @@ namespace Geospatial.DataStructures
             
             this.Raster = newGrid;
             this._bins = newBins;
+            this._polyRasterizer = new PolygonRasterizer(newGrid);
             var total = _bins.Sum(a => a.Count);
             if (elementCreationCount != total)
                 throw new Exception("Spatial Index resizing error.");
@@ -727,8 +730,10 @@ namespace Geospatial.DataStructures
         /// <returns>False if the move could not be made because the index resizing would blow memory</returns>
         public bool TryMoveWithResize(Point prevPt, Point newPt, T key)
         {
-            // The key is removed before the add. If the resize is refused, this returns false with
-            // the key no longer in the index.
+            // The resize runs before the key is removed. If the resize is refused, this returns
+            // false with the key still in the index.
+            if (!this.Resize(newPt.X, newPt.Y))
+                return false;
             _bins[Raster.CellIndex(prevPt)].Remove(key);
             return this.TryAddWithResize(newPt, key);
         }
