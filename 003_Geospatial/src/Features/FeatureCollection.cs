@@ -118,11 +118,13 @@ namespace Geospatial.Features
         public void Insert(int index, T item)
         {
             _features.Insert(index, item);
+            _attrTable.InsertRow(index);
         }
 
         public void RemoveAt(int index)
         {
             _features.RemoveAt(index);
+            _attrTable.RemoveRow(index);
         }
 
         public T this[int index]
@@ -134,6 +136,7 @@ namespace Geospatial.Features
         public void Clear()
         {
             _features.Clear();
+            _attrTable.ClearRows();
         }
 
         public bool Contains(T item)
