@@ -159,9 +159,8 @@ namespace Geospatial.PairedData
         {
             if (newTimes == null) throw new ArgumentNullException(nameof(newTimes));
             var newValues = new List<Double>(newTimes.Count);
-            // The first period runs from this series' first stored value, not from a sample at
-            // newTimes[0]. The first output is 0.
-            var oldValue = this.Values[0];
+            // The first period runs from a sample at newTimes[0]. The first output is 0.
+            var oldValue = this.SampleAccumulated(newTimes[0]);
             newValues.Add(0);
             for (int i = 1; i < newTimes.Count; i++)
             {
@@ -182,9 +181,17 @@ namespace Geospatial.PairedData
 
         public PeriodCumulativeTimeSeries Clone()
         {
-            // The copy is a PeriodCumulativeTimeSeries with the same times and values, not a
-            // CumulativeTimeSeries.
-            return new PeriodCumulativeTimeSeries(this.Times, this.Values);
+            // The copy is a PeriodCumulativeTimeSeries with the same times and per-period amounts,
+            // not a CumulativeTimeSeries.
+            var periodValues = new List<Double>(this.Count);
+            var prevVal = 0.0;
+            for (int i = 0; i < this.Count; i++)
+            {
+                var currVal = this.Values[i];
+                periodValues.Add(currVal == -9999 ? currVal : currVal - prevVal);
+                if (currVal != -9999) prevVal = currVal;
+            }
+            return new PeriodCumulativeTimeSeries(this.Times, periodValues);
         }
 
         IAccumulatedTimeSeries IAccumulatedTimeSeries.Clone() => this.Clone();
