@@ -121,7 +121,7 @@ namespace Geospatial.PairedData
             EnsureAccumulated();
 
             var ys = new List<double>(newTimes.Count);
-            var prev = Values[0];
+            var prev = _accumulatedTimeSeries.Sample(newTimes[0]);
             ys.Add(0);
             for (int i = 1; i < newTimes.Count; i++)
             {
