@@ -34,6 +34,7 @@ namespace Geospatial.PairedData
             _ratio = ratio;
             // The lambda reads the _ratio field on each access, so Scale also changes Values.
             Values = new TranslatedList<double, double>(_baseTS.Values, d => d * _ratio);
+            AccumulatedValues = new TranslatedList<double, double>(() => _baseTS.AccumulatedValues, d => d * _ratio);
         }
 
         public IAccumulatedTimeSeries Clone()
