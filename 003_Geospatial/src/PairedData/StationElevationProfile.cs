@@ -83,8 +83,8 @@ namespace Geospatial.PairedData
                 //Second case: Some other point along the curve needs to be interpolated, and may be greater than, less than, or equal to MinStation
                 for (int i = 1; i < Count; i++)
                 {
-                    // A segment that straddles minStation adds an interpolated entry point instead
-                    // of its end point. With (0,10), (10,20) and minStation 4, the slope is 1 and
+                    // A segment that straddles minStation adds an interpolated entry point before
+                    // its end point is checked below. With (0,10), (10,20) and minStation 4, the slope is 1 and
                     // (4,14) is added.
                     if (this[i - 1].X < minStation)
                     {
@@ -93,7 +93,6 @@ namespace Geospatial.PairedData
                             var slope = (this[i].Y - this[i - 1].Y) / (this[i].X - this[i - 1].X);
                             var fY = this[i - 1].Y + slope * (minStation - this[i - 1].X);
                             profile.Add(minStation, fY);
-                            continue;
                         }
                     }
                     // Points inside the closed range from minStation to maxStation are copied as
@@ -705,7 +704,7 @@ namespace Geospatial.PairedData
             var j = 0;
             // Points left of other's first station are copied unchanged, since other adds nothing
             // there.
-            for (; this.Stations[k] < other.Stations[0]; k++)
+            for (; k < Count && this.Stations[k] < other.Stations[0]; k++)
             {
                 newPf.Add(this[k]);
             }
@@ -841,6 +840,10 @@ namespace Geospatial.PairedData
                     {
                         minidx = i;
                     }
+                }
+                if (triangleareas[minidx] == double.MaxValue)
+                {
+                    break;
                 }
                 newProfile.Remove(minidx);
                 triangleareas.RemoveAt(minidx);
@@ -1005,7 +1008,7 @@ namespace Geospatial.PairedData
             if (result == 0 || result == Count)
             {
                 // Past the last station the index is clamped to the last point, so the cases below
-                // read the end elevation.
+                // start from the end point.
                 if (result == Count) result = Count - 1;
 
                 // The enum's default value returns 0 before the switch, whichever member that is.
@@ -1019,7 +1022,9 @@ namespace Geospatial.PairedData
                     case ExtrapolationBehavior.NearestValue:
                         return this.Values[result];
                     case ExtrapolationBehavior.ExtrapolateNearestSegment:
-                        return Values[result];
+                        if (Count < 2) return Values[result];
+                        var segStart = result == 0 ? 0 : Count - 2;
+                        return Values[segStart] + Slope(segStart + 1) * (station - Stations[segStart]);
                     case ExtrapolationBehavior.ThrowException:
                         throw new ArgumentException("Station was out of range.");
                 }
