@@ -157,6 +157,7 @@ namespace Geospatial.PairedData
 
             _dtTicks.Add(dtTickCount);
             _values.Add(value);
+            OnDataChanged();
         }
 
         public void AddRange(IList<DateTime> times, IList<double> values)
@@ -183,6 +184,7 @@ namespace Geospatial.PairedData
             idx = ~idx;
             _dtTicks.Insert(idx, ticks);
             _values.Insert(idx, value);
+            OnDataChanged();
         }
 
         /// <summary>
@@ -507,7 +509,7 @@ namespace Geospatial.PairedData
             return new TimeSeries(
                 false, // Must use this constructor or the internal arrays will be cloned. Dumb.
                 _dtTicks.ToList(),
-                newVals
+                newVals.ToList()
                 );
         }
 
