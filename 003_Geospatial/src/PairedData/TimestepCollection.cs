@@ -308,7 +308,7 @@ namespace Geospatial.PairedData
                 if (ubIdx < 0)
                 {
                     // Accumulate remaining percent of timestep
-                    var lastSegTime = thisLb - _dtTicks[ubFileIdx];
+                    var lastSegTime = thisLb - _dtTicks[lbIdx == ubIdx ? ubFileIdx + 1 : ubFileIdx];
                     // Merges with the start weight when the whole window lies inside one step.
                     AddCombineWeights(weights, new TsWeight(ubFileIdx + 1, lastSegTime / (double)dTicks));
                 }
@@ -334,7 +334,7 @@ namespace Geospatial.PairedData
 
                 if (ubIdx < 0)
                 {
-                    var lastSegTime = thisLb - _dtTicks[ubFileIdx];
+                    var lastSegTime = thisLb - _dtTicks[lbIdx == ubIdx ? ubFileIdx + 1 : ubFileIdx];
                     var currSegTime = _dtTicks[ubFileIdx + 1] - _dtTicks[ubFileIdx];
                     weights.Add(new TsWeight(ubFileIdx + 1, (double)lastSegTime / currSegTime));
                 }
