@@ -123,7 +123,7 @@ namespace Geospatial.Rasterizers
                         var weight = weights[i];
                         double vx, vy;
 
-                        if (isCached[gIdx])
+                        if (System.Threading.Volatile.Read(ref isCached[gIdx]))
                         {
                             vx = cacheX[gIdx];
                             vy = cacheY[gIdx];
@@ -133,7 +133,7 @@ namespace Geospatial.Rasterizers
                             _velTimeSeries[gIdx].Sample(dt, out vx, out vy);
                             cacheX[gIdx] = vx;
                             cacheY[gIdx] = vy;
-                            isCached[gIdx] = true;
+                            System.Threading.Volatile.Write(ref isCached[gIdx], true);
                         }
 
                         // No-data components are left out, but the weights are not rescaled. A
