@@ -159,7 +159,7 @@ namespace Geospatial.Rasterizers
                     void AddGaugeTime(DateTime baseTime, double baseRate)
                     {
                         // For example, in region 10:00 to 14:00, a base time of 11:00 gives 0.25.
-                        double fracOfTimeUsed = (baseTime - baseRgnStart).TotalHours / baseRgnHours;
+                        double fracOfTimeUsed = baseRgnHours == 0 ? 0 : (baseTime - baseRgnStart).TotalHours / baseRgnHours;
                         double finalRateValue = baseRate * baseWeight;
 
                         // NOTE: we're dealing with a fractional timeshift rounded to the minute.
