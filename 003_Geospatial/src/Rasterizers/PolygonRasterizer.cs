@@ -434,7 +434,7 @@ namespace Geospatial.Rasterizers
                 throw new ArgumentException("Z Value buffer doesn't match input point length.");
             // The buffer is replaced only when its size is wrong, so callers get a reused array
             // back through ref.
-            if (_raster.CellCount != buffer.Length)
+            if (buffer == null || _raster.CellCount != buffer.Length)
                 buffer = new Double[_raster.CellCount];
 
             //Only interpolate when none of the z values are NoData (-9999)
