@@ -33,7 +33,7 @@ namespace Geospatial.Rasterizers
             for (int i = 1; i < dates.Count; i++)
             {
                 DateTime next = dates[i];
-                if (next - prev <= minResolution)
+                if (next - prev < minResolution)
                 {
                     continue;
                 }
