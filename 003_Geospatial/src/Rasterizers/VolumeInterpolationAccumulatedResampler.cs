@@ -74,6 +74,10 @@ namespace Geospatial.Rasterizers
             // then, scale all values by the ratio of the input interpolated depth to the gauge's resampled depth.
             PeriodAverageTimeSeries ts = Gauges[wetIndex].TimeSeries.ResampleToPeriodAverage(Times, TimeDenominator);
             double resampledWetDepth = ts.TotalAccumulated();
+            if (resampledWetDepth == 0)
+            {
+                return NoDataTimeSeries();
+            }
             double scanleFactor = volumetricTotal / resampledWetDepth;
             ts.Scale(scanleFactor);
             return ts;
