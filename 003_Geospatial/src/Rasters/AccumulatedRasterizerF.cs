@@ -99,6 +99,7 @@ namespace Geospatial.Rasters
 
         public void ResampleRates(ResampleArgs args, DateTime dt, ref float[] outData)
         {
+            args.EnsureBuffer(ref outData, NoDataValue.GetValueOrDefault());
             float[] buf = _rasterSizedBuffer.Value;
 
             Utility.Parallel.SmartFor(RasterDefinition.CellCount, (start, end) =>
@@ -106,8 +107,8 @@ namespace Geospatial.Rasters
                 for (int i = start; i <= end; i++)
                 {
                     RateTimeSeries ts = this.CellTimeSeriesRates[i];
-                    // Rates are always sampled per hour here, whatever TimeDenominator is.
-                    buf[i] = (float)ts.SampleRate(dt, Time.Hours);
+                    // Rates are sampled in the units reported by TimeDenominator.
+                    buf[i] = (float)ts.SampleRate(dt, TimeDenominator);
                 }
             }, ParallelLoopSize);
 
