@@ -54,15 +54,15 @@ namespace Geospatial.Rasters
         /// The inner resampler fills outData first and the transformer then rewrites it in place.
         /// The no-data value is passed along so the transformer can recognise empty cells.
         /// </summary>
-        public void ResampleAccumulated(ResampleArgs args, DateTime start, DateTime end, Memory<float> outData)
+        public void ResampleAccumulated(ResampleArgs args, DateTime start, DateTime end, ref float[] outData)
         {
-            _resampler.ResampleAccumulated(args, start, end, outData);
+            _resampler.ResampleAccumulated(args, start, end, ref outData);
             _transformer(outData, NoDataValue);
         }
 
-        public void ResampleRates(ResampleArgs args, DateTime time, Memory<float> outData)
+        public void ResampleRates(ResampleArgs args, DateTime time, ref float[] outData)
         {
-            _resampler.ResampleRates(args, time, outData);
+            _resampler.ResampleRates(args, time, ref outData);
             _transformer(outData, NoDataValue);
         }
 
