@@ -168,8 +168,8 @@ internal class BandedDataSourceRasterizer<T> : IMultiBandRaster<T>, ICacheEvicti
         for (int i = 0; i < pspan.Length; i++)
         {
             var pt = pspan[i];
-            int pointCellIndex = rasterSize.CellIndex(pt);
-            int blockIndex = pointCellIndex / blockWidth;
+            int pointCellIndex = rasterSize.CellIndexBounded(pt);
+            int blockIndex = pointCellIndex == -1 ? -1 : pointCellIndex / blockWidth;
             if(pointBlockMap.TryGetValue(blockIndex, out var list))
             {
                 list.Add(i);
@@ -187,6 +187,14 @@ internal class BandedDataSourceRasterizer<T> : IMultiBandRaster<T>, ICacheEvicti
         foreach(var blockIndexMap in pointBlockMap)
         {
             int blockIndex = blockIndexMap.Key;
+            if (blockIndex == -1) // out of range blocks
+            {
+                T nodata = NoDataValue ?? default;
+                foreach (var pidx in blockIndexMap.Value)
+                    for (int i = 0; i < ProfileCount; i++)
+                        outData[i].Span[pidx] = nodata;
+                continue;
+            }
             _dataSource.ReadVerticalBlock(blockIndex, data);
 
             // fill in all ranges from this block
