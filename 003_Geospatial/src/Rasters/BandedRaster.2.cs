@@ -2,6 +2,7 @@ using Geospatial.Vectors;
 using System.Buffers;
 using System;
 using System.Runtime.InteropServices;
+using System.Runtime.CompilerServices;
 using System.Linq;
 using System.Collections.Generic;
 using Utility.DataStructures;
@@ -49,7 +50,7 @@ public class BandedRaster<T> : IMultiBandRaster<T> where T : unmanaged, IEquatab
       // The incoming list is copied, so later changes to the caller's list do not add or remove
       // bands here.
       _data = data.ToList();
-      _sizeOfT = Marshal.SizeOf<T>();
+      _sizeOfT = Unsafe.SizeOf<T>();
       NoDataValue = noDataValue;
       for (int i = 0; i < _data.Count; i++)
       {
@@ -75,7 +76,7 @@ public class BandedRaster<T> : IMultiBandRaster<T> where T : unmanaged, IEquatab
          // every band.
          _data.Add(data[i]);
       }
-      _sizeOfT = Marshal.SizeOf<T>();
+      _sizeOfT = Unsafe.SizeOf<T>();
       NoDataValue = noDataValue;
       for (int i = 0; i < _data.Count; i++)
       {
