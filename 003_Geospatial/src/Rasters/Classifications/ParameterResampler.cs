@@ -544,7 +544,7 @@ namespace Geospatial.Rasters.Classifications
                     rasterizer.Rasterize(priorityPoly.Polygon, idx =>
                     {
                         var cls = clsTmp[idx];
-                        if (classMap.TryGetValue(cls, out Single val))
+                        if (classMap.TryGetValue(cls, out Single val) && val != -9999)
                         {
                             outData2[pfIdx, idx] = val;
                         }
