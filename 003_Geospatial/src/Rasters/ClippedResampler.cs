@@ -17,7 +17,7 @@ internal class ClippedResampler<T> : IResample<T> where T : unmanaged, IEquatabl
 
     public T? NoDataValue => _res.NoDataValue;
 
-    public RasterDefinition RasterDefinition { get; }
+    public RasterDefinition RasterDefinition => (_res as IRasterDefinition)?.RasterDefinition;
 
     public ClippedResampler(IResample<T> res, Extent newExt)
     {
