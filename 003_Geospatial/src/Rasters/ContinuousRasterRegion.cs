@@ -64,6 +64,10 @@ namespace Geospatial.Rasters
                     var endRange = _rowData[r].End;
                     _rowData[r] = new Range1D(c, endRange);
                 }
+                else if (c > _rowData[r].End)
+                {
+                    _rowData[r] = new Range1D(_rowData[r].Start, c);
+                }
             }
         }
         /// <summary>
