@@ -303,9 +303,9 @@ namespace Geospatial.Rasters.Convolution
             Parallel.For(0, h + extraPxWH, y =>
             {
                 int currR = 0, currG = 0, currB = 0;
-                // Padded row y reads image row y - radius. Bound is given the first and last row
+                // Padded row y reads image row y - radius - 1. Bound is given the first and last row
                 // starts as limits.
-                int index = (y - radius) * stride;
+                int index = (y - topLeftBoundaryPx) * stride;
                 index = index.Bound(0, (h - 1) * stride);
                 // The first pixel of the row is added radius + 1 times without advancing, which
                 // repeats it into the left padding.
@@ -374,7 +374,7 @@ namespace Geospatial.Rasters.Convolution
             Parallel.For(0, h + extraPxWH, y =>
             {
                 double valCurrent = 0;
-                int index = (y - radius) * stride;
+                int index = (y - topLeftBoundaryPx) * stride;
                 index = index.Bound(0, (h - 1) * stride);
                 for (int x = 0; x < topLeftBoundaryPx; x++)
                 {
@@ -428,7 +428,7 @@ namespace Geospatial.Rasters.Convolution
             {
                 double valCurrent = 0;
                 int invalidCurrent = 0;
-                int index = (y - radius) * stride;
+                int index = (y - topLeftBoundaryPx) * stride;
                 index = index.Bound(0, (h - 1) * stride);
                 for (int x = 0; x < topLeftBoundaryPx; x++)
                 {
