@@ -86,16 +86,16 @@ public static class Matrix3x3DTransformationHelpers
     }
     
     /// <summary>
-    /// Translation is written both to M13/M23 and to M41/M42, the row System.Numerics reads; values
-    /// narrow to float.
+    /// The linear part is transposed and translation is written to M41/M42, the row System.Numerics
+    /// reads; values narrow to float.
     /// </summary>
     public static Matrix4x4 AsMatrix4x4(this Matrix3x3D matrix)
     {
         // This should be column major 
         return new Matrix4x4
         {
-            M11 = (float)matrix.M11, M12 = (float)matrix.M12, M13 = (float)matrix.M13, M14 = 0,
-            M21 = (float)matrix.M21, M22 = (float)matrix.M22, M23 = (float)matrix.M23, M24 = 0,
+            M11 = (float)matrix.M11, M12 = (float)matrix.M21, M13 = 0, M14 = 0,
+            M21 = (float)matrix.M12, M22 = (float)matrix.M22, M23 = 0, M24 = 0,
             M31 = 0,          M32 = 0,          M33 = 1.0f,          M34 = 0,
             M41 = (float)matrix.M13, M42 = (float)matrix.M23, M43 = 0,          M44 = 1.0f
         };
