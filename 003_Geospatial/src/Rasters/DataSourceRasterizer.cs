@@ -171,7 +171,13 @@ namespace Geospatial.Rasters
             for(int point = 0; point < points.Count; point++)
             {
                 Point p = points[point];
-                int cellIndex = def.CellIndex(p);
+                int cellIndex = def.CellIndexBounded(p);
+                if (cellIndex == -1)
+                {
+                    for (int profile = 0; profile < this.ProfileCount; profile++)
+                        outData[profile, point] = this.NoDataValue ?? default(T);
+                    continue;
+                }
                 // Vertical blocks cover blockSize consecutive cells in flat cell-index order; with
                 // blockSize 100, cell 250 falls in block 2 at offset 50.
                 int block = cellIndex / blockSize;
