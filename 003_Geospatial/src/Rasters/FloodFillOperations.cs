@@ -269,6 +269,7 @@ namespace Geospatial.Rasters
             for (int i = startX; i < endX; ++i)
             {
                 if ((isNextInDir || i < ignoreStart || i >= ignoreEnd) 
+                    && !array[y, i]
                     && (!shouldFill(inputData[y, i])))
                 {
                     // We found a span to be filled
