@@ -279,13 +279,13 @@ namespace Geospatial.Rasters
 
             TileOperations.ProcessTiles(tileProvider, tileProvider.RasterDefinition.Extent, true, (tIdx, rdef, buf) =>
             {
-                for (int vi = 0; vi < tile.Length; vi++)
+                for (int vi = 0; vi < buf.Length; vi++)
                 {
-                    float value = tile[vi];
+                    float value = buf[vi];
 
                     if (value != noDataValue)
                     {
-                        histo.AddArea(value, tileProvider.RasterDefinition.CellSize);
+                        histo.AddArea(value, tileProvider.RasterDefinition.CellArea);
                     }
                 }
             }, Utility.ParallelizationIntent.Serial);
@@ -305,7 +305,7 @@ namespace Geospatial.Rasters
         {
             var args = new ResampleArgs(new RasterDefinition(raster.ValidExtent, cellSize), interpMode);
             var resampled = raster.Resample(args);
-            return ComputeFrom(resampled, binCt, cellSize, noDataValue);
+            return ComputeFrom(resampled, binCt, cellSize * cellSize, noDataValue);
         }
 
         /// <summary>
