@@ -43,8 +43,9 @@ namespace Geospatial.Rasters
             for(var i = 0; i < nBlocks; i++)
             {
                 var trSource = src.RasterDefinition.GetBlockRaster(src.BlockSize, i);
-                // The return value is ignored, so whatever the provider leaves in the buffer for a
-                // missing block is still copied out.
+                // The buffer is reset to no-data before each read, so a block that fails to read
+                // is copied out as no-data rather than as the previous block's values.
+                buffer.AsSpan().Fill(src.NoDataValue ?? default);
                 _ = src.ReadBlock(i, buffer);
                 RasterOperations.CopyTo(trSource, buffer, src.RasterDefinition, data);
             }
