@@ -155,7 +155,7 @@ namespace Geospatial.Rasters
                     a = ptrA[i];
                     b = ptrB[i];
 
-                    uint alpha = (b & 0x000000ff) >> 24;
+                    uint alpha = (b & 0xff000000) >> 24;
                     uint invAlpha = (255 - alpha);
 
                     uint computedLowBytes = (uint)((invAlpha * (a & ~0x00FF00FF) + alpha * (b & ~0x00FF00FF)) >> 8);
