@@ -77,7 +77,7 @@ namespace Geospatial.Rasters
         {
             Utility.Buffers.EnsureArraySize(ref data, TileSize * TileSize);
             // BlockCopy counts bytes, so the float count is multiplied by 4.
-            System.Buffer.BlockCopy(_tiles[tileIdx.Row, tileIdx.Column], 0, data, 0, data.Length * 4);
+            System.Buffer.BlockCopy(_tiles[tileIdx.Row, tileIdx.Column] ?? _noDataTile, 0, data, 0, data.Length * 4);
         }
 
         public RasterDefinition GetTileRasterDefinition(Pixel tile)
