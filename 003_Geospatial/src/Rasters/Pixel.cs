@@ -72,7 +72,7 @@ namespace Geospatial.Rasters
         /// </summary>
         public static Pixel operator +(Pixel p1, Pixel p2)
         {
-            return new Pixel(p1.X + p2.X, p1.Y + p2.Y);
+            return new Pixel(p1.Y + p2.Y, p1.X + p2.X);
         }
         /// <summary>
         /// Equal when both row and column match. This is consistent with GetHashCode.
