@@ -70,7 +70,7 @@ namespace Geospatial.Rasters
 
         public static Pixel3 operator +(Pixel3 p1, Pixel3 p2)
         {
-            return new Pixel3(p1.X + p2.X, p1.Y + p2.Y , p1.Z + p2.Z);
+            return new Pixel3(p1.Z + p2.Z, p1.Y + p2.Y , p1.X + p2.X);
         }
         public static bool operator ==(Pixel3 p1, Pixel3 p2)
         {
