@@ -49,6 +49,7 @@ public class PolygonClassifierMod : IFeatureRow, IExtent, ISpatialVersion, IData
     }
 
     [ColumnName("Classification")]
+    [HashContributor]
     public string? Classification
     {
         get => _classification;
