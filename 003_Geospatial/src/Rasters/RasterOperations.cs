@@ -83,7 +83,10 @@ namespace Geospatial.Rasters
             {
                 throw new NotImplementedException();
             }
-            throw new NotImplementedException();
+            else
+            {
+                throw new NotImplementedException();
+            }
         }
         public static void Resample<T>(RasterData<T> rasterData, ResampleArgs args, ref T[] destData, T noDataValue) where T : struct, IEquatable<T>
         {
