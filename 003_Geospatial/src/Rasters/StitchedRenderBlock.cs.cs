@@ -84,8 +84,8 @@ namespace Geospatial.Rasters
                     {
                         // Values outside the tile come from _perimeterValues.
                         _b = _perimeterValues[rbRow];
-                        _c = _perimeterValues[rbCol + _tile.Cols + 1];
-                        _d = _perimeterValues[rbCol + _tile.Cols];
+                        _c = _perimeterValues[rbCol + _tile.Rows + 1];
+                        _d = _perimeterValues[rbCol + _tile.Rows];
                     }
                     else
                     {
