@@ -346,9 +346,9 @@ namespace Geospatial.Rasters
             var requestExt = requestRaster.Extent;
             var tileDef = itr.TiledRasterDefinition;
             
-            // Center-pixel coverage picks the tiles whose centres fall in the request extent.
+            // Partial-pixel coverage picks every tile that overlaps the request extent.
             // CopyTo then writes each tile's overlap with requestRaster into data.
-            var tileRange = tileDef.GetPixelRange(requestExt, PixelRangeOptions.CenterPixelCovered);
+            var tileRange = tileDef.GetPixelRange(requestExt, PixelRangeOptions.PartialPixelCovered);
             var tilesNeeded = tileRange.Select(px => tileDef.CellIndex(px)).ToArray();
             if (tilesNeeded.Length == 0)
                 return;
