@@ -22,6 +22,6 @@ internal class TransformedBandedRasterizer<T>(IMultiBandRaster<T> baseRes, ISpat
     {
         // Reads a range by resampling onto the sub-grid that the range covers in the transformed
         // definition.
-        _baseRes.Resample(new ResampleArgs(RasterDefinition.GetSubRaster(range)), bandIndex, outData);
+        Resample(new ResampleArgs(RasterDefinition.GetSubRaster(range)), bandIndex, outData);
     }
 }
