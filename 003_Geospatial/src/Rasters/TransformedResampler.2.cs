@@ -45,6 +45,6 @@ internal class TransformedResampler<T> : IResample<T> where T : unmanaged, IEqua
     {
         // Points are mapped into source space. Output order still matches the input points.
         var points2 = _reversed.Transform(points);
-        _resampler.SamplePoints(points2, outData);
+        _resampler.SamplePoints(points2, outData, sampleParams);
     }
 }
