@@ -175,7 +175,7 @@ namespace Geospatial.Rasters
 
             if (_valueTransformer != null)
             {
-                _valueTransformer.Transform(result, -9999f);
+                _valueTransformer.Transform(result, this.NoDataValue);
             }
 
             return result;
@@ -195,7 +195,7 @@ namespace Geospatial.Rasters
 
             if (_valueTransformer != null)
             {
-                _valueTransformer.Transform(result, -9999f);
+                _valueTransformer.Transform(result, this.NoDataValue);
             }
             return result;
         }
