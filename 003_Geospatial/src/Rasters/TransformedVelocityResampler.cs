@@ -147,7 +147,7 @@ namespace Geospatial.Rasters
         {
             var warpedArgs = args.Transform(_reversed);
             float[] warpedDir = null, warpedMag = null;
-            _resampler.ResampleMagDir(warpedArgs, profileIndex, ref warpedDir, ref warpedMag);
+            _resampler.ResampleMagDir(warpedArgs, profileIndex, ref warpedDir, ref warpedMag, dirConvention);
 
             // Direction and magnitude are warped as a pair; _opts and the value transformers take
             // no part on this path.
