@@ -204,6 +204,17 @@ namespace Geospatial.Rasters
             {
                 _mag.Resample(args, profileIndex, ref outMag);
                 _dir.Resample(args, profileIndex, ref outDir);
+                if (_dirConvention != desiredConvention)
+                {
+                    var vxBuf = _tlBufferA.Value;
+                    var vyBuf = _tlBufferB.Value;
+                    args.EnsureBuffer(ref vxBuf, NoDataValue ?? default(float));
+                    args.EnsureBuffer(ref vyBuf, NoDataValue ?? default(float));
+                    _tlBufferA.Value = vxBuf;
+                    _tlBufferB.Value = vyBuf;
+                    VelocityMath.ConvertToVxVy(outDir, outMag, vxBuf, vyBuf, NoDataValue, _dirConvention);
+                    VelocityMath.ConvertToMagDir(vxBuf, vyBuf, outDir, outMag, NoDataValue, desiredConvention);
+                }
             }
         }
         public void SamplePointsVxVy(IList<Point> points, out float[,] outVx, out float[,] outVy)
