@@ -47,7 +47,7 @@ namespace Geospatial.Vectors
 
         public bool Equals(Circle circ)
         {
-            if (circ.Radius == this.Radius)
+            if (circ.Radius == this.Radius && circ.Center.X == this.Center.X && circ.Center.Y == this.Center.Y)
             {
                 return true;
             }
