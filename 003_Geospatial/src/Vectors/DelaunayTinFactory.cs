@@ -600,6 +600,7 @@ namespace Geospatial.Vectors
             while (deleteQueue.Count != 0)
             {
                 triIdx = deleteQueue.Pop();
+                if (_tin.TriangleDefinition[triIdx].IsDeleted) continue;
 
                 // Every triangle taken into the hole goes on _deletedTrianglesStack, which the
                 // fill reads to find the hole boundary. Marking it deleted as it is popped makes
