@@ -524,8 +524,7 @@ namespace Geospatial.Vectors
 
         /// <summary>
         /// Planar fit of face values around the point. One regression object is reused across arcs
-        /// without Clear, so each later local face also includes the samples added for earlier
-        /// arcs.
+        /// and cleared before each local face, so each fit uses only its own arc.
         /// </summary>
         public float[] ComputeFacePointDV_FacePerpLeastSquares_Weighted(int fp, float[] faceDVs, FaceValues[] faceWSs, Func<int, Point> getFaceApplicationPoint)
         {
@@ -560,6 +559,7 @@ namespace Geospatial.Vectors
 
             for (int i = 0; i <= fPt.Faces.Count - 1; i++)
             {
+                regression.Clear();
                 GetHydraulicallyConnectedArc(fp, i, faceWSs, out int startIdx, out int endIdx);
                 int k = startIdx;
 
@@ -601,7 +601,7 @@ namespace Geospatial.Vectors
             {
                 endLocalFaceIdx = fp.CCWFaceByLocalIndex(endLocalFaceIdx);
             }
-            while (faceWSs[fp.Faces[endLocalFaceIdx]].IsHydraulicallyConnected || endLocalFaceIdx == localFaceIdx);
+            while (endLocalFaceIdx != localFaceIdx && faceWSs[fp.Faces[endLocalFaceIdx]].IsHydraulicallyConnected);
 
             startLocalFaceIdx = localFaceIdx;
             // When the end is the same as the starting face, the start stays at localFaceIdx
