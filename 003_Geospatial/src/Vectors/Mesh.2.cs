@@ -926,6 +926,7 @@ namespace Geospatial.Vectors {
             int loopCt = 0;
             do {
                 //check stop
+                if (nextFIdx == endFidx) { break; }
                 Face curr = Faces[nextFIdx];
                 int fpNext = -1;
                 if (isCCW) {
@@ -1193,7 +1194,7 @@ namespace Geospatial.Vectors {
             for (int i = 1; i < perimeterTable.Count; i++) {
                 if (!(perimeterTable[i].Y >= ws)) { continue; }
                 double frac = (ws - perimeterTable[i - 1].Y) / (perimeterTable[i].Y - perimeterTable[i - 1].Y);
-                return perimeterTable[i - 1].X * frac + perimeterTable[i].X * (1 - frac);
+                return perimeterTable[i - 1].X * (1 - frac) + perimeterTable[i].X * frac;
             }
 
             // Above the table top, the last value is returned unchanged.
