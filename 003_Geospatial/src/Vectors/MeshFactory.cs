@@ -672,7 +672,7 @@ namespace Geospatial.Vectors
                         // Steps from the first crossing's segment toward the second one in the
                         // travel direction. Each step takes the segment end that lies further
                         // along: B when moving forward, A when moving backward.
-                        for (int iPer = start; iPer <= end; iPer += travelDirection)
+                        for (int iPer = start; (iPer - end) * travelDirection <= 0; iPer += travelDirection)
                             if (travelDirection == 1)
                                 validIntersections.Add(Perimeter.Segments[iPer].B);
                             else
@@ -812,6 +812,7 @@ namespace Geospatial.Vectors
                         best = tempArea;
                     }
                 }
+                pointsForStep3.RemoveAt(fpNextIdx);
             }
 
             // The insertion has to increase the cell area by at least 20%.
@@ -1969,7 +1970,7 @@ namespace Geospatial.Vectors
                     else return false;
                 };
 
-                for (int i = 0; !exFaceIndicates(facesToCombineWithLScratch.First()) || !exFaceIndicates(facesToCombineWithLScratch.Last()) || i == facesToCombineWithLScratch.Count; i++)
+                for (int i = 0; (!exFaceIndicates(facesToCombineWithLScratch.First()) || !exFaceIndicates(facesToCombineWithLScratch.Last())) && i < facesToCombineWithLScratch.Count; i++)
                 {
                     facesToCombineWithLScratch.Add(facesToCombineWithLScratch.First());
                     facesToCombineWithLScratch.RemoveAt(0);
