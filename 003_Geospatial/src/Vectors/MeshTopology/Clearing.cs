@@ -249,6 +249,7 @@ public class Clearing
         /////
         /// Slow, but no easy alternative
         tinEditLog.Clear();
+        conflictCache.Clear();
 
         //We unconstrain them so the DTin.DynDeletePoint works.
         DTin.UnconstrainEdge(meshNodeToTIN[arcNode2], meshNodeToTIN[prv], ref triStart,tinEditLog);
@@ -380,7 +381,7 @@ public class Clearing
 
 
     /// <summary>
-    /// Results are cached per TIN pair. Later checks of the same pair reuse the stored answer.
+    /// Results are cached per TIN pair. Later checks of the same pair within one removal attempt reuse the stored answer.
     /// </summary>
     private bool TinEdgeConflictsCached(int arcFIdx,ref int triStart)
     {
