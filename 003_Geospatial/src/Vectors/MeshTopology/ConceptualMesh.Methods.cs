@@ -1012,7 +1012,7 @@ public partial class ConceptualMesh
             //If density is constrained
             var arcDisc = FaceDiscretization[fIdx];
             double m_value = 0.0;
-            if (!arcDisc.constrainStretching)
+            if (arcDisc is null || !arcDisc.constrainStretching)
             {
                 m_value = 1.0;
             }
