@@ -288,6 +288,8 @@ public class CycleTree : IComparable<CycleTree>
     /// </summary>
     public int CompareTo(CycleTree other)
     {
+        if (ReferenceEquals(this, other))
+            return 0;
         // guarantee unique comparisons
         if (Congruent(other))
         {
