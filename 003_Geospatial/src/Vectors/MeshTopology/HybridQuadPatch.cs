@@ -594,12 +594,13 @@ public class HybridQuadPatch : PatchCommon, IRegionGenerator
 		var stitchNearest = true;
 
 		// Nodes along one mapping: (1 + length) / 2, e.g. length 5 gives 3.
-		var count = (1 + stripMappings[0].GetLength(1 - axis)) / 2;
+		var count = 0;
 		var i = 0;
 		while (stripMappings[i].Length == 0 && i < stripMappings.Count - 1) {   // skip any leading empty mappings
 			i++;
 		}
 		var prev = stripMappings[i];
+		count = (1 + prev.GetLength(1 - axis)) / 2;
 		i++;
 		for (; i < stripMappings.Count; i++) {
 			var m = stripMappings[i];
