@@ -172,7 +172,7 @@ namespace Geospatial.Vectors.MeshTopology
             vecB.Normalize();
 
             double epsilonMath = 1.0 - (vecA.Dot(vecB));
-            return epsilonMath < double.Epsilon;
+            return epsilonMath < epsilon;
         }
 
         public bool FaceFaceIntersection(int fIdx1, int fIdx2)
