@@ -71,7 +71,7 @@ namespace Geospatial.Vectors.MeshTopology
 						foreach (var comparisonEdge in hedges)
 						{
 							// Eg. if one edge crosses the river and the other doesn't, use the one that doesn't to determine scale
-							if (mesh.FaceConstraints[hedge.fIdx] == mesh.FaceConstraints[comparisonEdge.fIdx])
+							if (mesh.FaceConstraints[comparisonEdge.fIdx] < 0)
 							{
 								faceIdx = comparisonEdge.fIdx;
 								break;
