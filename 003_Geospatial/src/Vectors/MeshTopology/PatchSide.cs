@@ -600,6 +600,9 @@ namespace Geospatial.Vectors.MeshTopology
             // Accumulate totalLength and totalCount over all arcs in side
             foreach (HalfEdge he in SidePieces)
             {
+                // Null half-edges stand for constructed stretches that have no arc state.
+                if (he.IsNull())
+                    continue;
                 Polyline p = null;
                 if (conceptualMesh.FaceNodeState[he.fIdx] == FaceDiscretizationState.DISCRETIZED || conceptualMesh.FaceNodeState[he.fIdx] == FaceDiscretizationState.FIXED)
                 {
@@ -721,7 +724,11 @@ namespace Geospatial.Vectors.MeshTopology
             PointOnPolyline res = PointOnPolyline.NullPointOnPolyline;
             for (int i = 0; i < SidePieces.Count; i++)
             {
-                pl = PieceSmooth(i);
+                // A null last piece ends at the side end. A null piece before it comes from
+                // Prepend of a two-point stretch, so it spans one segment of Smooth.
+                if (SidePieces[i].IsNull() && i + 1 == SidePieces.Count)
+                    break;
+                pl = SidePieces[i].IsNull() ? new Polyline(2) { Smooth[sidx], Smooth[sidx + 1] } : PieceSmooth(i);
                 // A Fraction of 1.0 counts as the start of the next segment. Index 2 with fraction
                 // 1.0 on a 3-segment first piece therefore goes to the second piece.
                 if (pop.SegmentIndex + (int)pop.Fraction < sidx + pl.Segments.Count)
@@ -963,7 +970,7 @@ namespace Geospatial.Vectors.MeshTopology
                 odx += prefixTrimmed - prefixExtendedCount;
             }
             //return -1 on "outside"
-            if (odx < 0 || odx >= OriginalNodes.Count)
+            if (odx < 0 || odx > OriginalNodes.Count - 1)
                 return -1;
 
             // Checked interior
