@@ -29,7 +29,7 @@ namespace Geospatial.Vectors.MeshTopology
 			if (relXTolerance > 0)
 				xTolerance = relXTolerance * scale;
 			if (absXTolerance > 0)
-				xTolerance = Math.Min(xTolerance, absXTolerance);
+				xTolerance = (xTolerance > 0) ? Math.Min(xTolerance, absXTolerance) : absXTolerance;
 			
 			return;
 		}
