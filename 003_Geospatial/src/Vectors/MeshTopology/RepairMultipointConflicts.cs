@@ -499,19 +499,35 @@ public class RepairMultipointConflicts
         }
 
         // Drops deleted faces. A face with clearing ids on both sides lies inside a clearing and
-        // is deleted as well.
-        allExposed.RemoveWhere(he => {
-            if (mesh.FaceDeleted[he.fIdx])
+        // is deleted as well; the faces that deletion exposes are checked on the next pass.
+        void DropDeletedAndInnerFaces()
+        {
+            var innerFaces = new List<int>();
+            do
             {
-                return true;
-            }
-            if (mesh.FaceCells[he.fIdx].A <= CLEARING_BASE && mesh.FaceCells[he.fIdx].B <= CLEARING_BASE)
-            {
-                DeleteTrisWithConflictedNodes(he.fIdx);
-                return true;
-            }
-            return false;
-        });
+                innerFaces.Clear();
+                allExposed.RemoveWhere(he => {
+                    if (mesh.FaceDeleted[he.fIdx])
+                    {
+                        return true;
+                    }
+                    if (mesh.FaceCells[he.fIdx].A <= CLEARING_BASE && mesh.FaceCells[he.fIdx].B <= CLEARING_BASE)
+                    {
+                        innerFaces.Add(he.fIdx);
+                        return true;
+                    }
+                    return false;
+                });
+                foreach (var innerIdx in innerFaces)
+                {
+                    if (!mesh.FaceDeleted[innerIdx])
+                    {
+                        DeleteTrisWithConflictedNodes(innerIdx);
+                    }
+                }
+            } while (innerFaces.Count > 0);
+        }
+        DropDeletedAndInnerFaces();
         
         // True means the face should be removed. That holds when its other side is outside or
         // already a clearing, or when an interior point of its geometry lies outside the opposite
@@ -560,18 +576,7 @@ public class RepairMultipointConflicts
             {
                 DeleteTrisWithConflictedNodes(he.fIdx);
             }
-            allExposed.RemoveWhere(he => {
-                if (mesh.FaceDeleted[he.fIdx])
-                {
-                    return true;
-                }
-                if (mesh.FaceCells[he.fIdx].A <= CLEARING_BASE && mesh.FaceCells[he.fIdx].B <= CLEARING_BASE)
-                {
-                    DeleteTrisWithConflictedNodes(he.fIdx);
-                    return true;
-                }
-                return false;
-            });
+            DropDeletedAndInnerFaces();
         }
 
         List<List<HalfEdge>> sets = new List<List<HalfEdge>>();
