@@ -275,7 +275,9 @@ namespace Geospatial.Vectors.MeshTopology
             // The point on the polyline is not stored in the JSON and is recomputed from the node
             // position.
             NodeConstraints[nIdx] = (ConstraintState)(rec.GetProperty("constraint").GetInt32());
-            NodePointOnConstraint[nIdx] = constraints[(int)NodeConstraints[nIdx]].polyline.NearestPointOnPolyline(NodePoints[nIdx]);
+            NodePointOnConstraint[nIdx] = NodeConstraints[nIdx] >= 0
+                ? constraints[(int)NodeConstraints[nIdx]].polyline.NearestPointOnPolyline(NodePoints[nIdx])
+                : PointOnPolyline.NullPointOnPolyline;
         }
 
 
@@ -479,7 +481,7 @@ namespace Geospatial.Vectors.MeshTopology
                     {
                         continue;
                     }
-                    var p = constraints[iconstraint].polyline;
+                    var p = constraints[(int)l1].polyline;
                     var length = FaceLength(fIdx);
                     var PointDist = Math.Abs(p.DistanceAlong(NodePointOnConstraint[e1]) - p.DistanceAlong(NodePointOnConstraint[e2]));
 
@@ -658,7 +660,7 @@ namespace Geospatial.Vectors.MeshTopology
                         }
                         // Arcs are chained only through nodes of degree 2; a loop ends on reaching
                         // a face already visited.
-                        if (cmesh.NodeDegree(HalfEdgeNodeForward(he)) != 2)
+                        if (cmesh.NodeDegree(cmesh.HalfEdgeNodeForward(he)) != 2)
                         {
                             break;
                         }
@@ -1211,9 +1213,9 @@ namespace Geospatial.Vectors.MeshTopology
             else if (CellFaces[cIdx].Count == 3)
             {
                 double back = 0.33333333333333;
-                Polyline A = FaceSmoothLine[fList[0].fIdx];
-                Polyline B = FaceSmoothLine[fList[1].fIdx];
-                Polyline C = FaceSmoothLine[fList[2].fIdx];
+                Polyline A = GetFaceSmoothGeometry(fList[0].fIdx);
+                Polyline B = GetFaceSmoothGeometry(fList[1].fIdx);
+                Polyline C = GetFaceSmoothGeometry(fList[2].fIdx);
 
                 // The corners are taken from A and B in cell order, using orient to pick which end
                 // comes first: p1 to p2 along A, then p3 at the far end of B.
@@ -2032,7 +2034,7 @@ namespace Geospatial.Vectors.MeshTopology
                         }
                         else
                         {
-                            pstart.Fraction = Math.Sqrt(ds1) / smooth.Segments[pstart.SegmentIndex].Length;
+                            pstart.Fraction += Math.Sqrt(ds1) / smooth.Segments[pstart.SegmentIndex].Length;
                         }
                         var newCross = new Crossing()
                         {
