@@ -175,13 +175,13 @@ namespace Geospatial.Vectors.MeshTopology
                 xOpt = xInitial;
                 fOpt = cFxn;
             }
-            else if ( lX == xLower ) {
-                // A bracket end lying on xLower or xUpper is returned in preference to the
-                // interior probes.
+            else if ( lX == xLower && lFxn <= Math.Min( hFxn, xFxn ) ) {
+                // A bracket end lying on xLower or xUpper is returned when no interior
+                // probe has a lower value.
                 xOpt = lX;
                 fOpt = lFxn;
             }
-            else if ( uX == xUpper ) {
+            else if ( uX == xUpper && uFxn <= Math.Min( hFxn, xFxn ) ) {
                 xOpt = uX;
                 fOpt = uFxn;
             }
