@@ -32,8 +32,8 @@ namespace Geospatial.Vectors
         }
 
         /// <summary>
-        /// The coefficients are the cross product of the two edge vectors. C depends only on the
-        /// X/Y deltas, so it also serves as G for the M plane. Parts whose flag is false keep their
+        /// The coefficients are the cross product of the two edge vectors. C and G depend only on
+        /// the X/Y deltas, so they are equal when both are set. Parts whose flag is false keep their
         /// previous values.
         /// </summary>
         public void SetCoeffientsPtDeltaDelta(IPoint4D pt0, IVector4D delta01, IVector4D delta02)
@@ -50,7 +50,7 @@ namespace Geospatial.Vectors
             {
                 E = delta01.DeltaY * delta02.DeltaM - delta01.DeltaM * delta02.DeltaY;
                 F = delta01.DeltaM * delta02.DeltaX - delta01.DeltaX * delta02.DeltaM;
-                G = C;
+                G = delta01.DeltaX * delta02.DeltaY - delta01.DeltaY * delta02.DeltaX;
                 H = -E * pt0.X - F * pt0.Y - G * pt0.M;
             }
 
