@@ -556,7 +556,7 @@ namespace Geospatial.Vectors
         double IPoint.Y { get { return this.Y; } set { this.Y = value; } }
         bool IPoint3D.HasZ { get { return true; } }
         double IPoint3D.Z { get { return this.Z; } set { this.Z = value; } }
-        bool IPoint4D.HasM { get { return false; } }
+        bool IPoint4D.HasM { get { return true; } }
         double IPoint4D.M { get { return this.M; } set { this.M = value; } }
         public Point4D(Point xy, double z, double m)
         {
