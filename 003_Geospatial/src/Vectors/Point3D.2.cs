@@ -31,7 +31,7 @@ namespace Geospatial.Vectors
         public double Height => DeltaY;
 
         public double Length2D => Vectors.Point.Distance(A.X, A.Y, B.X, B.Y);
-        public double Length3D => Vectors.Point3D.Distance(A.X, A.Y, B.X, B.Y, A.Z, B.Z);
+        public double Length3D => Vectors.Point3D.Distance(A.X, A.Y, A.Z, B.X, B.Y, B.Z);
 
         /// <summary>
         /// DeltaY / DeltaX in doubles. A vertical segment gives infinity, and a zero-length one
