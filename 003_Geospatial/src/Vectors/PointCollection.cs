@@ -891,7 +891,11 @@ namespace Geospatial.Vectors
                 if (remove[i])
                     shift++;
                 else if (i != shift) 
-                    this[i - shift] = this[i];
+                {
+                    _points[i - shift] = _points[i];
+                    if (HasZ) _z[i - shift] = _z[i];
+                    if (HasM) _m[i - shift] = _m[i];
+                }
             }
 
             // Nothing was removed, so neither the version nor the event changes.
@@ -1239,6 +1243,9 @@ namespace Geospatial.Vectors
         public void Insert(int index, Point item)
         {
             _points.Insert(index, item);
+            if (HasZ) _z.Insert(index, ZFillValue);
+            if (HasM) _m.Insert(index, MFillValue);
+            PointDataModified();
         }
 
         /// <summary>
