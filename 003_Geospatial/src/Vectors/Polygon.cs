@@ -366,7 +366,7 @@ namespace Geospatial.Vectors
 
 					// dy < 0 means the edge passes below the point, the same parity rule as
 					// Contains.
-					if (dy < 0)
+					if (dy < 0 && ((segment.A.X <= px && segment.B.X > px) || (segment.B.X <= px && segment.A.X > px)))
 						sum++;
 				}
 			}
@@ -652,7 +652,7 @@ namespace Geospatial.Vectors
 				return subsegmentLenTuples;
 
 			// get intersections of polyline segments and the polygon boundary
-			var ptIntTuples = GetAllIntersections(polyline).ToList();
+			var ptIntTuples = GetAllIntersections(polyline).OrderBy(ptint => ptint.BIntersection.SegmentIndex).ThenBy(ptint => ptint.BIntersection.Fraction).ToList();
 			bool inside = true;
 			var seg = polyline.Segments.First();
 			var pt = seg.A;
