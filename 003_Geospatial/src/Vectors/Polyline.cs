@@ -661,7 +661,7 @@ namespace Geospatial.Vectors
       returnPoints.Add (_points [0]);
 
       for (int i = 0; i < _points.Count; i++) {
-        if (i + lookAhead > _points.Count)
+        if (i + lookAhead >= _points.Count)
           lookAhead = _points.Count - i - 1;
 
         var keepPoint = recursiveTolerance (i, lookAhead, tolerance);
@@ -884,6 +884,7 @@ namespace Geospatial.Vectors
         _points = clone._points;
         _z = clone._z;
         _m = clone._m;
+        PointDataModified ();
         return;
       }
       // Tolerance 1.0 already removed too many points, so the tolerance is halved until at least
@@ -1288,7 +1289,7 @@ namespace Geospatial.Vectors
 
         // The distances must be ascending. A distance that equals a vertex gets fraction 1 on the
         // earlier segment here, whereas PointAtDistance returns fraction 0 on the later one.
-        while (distToSegEnd >= dist) {
+        while (k < distances.Count && distToSegEnd >= dist) {
           var r = (dist - distToSegBeg) / segLen;
           returnList.Add (new PointOnPolyline (seg.PointAtFraction (r), i, r));
           k++;
@@ -1522,8 +1523,10 @@ namespace Geospatial.Vectors
       // pop and vertices 1 through SegmentIndex are removed. For example, SegmentIndex 2 leaves
       // pop followed by old vertex 3.
       if (pop.SegmentIndex == 0) {
-        if (pop.Fraction > 0)
+        if (pop.Fraction > 0) {
           _points [0] = pop.Point;
+          PointDataModified ();
+        }
       }
       else {
         _points [0] = pop.Point;
@@ -1536,8 +1539,10 @@ namespace Geospatial.Vectors
       // On the last segment, only the last vertex is moved, unless the fraction is 1. Otherwise
       // the vertices after the start of pt's segment are removed before pt is appended.
       if (pt.SegmentIndex == SegmentCount - 1) {
-        if (pt.Fraction < 1)
+        if (pt.Fraction < 1) {
           _points [Count - 1] = pt.Point;
+          PointDataModified ();
+        }
       }
       else {
         RemoveRange (pt.SegmentIndex + 1);
