@@ -33,10 +33,10 @@ public static class SegmentCollectionIterators
         var span = mem.Span;
         var isPoly = pl is Polygon;
 
-        // For a polygon, the in-place loop stops two points short and the closing segment is added
-        // after it. So 5 points give segments 0–2 and then (p4, p0), 4 calls in all; an open line
-        // of 5 points also gives 4.
-        var count = pl.PointCount - (isPoly ? 2 : 1);
+        // For a polygon, the in-place loop stops one point short and the closing segment is added
+        // after it. So 5 points give segments 0–3 and then (p4, p0), 5 calls in all; an open line
+        // of 5 points gives 4.
+        var count = pl.PointCount - 1;
 
 
         T payload = initState;
@@ -71,14 +71,14 @@ public static class SegmentCollectionIterators
         var mem = pl.GetPointBufferUnsafe();
 
         var span = mem.Span;
-        // Every step reads points d and d+1 in place; there is no separate closing step here.
+        // Each step reads points d and d+1 in place; a polygon's last step joins its last point to the first.
         int count = pl.SegmentCount;
 
         T payload = initState;
 
         for (var d = 0; d < count; d++)
         {
-            ref var aSeg = ref Unsafe.As<Point, Segment>(ref span[d]);
+            var aSeg = d < pl.PointCount - 1 ? Unsafe.As<Point, Segment>(ref span[d]) : new Segment(span[d], span[0]);
 
             (T g, bool shouldContinue) = gonext(aSeg, payload);
 
@@ -113,7 +113,7 @@ public static class SegmentCollectionIterators
 
         for (var d = 0; d < count; d++)
         {
-            ref var aSeg = ref Unsafe.As<Point, Segment>(ref span[d]);
+            var aSeg = d < pl.PointCount - 1 ? Unsafe.As<Point, Segment>(ref span[d]) : new Segment(span[d], span[0]);
 
             (T g, bool shouldContinue) = gonext(aSeg, payload, model);
 
@@ -135,11 +135,11 @@ public static class SegmentCollectionIterators
         //available in light of a given dynamic definition (given the spans are spliced earlier, the fetching logic is
         //eliminated)
 
-        int count = ptSpan.Length;
+        int count = ptSpan.Length - 1;
 
         T payload = initState;
 
-        // The count is the span length as given; step d reads points d and d+1.
+        // The count is one less than the span length; step d reads points d and d+1.
         for (var d = 0; d < count; d++)
         {
             ref var aSeg = ref Unsafe.As<Point, Segment>(ref ptSpan[d]);
