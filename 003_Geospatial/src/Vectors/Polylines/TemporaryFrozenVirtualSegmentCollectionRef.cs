@@ -17,7 +17,7 @@ namespace Geospatial.Vectors.Polylines
         private Span<Point> _backingSpan;
         public readonly bool ConnectsEndToStart;
 
-        public int Count => ConnectsEndToStart ? _backingSpan.Length : _backingSpan.Length - 1;
+        public int Count => _backingSpan.Length - 1;
 
 
         /// <summary>
