@@ -62,9 +62,9 @@ namespace Geospatial.Vectors.Rasterizers
             if (zValues == null || zValues.Length != _points.Count)
                 throw new ArgumentException("Z Value buffer doesn't match input point length.");
 
-            // The buffer is replaced only when its length differs. If any z value equals -9999,
+            // The buffer is replaced only when it is null or its length differs. If any z value equals -9999,
             // nothing is written.
-            if (_raster.CellCount != buffer.Length) buffer = new double[_raster.CellCount];
+            if (buffer == null || _raster.CellCount != buffer.Length) buffer = new double[_raster.CellCount];
 
             // Only rasterize when none of the zValues are no-data
             if (zValues.All(a => a != -9999))
@@ -76,6 +76,7 @@ namespace Geospatial.Vectors.Rasterizers
         {
             for (var c = 0; c < _raster.CellCount; c++)
             {
+                buffer[c] = 0.0;
                 for (var p = 0; p < zValues.Length; p++)
                 {
                     var zValue = zValues[p];
