@@ -293,6 +293,11 @@ namespace Geospatial.Vectors
                     cwCanGive[i] = propGive * w2;
                     ccwCanGive[i] = propGive * w3;
                 }
+                else
+                {
+                    cwCanGive[i] = 0.0;
+                    ccwCanGive[i] = 0.0;
+                }
 
                 velocityWeights[i] = fpWeights[i];
             }
