@@ -105,7 +105,7 @@ namespace Geospatial.Vectors
 
 		public void InsertSegment(Segment segment, bool? isPerimeter = null, bool? isBreakline = null)
 		{
-			InsertSegment(new Segment4D(new Point4D(segment.A, 0, 0), new Point4D(segment.B, 0, 0)), isPerimeter, isBreakline);
+			InsertSegment(new Segment4D(new Point4D(segment.A, _tin.ZFillValue, _tin.MFillValue), new Point4D(segment.B, _tin.ZFillValue, _tin.MFillValue)), isPerimeter, isBreakline);
 		}
 
 		public void InsertSegment(Point a, Point b, bool? isPerimeter = null, bool? isBreakline = null)
