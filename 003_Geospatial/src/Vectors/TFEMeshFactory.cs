@@ -319,7 +319,7 @@ namespace Geospatial.Vectors
                         nextFrontier.Add(at0);
 
                         if (at0 == stopIfTriangleIndexFound)
-                            break;
+                            return visited.Where(t => t != stopIfTriangleIndexFound).Concat(new[] { stopIfTriangleIndexFound }).ToList();
 
                     }
                     if (at1 != -1
@@ -331,7 +331,7 @@ namespace Geospatial.Vectors
                         visited.Add(at1);
                         nextFrontier.Add(at1);
                         if (at1 == stopIfTriangleIndexFound)
-                            break;
+                            return visited.Where(t => t != stopIfTriangleIndexFound).Concat(new[] { stopIfTriangleIndexFound }).ToList();
                     }
                     if (at2 != -1
                         && triangleValues[at2] == startFromValue
@@ -343,7 +343,7 @@ namespace Geospatial.Vectors
                         nextFrontier.Add(at2);
 
                         if (at2 == stopIfTriangleIndexFound)
-                            break;
+                            return visited.Where(t => t != stopIfTriangleIndexFound).Concat(new[] { stopIfTriangleIndexFound }).ToList();
                     }
                 }
             }
