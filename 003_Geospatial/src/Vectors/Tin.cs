@@ -210,6 +210,7 @@ namespace Geospatial.Vectors {
 			// Cutting the tail has to wait until every adjacency reference has been moved;
 			// removing earlier would shift indexes that are still being rewritten.
 			if (remCount > 0) { _triangleDefinition.RemoveRange(v, remCount); }
+			_triangleSpatialIndex = null;
 
 			//Cleanup any orphan points.
 			SqueezePoints();
@@ -233,10 +234,14 @@ namespace Geospatial.Vectors {
 				int v = remappedPoints[p]; //Point "vacant" spot.
 				if (v == -1) { continue; }
 				_points[v] = _points[p];
+				if (HasZ) { Z[v] = Z[p]; }
+				if (HasM) { M[v] = M[p]; }
 			}
 
 			// Everything from pcnt onward is a stale copy left behind by the forward moves.
 			_points.RemoveRange(pcnt, _points.Count - pcnt);
+			if (HasZ) { _z.RemoveRange(pcnt, _z.Count - pcnt); }
+			if (HasM) { _m.RemoveRange(pcnt, _m.Count - pcnt); }
 
 			// Adjacency and flags are kept and only the corner indexes change. This relies on
 			// deleted triangles having already been removed, because their corners may map to -1.
@@ -620,7 +625,7 @@ namespace Geospatial.Vectors {
 		public Tin RetriangulateDelaunay() {
 			Polygon hull = GetPolygonHull();
 			DelaunayTinFactory dtin = new DelaunayTinFactory(null);
-			return dtin.ComputeTIN(hull, (IList<Polyline>)null, new PointCollection(Points.Skip(SuperPointCount)), null);
+			return dtin.ComputeTIN(hull, (IList<Polyline>)null, new PointCollection(Points.Skip(IsCleaned ? 0 : SuperPointCount)), null);
 		}
 		public bool IsSuperTriangle(int tIdx) {
 			if (IsCleaned) { return false; }
@@ -1546,7 +1551,7 @@ namespace Geospatial.Vectors {
 				var nxt = NextPerimeterEdge(curEdge);
 				if (nxt == o) { break; }
 				pG.Add(Points[nxt.APointIndex]);
-				curEdge = nxt.Flip();
+				curEdge = nxt;
 			}
 			if (pG.Area < 0) { pG.Reverse(); }
 			return pG;
@@ -1646,13 +1651,13 @@ namespace Geospatial.Vectors {
 
 			Action<int, int, int> conditionalEnq = (idx, at, e012) => {
 				if (at == -1) { return; }
-				// A neighbour is marked as visited before the crossing test, so each neighbour is
-				// tested at most once per fill.
+				// A neighbour is marked as visited only once an edge leading to it may be crossed,
+				// so it can still be reached through another edge.
 				if (visit[at]) { return; }
-				visit[at] = true;
 				var ed = this.GetEdgeDefinition(idx, e012);
 				if (canCrossEdge(ed)) {
 					//valid edge to cross
+					visit[at] = true;
 					triangleHit(at);
 					edges.Enqueue(at);
 				}
