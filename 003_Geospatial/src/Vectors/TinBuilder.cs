@@ -50,7 +50,7 @@ public class TinBuilder
 
 		// Starts one unit across around the origin; EnsureIncludeInternal doubles it as data
 		// arrives.
-		_extent = Extent.CenteredOn(_normalizeOrigin, 1);
+		_extent = Extent.CenteredOn(_normalizeOrigin.Translate(_toNormal), 1);
 
 		Init();
 	}
@@ -291,24 +291,26 @@ public class TinBuilder
 
 			var tIdx = 0;
 
-			// Each probe sits one tolerance inside the old boundary, at a quarter or three
+			// Each probe sits one tolerance inside the old boundary, capped at an eighth of the
+			// width (half the depth of a boundary triangle there), at a quarter or three
 			// quarters along a side. This finds the triangle owning that half of the outer edge.
 			// Each walk starts from the previous result.
-			FindTriangleContainingPoint(new(_extent.Left + _extent.Width * 0.25, _extent.Top - _magnetizationTolerance), ref tIdx);
+			var probeInset = Math.Min(_magnetizationTolerance, _extent.Width * 0.125);
+			FindTriangleContainingPoint(new(_extent.Left + _extent.Width * 0.25, _extent.Top - probeInset), ref tIdx);
 			var splitT_ul = tIdx;
-			FindTriangleContainingPoint(new(_extent.Left + _extent.Width * 0.75, _extent.Top - _magnetizationTolerance), ref tIdx);
+			FindTriangleContainingPoint(new(_extent.Left + _extent.Width * 0.75, _extent.Top - probeInset), ref tIdx);
 			var splitT_ur = tIdx;
-			FindTriangleContainingPoint(new(_extent.Right - _magnetizationTolerance, _extent.Bottom + _extent.Height * 0.75), ref tIdx);
+			FindTriangleContainingPoint(new(_extent.Right - probeInset, _extent.Bottom + _extent.Height * 0.75), ref tIdx);
 			var splitT_mr = tIdx;
-			FindTriangleContainingPoint(new(_extent.Right - _magnetizationTolerance, _extent.Bottom + _extent.Height * 0.25), ref tIdx);
+			FindTriangleContainingPoint(new(_extent.Right - probeInset, _extent.Bottom + _extent.Height * 0.25), ref tIdx);
 			var splitT_lr = tIdx;
-			FindTriangleContainingPoint(new(_extent.Left + _extent.Width * 0.25, _extent.Bottom + _magnetizationTolerance), ref tIdx);
+			FindTriangleContainingPoint(new(_extent.Left + _extent.Width * 0.25, _extent.Bottom + probeInset), ref tIdx);
 			var splitT_lm = tIdx;
-			FindTriangleContainingPoint(new(_extent.Left + _extent.Width * 0.75, _extent.Bottom + _magnetizationTolerance), ref tIdx);
+			FindTriangleContainingPoint(new(_extent.Left + _extent.Width * 0.75, _extent.Bottom + probeInset), ref tIdx);
 			var splitT_ll = tIdx;
-			FindTriangleContainingPoint(new(_extent.Left + _magnetizationTolerance, _extent.Bottom + _extent.Height * 0.25), ref tIdx);
+			FindTriangleContainingPoint(new(_extent.Left + probeInset, _extent.Bottom + _extent.Height * 0.25), ref tIdx);
 			var splitT_ml = tIdx;
-			FindTriangleContainingPoint(new(_extent.Left + _magnetizationTolerance, _extent.Bottom + _extent.Height * 0.75), ref tIdx);
+			FindTriangleContainingPoint(new(_extent.Left + probeInset, _extent.Bottom + _extent.Height * 0.75), ref tIdx);
 			var splitT_ur2 = tIdx;
 
 			// Must run after lastPointCount is captured, so the new points take the indices
@@ -438,12 +440,12 @@ public class TinBuilder
 			throw new Exception("Triangulation error - Segments should intersect");
 
 		// Snaps when the crossing is near an endpoint. The test scales the edge's squared length
-		// by the crossing fraction and compares that to the squared tolerance. For example, a
-		// length of 4 and xPct 0.05 give 0.8.
+		// by the squared crossing fraction and compares that to the squared tolerance. For example, a
+		// length of 4 and xPct 0.05 give 0.04.
 		var opp_Segment = splitSeg.LengthSquared;
-		var x_Segment = opp_Segment * xPct;
+		var x_Segment = opp_Segment * xPct * xPct;
 		var minX = x_Segment;
-		var maxX = opp_Segment - x_Segment;
+		var maxX = opp_Segment * (1 - xPct) * (1 - xPct);
 		if (minX < _magnetizationToleranceSquared)
 		{
 			// Intersection is near the edge's first point; continue from it
@@ -467,8 +469,8 @@ public class TinBuilder
 	void SetConstrainedEdge(int pA, int pB, int constraintId)
 	{
 		var pIs = pA > pB ? (pB, pA) : (pA, pB);
-		// Dictionary.Add throws if this edge is already recorded.
-		_edgeConstraints.Add(pIs, constraintId);
+		// An edge already recorded keeps a single entry, holding the latest id.
+		_edgeConstraints[pIs] = constraintId;
 	}
 
 	void EnforceEdge(int onTriIdx, int pA, int pB)
@@ -615,9 +617,10 @@ public class TinBuilder
 		var s1 = new Segment(b, c);
 		var s2 = new Segment(c, a);
 
-		var isCloseTo0 = s0.CloseTo(pt, _magnetizationTolerance, out var cSeg0, out var t, out _);
-		var isCloseTo1 = s1.CloseTo(pt, _magnetizationTolerance, out var cSeg1, out var u, out _);
-		var isCloseTo2 = s2.CloseTo(pt, _magnetizationTolerance, out var cSeg2, out var v, out _);
+		// An edge on the outer boundary has no neighbour to split with, so it does not attract.
+		var isCloseTo0 = s0.CloseTo(pt, _magnetizationTolerance, out var cSeg0, out var t, out _) && td.at0 >= 0;
+		var isCloseTo1 = s1.CloseTo(pt, _magnetizationTolerance, out var cSeg1, out var u, out _) && td.at1 >= 0;
+		var isCloseTo2 = s2.CloseTo(pt, _magnetizationTolerance, out var cSeg2, out var v, out _) && td.at2 >= 0;
 
 		// We're not near any edge, therefore, we can split the triangle into 3x
 		if (!isCloseTo0 && !isCloseTo1 && !isCloseTo2)
