@@ -17,7 +17,7 @@ public class Arc : ISpatialVersion, IStreamableObject
     public int RegionA, RegionB;
 
     /// <summary>
-    /// Only the parameterised constructor creates this. StreamIn writes the node fields directly,
+    /// Both constructors create this. StreamIn writes the node fields directly,
     /// so the setters never touch it there.
     /// </summary>
     CollectionVersionTracker _tracker;
@@ -70,7 +70,7 @@ public class Arc : ISpatialVersion, IStreamableObject
 
     public Arc()
     {
-
+        _tracker = new();
     }
 
     public Arc(int startNode, int endNode, List<Point> internalPoints)
