@@ -275,6 +275,9 @@ namespace Geospatial.Vectors.Topology
 				// Arcs without a stretching constraint, and arcs between two quad cells of equal
 				// priority, are fixed now from their own settings. The rest wait for the quad pass
 				// or for the global size function.
+				if (cmesh.FaceDiscretization[fIdx] == null) {
+					continue;
+				}
 				if (!cmesh.FaceDiscretization[fIdx].constrainStretching) {
 					matchRegLine = true;
 				}
@@ -320,7 +323,7 @@ namespace Geospatial.Vectors.Topology
 						// After a failed quad region, its still-empty arcs get their local
 						// discretization here, so they never reach the global size function pass.
 						foreach (HalfEdge he in cmesh.CellFaces[cellVal]) {
-							if (cmesh.FaceNodeString[he.fIdx] == null) {
+							if (cmesh.FaceNodeString[he.fIdx] == null && cmesh.FaceDiscretization[he.fIdx] != null) {
 								cmesh.SetArcNodesFromSmooth(he.fIdx, cmesh.FaceDiscretization[he.fIdx], false);
 							}
 						}
@@ -361,7 +364,7 @@ namespace Geospatial.Vectors.Topology
 			}
 			DiscretizeLine globalDisc = new DiscretizeLine(globalSizeFunction, false);
 			for (int fIdx = 0; fIdx < topo.Arcs.Count; fIdx++) {
-				if (cmesh.FaceNodeString[fIdx] == null) {
+				if (cmesh.FaceNodeString[fIdx] == null && cmesh.FaceDiscretization[fIdx] != null) {
 					if (globalDisc != null) {
 						int aIdx = cmesh.FaceCells[fIdx].A;
 						int bIdx = cmesh.FaceCells[fIdx].B;
