@@ -450,6 +450,7 @@ namespace Geospatial.Vectors.Topology
 				PatchType = pt,
 				SizeFunction = sf,
 				SecondaryConstantSize = constSecondarySz,
+				RegionRecipe = new(),
 				RotationDegrees = 0
 			};
 		}
@@ -623,8 +624,9 @@ namespace Geospatial.Vectors.Topology
 			for (int ri = 0; ri < topo.CompletedRegions.Count; ri++) {
 				MeshRegionMetadata mrm = new MeshRegionMetadata();
 				mrm.StreamIn(br);
-				// A null record leaves that region's existing metadata untouched.
-				if (!MeshRegionMetadata.IsNull(mrm)) {
+				// A null record leaves that region's existing metadata untouched. A region without a
+				// control point carries the global record, which is read and not applied.
+				if (!MeshRegionMetadata.IsNull(mrm) && topo.CompletedRegions[ri].ControlPointIndex >= 0) {
 					MeshExtensions.SetRegionData(topo, ri, mrm);
 				}
 			}
