@@ -2169,7 +2169,7 @@ public class Topology :
                 if (toRegion.ControlPointIndices.Count == 1) {
                     newRes.AddMessage(MessageCodes.RegionWithMultipleControlPoints.Create(command.ToRegionIndex));
                 }
-                toRegion.ControlPointIndices.Add(command.ToRegionIndex);
+                toRegion.ControlPointIndices.Add(command.ControlPointIndex);
             }
 
             if (command.FromRegionIndex != -1) {
@@ -2177,7 +2177,7 @@ public class Topology :
                 if (fromRegion.ControlPointIndices.Count == 2) {
                     newRes.RemoveMessage(MessageCodes.RegionWithMultipleControlPoints.Create(command.FromRegionIndex));
                 }
-                fromRegion.ControlPointIndices.Remove(command.FromRegionIndex);
+                fromRegion.ControlPointIndices.Remove(command.ControlPointIndex);
             }
         }
 
@@ -2366,7 +2366,10 @@ public class Topology :
         for (int i = 0; i < regionsWithNoControlPoints.Count; ++i) {
             var regionIndex = regionsWithNoControlPoints[i];
             AddRegionControlPoint(GetBestRegionControlPoint(regionIndex), out int controlPointIndex);
-            CompletedRegions[regionIndex].ControlPointIndices.Add(controlPointIndex);
+            if (!CompletedRegions[regionIndex].ControlPointIndices.Contains(controlPointIndex)) {
+                CompletedRegions[regionIndex].ControlPointIndices.Add(controlPointIndex);
+            }
+            addedControlPoints.Add(controlPointIndex);
         }
     }
 
@@ -3776,7 +3779,7 @@ public class Topology :
 
         cloneInto._globalVersion++;
         cloneInto._ctrlPtVersion++;
-        cloneInto._lastCachedPolygonVersion++;
+        cloneInto._lastCachedPolygonVersion = -1;
         cloneInto._lastCachedPolylineVersion++;
         cloneInto._nodeVersion++;
 
@@ -3799,6 +3802,9 @@ public class Topology :
         for (int i = 0; i < CompletedRegions.Count; ++i) {
             cloneInto._regions.Add(CompletedRegions[i].Clone());
         }
+
+        // Region caches built while the clone had no regions are discarded.
+        cloneInto._globalVersion++;
 
         // The Add calls above created rows holding default values. The tables are then replaced
         // with full copies of the source, so row values match.
