@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.IO;
 using System.Reflection;
 using Geospatial.GIS.CellMaps;
@@ -55,7 +56,7 @@ public class TopologyStep {
 
 		if (fieldInfo.FieldType == typeof(double)) {
 			double result;
-			if (!double.TryParse(value.Span, out result)) {
+			if (!double.TryParse(value.Span, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out result)) {
 				return false;
 			}
 
@@ -560,6 +561,9 @@ public class TopologyRecipe : IStreamableObject {
 		do {
 			ReadOnlyMemory<char> startBuff = parseState.buff;
 			if (!TryParseParameter(ref parseState, out ReadOnlyMemory<char> paramName, out ReadOnlyMemory<char> paramValue)) {
+				if (paramName.Length > 0) {
+					return false;
+				}
 				break;
 			}
 			if (!TopologyStep.TrySetParameter(stepType, paramName, paramValue, step)) {
