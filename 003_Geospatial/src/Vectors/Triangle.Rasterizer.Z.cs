@@ -166,7 +166,7 @@ namespace Geospatial.Vectors
                 {
                     // Strict test, so centers exactly on an edge are skipped. Interior points give
                     // three positive values only when the vertices run counter-clockwise in X/Y.
-                    if ( w0_row > 0 && w1_row > 0 && w2_row > 0 )
+                    if ( ( w0_row > 0 && w1_row > 0 && w2_row > 0 ) || ( w0_row < 0 && w1_row < 0 && w2_row < 0 ) )
                     {
                         // At the centroid each value is a third of the sum, so z is the mean of
                         // the three Zs.
