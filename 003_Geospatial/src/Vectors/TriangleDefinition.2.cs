@@ -168,7 +168,7 @@ namespace Geospatial.Vectors
 
         /// <summary>
         /// Only adds flags, never clears them. A -1 in toMyEk skips edge k; any other value copies
-        /// fromTd's edge k breakline and perimeter marks onto edge k here. A deleted source always
+        /// the breakline and perimeter marks of fromTd's edge toMyEk onto edge k here. A deleted source always
         /// marks this triangle deleted.
         /// </summary>
         public void ImportFlags(TriangleDefinition fromTd, int toMyE0, int toMyE1, int toMyE2)
@@ -177,23 +177,23 @@ namespace Geospatial.Vectors
                 MarkDeleted();
             if (toMyE0 != -1)
             {
-                if (fromTd.IsEdge0Breakline)
+                if (fromTd.IsEdgeBreakline(toMyE0))
                     SetEdgeIsBreakline(0, true);
-                if (fromTd.IsEdge0Perimeter)
+                if (fromTd.IsEdgePerimeter(toMyE0))
                     SetEdgeIsPerimeter(0, true);
             }
             if (toMyE1 != -1)
             {
-                if (fromTd.IsEdge1Breakline)
+                if (fromTd.IsEdgeBreakline(toMyE1))
                     SetEdgeIsBreakline(1, true);
-                if (fromTd.IsEdge1Perimeter)
+                if (fromTd.IsEdgePerimeter(toMyE1))
                     SetEdgeIsPerimeter(1, true);
             }
             if (toMyE2 != -1)
             {
-                if (fromTd.IsEdge2Breakline)
+                if (fromTd.IsEdgeBreakline(toMyE2))
                     SetEdgeIsBreakline(2, true);
-                if (fromTd.IsEdge2Perimeter)
+                if (fromTd.IsEdgePerimeter(toMyE2))
                     SetEdgeIsPerimeter(2, true);
             }
         }
