@@ -33,7 +33,7 @@ namespace Geospatial.VelocityFields
             // Fixed at 1, so the subtracting branch below is always taken.
             int smoothingCycles = 1;
 
-            double bearing = Math.Atan2(start.Y, start.X);
+            double bearing = Math.Atan2(start.Y - Center.Y, start.X - Center.X);
             
             double r = Center.DistanceTo(start);
             double cir = 2 * Math.PI * r;
@@ -45,7 +45,7 @@ namespace Geospatial.VelocityFields
             // so whole laps drop out; 2.25 acts as 0.25.
             double segtime = cl * time / cir;
 
-            double sg = (segtime - Math.Truncate(segtime)) * 2 * Math.PI * r;
+            double sg = (segtime - Math.Truncate(segtime)) * 2 * Math.PI;
 
             double ans = double.NaN;
             if (smoothingCycles > 0)
@@ -57,8 +57,8 @@ namespace Geospatial.VelocityFields
                 ans = bearing + sg;
             }
 
-            double xx = Math.Cos(ans) * r;
-            double yy = Math.Sin(ans) * r;
+            double xx = Center.X + Math.Cos(ans) * r;
+            double yy = Center.Y + Math.Sin(ans) * r;
 
             return new Point((float)xx, (float)yy);
         }
