@@ -52,7 +52,7 @@ namespace Geospatial.VelocityFields
                 return Step_RK2(cur, _h);
             if (_order == RungeKuttaOrder.RK4)
                 return Step_RK4(cur, _h);
-            if (_order == RungeKuttaOrder.Euler)
+            if (_order == RungeKuttaOrder.RK1)
                 return Step_Euler(cur, _h);
 
             throw new NotImplementedException();
