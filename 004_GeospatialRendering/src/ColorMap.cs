@@ -169,7 +169,9 @@ namespace Geospatial.Rendering
             {
                 // Create a color for the key if it was not available.
                 colorsChanged = true;
-                var newColor = Color.FromArgb(255, (byte) _r.Next(0, 256), (byte) _r.Next(0, 256), (byte) _r.Next(0, 256));
+                Color newColor;
+                lock (_r)
+                    newColor = Color.FromArgb(255, (byte) _r.Next(0, 256), (byte) _r.Next(0, 256), (byte) _r.Next(0, 256));
                 // If another thread added the key after the TryGetValue miss, GetOrAdd returns
                 // that thread's colour and newColor is discarded. Each key therefore keeps one
                 // colour.
