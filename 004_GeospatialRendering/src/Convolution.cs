@@ -39,9 +39,9 @@ namespace Geospatial.Rendering
                 byte* PixelPointer = (byte*)(void*)Pixel;
                 byte* readScan0 = (byte*)(void*)Scan0;
 
-                // This is the row padding in bytes. It is added after each row because the inner
-                // loop advances only 3 bytes per pixel.
-                int nOffset = stride - readBmp.Width * 3;
+                // This is the rest of the row in bytes, the padding plus the two unvisited columns.
+                // It is added after each row because the inner loop advances only 3 bytes per pixel.
+                int nOffset = stride - (readBmp.Width - 2) * 3;
                 int nWidth = readBmp.Width - 2;
                 int nHeight = readBmp.Height - 2;
 
@@ -216,8 +216,8 @@ namespace Geospatial.Rendering
                     // The inner loop stops before the row's last columns. These lines and nOffset
                     // together must move both pointers onto the next row start, so changing nWidth
                     // also shifts where each row begins.
-                    PixelPointer -= 3;
-                    readScan0 -= 3;
+                    PixelPointer += 3 * size + 3;
+                    readScan0 += 3 * size + 3;
                     PixelPointer += nOffset;
                     readScan0 += nOffset;
                 }
