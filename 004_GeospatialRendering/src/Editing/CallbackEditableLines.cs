@@ -110,7 +110,7 @@ namespace Geospatial.Rendering.Editing
                 // main segments
                 VectorManager.AddOrUpdateVector(ref _openFeatureSegmentsVectorId,
                     // [  |  |0|  |1|  |2|  |3|  ] start: 1, editing: 1, end: 3
-                    Vector.Points.Skip(start).Take(end+1).ToList(),
+                    Vector.Points.Skip(start).Take(end == int.MaxValue ? end : end + 1).ToList(),
                     DefaultEditSymbology.TopologyEditArcSymbology, VectorType.Line);
             }
             // main points
