@@ -58,10 +58,10 @@ namespace Geospatial.Rendering.Editing
 
                 // Example: five points, delete index 2 and 3 leaves three; index 2 is then last,
                 // so index 1 is selected instead.
-                if (pointIndexToSelect == pc.Count - 1)
+                if (pointIndexToSelect >= pc.Count - 1)
                 {
                     //we are at the end of the line
-                    pointIndexToSelect--;
+                    pointIndexToSelect = pc.Count - 2;
                 }
 
                 _selectedSet.Add(pointIndexToSelect);
