@@ -47,15 +47,15 @@ public class EditableTopology : EditableVector<Topology>
             foreach (var arcConnection in node.Arcs)
             {
                 var arc = topology.Arcs[arcConnection.ArcID];
-                // Nodes whose arcs have one internal point or none are not tested, so such moves
+                // Nodes whose arcs have no internal points are not tested, so such moves
                 // are always allowed here.
-                if (arc.InternalPointCount > 1)
+                if (arc.InternalPointCount > 0)
                 {
                     if (arcConnection.IsStart)
                     {
-                        // Index 1 is tested on the start side and index ^2 on the end side, one
-                        // step in from each end of InternalPoints.
-                        var adjPt = arc.InternalPoints[1];
+                        // Index 0 is tested on the start side and index ^1 on the end side, the
+                        // points of InternalPoints next to each node.
+                        var adjPt = arc.InternalPoints[0];
                         // A move is refused when the node would land within the duplicate-point
                         // tolerance of that point, which depends on cellSize.
                         if (EditableVectorHelpers.IsHitTestWithinDuplicatePointTolerance(node.Point.Translate(deltaOffset),
@@ -66,7 +66,7 @@ public class EditableTopology : EditableVector<Topology>
                     }
                     else
                     {
-                        var adjPt = arc.InternalPoints[^2];
+                        var adjPt = arc.InternalPoints[^1];
                         if (EditableVectorHelpers.IsHitTestWithinDuplicatePointTolerance(node.Point.Translate(deltaOffset),
                                 adjPt, cellSize))
                         {
@@ -85,16 +85,17 @@ public class EditableTopology : EditableVector<Topology>
 
     public void PreviewMoveNodes(Vector deltaOffset, IEnumerable<int> nodeIndices, bool removeUnusedPreviewVectors = true)
     {
-        // The render call is made once per node, but each call passes the whole node set and
-        // writes the same two preview IDs, so the last call's segments decide the result.
+        // Segments attached to every node are gathered first, and the render call is made once
+        // with the whole node set.
+        var yellowSegments = new List<Segment>();
         foreach (var nodeIdx in nodeIndices)
         {
-            var yellowSegments = GetNodeAttachedSegments(nodeIdx);
-
-            EditFunctions.RenderPointWithAttachedSegmentsMoveOperation(VectorManager, ref _previewMoveSegmentsVectorID,
-                ref _previewMoveNodeVectorID, yellowSegments, nodeIndices.Select(idx =>  Vector.Nodes[idx].Point), deltaOffset, DefaultEditSymbology.TopologyEditArcSymbology,
-                DefaultEditSymbology.TopologyEditNodeSymbology);
+            yellowSegments.AddRange(GetNodeAttachedSegments(nodeIdx));
         }
+
+        EditFunctions.RenderPointWithAttachedSegmentsMoveOperation(VectorManager, ref _previewMoveSegmentsVectorID,
+            ref _previewMoveNodeVectorID, yellowSegments, nodeIndices.Select(idx =>  Vector.Nodes[idx].Point), deltaOffset, DefaultEditSymbology.TopologyEditArcSymbology,
+            DefaultEditSymbology.TopologyEditNodeSymbology);
 
         if (removeUnusedPreviewVectors)
             ClearPreviewVectorsExceptFor(_previewMoveSegmentsVectorID, _previewMoveNodeVectorID,
