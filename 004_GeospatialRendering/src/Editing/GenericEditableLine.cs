@@ -772,13 +772,13 @@ namespace Geospatial.Rendering.Editing
 			}
 			else
 			{
-				// Take(end + 1) counts items after Skip, so it yields up to end + 1 points
-				// starting at start, not the points start through end.
+				// Take counts items after Skip, so taking end - start + 1 yields the points
+				// start through end.
 				VectorManager.AddOrUpdateVector(ref _openFeatureSegmentsVectorId, 
-				                                Vector.Points.Skip(start).Take(end + 1).ToList(),
+				                                Vector.Points.Skip(start).Take(end - start + 1).ToList(),
 				                                DefaultEditSymbology.OpenSymbology, VectorType);
 				VectorManager.AddOrUpdateVector(ref _openFeaturePointsVectorId, 
-				                                Vector.Points.Skip(start).Take(end + 1).ToList(),
+				                                Vector.Points.Skip(start).Take(end - start + 1).ToList(),
 				                                DefaultEditSymbology.InternalPointSymbology,
 				                                VectorType.Point);
 			}
