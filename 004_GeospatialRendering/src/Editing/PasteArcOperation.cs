@@ -29,13 +29,12 @@ namespace Geospatial.Rendering.Editing
             if (_layer.OpenFeature != null)
                 throw new InvalidOperationException("Cannot start a new arc when the currently open arc is has not been closed yet.");
 
-            // With nothing to paste, the lists stay null, so undo of an empty paste would fail at
-            // the loop.
-            if (_arcs.Count == 0)
-                return true;
-
             _addedArcs = new List<int>();
             _addedNodes = new List<int>();
+
+            // With nothing to paste, the lists stay empty, so undo of an empty paste does nothing.
+            if (_arcs.Count == 0)
+                return true;
             // The first item decides for the whole batch: if it is a Polygon, every arc is treated
             // as closed.
             bool closedArc = _arcs[0] is Polygon;
@@ -54,7 +53,7 @@ namespace Geospatial.Rendering.Editing
                 if (closedArc)
                 {
                     // A closed arc starts and ends on the same node, so that node is recorded
-                    // twice in _addedNodes.
+                    // once in _addedNodes.
                     endNodeFID = startNodeFID;
                 }
                 else
@@ -63,10 +62,12 @@ namespace Geospatial.Rendering.Editing
                 }
 
                 _addedNodes.Add(startNodeFID);
-                _addedNodes.Add(endNodeFID);
+                if (!closedArc)
+                    _addedNodes.Add(endNodeFID);
 
                 _layer.OnNodeAdded(startNodeFID);
-                _layer.OnNodeAdded(endNodeFID);
+                if (!closedArc)
+                    _layer.OnNodeAdded(endNodeFID);
 
                 List<Vectors.Point> coordinates = null;
                 // The first and last points become nodes, so only interior points are stored as
