@@ -87,7 +87,7 @@ namespace Geospatial.Rendering.Editing
         }
 
         /// <summary>
-        /// For a point inside a polygon, this returns a value near double.MinValue that grows with
+        /// For a point inside a polygon, this returns a negative value that grows with
         /// the area. Containing polygons therefore rank ahead of any distance hit, and the smallest
         /// enclosing polygon wins.
         /// </summary>
@@ -96,9 +96,9 @@ namespace Geospatial.Rendering.Editing
             Polygon f = _lyr[idx];
             if (f.Contains(pt))
             {
-                // Sort by area in hit test in this case. We add DoubleMinValue so we prioritize contained area hits over
+                // Sort by area in hit test in this case. We return a negative value so we prioritize contained area hits over
                 // positive distances
-                return double.MinValue + Math.Abs(f.Area);
+                return -1.0 / Math.Abs(f.Area);
             }
             return base.DistanceToFeature(pt, idx);
         }
