@@ -157,7 +157,7 @@ namespace Geospatial.Rendering.Editing
                 // Two consecutive intercepts on the same FID: the first split has already moved
                 // the far part of this arc onto the added arc, so this intercept is remapped onto
                 // it.
-                if (i > 0 && lineIntercepts[i - 1].FID == line.FID)
+                if (i > 0 && lineIntercepts[i - 1].FID == line.FID && splitArcs.Count > 0)
                 {
                     // Shift FID and PointOnLine's
                     var last = splitArcs[^1];
