@@ -366,6 +366,7 @@ public class TopologyEditLayer : EditLayer
         }
 
         var sw = Stopwatch.StartNew();
+        int depthOnEntry = _updateIterationDepth;
         OperationResult result;
         try
         {
@@ -441,6 +442,8 @@ public class TopologyEditLayer : EditLayer
         }
         catch
         {
+            _suspendTopologyComplete = false;
+            _updateIterationDepth = depthOnEntry;
             result = new(false);
             result.AddMessage(Geospatial.Vectors.Topology.Topology.MessageCodes.UnknownElementFailure.Create());
         }
