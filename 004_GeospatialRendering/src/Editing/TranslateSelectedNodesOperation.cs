@@ -24,7 +24,7 @@ namespace Geospatial.Rendering.Editing
 		private int _addedNodeFID;
 		private CompactList<SplitArcOperation.SplitArcResult> _splitArcs;
 		public override string Description => "Move Node";
-		private Dictionary<int, NodeArcConnection> _nodesMergedWithEndPoint = new();
+		private Dictionary<int, List<NodeArcConnection>> _nodesMergedWithEndPoint = new();
 
 		public TranslateSelectedNodesOperation(TopologyEditLayer editLayer, HitTestArgs location, Vector delta) : base(editLayer, location)
 		{
@@ -121,7 +121,8 @@ namespace Geospatial.Rendering.Editing
 					if (EditableVectorHelpers.IsHitTestWithinDuplicatePointTolerance(arc.InternalPoints[0], newPos, _location.Window.CellSize))
 					{
 						arc.InternalPoints.RemoveAt(0);
-						_nodesMergedWithEndPoint[nodeIdx] = nodeArcConnection;
+						_nodesMergedWithEndPoint.TryAdd(nodeIdx, new List<NodeArcConnection>());
+						_nodesMergedWithEndPoint[nodeIdx].Add(nodeArcConnection);
 						continue;
 					}
 				}
@@ -131,7 +132,8 @@ namespace Geospatial.Rendering.Editing
 					if (EditableVectorHelpers.IsHitTestWithinDuplicatePointTolerance(lastPoint, newPos, _location.Window.CellSize))
 					{
 						arc.InternalPoints.RemoveAt(arc.InternalPointCount - 1);
-						_nodesMergedWithEndPoint[nodeIdx] = nodeArcConnection;
+						_nodesMergedWithEndPoint.TryAdd(nodeIdx, new List<NodeArcConnection>());
+						_nodesMergedWithEndPoint[nodeIdx].Add(nodeArcConnection);
 					}
 				}
 			}
@@ -143,16 +145,19 @@ namespace Geospatial.Rendering.Editing
 			Node node = _layer.Topology.Nodes[nodeIdx];
 			// The removed end point is restored at the node's current, moved position before the
 			// node is moved back by the negated delta.
-			if (_nodesMergedWithEndPoint.TryGetValue(nodeIdx, out var arcMergedWithNodeConnection))
+			if (_nodesMergedWithEndPoint.TryGetValue(nodeIdx, out var arcsMergedWithNode))
 			{
-				Arc arcMergedWithNode = _layer.Topology.Arcs[arcMergedWithNodeConnection.ArcID];
-				if (arcMergedWithNodeConnection.IsStart)
+				foreach (var arcMergedWithNodeConnection in arcsMergedWithNode)
 				{
-					arcMergedWithNode.InternalPoints.Insert(0, node.Point);
-				}
-				else
-				{
-					arcMergedWithNode.InternalPoints.Add(node.Point);
+					Arc arcMergedWithNode = _layer.Topology.Arcs[arcMergedWithNodeConnection.ArcID];
+					if (arcMergedWithNodeConnection.IsStart)
+					{
+						arcMergedWithNode.InternalPoints.Insert(0, node.Point);
+					}
+					else
+					{
+						arcMergedWithNode.InternalPoints.Add(node.Point);
+					}
 				}
 				_nodesMergedWithEndPoint.Remove(nodeIdx);
 			}
@@ -224,6 +229,12 @@ namespace Geospatial.Rendering.Editing
 			SplitArcOperation.NotifyArcsAdded(_layer, _splitArcs);
 			// The added node from the split becomes the surviving node.
 			bool combined = MergeNodeIntoNode(nodeIdx, _addedNodeFID);
+			if (!combined)
+			{
+				SplitArcOperation.UnsplitArcs(_layer.Topology, _splitArcs, _addedNodeFID, _layer.OnArcRemoved);
+				_layer.OnNodeRemoved(_addedNodeFID);
+				return false;
+			}
 			_combinedNodeWithArc = true;
 			return true;
 		}
