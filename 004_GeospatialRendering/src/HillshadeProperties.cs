@@ -207,7 +207,10 @@ namespace Geospatial.Rendering
         {
             // The copy starts with no PropertyChanged subscribers. Handlers on this instance are
             // not carried over.
-            return new HillshadeProperties(IsEnabled, ZFactor, Azimuth, Zenith);
+            return new HillshadeProperties(IsEnabled, ZFactor, Azimuth, Zenith)
+            {
+                OverrideSurfaceFillPaint = OverrideSurfaceFillPaint
+            };
         }
     }
 }
