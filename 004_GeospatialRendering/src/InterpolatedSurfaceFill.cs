@@ -319,8 +319,8 @@ namespace Geospatial.Rendering
             IsStretchedRamp = isStretched;
             RegenerateForScreen = regenForScreen;
 
-            // One break per colour from the histogram quantiles, or {0, 1} when the histogram
-            // IsNull.
+            // One break per colour from the histogram quantiles, or evenly spaced breaks from 0
+            // to 1 when the histogram IsNull.
             ColorValues = MakeValuesArray(histogram, colors.Count());
             // With a single break only the first colour is kept, so the counts match and
             // CreateColorsArray takes its one-colour path.
@@ -344,7 +344,7 @@ namespace Geospatial.Rendering
         private double[] MakeValuesArray(Histogram histogram, int clrCount)
         {
             if (histogram.IsNull())
-                return new double[] {0, 1};
+                return clrCount <= 2 ? new double[] {0, 1} : Enumerable.Range(0, clrCount).Select(i => i / (double)(clrCount - 1)).ToArray();
 
             return histogram.ComputeQuantiles(clrCount);
         }
@@ -546,8 +546,8 @@ namespace Geospatial.Rendering
             if (RegenerateForScreen)
             {
                 // Histogram Approach
-                var shortHisto = Histogram.ComputeFrom(values, _rawInterpVals.Length - 1, 1, -9999f);
-                var homebrew = new InterpolatedSurfaceFill(Colors, shortHisto, IsStretchedRamp, false);
+                var shortHisto = Histogram.ComputeFrom(values, _rawInterpVals.Length - 1, 1, nodata);
+                var homebrew = new InterpolatedSurfaceFill(Colors, shortHisto, IsStretchedRamp, false) { RenderZeroAsNoData = RenderZeroAsNoData };
                 homebrew.ParallelPaint(nodata, values, outputColorBuf);
                 // Null-propagated, so a fill without ColorValues leaves the display values null
                 // and GetMostRecentValuesForDisplay falls back to ColorValues.
@@ -595,7 +595,7 @@ namespace Geospatial.Rendering
             // Colors and ColorValues have matching counts, so the breaks are copied rather than
             // recomputed. Both are copied into new collections, so later edits to this instance's
             // Colors do not reach the copy.
-            return new InterpolatedSurfaceFill(Colors, ColorValues, IsStretchedRamp, RegenerateForScreen, Alpha);
+            return new InterpolatedSurfaceFill(Colors, ColorValues, IsStretchedRamp, RegenerateForScreen, Alpha) { RenderZeroAsNoData = RenderZeroAsNoData };
         }
     }
 }
