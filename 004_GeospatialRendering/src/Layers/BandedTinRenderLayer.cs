@@ -172,10 +172,15 @@ public class BandedTinRenderLayer : RenderLayer, IVectorRenderLayer, IBasicSelec
     public void AddTin(Tin tin)
     {
         _tins.Add(tin);
-        // A TIN added later gets only the vector symbology. Edge, point and label flags set
-        // earlier are not copied to it.
+        // A TIN added later gets the vector symbology and the edge, point and label flags set
+        // earlier.
         MultiTinRenderLayer newRenderLayer = new MultiTinRenderLayer([tin]);
         newRenderLayer.VectorSymbology = this.VectorSymbology;
+        newRenderLayer.RenderEdges = _renderEdges;
+        newRenderLayer.RenderPoints = _renderPoints;
+        newRenderLayer.LabelTris = _labelTris;
+        newRenderLayer.LabelEdges = _labelEdges;
+        newRenderLayer.LabelPoints = _labelPoints;
         _renderLayers.Add(newRenderLayer);
         Rebuild();
     }
@@ -211,7 +216,7 @@ public class BandedTinRenderLayer : RenderLayer, IVectorRenderLayer, IBasicSelec
     protected override bool RenderInternal(PlotRequest request, ref object cache)
     {
         // Rendering stops when banding has no usable state. The Select and query methods below
-        // have no such check and index directly with the current profile.
+        // return an empty result when the current profile has no layer.
         if (ProfileState.IsNull) // Banding not initialized
             return false;
         // The child's render cache is discarded, so each render starts without one.
@@ -220,39 +225,51 @@ public class BandedTinRenderLayer : RenderLayer, IVectorRenderLayer, IBasicSelec
         return tinLayer.Render(request, ref ignored);
     }
     
+    private MultiTinRenderLayer CurrentLayer()
+    {
+        int idx = ProfileState.CurrentProfileIndex;
+        return idx >= 0 && idx < _renderLayers.Count ? _renderLayers[idx] : null;
+    }
+
     public bool Select(Extent selectExt, SelectMode mode)
     {
-        var tinLayer = _renderLayers[ProfileState.CurrentProfileIndex];
+        var tinLayer = CurrentLayer();
+        if (tinLayer == null) return false;
         return tinLayer.Select(selectExt, mode);
     }
 
     public bool Select(Polyline intersectionLine, SelectMode mode)
     {
-        var tinLayer = _renderLayers[ProfileState.CurrentProfileIndex];
+        var tinLayer = CurrentLayer();
+        if (tinLayer == null) return false;
         return tinLayer.Select(intersectionLine, mode);
     }
 
     public bool Select(HitTestArgs selectArgs, SelectMode mode)
     {
-        var tinLayer = _renderLayers[ProfileState.CurrentProfileIndex];
+        var tinLayer = CurrentLayer();
+        if (tinLayer == null) return false;
         return tinLayer.Select(selectArgs, mode);
     }
 
     public IList<object> GetSelectedVectors()
     {
-        var tinLayer = _renderLayers[ProfileState.CurrentProfileIndex];
+        var tinLayer = CurrentLayer();
+        if (tinLayer == null) return new List<object>();
         return tinLayer.GetSelectedVectors();
     }
 
     public IList<object> GetHitTestVectors(HitTestArgs args, out int _hitTestedIdx)
     {
-        var tinLayer = _renderLayers[ProfileState.CurrentProfileIndex];
+        var tinLayer = CurrentLayer();
+        if (tinLayer == null) { _hitTestedIdx = -1; return new List<object>(); }
         return tinLayer.GetHitTestVectors(args, out _hitTestedIdx);
     }
 
     public ISpatialVersion GetSpatialVersionContext()
     {
-        var tinLayer = _renderLayers[ProfileState.CurrentProfileIndex];
+        var tinLayer = CurrentLayer();
+        if (tinLayer == null) return null;
         return tinLayer.GetSpatialVersionContext();
     }
 }
