@@ -26,9 +26,8 @@ namespace Geospatial.Rendering.Layers
         public PointRenderLayer(IEnumerable<Point> points)
         {
             _points = points.ToList();
-            // The extent is taken from the passed sequence, so a sequence that can only be read
-            // once gives an empty extent here.
-            _ext = Extent.Union(points);
+            // The extent is taken from the private copy, so it matches the stored points.
+            _ext = Extent.Union(_points);
         }
 
         /// <summary>
