@@ -722,8 +722,8 @@ namespace Geospatial.Rendering.Layers
             selectedPolygon[2] = new Point(selectExt.MaxX, selectExt.MaxY);
             selectedPolygon[3] = new Point(selectExt.MaxX, selectExt.MinY);
 
-            // This set is never filled, so an arc listed in several bins reaches SelectHelper once
-            // per bin, which matters for Toggle.
+            // Arcs already handled are recorded here, so an arc listed in several bins reaches
+            // SelectHelper once, which matters for Toggle.
             var idxSeen = new HashSet<int>();
             
             // Node Bins
@@ -771,6 +771,7 @@ namespace Geospatial.Rendering.Layers
                 {
                     foreach (var fid in Topology.ArcSpatialIndex.Bins[idx])
                     {
+                        if (!idxSeen.Add(fid.Fid)) continue;
                         SelectHelper(ArcSelectedSet, fid.Fid, mode);
                     }
                 }
@@ -781,6 +782,7 @@ namespace Geospatial.Rendering.Layers
                 {
                     foreach (var fid in Topology.ArcSpatialIndex.Bins[idx])
                     {
+                        if (!idxSeen.Add(fid.Fid)) continue;
                         var poly = Topology.GetArcPolyline(fid.Fid);
                         if (selectedPolygon.ContainsOrIntersects(poly))
                         {
@@ -996,9 +998,13 @@ namespace Geospatial.Rendering.Layers
 
         IList<object> IBasicSelection.GetSelectedVectors()
         {
-            // This casts to the same interface and calls the same method, so it recurses without
-            // end.
-            return ((IBasicSelection)this).GetSelectedVectors();
+            // The selected polylines, region polygons and points are gathered into one list, in
+            // the order ISelection gives.
+            var output = new List<object>();
+            foreach (var pl in ((ISelection)this).GetSelectedPolylines()) output.Add(pl);
+            foreach (var cp in ((ISelection)this).GetSelectedComplexPolygons()) output.Add(cp);
+            foreach (var pt in ((ISelection)this).GetSelectedPoints()) output.Add(pt);
+            return output;
         }
 
         IReadOnlyList<Point> ISelection.GetSelectedPoints()
