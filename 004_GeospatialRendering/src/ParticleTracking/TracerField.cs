@@ -94,6 +94,7 @@ namespace Geospatial.Rendering.ParticleTracking
 			LineRadius = DEFAULT_LINE_RADIUS;
             HeatmapEnabled = enableHeatMap;
             RungeKuttaMethod = new RasterRungeKutta(DEFAULT_RK, Velocities, TimeStep);
+			_tsQueueValue = TimeStep;
 
 			GenerateParticleList();
 			_particleBmp = new Bitmap(Width, Height);
@@ -512,16 +513,16 @@ namespace Geospatial.Rendering.ParticleTracking
 
 			if(LineRadius != 0) 
 			{
-				// Converts LineRadius from pixels into field units, so the offset lines stay a
-				// fixed pixel distance apart at any zoom.
+				// Positions are in pixel space, so LineRadius is applied in pixels and the offset
+				// lines stay a fixed pixel distance apart at any zoom.
 				float ppi = (float)(ViewWindow.Width / Width);
 				Vector delta = nextPos - curPos;
 				Vector perp1 = delta.Perpendicular(true);
 				Vector perp2 = delta.Perpendicular(false);
 				perp1.Normalize();
 				perp2.Normalize();
-				var curPos1 = curPos + perp1 * LineRadius * ppi * 0.5f;
-				var curPos2 = curPos + perp2 * LineRadius * ppi * 0.5f;
+				var curPos1 = curPos + perp1 * LineRadius * 0.5f;
+				var curPos2 = curPos + perp2 * LineRadius * 0.5f;
 				var nextPos1 = curPos1 + delta;
 				var nextPos2 = curPos2 + delta;
 
