@@ -159,6 +159,10 @@ namespace Geospatial.Rendering
                                 g.DrawPath(pen, path);
                             }
                             break;
+                        case PointSymbolType.X:
+                            g.DrawLine(pen, 0, 0, ptSize - 1, ptSize - 1);
+                            g.DrawLine(pen, 0, ptSize - 1, ptSize - 1, 0);
+                            break;
                         case PointSymbolType.Triangle:
                             g.DrawLine(pen, halfPtSize, 0, ptSize - 1, ptSize - 1);
                             g.DrawLine(pen, ptSize - 1, ptSize - 1, 1, ptSize - 1);
