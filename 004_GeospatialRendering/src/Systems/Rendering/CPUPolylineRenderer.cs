@@ -22,11 +22,12 @@ public class CPUPolylineRenderer : IPolylineRenderer
         new Pool<PolygonRasterizer>(() => PolygonRasterizer.MakeUninitializedPolygonRasterizer());
 
     /// <summary>
-    /// Segments not fully inside the extent are skipped. Returns whether any cell was written.
+    /// Segments that do not overlap the extent are skipped. Returns whether any cell was written.
     /// </summary>
     public static bool Render_Internal(in Segment seg, Extent ext, double distance, Polygon pgon, PolygonRasterizer rasterizer, Memory<int> clrBuf, int clr)
     {
-        if(!ext.Contains(seg.Extent))
+        Segment overlapSeg = seg;
+        if(!ext.Overlaps(ref overlapSeg))
         {
             return false;
         }
