@@ -175,11 +175,14 @@ public partial class VectorManager<
     private void RedrawComplexPolygonVector(VectorID id, IReadOnlyList<ImmutableMultiPartPolygon> polygons)
     {
         // Only the first point of the first polygon is checked; a NaN X there rejects the whole
-        // batch before any shape is touched. An empty list throws here on the index rather than
-        // reaching the empty case in UpdateComplexPolygons.
-        var p0 = polygons[0];
-        if (double.IsNaN(p0.Points.Span[0].X))
-            throw new InvalidOperationException("Trying to set bad polygon data");
+        // batch before any shape is touched. An empty list skips the check and reaches the empty
+        // case in UpdateComplexPolygons.
+        if (polygons.Count > 0)
+        {
+            var p0 = polygons[0];
+            if (double.IsNaN(p0.Points.Span[0].X))
+                throw new InvalidOperationException("Trying to set bad polygon data");
+        }
         InternalRedrawVector(id,
             polygons,
             InitializeComplexPolygonCollection,
