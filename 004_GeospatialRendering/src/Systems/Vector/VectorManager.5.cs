@@ -292,7 +292,7 @@ public partial class VectorManager<
                 break;
 
             case VectorType.Polygon:
-                RedrawPointVector(id, lines);
+                RedrawPolygonVector(id, new[] { lines });
                 break;
 
             case VectorType.Line:
@@ -483,7 +483,13 @@ public partial class VectorManager<
 
             var screen = manager.GetClipExtent();
 
-            var r0 = manager.UpdateShapeCache(data, totalVectors, initializeShapeFunc);
+            var totalShapes = 0;
+            for (int i = 0; i < totalVectors; i++)
+            {
+                totalShapes += getNumberOfRequiredShapes(i, screen, getNumbRequiredShapesModel);
+            }
+
+            var r0 = manager.UpdateShapeCache(data, totalShapes, initializeShapeFunc);
 
             var rs = 0;
             // Shapes are handed out one after another from a single slice. Vector i gets the next
