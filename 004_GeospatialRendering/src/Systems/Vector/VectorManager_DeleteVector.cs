@@ -77,7 +77,7 @@ namespace Geospatial.Rendering.Systems.Vector
                            manager.ValidateVectorMapContains(id);
 
                            (manager.Canvas as VectorCanvas).RemoveChild_NoQueue(vd.Group);
-                           manager._vectorData.Remove(id);
+                           lock (manager._vectorData) manager._vectorData.Remove(id);
                            vd.QueueSymbology = null;
                            vd.Symbology = null;
                            // Any later clear or delete still holding this data will fail its
