@@ -271,8 +271,8 @@ namespace Geospatial.Rendering.TiledRenderingSystem
         /// <returns></returns>
         public bool IsValid()
         {
-            // PyramidLevel can be null here. The IsValid call on it is not guarded against null.
-            if (!HasValidPyramidLevels() || !PyramidLevel.IsValid())
+            // PyramidLevel can be null here, which counts as not valid.
+            if (!HasValidPyramidLevels() || PyramidLevel is null || !PyramidLevel.IsValid())
             {
                 return false;
             }
