@@ -254,6 +254,7 @@ public class RenderTask : IRenderTask, IDisposable
             throw new InvalidOperationException();
         }
         var cd = new CommonData();
+        PlotRequest.Labels?.Clear();
 
         // Plot frame groups
         for (var i = 0; i < _frameGroups.Count; i++)
@@ -413,8 +414,8 @@ public class RenderTask : IRenderTask, IDisposable
         {
             return false;
         }
-        // Even when forced, a disposed, active or cached task throws rather than being returned.
-        if (IsDisposed || IsActive || IsCached)
+        // Even when forced, a disposed task throws rather than being returned.
+        if (IsDisposed)
         {
             throw new ObjectDisposedException(nameof(RenderTask));
         }
