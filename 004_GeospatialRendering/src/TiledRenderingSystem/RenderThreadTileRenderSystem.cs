@@ -283,9 +283,8 @@ public class RenderThreadTileRenderSystem<T> : ITileRenderSystem<T> where T : IR
         // The version bump marks in-flight renders as failed.
         _reset.Reset();
         Interlocked.Increment(ref _renderThreadSystemVersion);
-        for (int i = 0; i < _taskAvailable.CurrentCount; i++)
+        while (_taskAvailable.Wait(0))
         {
-            _taskAvailable.Wait();
         }
 
         // Drained tasks are completed here with RenderSuccess false. This blocks the caller until
