@@ -42,7 +42,7 @@ public class TaskTileRenderSystem<T> where T : IRenderTask
 
     /// <summary>
     /// Each tile renders in its own Task.Run. With renderSerially, each render is awaited before
-    /// the next starts and is never added to runningTasks, so taskCompleted is not called for it.
+    /// the next starts and is then added to runningTasks, so taskCompleted is still called for it.
     /// </summary>
     public static async ValueTask RenderTiles(IList<T> tasks, bool renderSimultaneously, Func<T, ValueTask> taskCompleted, bool renderSerially = false)
     {
@@ -56,6 +56,7 @@ public class TaskTileRenderSystem<T> where T : IRenderTask
             if (renderSerially)
             {
                 await t;
+                runningTasks.Add(t);
             }
             else
             {
