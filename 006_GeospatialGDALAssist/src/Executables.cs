@@ -5,6 +5,7 @@ using System.Linq;
 using System.Text;
 using System.Diagnostics;
 using System.IO;
+using System.Globalization;
 using Utility.Extensions;
 using System.ComponentModel;
 using Utility.Strings;
@@ -187,13 +188,13 @@ namespace Geospatial.GDALAssist
         }
 
         /// <summary>
-        /// The interval is formatted with the current culture, so a culture with a comma decimal
-        /// separator gives "2,5" instead of "2.5".
+        /// The interval is formatted with the invariant culture, so it always uses a dot decimal
+        /// separator.
         /// </summary>
         public static void GdalContour(string InputFile, string OutputShpFile, float ContourLineDelta, ref string stdOut, ref string stdErr,
             Action<char> StdOutReport = null, Action<char> StdErrReport = null, Action<Process> SetProcess = null)
         {
-            var args = "\"" + InputFile + "\" \"" + OutputShpFile + "\" -i " + ContourLineDelta.ToString();
+            var args = "\"" + InputFile + "\" \"" + OutputShpFile + "\" -i " + ContourLineDelta.ToString(CultureInfo.InvariantCulture);
 
             GdalContour(args, out stdOut, out stdErr, StdOutReport, StdErrReport, SetProcess);
         }
@@ -304,7 +305,7 @@ namespace Geospatial.GDALAssist
             Run(PsiWarp, args, out StdOut, out StdErr, StdOutReport, StdErrReport, SetProcess);
         }
         /// <summary>
-        /// Filename is added without quotes, so a path with spaces splits into several arguments.
+        /// Filename is added in quotes, so a path with spaces stays one argument.
         /// </summary>
         public static void GdalAddo(string Filename, int[] OverviewLevels, bool CreateSeparateOVR, out string StdOut, out string StdErr,
             string Compression = "DEFLATE", Action<char> StdOutReport = null, Action<char> StdErrReport = null, Action<Process> SetProcess = null)
@@ -323,7 +324,7 @@ namespace Geospatial.GDALAssist
                 args += "-ro ";
             }
             args += "-r average "; //AVERAGE
-            args += Filename;
+            args += "\"" + Filename + "\"";
             
             for (var k = 0; k < OverviewLevels.Length; k++)
             {
@@ -354,7 +355,7 @@ namespace Geospatial.GDALAssist
         public static double[] ReadWLD(string worldfile)
         {
             // Returns null if the file is missing and throws unless there are exactly six lines.
-            // Each line is parsed with the current culture.
+            // Each line is parsed with the invariant culture.
             double[] inputTransform = new double[6];
             string[] ws = null;
             if (File.Exists(worldfile))
@@ -379,7 +380,7 @@ namespace Geospatial.GDALAssist
             {
                 for (int i = 0; i < ws.Length; i++)
                 {
-                    inputTransform[i] = Convert.ToDouble(ws[i]);
+                    inputTransform[i] = Convert.ToDouble(ws[i], CultureInfo.InvariantCulture);
                 }
             }
 
