@@ -110,7 +110,7 @@ namespace Geospatial.GDALAssist
         }
 
         /// <summary>
-        /// The pooled mode is not handled here: _gdr is null in that case.
+        /// In pooled mode a raster is taken from the pool for the call.
         /// </summary>
         public void GetProfile(int profileIndex, ref T[] outData)
         {
@@ -118,6 +118,13 @@ namespace Geospatial.GDALAssist
             {
                 using (var gdr = new GDALRaster(_gdalConnectionString))
                     gdr.ReadBand(profileIndex + 1, ref outData);
+            }
+            else if (_gdr == null)
+            {
+                using (var handle = _gdrs.Acquire())
+                {
+                    handle.Data.ReadBand(profileIndex + 1, ref outData);
+                }
             }
             else
                 _gdr.ReadBand(profileIndex + 1, ref outData);
@@ -177,7 +184,7 @@ namespace Geospatial.GDALAssist
 
 
         /// <summary>
-        /// Like GetProfile, the pooled mode falls to _gdr and is not handled.
+        /// Like GetProfile, the pooled mode takes a raster from the pool for the call.
         /// </summary>
         public T[,] SamplePoints(IList<Point> points)
         {
@@ -185,6 +192,13 @@ namespace Geospatial.GDALAssist
             {
                 using (var gdr = new GDALRaster(_gdalConnectionString))
                    return SamplePointsInternal(gdr, points);
+            }
+            else if (_gdr == null)
+            {
+                using (var handle = _gdrs.Acquire())
+                {
+                    return SamplePointsInternal(handle.Data, points);
+                }
             }
             else
                 return SamplePointsInternal(_gdr, points);
@@ -234,6 +248,13 @@ namespace Geospatial.GDALAssist
             {
                 using (var gdr = new GDALRaster(_gdalConnectionString))
                     return SamplePointsInternal(gdr, points, profileIndex);
+            }
+            else if (_gdr == null)
+            {
+                using (var handle = _gdrs.Acquire())
+                {
+                    return SamplePointsInternal(handle.Data, points, profileIndex);
+                }
             }
             else
                 return SamplePointsInternal(_gdr, points, profileIndex);
