@@ -150,11 +150,14 @@ namespace Geospatial.GDALAssist
         public void Remove(string filename)
         {
             // Disposes before removing so the raster's native handle is released while it is still
-            // reachable; this path takes no lock.
-            if (Rasters.TryGetValue(filename, out GDALRaster raster))
+            // reachable; this path runs under the same lock as the writers.
+            lock (Rasters)
             {
-                raster.Dispose();
-                Rasters.Remove(filename);
+                if (Rasters.TryGetValue(filename, out GDALRaster raster))
+                {
+                    raster.Dispose();
+                    Rasters.Remove(filename);
+                }
             }
         }
         public void RemoveRange(IEnumerable<string> filenames)
