@@ -142,10 +142,10 @@ namespace Geospatial.GDALAssist
                 XmlDocument mdd = new XmlDocument();
                 mdd.Load(KMLOutputFile);
 
-                XmlNode folderNode = mdd.CreateElement("Folder");
-                XmlNode favNameNode = mdd.CreateElement("name");
+                XmlNode folderNode = mdd.CreateElement("Folder", mdd.DocumentElement.NamespaceURI);
+                XmlNode favNameNode = mdd.CreateElement("name", mdd.DocumentElement.NamespaceURI);
                 favNameNode.InnerText = GoogleEarthFolderName;
-                XmlNode favVisibleNode = mdd.CreateElement("open");
+                XmlNode favVisibleNode = mdd.CreateElement("open", mdd.DocumentElement.NamespaceURI);
                 favVisibleNode.InnerText = "1";
                 folderNode.AppendChild(favNameNode);
                 folderNode.AppendChild(favVisibleNode);
@@ -177,7 +177,7 @@ namespace Geospatial.GDALAssist
                             }
                             if(!hasName)
                             {
-                                var nameNode = mdd.CreateElement("name");
+                                var nameNode = mdd.CreateElement("name", mdd.DocumentElement.NamespaceURI);
                                 nameNode.InnerText = System.IO.Path.GetFileName(iFile);
                                 tempNode.AppendChild(nameNode);
                             }
@@ -206,6 +206,7 @@ namespace Geospatial.GDALAssist
         {
             XmlDocument doc = new XmlDocument();    
             doc.Load(KMLOutputFile);
+            string kmlNs = doc.DocumentElement.NamespaceURI;
 
             XmlNodeList elemList = doc.GetElementsByTagName("Placemark");
             foreach (XmlNode elem in elemList)
@@ -216,30 +217,30 @@ namespace Geospatial.GDALAssist
                     {
                         // Each Placemark's inline Style is swapped for a reference to the shared
                         // MapStyle defined below.
-                        XmlNode newChild = doc.CreateNode("element", "styleUrl", "");
+                        XmlNode newChild = doc.CreateNode("element", "styleUrl", kmlNs);
                         newChild.InnerText = "#MapStyle";
                         elem.ReplaceChild(newChild, n);
                     }
                 }
             }
 
-            XmlElement styleNode = doc.CreateElement("Style");
+            XmlElement styleNode = doc.CreateElement("Style", kmlNs);
             styleNode.SetAttribute("id", "MapStyle");
-            XmlElement lineStyleNode = doc.CreateElement("LineStyle");
-            XmlElement lineColor = doc.CreateElement("color");
+            XmlElement lineStyleNode = doc.CreateElement("LineStyle", kmlNs);
+            XmlElement lineColor = doc.CreateElement("color", kmlNs);
             lineColor.InnerText = ABGRLine;
-            XmlElement lineWidth = doc.CreateElement("width");
-            // An empty xmlns attribute is set on width and color elements.
-            lineWidth.SetAttribute("xmlns", "");
+            XmlElement lineWidth = doc.CreateElement("width", kmlNs);
+            // The document's xmlns is set on width and color elements.
+            lineWidth.SetAttribute("xmlns", kmlNs);
             lineWidth.InnerText = WidthNormal.ToString();
             lineStyleNode.AppendChild(lineColor);
             lineStyleNode.AppendChild(lineWidth);
 
-            XmlElement polyStyleNode = doc.CreateElement("PolyStyle");
-            XmlElement polyFill = doc.CreateElement("fill");
+            XmlElement polyStyleNode = doc.CreateElement("PolyStyle", kmlNs);
+            XmlElement polyFill = doc.CreateElement("fill", kmlNs);
             polyFill.InnerText = "1";
-            XmlElement polyColor = doc.CreateElement("color");
-            polyColor.SetAttribute("xmlns", "");
+            XmlElement polyColor = doc.CreateElement("color", kmlNs);
+            polyColor.SetAttribute("xmlns", kmlNs);
             polyColor.InnerText = ABGRSecondary;
             polyStyleNode.AppendChild(polyFill);
             polyStyleNode.AppendChild(polyColor);
@@ -266,7 +267,7 @@ namespace Geospatial.GDALAssist
             XmlNode root = mdd.DocumentElement;
 
             #region  name
-            XmlNode name = mdd.CreateNode(XmlNodeType.Element, "name", null);
+            XmlNode name = mdd.CreateNode(XmlNodeType.Element, "name", root.NamespaceURI);
             name.InnerText = KMLOutputFile;
             // Appends to the root's first child, assumed to be the Document; the name is the full
             // output path.
@@ -274,19 +275,19 @@ namespace Geospatial.GDALAssist
             #endregion
             #region 样式
             //样式
-            XmlNode stylenode = mdd.CreateNode(XmlNodeType.Element, "Style", null);
+            XmlNode stylenode = mdd.CreateNode(XmlNodeType.Element, "Style", root.NamespaceURI);
             XmlAttribute idattribute = mdd.CreateAttribute("id");
             idattribute.Value = _NORMAL_STYLE_;
             stylenode.Attributes.Append(idattribute);
 
-            XmlNode iconstylenode = mdd.CreateNode(XmlNodeType.Element, "IconStyle", null);
-            XmlNode scale = mdd.CreateNode(XmlNodeType.Element, "scale", null);
+            XmlNode iconstylenode = mdd.CreateNode(XmlNodeType.Element, "IconStyle", root.NamespaceURI);
+            XmlNode scale = mdd.CreateNode(XmlNodeType.Element, "scale", root.NamespaceURI);
             scale.InnerText = "1.1";
-            XmlNode icon = mdd.CreateNode(XmlNodeType.Element, "Icon", null);
-            XmlNode href = mdd.CreateNode(XmlNodeType.Element, "href", null);
+            XmlNode icon = mdd.CreateNode(XmlNodeType.Element, "Icon", root.NamespaceURI);
+            XmlNode href = mdd.CreateNode(XmlNodeType.Element, "href", root.NamespaceURI);
             href.InnerText = "http://maps.google.com/mapfiles/kml/pushpin/ylw-pushpin.png";
 
-            XmlNode hotspotnode = mdd.CreateNode(XmlNodeType.Element, "hotSpot", null);
+            XmlNode hotspotnode = mdd.CreateNode(XmlNodeType.Element, "hotSpot", root.NamespaceURI);
             XmlAttribute hotx = mdd.CreateAttribute("x");
             hotx.Value = "20";
             hotspotnode.Attributes.Append(hotx);
@@ -300,11 +301,11 @@ namespace Geospatial.GDALAssist
             hotyunits.Value = "pixels";
             hotspotnode.Attributes.Append(hotyunits);
 
-            XmlNode linestylenode = mdd.CreateNode(XmlNodeType.Element, "LineStyle", null);
-            XmlNode colornode = mdd.CreateNode(XmlNodeType.Element, "color", null);
+            XmlNode linestylenode = mdd.CreateNode(XmlNodeType.Element, "LineStyle", root.NamespaceURI);
+            XmlNode colornode = mdd.CreateNode(XmlNodeType.Element, "color", root.NamespaceURI);
             colornode.InnerText = ABGRNormal;
             linestylenode.AppendChild(colornode);
-            XmlNode widthnode = mdd.CreateNode(XmlNodeType.Element, "width", null);
+            XmlNode widthnode = mdd.CreateNode(XmlNodeType.Element, "width", root.NamespaceURI);
             widthnode.InnerText = WidthNormal.ToString();
             linestylenode.AppendChild(widthnode);
 
@@ -320,19 +321,19 @@ namespace Geospatial.GDALAssist
 
             root.FirstChild.AppendChild(stylenode);
             //添加第二个样式
-            XmlNode stylenode2 = mdd.CreateNode(XmlNodeType.Element, "Style", null);
+            XmlNode stylenode2 = mdd.CreateNode(XmlNodeType.Element, "Style", root.NamespaceURI);
             XmlAttribute idattribute2 = mdd.CreateAttribute("id");
             idattribute2.Value = _HIGHLIGHT_STYLE_;
             stylenode2.Attributes.Append(idattribute2);
 
-            XmlNode iconstylenode2 = mdd.CreateNode(XmlNodeType.Element, "IconStyle", null);
-            XmlNode scale2 = mdd.CreateNode(XmlNodeType.Element, "scale", null);
+            XmlNode iconstylenode2 = mdd.CreateNode(XmlNodeType.Element, "IconStyle", root.NamespaceURI);
+            XmlNode scale2 = mdd.CreateNode(XmlNodeType.Element, "scale", root.NamespaceURI);
             scale2.InnerText = "1.3";
-            XmlNode icon2 = mdd.CreateNode(XmlNodeType.Element, "Icon", null);
-            XmlNode href2 = mdd.CreateNode(XmlNodeType.Element, "href", null);
+            XmlNode icon2 = mdd.CreateNode(XmlNodeType.Element, "Icon", root.NamespaceURI);
+            XmlNode href2 = mdd.CreateNode(XmlNodeType.Element, "href", root.NamespaceURI);
             href2.InnerText = "http://maps.google.com/mapfiles/kml/pushpin/ylw-pushpin.png";
 
-            XmlNode hotspotnode2 = mdd.CreateNode(XmlNodeType.Element, "hotSpot", null);
+            XmlNode hotspotnode2 = mdd.CreateNode(XmlNodeType.Element, "hotSpot", root.NamespaceURI);
             XmlAttribute hotx2 = mdd.CreateAttribute("x");
             hotx2.Value = "20";
             hotspotnode2.Attributes.Append(hotx2);
@@ -346,11 +347,11 @@ namespace Geospatial.GDALAssist
             hotyunits2.Value = "pixels";
             hotspotnode2.Attributes.Append(hotyunits2);
 
-            XmlNode linestylenode2 = mdd.CreateNode(XmlNodeType.Element, "LineStyle", null);
-            XmlNode colornode2 = mdd.CreateNode(XmlNodeType.Element, "color", null);
+            XmlNode linestylenode2 = mdd.CreateNode(XmlNodeType.Element, "LineStyle", root.NamespaceURI);
+            XmlNode colornode2 = mdd.CreateNode(XmlNodeType.Element, "color", root.NamespaceURI);
             colornode2.InnerText = ABGRHighlight;
             linestylenode2.AppendChild(colornode2);
-            XmlNode widthnode2 = mdd.CreateNode(XmlNodeType.Element, "width", null);
+            XmlNode widthnode2 = mdd.CreateNode(XmlNodeType.Element, "width", root.NamespaceURI);
             widthnode2.InnerText = WidthHighlight.ToString();
             linestylenode2.AppendChild(widthnode2);
 
@@ -363,20 +364,20 @@ namespace Geospatial.GDALAssist
             stylenode2.AppendChild(linestylenode2);
 
             root.FirstChild.AppendChild(stylenode2);
-            XmlNode stylemapnode = mdd.CreateNode(XmlNodeType.Element, "StyleMap", null);
-            XmlNode pair = mdd.CreateNode(XmlNodeType.Element, "Pair", null);
-            XmlNode key = mdd.CreateNode(XmlNodeType.Element, "key", null);
+            XmlNode stylemapnode = mdd.CreateNode(XmlNodeType.Element, "StyleMap", root.NamespaceURI);
+            XmlNode pair = mdd.CreateNode(XmlNodeType.Element, "Pair", root.NamespaceURI);
+            XmlNode key = mdd.CreateNode(XmlNodeType.Element, "key", root.NamespaceURI);
             key.InnerText = "normal";
             pair.AppendChild(key);
-            XmlNode styleUrl = mdd.CreateNode(XmlNodeType.Element, "styleUrl", null);
+            XmlNode styleUrl = mdd.CreateNode(XmlNodeType.Element, "styleUrl", root.NamespaceURI);
             styleUrl.InnerText = "#" + _NORMAL_STYLE_;
             pair.AppendChild(styleUrl);
 
-            XmlNode pair2 = mdd.CreateNode(XmlNodeType.Element, "Pair", null);
-            XmlNode key2 = mdd.CreateNode(XmlNodeType.Element, "key", null);
+            XmlNode pair2 = mdd.CreateNode(XmlNodeType.Element, "Pair", root.NamespaceURI);
+            XmlNode key2 = mdd.CreateNode(XmlNodeType.Element, "key", root.NamespaceURI);
             key2.InnerText = "highlight";
             pair2.AppendChild(key2);
-            XmlNode styleUrl2 = mdd.CreateNode(XmlNodeType.Element, "styleUrl", null);
+            XmlNode styleUrl2 = mdd.CreateNode(XmlNodeType.Element, "styleUrl", root.NamespaceURI);
             styleUrl2.InnerText = "#" + _HIGHLIGHT_STYLE_;
             pair2.AppendChild(styleUrl2);
 
@@ -416,7 +417,7 @@ namespace Geospatial.GDALAssist
             XmlNodeList placenodes = mdd.GetElementsByTagName("Placemark");
             foreach (XmlNode n in placenodes)
             {
-                XmlNode styleUrlnode = mdd.CreateElement("styleUrl");
+                XmlNode styleUrlnode = mdd.CreateElement("styleUrl", root.NamespaceURI);
                 styleUrlnode.InnerText = "#" + _STYLEMAP_;
                 n.AppendChild(styleUrlnode);
             }
