@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
+using System.Globalization;
 using System.IO;
 using System.Net;
 using System.Text;
@@ -43,10 +44,10 @@ namespace Geospatial.GDALAssist
             // sent as 123.457. The query base is expected to end with a separator such as "?",
             // because the parameters are appended straight after it.
             return GetNLDTableNames(TryGetQueryServerName() + 
-                "minx=" + Math.Round(minX, 3) +
-                "&miny=" + Math.Round(minY, 3) +
-                "&maxx=" + Math.Round(maxX, 3) +
-                "&maxy=" + Math.Round(maxY, 3));
+                "minx=" + Math.Round(minX, 3).ToString(CultureInfo.InvariantCulture) +
+                "&miny=" + Math.Round(minY, 3).ToString(CultureInfo.InvariantCulture) +
+                "&maxx=" + Math.Round(maxX, 3).ToString(CultureInfo.InvariantCulture) +
+                "&maxy=" + Math.Round(maxY, 3).ToString(CultureInfo.InvariantCulture));
         }
 
         /// <summary>
