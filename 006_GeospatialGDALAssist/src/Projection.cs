@@ -132,6 +132,7 @@ namespace Geospatial.GDALAssist
             // Disposing here affects every Projection still holding a cached object.
             foreach (SpatialReference srs in StoredProjections)
                 srs?.Dispose();
+            StoredProjections.Clear();
         }
 
         /// <summary>
