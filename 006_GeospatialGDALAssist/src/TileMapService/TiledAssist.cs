@@ -237,7 +237,7 @@ namespace Geospatial.GDALAssist.TileMapService
                         cmd.Parameters["@img"].DbType = DbType.Binary;
                         foreach (var tile in _tiles.Where(tile => tile.TableName == tableName))
                         {
-                            cmd.Parameters["@time"].Value = tile.Time;
+                            cmd.Parameters["@time"].Value = tile.Time ?? "";
                             cmd.Parameters["@zoom"].Value = tile.Zoom;
                             cmd.Parameters["@col"].Value = tile.TileX;
                             cmd.Parameters["@row"].Value = tile.TileY;
