@@ -252,11 +252,11 @@ namespace Geospatial.GDALAssist.Vectors.SSURGO
         #region Public Methods
 
         /// <summary>
-        /// Only the horizon key index is updated here, so Groups and Count do not include groups
-        /// added through this method.
+        /// Updates both Groups and the horizon key index so they stay in step.
         /// </summary>
         public void Add(TextureGroup tx)
         {
+            Groups.Add(tx);
             this._hzKeyIndex.Add(tx);
         }
 
