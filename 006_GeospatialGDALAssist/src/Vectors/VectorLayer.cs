@@ -203,21 +203,19 @@ namespace Geospatial.GDALAssist.Vectors
                             }
                             // Empty collections are still added so that list positions stay
                             // aligned with the rows in dtStructure.
-                            intersectedPolys.Add(pg);
-                        }
-
-
-                        if (dtStructure != null)
-                        {
-                            
-                            var dr = dtStructure.NewRow();
-                            for (int i = 0; i < dtStructure.Columns.Count; i++)
+                            if (dtStructure != null)
                             {
-                                // Columns are matched by name. A column missing from the feature
-                                // gets index -1 from GetFieldIndex.
-                                dr[i] = SwitchType(ft, ft.GetFieldIndex(dtStructure.Columns[i].ColumnName), dtStructure.Columns[i].DataType);
+                                
+                                var dr = dtStructure.NewRow();
+                                for (int i = 0; i < dtStructure.Columns.Count; i++)
+                                {
+                                    // Columns are matched by name. A column missing from the feature
+                                    // gets index -1 from GetFieldIndex.
+                                    dr[i] = SwitchType(ft, ft.GetFieldIndex(dtStructure.Columns[i].ColumnName), dtStructure.Columns[i].DataType);
+                                }
+                                dtStructure.Rows.Add(dr);
                             }
-                            dtStructure.Rows.Add(dr);
+                            intersectedPolys.Add(pg);
                         }
                     }
                 }
@@ -370,7 +368,7 @@ namespace Geospatial.GDALAssist.Vectors
 
             foreach (var f in fields)
             {
-                dt.Columns.Add(f.Key, f.Value);
+                dt.Columns.Add(f.Key, f.Value ?? typeof(object));
             }
 
 
@@ -416,11 +414,13 @@ namespace Geospatial.GDALAssist.Vectors
                 case VectorType.PolygonCollection:
                     using (var geom = ft.GetGeometryRef())
                     {
+                        if (geom == null) return null;
                         return BuildPolygonCollection(geom, prog);
                     }
                 case VectorType.Polygon:
                     using (var geom = ft.GetGeometryRef())
                     {
+                        if (geom == null) return null;
                         return BuildPolygon(geom, prog);
                     }
 
