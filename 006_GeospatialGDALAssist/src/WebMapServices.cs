@@ -48,7 +48,7 @@ public static class WebMapServices
             string[] parts = baseServerURL.Split('.');
             for (int i = 0; i < parts.Length; i++)
             {
-                if (parts[i].Substring(0, 3) == "com")
+                if (parts[i].StartsWith("com", StringComparison.Ordinal))
                 {
                     host = parts[i - 1];
                     break;
@@ -65,7 +65,7 @@ public static class WebMapServices
             string[] parts = baseServerURL.Split('.');
             for (int i = 0; i < parts.Length; i++)
             {
-                if (parts[i].Substring(0, 3) == "net")
+                if (parts[i].StartsWith("net", StringComparison.Ordinal))
                 {
                     host = parts[i - 1];
                     break;
@@ -80,7 +80,7 @@ public static class WebMapServices
             string[] parts = baseServerURL.Split('.');
             for (int i = 0; i < parts.Length; i++)
             {
-                if (parts[i].Substring(0, 3) == "org")
+                if (parts[i].StartsWith("org", StringComparison.Ordinal))
                 {
                     host = parts[i - 1];
                     break;
@@ -95,7 +95,7 @@ public static class WebMapServices
             string[] parts = baseServerURL.Split('.');
             for (int i = 0; i < parts.Length; i++)
             {
-                if (parts[i].Substring(0, 3) == "gov")
+                if (parts[i].StartsWith("gov", StringComparison.Ordinal))
                 {
                     host = parts[i - 1];
                     break;
@@ -226,7 +226,7 @@ public static class WebMapServices
                 {
                     if (!lines[i].Contains("SUBDATASET_")) continue;
                     if (useName)
-                        name = lines[i].Substring(lines[i].IndexOf("NAME=WMS:") + 5);
+                        name = lines[i].Substring(lines[i].IndexOf("NAME=WMS:") + 9);
                     if (!useName)
                         GenerateXML(BaseServerURL, lines[i].Substring(lines[i].IndexOf("DESC=") + 5), name, blockX, blockY, overwrite);
                     // Toggles between expecting a NAME line and a DESC line.
@@ -236,6 +236,8 @@ public static class WebMapServices
                 {
                     if (useName)
                         skipNextLine = true;
+                    else
+                        useName = true;
                 }
         }
     }
