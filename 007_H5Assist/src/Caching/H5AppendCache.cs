@@ -59,6 +59,8 @@ public class H5AppendCache<T> : IDisposable where T : unmanaged
 
     public void AddRow(Memory<T> data)
     {
+        lock (_lock)
+        {
         // The chunk index and local row are computed before _rowCount is incremented. With 10 rows
         // per chunk, row 23 goes to chunk 2, local row 3.
         int chunkIdx = ChunkIndex(_rowCount);
@@ -77,9 +79,10 @@ public class H5AppendCache<T> : IDisposable where T : unmanaged
             }
         }
 
-        // The count is incremented outside the lock. GetRow relies on rechecking the count under
+        // The count is incremented inside the lock with the buffer write. GetRow relies on rechecking the count under
         // the lock.
         _rowCount++;
+        }
     }
 
     private void EnsureDatasetExtents(int rowCount)
