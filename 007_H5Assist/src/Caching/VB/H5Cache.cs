@@ -319,11 +319,14 @@ namespace H5Assist.Caching.VB
         {
             // This drops every dataset registration as well as the data. Callers must call
             // EnsureDataset again before using any dataset index.
-            Cache.Clear();
-            CacheChunkLocks.Clear();
-            lock (_datasetParameters)
+            lock (Cache)
             {
-                _datasetParameters.Clear();
+                Cache.Clear();
+                CacheChunkLocks.Clear();
+                lock (_datasetParameters)
+                {
+                    _datasetParameters.Clear();
+                }
             }
             // The stored write time is refreshed so the next VerifyFileDate does not clear again
             // for the same file state.
