@@ -157,6 +157,8 @@ namespace H5Assist.Caching.VB
             // of values.
             int offset = infoRow[0];
             int numVals = infoRow[1];
+            if (numVals == 0)
+                return Array.Empty<T>();
             // This is the last value index, inclusive. For example, offset 10 with 5 values gives
             // 14.
             int finedge = offset + numVals - 1;
