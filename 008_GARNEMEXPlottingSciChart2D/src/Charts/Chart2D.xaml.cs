@@ -219,12 +219,32 @@ namespace GARNEMEX.Plotting.SciChart2D.Charts
             // Fires when the surface's RenderableSeries collection itself is replaced. Each new
             // collection then gets the CollectionChanged handler, which sets up the series added
             // to it.
-            DependencyPropertyDescriptor.FromProperty
-                (SciChartSurface.RenderableSeriesProperty, typeof(SciChartSurface)).AddValueChanged(
-                 Surface, (obj, args) => { AddRenderableSeriesListeners(); });
+            TrackRenderableSeries(true);
+            Loaded += (s, e) => TrackRenderableSeries(true);
+            Unloaded += (s, e) => TrackRenderableSeries(false);
 
             // Set last, after the modifiers, context and series listeners are in place.
             DataContext = chartViewModel;
+        }
+
+        /// <summary> Starts or stops listening for replacement of the surface's RenderableSeries.</summary>
+        /// <param name="track"> True to listen, false to stop.</param>
+        private void TrackRenderableSeries(bool track)
+        {
+            var descriptor = DependencyPropertyDescriptor.FromProperty(SciChartSurface.RenderableSeriesProperty, typeof(SciChartSurface));
+            descriptor.RemoveValueChanged(Surface, SurfaceRenderableSeriesChanged);
+            if(track)
+            {
+                descriptor.AddValueChanged(Surface, SurfaceRenderableSeriesChanged);
+            }
+        }
+
+        /// <summary> Surface renderable series property changed.</summary>
+        /// <param name="sender"> The sender.</param>
+        /// <param name="e">      Event information.</param>
+        private void SurfaceRenderableSeriesChanged(object sender, EventArgs e)
+        {
+            AddRenderableSeriesListeners();
         }
 
         /// <summary> Add listeners to the <see cref="Surface"/>'s Renderable Series.</summary>
