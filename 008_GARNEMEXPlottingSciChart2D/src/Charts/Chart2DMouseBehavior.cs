@@ -111,12 +111,12 @@ public static class Chart2DMouseBehavior
         IComparable axisValue = axis.GetDataValue(axis.IsXAxis ? position.X : position.Y);
         string result = axis.LabelProvider.FormatLabel(axisValue);
 
-        string title = axis.AxisTitle;
+        string title = axis.AxisTitle ?? "";
 
         string units = "";
         // Units are the text between the first "(" and the first ")" of the title, so "Time (s)"
         // gives "12.5 s". A ")" before the "(" makes the length negative and Substring throws. A
-        // null title also throws.
+        // null title gives no units.
         int index1 = title.IndexOf("(", System.StringComparison.Ordinal);
         int index2 = title.IndexOf(")", System.StringComparison.Ordinal);
         if ((index1 != -1) && (index2 != -1))
