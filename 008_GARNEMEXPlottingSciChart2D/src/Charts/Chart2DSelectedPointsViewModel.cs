@@ -27,10 +27,11 @@ namespace GARNEMEX.Plotting.SciChart2D.Charts
             // instance; line data is updated before listeners are notified.
             set
             {
+                Dictionary<IRenderableSeries, List<DataPoint>> source = new Dictionary<IRenderableSeries, List<DataPoint>>(value);
                 _selectedDataPoints.Clear();
-                foreach (IRenderableSeries r in value.Keys)
+                foreach (IRenderableSeries r in source.Keys)
                 {
-                    _selectedDataPoints.Add(r, value[r]);
+                    _selectedDataPoints.Add(r, source[r]);
                 }
                 UpdateSelectedPointsInLineData();
                 PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(nameof(SelectedPoints)));
