@@ -90,8 +90,7 @@ namespace GARNEMEX.Plotting.SciChart2D.Charts.Saving
         /// </summary>
         private ExportType GetExportType()
         {
-            var index = FileLocation.LastIndexOf(".") + 1;
-            var extension = FileLocation.Substring(index).ToLower();
+            var extension = Path.GetExtension(FileLocation).TrimStart('.').ToLower();
             var type = ExportType.Bitmap;
             if (extension.Equals("xps"))
             {
@@ -108,7 +107,7 @@ namespace GARNEMEX.Plotting.SciChart2D.Charts.Saving
             else
             {
                 // This changes FileLocation itself, so SaveToFile writes to the corrected path.
-                FileLocation = FileLocation.Substring(0, index) + "bmp";
+                FileLocation = Path.ChangeExtension(FileLocation, "bmp");
             }
 
             return type;
