@@ -55,12 +55,6 @@ namespace GARNEMEX.Plotting.SciChart2D.Charts.Sci.ChartAxis.Probability
                 f = (val - _min) / (_max - _min);
             }
 
-            // A fraction below 0 is shifted up by one whole viewport instead of being clamped.
-            if (f < 0.0)
-            {
-                f++; // wrap around
-            }
-
             return f * _viewportDimension + CoordinatesOffset;
         }
 
