@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Runtime.CompilerServices;
 using SciChart.Charting;
 
 namespace GARNEMEX.Plotting.SciChart2D.Charts.Sci;
@@ -10,6 +11,12 @@ public static class ThemeManagerEventHandler
     /// </summary>
     private static readonly List<WeakReference<Action<object, ThemeAppliedEventArgs>>>
         _listeners = new List<WeakReference<Action<object, ThemeAppliedEventArgs>>>();
+
+    private static readonly ConditionalWeakTable<object, List<Action<object, ThemeAppliedEventArgs>>>
+        _delegatesByTarget = new ConditionalWeakTable<object, List<Action<object, ThemeAppliedEventArgs>>>();
+
+    private static readonly List<Action<object, ThemeAppliedEventArgs>>
+        _staticDelegates = new List<Action<object, ThemeAppliedEventArgs>>();
 
     static ThemeManagerEventHandler()
     {
@@ -42,11 +49,19 @@ public static class ThemeManagerEventHandler
     }
 
     /// <summary>
-    /// Only the delegate is referenced weakly; a lambda that nothing else holds can be collected at
-    /// once and then never fire.
+    /// The delegate is kept alive for as long as its target object lives; the target itself is
+    /// referenced weakly.
     /// </summary>
     public static void AddWeakListener(Action<object, ThemeAppliedEventArgs> action)
     {
+        if (action.Target != null)
+        {
+            _delegatesByTarget.GetOrCreateValue(action.Target).Add(action);
+        }
+        else
+        {
+            _staticDelegates.Add(action);
+        }
         _listeners.Add(new WeakReference<Action<object, ThemeAppliedEventArgs>>(action));
     }
 }
