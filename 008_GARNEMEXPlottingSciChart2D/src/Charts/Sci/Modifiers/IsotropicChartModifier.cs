@@ -33,14 +33,14 @@ namespace GARNEMEX.Plotting.SciChart2D.Charts.Sci.Modifiers
             // are.
             if (_oldSize != null)
             {
-                if (_oldSize.Item2 != height)
+                if (_oldSize.Item2 != height && _oldSize.Item2 > 0)
                 {
                     // If height changes then adjust y-axis
                     var axesCollection = ParentSurface.YAxes;
                     AdjustAxisRange(axesCollection, _oldSize.Item2, height);
                 }
 
-                if (_oldSize.Item1 != width)
+                if (_oldSize.Item1 != width && _oldSize.Item1 > 0)
                 {
                     // If width changes then adjust x-axis
                     var axesCollection = ParentSurface.XAxes;
