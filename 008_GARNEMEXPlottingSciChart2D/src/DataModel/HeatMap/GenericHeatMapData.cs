@@ -46,6 +46,7 @@ namespace GARNEMEX.Plotting.SciChart2D.DataModel.HeatMap
                 return typeof(Z);
             }
         }
+        [XmlIgnore]
         public Z[,] ZValues
         {
             get
@@ -56,6 +57,46 @@ namespace GARNEMEX.Plotting.SciChart2D.DataModel.HeatMap
             {
                 _zValues = value;
                 NotifyPropertyChanged(nameof(ZValues));
+            }
+        }
+        /// <summary>
+        /// Row-by-row view of ZValues that XmlSerializer can write and read.
+        /// </summary>
+        [XmlArray("ZValues")]
+        public Z[][] ZValuesRows
+        {
+            get
+            {
+                if (_zValues == null)
+                    return null;
+                int rowCount = _zValues.GetLength(0);
+                int colCount = _zValues.GetLength(1);
+                Z[][] rows = new Z[rowCount][];
+                for (int i = 0; i < rowCount; i++)
+                {
+                    rows[i] = new Z[colCount];
+                    for (int j = 0; j < colCount; j++)
+                        rows[i][j] = _zValues[i, j];
+                }
+                return rows;
+            }
+            set
+            {
+                if (value == null)
+                {
+                    ZValues = null;
+                    return;
+                }
+                int colCount = value.Length > 0 && value[0] != null ? value[0].Length : 0;
+                Z[,] grid = new Z[value.Length, colCount];
+                for (int i = 0; i < value.Length; i++)
+                {
+                    if (value[i] == null)
+                        continue;
+                    for (int j = 0; j < colCount && j < value[i].Length; j++)
+                        grid[i, j] = value[i][j];
+                }
+                ZValues = grid;
             }
         }
         /// <summary>
