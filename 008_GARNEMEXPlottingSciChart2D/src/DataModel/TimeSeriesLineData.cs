@@ -17,6 +17,19 @@ namespace GARNEMEX.Plotting.SciChart2D.DataModel
         private TimeZoneInfoContainer InfoContainer { get; } = new TimeZoneInfoContainer();
 
         /// <summary>
+        /// Id of the zone as written to XML; setting it resolves the zone through the container.
+        /// </summary>
+        public string TimeZoneId
+        {
+            get { return InfoContainer.TimeZoneId; }
+            set
+            {
+                InfoContainer.TimeZoneId = value;
+                NotifyPropertyChanged(nameof(TimeZone));
+            }
+        }
+
+        /// <summary>
         /// Excluded from XML because the container's TimeZoneId carries the zone instead.
         /// </summary>
         [XmlIgnore]
