@@ -293,10 +293,9 @@ namespace GARNEMEX.Plotting.SciChart2D.Editors.Data
                             newCells.Add(cellInfo);
                         }
                     }
-                    // index only moves on for series that have selected indices, so a series whose
-                    // SelectedIndices is null shifts every later series down one position.
-                    index++;
                 }
+                // index moves on for every series, so it stays in step with the series list.
+                index++;
             }
             _selectingRows = true;
             Table.SelectedCells.Clear();
@@ -321,11 +320,11 @@ namespace GARNEMEX.Plotting.SciChart2D.Editors.Data
         /// <param name="addedLines"></param>
         private void BuildRowModels(IEnumerable<SciLineData> addedLines)
         {
-            // Rows are shared by all series, so the row count becomes the longest XArray among the
-            // series passed in; for example, lengths of 10 and 25 give 25 rows.
+            // Rows are shared by all series, so the row count becomes the longest XArray among all
+            // stored series; for example, lengths of 10 and 25 give 25 rows.
             int currentCount = RowModel.Count;
             int maxCount = 0;
-            foreach (SciLineData lineData in addedLines)
+            foreach (SciLineData lineData in _lineData)
             {
                 int lineCount = lineData.XArray.Length;
                 maxCount = Math.Max(maxCount, lineCount);
@@ -374,10 +373,13 @@ namespace GARNEMEX.Plotting.SciChart2D.Editors.Data
             List<DataGridColumn> newColumns = new List<DataGridColumn>();
 
             // The ordinate column goes straight into the collection, so it is always display index
-            // 0, ahead of the meta data and series columns added below.
-            ColumnCollection.Add(ChartColumnFactory.BuildNumberColumn());
+            // 0, ahead of the meta data and series columns added below. Both are added only once.
+            if (ColumnCollection.Count == 0)
+            {
+                ColumnCollection.Add(ChartColumnFactory.BuildNumberColumn());
 
-            newColumns.AddRange(ChartColumnFactory.BuildColumns(_metaData, this));
+                newColumns.AddRange(ChartColumnFactory.BuildColumns(_metaData, this));
+            }
 
             foreach (SciLineData data in lineData)
             {
@@ -423,9 +425,8 @@ namespace GARNEMEX.Plotting.SciChart2D.Editors.Data
             {
                 if (dataGridCellInfo.Item is Row2DViewModel viewModel)
                 {
-                    // The series index comes from the arithmetic in
-                    // ConvertDisplayIndexToLineDataIndex; cells whose result falls outside the
-                    // series list are dropped.
+                    // The series index comes from ConvertDisplayIndexToLineDataIndex; cells whose
+                    // result falls outside the series list are dropped.
                     int index = ConvertDisplayIndexToLineDataIndex(dataGridCellInfo.Column.DisplayIndex);
                     if (index >= 0 && index < _lineData.Count)
                     {
@@ -478,22 +479,21 @@ namespace GARNEMEX.Plotting.SciChart2D.Editors.Data
                 // for layout want 1 not 0 if x collapsed
                 if (CollapseXAxis)
                 {
-                    // When the X axis is collapsed every series shares the X column at display
-                    // index 1, right after the ordinate column.
-                    xIndex = 1;
+                    // When the X axis is collapsed every series shares the X column right after
+                    // the ordinate and meta data columns.
+                    xIndex = 1 + _metaData.Count;
                 }
 
                 foreach (DataGridColumn columns in ColumnCollection)
                 {
                     // Columns are found by matching header text of series name, newline, axis
-                    // name, so a header that differs from that format, such as one with units
-                    // added, leaves the index at its default of 0.
+                    // name with units; when no header matches, the index stays at its default of 0.
                     if (!CollapseXAxis &&
-                        columns.Header.ToString().Equals(lineData.SeriesName + Environment.NewLine + lineData.XAxisName))
+                        columns.Header.ToString().Equals(lineData.SeriesName + Environment.NewLine + lineData.GetAxisNameWithUnits(Axis.X)))
                     {
                         xIndex = index;
                     }
-                    else if (columns.Header.ToString().Equals(lineData.SeriesName + Environment.NewLine + lineData.YAxisName))
+                    else if (columns.Header.ToString().Equals(lineData.SeriesName + Environment.NewLine + lineData.GetAxisNameWithUnits(Axis.Y)))
                     {
                         yIndex = index;
                     }
@@ -505,7 +505,7 @@ namespace GARNEMEX.Plotting.SciChart2D.Editors.Data
                 returnArray[1] = yIndex;
                 if (lineData.HasZAxis)
                 {
-                    returnArray[2] = yIndex + 1;
+                    returnArray[2] = yIndex;
                 }
             }
             return returnArray;
@@ -518,13 +518,17 @@ namespace GARNEMEX.Plotting.SciChart2D.Editors.Data
         /// <returns></returns>
         private int ConvertDisplayIndexToLineDataIndex(int displayIndex)
         {
-            // Takes away the ordinate column and then assumes two columns (X and Y) per series;
-            // for example, display index 3 gives (3 - 1) / 2 = 1, and index 0 gives -1.
-            int i = displayIndex - 1;
-            if (i > -1)
+            // Finds the shown series whose columns include the display index; a column belonging
+            // to no shown series gives -1.
+            int i = -1;
+            for (int j = 0; j < _lineData.Count; j++)
             {
-                // normal X, Y
-                i /= 2;
+                int[] displayIndices = ConvertLineDataIndexToDisplayIndex(j);
+                if (_lineData[j].ShowInTable == true && displayIndices != null && displayIndices.Contains(displayIndex))
+                {
+                    i = j;
+                    break;
+                }
             }
 
             return i;
