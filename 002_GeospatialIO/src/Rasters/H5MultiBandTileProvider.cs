@@ -59,6 +59,7 @@ namespace Geospatial.IO.Rasters
             var sor = TryInitBandedInternal(result, hwrap, datasetName);
             if (!sor.Result)
             {
+                Release(result);
                 result = null;
                 return sor;
             }
@@ -67,6 +68,7 @@ namespace Geospatial.IO.Rasters
             // read from the opened dataset.
             if (!result._isTiled)
             {
+                Release(result);
                 result = null;
                 return OperationResult.Fail("Not a tiled data source.");
             }
@@ -75,11 +77,23 @@ namespace Geospatial.IO.Rasters
             // alone.
             if (!result.BlockSize.IsSquare())
             {
+                Release(result);
                 result = null;
                 return OperationResult.Fail("Tiling scheme isn't square.");
             }
 
             return OperationResult.Success();
+        }
+
+        /// <summary>
+        /// A provider that failed to open is dropped, so its dataset handles are released here and
+        /// its finalizer is suppressed; that finalizer would dispose the caller's file wrapper.
+        /// </summary>
+        private static void Release(H5MultiBandTileProvider<T> item)
+        {
+            item._vertDset?.Dispose();
+            item._hzDset?.Dispose();
+            GC.SuppressFinalize(item);
         }
         #endregion
 
