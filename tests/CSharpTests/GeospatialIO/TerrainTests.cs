@@ -49,4 +49,48 @@ public class TerrainTests : IDisposable
 		hr.ReadDataset(Terrain.GetStitchesName(), ref stitches);
 		Assert.Equal(new[] { 1021, 4999, 101, 1023, 4999, 101.1, 2 }, Enumerable.Range(0, 7).Select(k => Math.Round(stitches[0, k], 3)));
 	}
+
+	// A tiff of 16 by 16 tiles whose every tile cell, padding included, holds value(row, col).
+	private string WriteTif(string name, int cols, int rows, Func<int, int, float> value)
+	{
+		var tif = Path.Combine(_dir, name);
+		using var w = new FloatTiffWriter(tif, cols, rows, true, new TiffMetadata<float>(-9999f, RoundTo.NoRounding) { TileWidth = 16, TileHeight = 16 });
+		w.SetGeoLocation(1000, 5000, 2);
+		int tilesWide = (cols + 15) / 16, tilesTall = (rows + 15) / 16;
+		for (var t = 0; t < tilesWide * tilesTall; t++)
+		{
+			var tile = new float[16 * 16];
+			for (var i = 0; i < tile.Length; i++)
+				tile[i] = value(t / tilesWide * 16 + i / 16, t % tilesWide * 16 + i % 16);
+			w.WriteTile(t, tile);
+		}
+		return tif;
+	}
+
+	private byte[,] GenerateMask(string tif)
+	{
+		var hdf = Path.Combine(_dir, Path.GetFileNameWithoutExtension(tif) + ".hdf");
+		Terrain.GenerateTerrain(hdf, new List<string> { tif }, null, false);
+		using var hr = new H5Reader(hdf);
+		byte[,] mask = null;
+		hr.ReadDataset(Terrain.GetMaskName(tif, 0), ref mask);
+		return mask;
+	}
+
+	[Fact]
+	public void OnePaddingColumnAndRowStayOutOfTheMask()
+	{
+		// 15 x 15 cells in one 16 x 16 tile: render blocks need both neighbours inside, so 14 x 14 are drawn.
+		var mask = GenerateMask(WriteTif("pad.tif", 15, 15, (r, c) => 100));
+		Assert.Equal(14 * 14, mask.Cast<byte>().Count(b => b != 0));
+	}
+
+	[Fact]
+	public void AllDataTileBesideAnEmptyTileMarksItsEdge()
+	{
+		// 4 x 4 tiles with the first tile column empty: tile 5 is all data, and so are the tiles
+		// above, right and below it, but its left column borders no data.
+		var mask = GenerateMask(WriteTif("gap.tif", 64, 64, (r, c) => c < 16 ? -9999f : 100));
+		Assert.All(Enumerable.Range(0, 16), j => Assert.Equal((int)MaskGen_Edge.PERIMETER_L, mask[5, j * 16] & (int)MaskGen_Edge.PERIMETER_L));
+	}
 }
