@@ -92,4 +92,19 @@ public class ShapefileTests : IDisposable
 		Assert.Null(pts);
 		Assert.False(ShapefileWriter.TryParseShapefileHeader(ShapefileWriter.DBFFilename(shp), out _).Result);
 	}
+
+	[Fact]
+	public void PolylineZValuesAreReadAfterTheirRange()
+	{
+		var json = Path.Combine(_dir, "z.geojson");
+		File.WriteAllText(json, """
+			{"type":"FeatureCollection","features":[
+			{"type":"Feature","properties":{},"geometry":{"type":"LineString","coordinates":[[0,0,5],[10,0,7],[20,0,6]]}}]}
+			""");
+		var shp = Path.Combine(_dir, "z.shp");
+		GdalInputs.Run("ogr2ogr", "-f \"ESRI Shapefile\" \"" + shp + "\" \"" + json + "\"");
+
+		Assert.True(ShapefileWriter.TryReadShapefile(shp, out PolylineFeatureCollection read).Result);
+		Assert.Equal(new double[] { 5, 7, 6 }, Assert.Single(read).Z);
+	}
 }
