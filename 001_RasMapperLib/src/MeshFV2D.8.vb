@@ -259,7 +259,7 @@ Partial Public Class MeshFV2D
                                                         {"Face Index", "Orientation: '1' means face points toward this facepoint, '-1' means face points away from this facepoint"})
                 For ifp = 0 To FacePoints.Count - 1
                     Dim fplist = faro(ifp)
-                    fw.AddRow(vw.RowsWritten, fplist.Count)
+                    Dim startRow As Integer = vw.RowsWritten
 
                     'need to get something w/ index of cell in GDAL order for the following code to work
                     Dim cellorder = GetCellsAroundFacepoint(ifp)
@@ -268,13 +268,13 @@ Partial Public Class MeshFV2D
 
                     For Each cell As Integer In cellorder
                         ' The loop stops at the first cell with no counter-clockwise face, so
-                        ' fewer value rows than fplist.Count may follow this face point's info
-                        ' row.
+                        ' the info row written after it counts the value rows actually added.
                         Dim faidx As Integer = FaceCCWOfCell(ifp, cell)  'found
                         If faidx = -1 Then Exit For
                         Dim sidx As Integer = fplist.FirstIndexOf(Function(x) x.faceIndex = faidx)
                         vw.AddRow(faidx, fplist(sidx).faceOrientation)
                     Next
+                    fw.AddRow(startRow, vw.RowsWritten - startRow)
 
                     ' This rewrites FacePoints(ifp).Faces in the sorted and rotated order, so
                     ' saving also changes the mesh in memory. The new array takes the old Faces
