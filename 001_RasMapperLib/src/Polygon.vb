@@ -1181,9 +1181,9 @@ Public Class Polygon
 				LastValidIndex = 0
 				Return
 			End If
-			' A value above the current largest is appended only while there is room; in a full
+			' A value at or above the current largest is appended only while there is room; in a full
 			' queue it is dropped, and the point comes back only through Regenerate.
-			If value > Values(LastValidIndex) Then
+			If value >= Values(LastValidIndex) Then
 				If LastValidIndex <> Values.Count - 1 Then
 					LastValidIndex += 1
 					Indexes(LastValidIndex) = idx
