@@ -579,8 +579,7 @@ Public Class SpatialIndex(Of T)
         partiallyCoveredBins = New List(Of Integer)
         Dim ext = pgon.ComputeExtent
         ext = ext.Extend(buffer)     'we want to know which bins are partially covered within a buffer around the polygon
-        ' The buffer only decides whether any bins are reported. Classification then covers the
-        ' whole grid, not just the extent.
+        ' Classification covers the whole grid, not just the extent.
         If _raster.Overlaps(ext.MinX, ext.MaxX, ext.MinY, ext.MaxY) Then
             Dim sic As New SpatialIndex(Of Integer)(Raster)
             For s = 0 To pgon.SegmentCount - 1
@@ -594,7 +593,11 @@ Public Class SpatialIndex(Of T)
                     Dim cellCenter = sic.Raster.CellCenter(i)
                     ' A cell crossed by no polygon edge is either wholly inside or wholly outside,
                     ' so testing its center is enough.
-                    If tin.ContainsPoint(cellCenter) Then completelyCoveredBins.Add(i)  'bin is empty, so if it is contained in polygon, add it as completely covered
+                    If tin.ContainsPoint(cellCenter) Then
+                        completelyCoveredBins.Add(i)  'bin is empty, so if it is contained in polygon, add it as completely covered
+                    ElseIf buffer > 0 AndAlso sic.GetElements(cellCenter.X, cellCenter.Y, sic.Raster.CellSize / 2 + buffer, False).Count > 0 Then
+                        partiallyCoveredBins.Add(i)  'outside the polygon but within the buffer of an edge
+                    End If
                 End If
             Next
 
@@ -651,8 +654,9 @@ Public Class SpatialIndex(Of T)
     End Sub
 
     Public Function TryMoveWithResize(ByVal prevPt As PointM, ByVal newPt As PointM, ByVal key As T) As Boolean
-        ' The key is removed before the resize is tried. If the resize fails, the key is no longer
-        ' in the index and False is returned.
+        ' The resize is tried before the key is removed. If the resize fails, the key stays in the
+        ' index and False is returned.
+        If Not Resize(newPt.X, newPt.Y) Then Return False
         _bins(_raster.CellIndex(prevPt)).Remove(key)
         Return TryAddWithResize(newPt, key)
     End Function
