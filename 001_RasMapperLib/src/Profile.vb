@@ -97,7 +97,8 @@ Public Class Profile
                     Dim y As Single = Me(i - 1).Y + (dy / dx) * (minX - Me(i - 1).X)
 
                     profile.Add(minX, y)
-                ElseIf Me(i).X >= minX AndAlso Me(i).X <= maxX Then
+                End If
+                If Me(i).X >= minX AndAlso Me(i).X <= maxX Then
                     ' Point is in range, add it.
                     profile.Add(Me(i))
                 ElseIf Me(i).X > maxX Then
@@ -1128,6 +1129,7 @@ Public Class Profile
             For i As Integer = 1 To cloneProfile.Count - 1
                 If areas(i) < areas(lowestAindex) Then lowestAindex = i
             Next
+            If areas(lowestAindex) = Double.MaxValue Then Exit While
             cloneProfile.RemoveAt(lowestAindex)
             areas.RemoveAt(lowestAindex)
             ' Neighbours already pinned at Double.MaxValue keep that value; only the others are
