@@ -50,4 +50,27 @@ public class ProfileAndRasterizeTests
 		Assert.Contains(raster.CellIndex(new Point(5.5, 3.5)), partial);
 		Assert.DoesNotContain(raster.CellIndex(new Point(7.5, 3.5)), partial);
 	}
+
+	[Fact]
+	public void StationProfileCopiesInRangePointsAndExtrapolatesAlongTheEndSegments()
+	{
+		var profile = new StationElevationProfile();
+		profile.Add(0, 10);
+		profile.Add(10, 20);
+		profile.Add(20, 0);
+
+		var copy = new StationElevationProfile();
+		Assert.True(profile.CopyRange(4, 15, copy));
+		Assert.Equal(new[] { 4d, 10, 15 }, copy.Stations);
+		Assert.Equal(new[] { 14d, 20, 10 }, copy.Values);
+
+		// Both ends fall on the first segment.
+		var inner = new StationElevationProfile();
+		profile.CopyRange(2, 8, inner);
+		Assert.Equal(new[] { 2d, 8 }, inner.Stations);
+
+		profile.ExtrapolationBehavior = ExtrapolationBehavior.ExtrapolateNearestSegment;
+		Assert.Equal(5, profile.Sample(-5), 9);
+		Assert.Equal(-10, profile.Sample(25), 9);
+	}
 }

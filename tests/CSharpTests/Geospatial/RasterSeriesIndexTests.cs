@@ -88,6 +88,23 @@ public class RasterSeriesIndexTests
 		for (int i = 0; i < pts.Count; i++) tree.Insert(pts[i].X, pts[i].Y, i);
 		Assert.Equal(1, tree.QueryRectangleValueCount(4, 4, 6, 6));
 	}
+
+	[Fact]
+	public void SpatialIndexKeepsAKeyWhoseMoveIsRefused()
+	{
+		var index = new SpatialIndex<int>(new Extent(0, 10, 0, 10), 4);
+		index.Add(new Point(1, 1), 7);
+		Assert.False(index.TryMoveWithResize(new Point(1, 1), new Point(1000, 1000), 7));
+		Assert.Contains(7, index.GetElements(new Point(1, 1)));
+	}
+
+	[Fact]
+	public void PriorityQueueKeepsAValueEqualToTheLargest()
+	{
+		var queue = new PseudoPriorityQueue(new List<double> { 1, 2, 2 });
+		Assert.Equal(2, queue.LastValidIndex);
+		Assert.Equal(new[] { 1d, 2, 2 }, queue.Values.Take(3));
+	}
 }
 
 public class GaugeInterpolationTests

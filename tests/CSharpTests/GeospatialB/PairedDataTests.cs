@@ -50,4 +50,27 @@ public class PairedDataTests
 		vs.Sample(new[] { H(1), H(5) }, out var xs, out _);
 		Assert.Equal(new[] { 2d, 0 }, xs);
 	}
+
+	[Fact]
+	public void AccumulatedSeriesResampleFromTheFirstNewTimeAndCloneKeepsTheTotals()
+	{
+		var cum = new CumulativeTimeSeries(new[] { H(0), H(1), H(3) }, new[] { 10d, 14, 18 });
+		Assert.Equal(new[] { 10d, 14, 18 }, ((IAccumulatedTimeSeries)cum).Clone().AccumulatedValues);
+		Assert.Equal(new[] { 0d, 4 }, cum.Resample(new[] { H(1), H(3) }).Values);
+
+		// Per-period amounts 0, 4, 4 accumulate to 0, 4, 8.
+		var period = new PeriodCumulativeTimeSeries(new[] { H(0), H(1), H(3) }, new[] { 0d, 4, 4 });
+		Assert.Equal(new[] { 0d, 4 }, period.Resample(new[] { H(1), H(3) }).Values);
+	}
+
+	[Fact]
+	public void AccumulationWeightsOfAWindowInsideOneStepCoverOnlyTheWindow()
+	{
+		// The window 0.5 h to 1.5 h lies inside the step from 0 h to 2 h.
+		var rate = new TimestepCollection(new[] { H(0), H(2) }, TimeSeriesDataType.Rate);
+		Assert.Equal(1, rate.GetAccumulationWeights(H(0.5), H(1.5)).Where(w => w.Index == 1).Sum(w => w.Weight), 9);
+
+		var delta = new TimestepCollection(new[] { H(0), H(2) }, TimeSeriesDataType.Delta);
+		Assert.Equal(0.5, delta.GetAccumulationWeights(H(0.5), H(1.5)).Where(w => w.Index == 1).Sum(w => w.Weight), 9);
+	}
 }

@@ -60,4 +60,14 @@ public class TransformerAndVelocityFieldTests
 		Assert.True(euler.DistanceTo(new Point(0, 0)) > 1.005);
 		Assert.Equal(1, rk2.DistanceTo(new Point(0, 0)), 3);
 	}
+
+	[Fact]
+	public void CircularFieldTurnsAboutAnOffCentre()
+	{
+		// Speed equals the radius, so a quarter turn takes pi/2 whatever the radius; the turn is clockwise.
+		var field = new CircularStaticVelocityField(new Point(5, 5));
+		var end = field.GetPosition(new Point(7, 5), (float)(Math.PI / 2));
+		Assert.Equal(5, end.X, 4);
+		Assert.Equal(3, end.Y, 4);
+	}
 }
