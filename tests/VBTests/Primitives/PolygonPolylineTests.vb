@@ -37,6 +37,26 @@ Namespace Primitives
             Assert.Equal({1}, found.ToArray())
         End Sub
 
+        <Fact>
+        Public Sub SpatialIndexKeepsAKeyWhoseMoveIsRefused()
+            Dim idx As New SpatialIndex(Of Integer)(New Extent(10, 0, 10, 0), 4)
+            idx.Add(1, 1, 7)
+            Assert.False(idx.TryMoveWithResize(New PointM(1, 1), New PointM(1000, 1000), 7))
+            Assert.Contains(7, idx.GetElements(New PointM(1, 1)))
+        End Sub
+
+        <Fact>
+        Public Sub ProfileCopyRangeKeepsInRangePointsAfterAnEntryPoint()
+            Dim pf As New Profile()
+            pf.Add(0.0, 10.0)
+            pf.Add(10.0, 20.0)
+            pf.Add(20.0, 0.0)
+            Dim copy As New Profile()
+            Assert.True(pf.CopyRange(4, 15, copy))
+            Assert.Equal({4.0F, 10.0F, 15.0F}, copy.Select(Function(p) p.X).ToArray())
+            Assert.Equal({14.0F, 20.0F, 10.0F}, copy.Select(Function(p) p.Y).ToArray())
+        End Sub
+
     End Class
 
 End Namespace
