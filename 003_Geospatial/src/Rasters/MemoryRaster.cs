@@ -72,7 +72,7 @@ namespace Geospatial.Rasters
             // overload throws for other struct types. A T[,] is stored row by row, so the flat
             // buffer keeps row-then-column order. For example, a 3x4 float grid copies 12 * 4 = 48
             // bytes.
-            Buffer.BlockCopy(data, 0, _data, 0, data.Length * Marshal.SizeOf<T>());
+            Buffer.BlockCopy(data, 0, _data, 0, data.Length * System.Runtime.CompilerServices.Unsafe.SizeOf<T>());
         }
 
         /// <summary>
