@@ -105,6 +105,42 @@ public class RasterSeriesIndexTests
 		Assert.Equal(2, queue.LastValidIndex);
 		Assert.Equal(new[] { 1d, 2, 2 }, queue.Values.Take(3));
 	}
+
+	[Fact]
+	public void HistogramCountsEveryTileByCellArea()
+	{
+		// Two 2 x 2 tiles of 10 m cells: the left tile holds 1, the right one 3.
+		var world = new RasterDefinition(new Point(0, 20), 10, 2, 4);
+		var tiles = new MemoryTileProvider(world, world.TiledRaster(2), 2);
+		tiles.SetTile(0, 0, new float[] { 1, 1, 1, 1 });
+		tiles.SetTile(0, 1, new float[] { 3, 3, 3, 3 });
+		var fromTiles = Histogram.ComputeFrom(tiles, 2);
+		Assert.Equal(new[] { 400.0, 400.0 }, fromTiles.BinArea);
+
+		// Resampled at 10 m, each of the four cells adds 100 square metres.
+		var surface = new FunctionalResampler<float>(new Extent(0, 20, 0, 20), -9999f, p => p.X < 10 ? 1f : 3f);
+		var resampled = Histogram.ComputeFrom(surface, 10.0, 2);
+		Assert.Equal(new[] { 200.0, 200.0 }, resampled.BinArea);
+	}
+
+	[Fact]
+	public unsafe void SummedAreaTableWindowsAreCentredOnTheirRow()
+	{
+		// One column, rows 1, 2, 3 (then 1, no-data, 3), radius 1: the window of row y spans rows
+		// y - 1 .. y + 1, edges repeated, and three padded columns.
+		float[] rows = { 1, 2, 3 };
+		float[] withGap = { 1, -9999, 3 };
+		double[,] sat, satGap;
+		int[,] invalid;
+		fixed (float* p = rows) global::Geospatial.Rasters.Convolution.Convolution.SummedAreaTable(p, 1, 3, 1, out sat);
+		fixed (float* p = withGap) global::Geospatial.Rasters.Convolution.Convolution.SummedAreaTable(p, 1, 3, 1, out satGap, out invalid);
+
+		double Window(double[,] t, int y) => t[y + 3, 3] - t[y, 3] - t[y + 3, 0] + t[y, 0];
+		Assert.Equal(new[] { 12.0, 18.0, 24.0 }, new[] { Window(sat, 0), Window(sat, 1), Window(sat, 2) });
+		// Row 2's window holds no-data, 3 and 3 in each column.
+		Assert.Equal(18.0, Window(satGap, 2));
+		Assert.Equal(3, invalid[5, 3] - invalid[2, 3] - invalid[5, 0] + invalid[2, 0]);
+	}
 }
 
 public class GaugeInterpolationTests
