@@ -1,3 +1,4 @@
+using System.Globalization;
 using Geospatial.Vectors;
 using Geospatial.Vectors.Topology;
 using Topo = Geospatial.Vectors.Topology.Topology;
@@ -6,8 +7,9 @@ namespace CSharpTests.GeospatialT;
 
 public class TopologyTests
 {
-	// Two squares side by side sharing the arc x = 10; one control point in each.
-	private static Topo TwoSquares()
+	// Two squares side by side sharing the arc x = 10; one control point in each, or only in the
+	// left one.
+	private static Topo TwoSquares(bool rightControlPoint = true)
 	{
 		var topo = new Topo();
 		foreach (var (x, y) in new[] { (0, 0), (10, 0), (20, 0), (20, 10), (10, 10), (0, 10) })
@@ -15,7 +17,7 @@ public class TopologyTests
 		topo.AddArc(0, 1); topo.AddArc(1, 2); topo.AddArc(2, 3); topo.AddArc(3, 4);
 		topo.AddArc(4, 5); topo.AddArc(5, 0); topo.AddArc(1, 4);
 		topo.AddRegionControlPoint(new Point(5, 5));
-		topo.AddRegionControlPoint(new Point(15, 5));
+		if (rightControlPoint) topo.AddRegionControlPoint(new Point(15, 5));
 		return topo;
 	}
 
@@ -83,6 +85,78 @@ public class TopologyTests
 		Assert.Contains(messages, m => m is "Arc 6 intersects arc 7." or "Arc 7 intersects arc 6.");
 		Assert.Contains("Node 0 is coincident with node 8.", messages);
 		Assert.Contains(messages, m => m is "Arc 0 overlaps Arc 8." or "Arc 8 overlaps Arc 0.");
+	}
+
+	[Fact]
+	public void FillingARegionWithoutAControlPointAddsOneAndReportsIt()
+	{
+		var topo = TwoSquares(rightControlPoint: false);
+		topo.Complete();
+		int right = Enumerable.Range(0, 2).Single(r => topo.CompletedRegions[r].ControlPointIndex < 0);
+
+		topo.FillRegionsWithNoControlPoints(out var added);
+
+		Assert.Equal(new[] { 1 }, added);
+		Assert.Equal(new[] { 1 }, topo.CompletedRegions[right].ControlPointIndices);
+	}
+
+	[Fact]
+	public void CloneFindsItsRegionsAndTheirPolygons()
+	{
+		var topo = TwoSquares();
+		Assert.True(topo.Complete().Result);
+		// A target that already cached the polygon of its own, larger region 0.
+		var target = new Topo();
+		foreach (var (x, y) in new[] { (0, 0), (50, 0), (50, 50), (0, 50) })
+			target.AddNode(x, y);
+		target.AddArc(0, 1); target.AddArc(1, 2); target.AddArc(2, 3); target.AddArc(3, 0);
+		target.AddRegionControlPoint(new Point(25, 25));
+		Assert.True(target.Complete().Result);
+		Assert.Equal(2500, Math.Abs(target.GetRegionOuterRingPolygon(0).Area), 6);
+
+		foreach (var clone in new[] { topo.Clone(), topo.Clone(target) })
+		{
+			Assert.True(clone.HitTestRegion(new Point(15, 2), out _, out int rgn));
+			Assert.Equal(100, Math.Abs(clone.GetRegionOuterRingPolygon(0).Area), 6);
+			Assert.True(clone.GetRegionOuterRingPolygon(rgn).Contains(new Point(15, 2)));
+		}
+	}
+
+	[Fact]
+	public void MeshMetadataOfARegionWithoutAControlPointReadsBack()
+	{
+		var topo = TwoSquares(rightControlPoint: false);
+		topo.Complete();
+		topo.EnsureMeshMetadataColumns();
+		topo.SetControlPointData(0, PatchType.Quad, SizeFunction.Constant, 2f);
+		var stream = new MemoryStream();
+		topo.StreamOut(new BinaryWriter(stream));
+
+		var copy = new Topo();
+		stream.Position = 0;
+		copy.StreamIn(new BinaryReader(stream));
+
+		Assert.Equal(2, copy.CompletedRegions.Count);
+		int left = Enumerable.Range(0, 2).Single(r => copy.CompletedRegions[r].ControlPointIndex == 0);
+		Assert.Equal(PatchType.Quad, copy.GetRegionData(left).PatchType);
+	}
+
+	[Fact]
+	public void RecipeNumbersReadTheSameInEveryCultureAndAMissingValueFails()
+	{
+		var culture = CultureInfo.CurrentCulture;
+		try
+		{
+			CultureInfo.CurrentCulture = new CultureInfo("de-DE");
+			Assert.True(TopologyRecipe.TryParse("Merge(threshold=0.75)", out TopologyRecipe recipe));
+			Assert.Equal(0.75, Assert.IsType<MergeStep>(Assert.Single(recipe.Steps)).threshold);
+		}
+		finally
+		{
+			CultureInfo.CurrentCulture = culture;
+		}
+		Assert.False(TopologyRecipe.TryParse("Merge(threshold=)", out TopologyRecipe bad));
+		Assert.False(bad.Valid);
 	}
 
 	[Fact]
