@@ -1,3 +1,4 @@
+using System.Text.Json;
 using Geospatial.Vectors;
 using Geospatial.Vectors.MeshTopology;
 using Geospatial.Vectors.Topology;
@@ -78,6 +79,36 @@ public class SlidingMeshTests
 		new MeshSmoother(mesh, mesh.InternalNodes()).Optimize(1);
 
 		Assert.Equal(new Point(10, 10), mesh.NodePoints[centre]);
+	}
+
+	[Fact]
+	public void AMeshWithFreeNodesReadsBackFromJson()
+	{
+		var dm = new DynamicMesh();
+		dm.AddCartesian(3, 3, new Point(0, 0), new Point(20, 20));
+		var mesh = new SlidingMesh(dm);
+		var json = JsonSerializer.Serialize(mesh.SimpleRepr());
+
+		var copy = new SlidingMesh();
+		copy.UpdateFromJson(JsonSerializer.Deserialize<Dictionary<string, JsonElement>>(json)!);
+
+		Assert.Equal(mesh.NodeCount, copy.NodeCount);
+		Assert.All(Enumerable.Range(0, copy.NodeCount), n => Assert.True(copy.NodePointOnConstraint[n].IsNull()));
+		Assert.Equal(400, copy.CellIterator().Sum(copy.CellSimpleArea), 9);
+	}
+
+	[Fact]
+	public void LineSearchReturnsTheInteriorMinimumNearABound()
+	{
+		// The walk from the start ends its bracket on a bound, then the golden-section search finds
+		// the lower value just inside it.
+		foreach (var min in new[] { 0.0006, 0.9994 })
+		{
+			var search = new UnivariateMinimizer(x => Math.Abs(x - min), 0.5, 0, 1);
+			Assert.True(search.Minimize(out double x));
+			Assert.InRange(search.fOpt, 0, 1e-4);
+			Assert.Equal(Math.Abs(x - min), search.fOpt);
+		}
 	}
 
 	[Fact]

@@ -67,6 +67,18 @@ public class TopologyMeshTests
 	}
 
 	[Fact]
+	public void AnArcWithAnInvalidSizeIsReportedAndTheRunCarriesOn()
+	{
+		var topo = Square(PatchType.TrianglePaver);
+		topo.SetArcConstantSize(0, 0f);
+
+		var res = topo.BuildConceptualMesh(out ConceptualMesh _, out Mesh _);
+
+		Assert.False(res.Success);
+		Assert.Contains("Arc has invalid Constant Size property.", res.GetDiagnosticString());
+	}
+
+	[Fact]
 	public void MultipointConflictsOfAQuadPatchAreClearedAndMeshedAgain()
 	{
 		var topo = Square(PatchType.Quad, multipointPrecision: 2f);
