@@ -635,6 +635,8 @@ EndFunctionWithError:
                         maxArea = areaNew
                     End If
                 Next
+                cellPoints.RemoveAt(fpIdxPerimeterInCellsIdx)
+                cellPoints(cellPoints.Count - 1) = cellPoints(0)
             Next
 
             ' A split is only accepted if the best candidate raises the area to at least 1.2 times
