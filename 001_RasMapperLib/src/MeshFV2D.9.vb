@@ -417,9 +417,10 @@ Partial Public Class MeshFV2D
         If allDry Then Return fpDVs
         'Make a copy since we'll be updating it
         Dim facepointDVRegression As New PlanarRegressionZ(facePt.Point)
-        ' One regression object is shared by all local faces. Each later entry of fpDVs therefore
-        ' also includes the points added for earlier faces.
+        ' One regression object is shared by all local faces and cleared for each, so every entry
+        ' of fpDVs is fitted to its own arc only.
         For f = 0 To facePt.Faces.Count - 1
+            facepointDVRegression.Clear()
 
             Dim ccwFaceLocalIdx As Integer
             Dim cwFaceLocalIdx As Integer
@@ -448,7 +449,7 @@ Partial Public Class MeshFV2D
 
 
             ' Each entry is the fitted plane evaluated at the face point location, using the
-            ' points added so far.
+            ' points of this arc.
             fpDVs(f) = facepointDVRegression.SolveZ()
         Next
 
