@@ -65,4 +65,54 @@ public class VectorAndTinTests
 		double area = Enumerable.Range(0, mesh.NonVirtualCellCount).Sum(c => mesh.CellPolygonArea(c));
 		Assert.Equal(900, area, 3);
 	}
+
+	[Fact]
+	public void PointCollectionKeepsEachZWithItsPointOnRemoveAndInsert()
+	{
+		var pc = new PointCollection(new[] { new Point(0, 0), new Point(1, 0), new Point(2, 0), new Point(3, 0) }, new[] { 10.0, 11.0, 12.0, 13.0 });
+		pc.RemovePoints(new[] { false, true, false, false });
+		Assert.Equal(new[] { 10.0, 12.0, 13.0 }, pc.Z);
+
+		pc.Insert(1, new Point(1, 0));
+		Assert.Equal(4, pc.Z.Count);
+		Assert.Equal(new[] { 12.0, 13.0 }, pc.Z.Skip(2));
+	}
+
+	[Fact]
+	public void PointsAtDistancesStopAfterTheLastDistance()
+	{
+		var line = new Polyline(new[] { new Point(0, 0), new Point(10, 0), new Point(20, 0), new Point(30, 0) });
+		var only = Assert.Single(line.PointsAtDistancesSorted(new[] { 5.0 }));
+		Assert.Equal(5, only.Point.X, 9);
+	}
+
+	[Fact]
+	public void PolygonCountsACrossingAtAVertexOnceAndMeasuresAlongTheLine()
+	{
+		var diamond = new Polygon(new[] { new Point(2, 0), new Point(4, 2), new Point(2, 4), new Point(0, 2) });
+		Assert.True(diamond.ContainsFuzzy(2, 1));
+		Assert.True(diamond.ContainsFuzzy(2, 3));
+
+		// The line meets the left edge (stored last) at 5 and the right edge at 15.
+		var across = new Polyline(new[] { new Point(-5, 5), new Point(15, 5) });
+		var inside = Assert.Single(Square(10).GetContainedSubsegments(across));
+		Assert.Equal(5, inside.Item1, 9);
+		Assert.Equal(15, inside.Item2, 9);
+	}
+
+	[Fact]
+	public void CleanedTinKeepsEachPointsElevation()
+	{
+		double Z(double x, double y) => x + 2 * y;
+		var corners = new[] { new Point(0, 0), new Point(10, 0), new Point(10, 10), new Point(0, 10) };
+		var perimeter = new Polygon(corners, corners.Select(p => Z(p.X, p.Y)).ToList());
+		var mass = new PointCollection(new[] { new Point(4, 6), new Point(7, 3) }, new[] { Z(4, 6), Z(7, 3) });
+
+		Tin tin = new DelaunayTinFactory { KeepDeletedTriangles = false }.ComputeTIN(perimeter, null, mass);
+
+		Assert.True(tin.IsCleaned);
+		Assert.Equal(tin.Count, tin.Z.Count);
+		for (int i = 0; i < tin.Count; i++)
+			Assert.Equal(Z(tin[i].X, tin[i].Y), tin.Z[i], 6);
+	}
 }
