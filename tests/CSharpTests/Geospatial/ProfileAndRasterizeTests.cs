@@ -73,4 +73,37 @@ public class ProfileAndRasterizeTests
 		Assert.Equal(5, profile.Sample(-5), 9);
 		Assert.Equal(-10, profile.Sample(25), 9);
 	}
+
+	[Fact]
+	public void TriangleRasterizesTheSameCellsInEitherWinding()
+	{
+		// z = x + 2y.
+		var raster = new RasterDefinition(new Extent(0, 10, 0, 10), 1.0);
+		var a = new Point3D(0, 0, 0);
+		var b = new Point3D(10, 0, 10);
+		var c = new Point3D(0, 10, 20);
+		var ccw = new Dictionary<int, double>();
+		var cw = new Dictionary<int, double>();
+		Triangle.RasterizeZ(raster, a, b, c, (i, z) => ccw[i] = z);
+		Triangle.RasterizeZ(raster, a, c, b, (i, z) => cw[i] = z);
+
+		Assert.NotEmpty(ccw);
+		Assert.Equal(ccw.Keys.Order(), cw.Keys.Order());
+		foreach (var (i, z) in cw)
+			Assert.Equal(raster.CellCenter(i).X + 2 * raster.CellCenter(i).Y, z, 6);
+	}
+
+	[Fact]
+	public void SurfaceRasterizerAllocatesItsBufferAndReplacesEarlierValues()
+	{
+		var raster = new RasterDefinition(new Extent(0, 2, 0, 1), 1.0);
+		var surface = new SurfaceRasterizer(raster, new[] { new Point(0.5, 0.5), new Point(1.5, 0.5) });
+		double[] buffer = null;
+		surface.Rasterize(new[] { 1.0, 3.0 }, ref buffer);
+		var first = buffer.ToArray();
+		Assert.InRange(first[0], 1, 1.001);
+
+		surface.Rasterize(new[] { 1.0, 3.0 }, ref buffer);
+		Assert.Equal(first, buffer);
+	}
 }
