@@ -243,4 +243,42 @@ public class HydraulicMeshTests
 		Assert.Equal(corner.X + 2 * corner.Y, output[0], 4);
 		Assert.Equal(middle.X + 2 * middle.Y, output[1], 4);
 	}
+
+	[Fact]
+	public void FacePerimeterInterpolatesBetweenTableRows()
+	{
+		// Perimeter 10 at elevation 100 and 20 at 102.
+		var table = new PointCollection(new[] { new Point(10, 100), new Point(20, 102) });
+		Assert.Equal(10, Mesh.ComputeFacePerimeter(100f, table), 6);
+		Assert.Equal(12.5, Mesh.ComputeFacePerimeter(100.5f, table), 6);
+	}
+
+	[Fact]
+	public void FacePointPlaneFitsUseTheirOwnArcAndEndWhenEveryFaceIsConnected()
+	{
+		var mesh = Grid(2, 2);
+		var hmc = new global::Geospatial.Vectors.HydraulicMeshComputer(mesh);
+		hmc.EnsureVelocityComputesReady();
+		int centre = mesh.FacePoints.FindIndex(fp => fp.Point.DistanceTo(new Point(10, 10)) < 1e-9);
+		Func<int, Point> at = f => mesh.FaceSegment(f).Midpoint();
+		var ws = new FaceValues[mesh.FaceCount];
+		var dv = new float[mesh.FaceCount];
+
+		// Only the faces above and below the node connect, so the left and right faces split it
+		// into two arcs; each plane through its arc's three faces is 0 at the node.
+		int up = FaceOn(mesh, 10, 15), down = FaceOn(mesh, 10, 5);
+		ws[up].HydraulicConnection = ws[down].HydraulicConnection = HydraulicConnection.Backfill;
+		dv[up] = 10;
+		Assert.All(hmc.ComputeFacePointDV_FacePerpLeastSquares_Weighted(centre, dv, ws, at), v => Assert.Equal(0, v, 3));
+
+		// With every face connected each fit takes all four faces of the plane z = x.
+		foreach (int f in mesh.FacePoints[centre].Faces)
+		{
+			ws[f].HydraulicConnection = HydraulicConnection.Backfill;
+			dv[f] = (float)at(f).X;
+		}
+		var run = Task.Run(() => hmc.ComputeFacePointDV_FacePerpLeastSquares_Weighted(centre, dv, ws, at));
+		Assert.True(run.Wait(TimeSpan.FromSeconds(10)));
+		Assert.All(run.Result, v => Assert.Equal(10, v, 3));
+	}
 }
