@@ -1,4 +1,6 @@
 using Geospatial.Rendering.Editing;
+using Geospatial.Rendering.Layers;
+using Geospatial.Vectors;
 
 namespace RenderingTests;
 
@@ -33,5 +35,23 @@ public class EditStackTests
         Assert.False(stack.TryRedo());
         Assert.Equal(["a", "b", "e"], names);
         Assert.Equal((3, 0), (stack.UndoStackCount, stack.RedoStackCount));
+    }
+
+    [Fact]
+    public void DeletingTheLastPointsSelectsOneThatIsLeftAndUndoPutsThemBack()
+    {
+        var pc = new PointCollection(Enumerable.Range(0, 5).Select(i => new Point(i, 0)));
+        var selected = new SelectedSet();
+        selected.Add(3);
+        selected.Add(4);
+        var stack = new EditStack();
+
+        stack.Execute(new DeletePointOperation(() => pc, selected));
+        Assert.Equal([0.0, 1, 2], pc.Select(p => p.X));
+        Assert.Equal([1], selected.Elements);
+
+        Assert.True(stack.TryUndo());
+        Assert.Equal([0.0, 1, 2, 3, 4], pc.Select(p => p.X));
+        Assert.Equal([3, 4], selected.Elements.Order());
     }
 }

@@ -35,6 +35,14 @@ public class PyramidTests
         Assert.Equal(Enumerable.Range(0, 23).Select(i => 8 / Math.Pow(2, i)), canvas.PyramidLevels!.Select(l => l.CellSize));
     }
 
+    [Fact]
+    public void TheCanvasIsNotValidBeforeALevelIsChosen()
+    {
+        var canvas = new PyramidedTileCanvas(new MockCanvas(512, 256));
+        canvas.InitializePyramidLevels(new Extent(0, 1024, 0, 512));
+        Assert.False(canvas.IsValid());
+    }
+
     // The tile manager renumbers the levels it holds, then lets the canvas replace the ends.
     private static void Shift(PyramidedTileCanvas canvas, int shift)
     {

@@ -67,4 +67,16 @@ public class RenderTaskSchedulingTests
         Assert.Equal(5, done.Count);
         Assert.All(tiles, t => Assert.Equal(1, t.Renders));
     }
+
+    [Fact]
+    public async Task SerialFullScreenRenderStillCompletesEachTask()
+    {
+        var done = new ConcurrentQueue<Tile>();
+        var tiles = Enumerable.Range(0, 3).Select(_ => new Tile()).ToArray();
+
+        await System(done).RenderTasksAsync(tiles, renderSerially: true);
+
+        Assert.Equal(tiles, done);
+        Assert.All(tiles, t => Assert.Equal(1, t.Renders));
+    }
 }

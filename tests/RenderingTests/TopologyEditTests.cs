@@ -74,6 +74,21 @@ public class TopologyEditTests
     }
 
     [Fact]
+    public void ANodeMayNotMoveOntoTheVertexBesideIt()
+    {
+        var t = OneArc();
+        Assert.False(EditableTopology.CanMoveNodes(t, new Vector(4, 0), [0], 0.1)); // onto 4,0
+        Assert.False(EditableTopology.CanMoveNodes(t, new Vector(-4, 0), [1], 0.1)); // onto 6,0
+        Assert.True(EditableTopology.CanMoveNodes(t, new Vector(0, 1), [0, 1], 0.1));
+
+        t.AddNode(new Point(0, 5), out int a);
+        t.AddNode(new Point(10, 5), out int b);
+        t.AddArc(a, b, [new(5, 5)]); // one vertex, beside both nodes
+        Assert.False(EditableTopology.CanMoveNodes(t, new Vector(5, 0), [a], 0.1));
+        Assert.False(EditableTopology.CanMoveNodes(t, new Vector(-5, 0), [b], 0.1));
+    }
+
+    [Fact]
     public void ASquareWithASplitSideCompletesIntoOneRegion()
     {
         var t = new Topology();
