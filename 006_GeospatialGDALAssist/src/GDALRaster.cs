@@ -4,6 +4,7 @@ using OSGeo.GDAL;
 using Utility.Extensions;
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using Utility.Progress;
@@ -947,7 +948,7 @@ namespace Geospatial.GDALAssist
                 conString = "\"" + conString + "\"";
             }
 
-            Executables.GdalTranslate(" " + conString + " \"" + _cropTempFile + "\" -projwin " + destProjExtents.Left.ToString() + " " + destProjExtents.Top.ToString() + " " + destProjExtents.Right.ToString() + " " + destProjExtents.Bottom.ToString()
+            Executables.GdalTranslate(" " + conString + " \"" + _cropTempFile + "\" -projwin " + destProjExtents.Left.ToString(CultureInfo.InvariantCulture) + " " + destProjExtents.Top.ToString(CultureInfo.InvariantCulture) + " " + destProjExtents.Right.ToString(CultureInfo.InvariantCulture) + " " + destProjExtents.Bottom.ToString(CultureInfo.InvariantCulture)
                 + " -outsize " + (destRaster.Cols + horizontalBufferPixelAddition).ToString() + " " + (destRaster.Rows + verticalBufferPixelAddition).ToString() + " " + bandParam + "-a_srs " + nativeProj.GetCommandLineString(), out _, out string translateError);
             if (!File.Exists(_cropTempFile))
             {
