@@ -385,7 +385,7 @@ Public Class PolygonFeatureLayer
         ' spaces stay single arguments.
         Dim sAtt As String = " -a """ & attColname & """"
 
-        Dim sCellSize As String = " -tr " & cellSize.ToString & " " & cellSize.ToString
+        Dim sCellSize As String = " -tr " & cellSize.ToString(Globalization.CultureInfo.InvariantCulture) & " " & cellSize.ToString(Globalization.CultureInfo.InvariantCulture)
 
         ' The layer to burn is named as the input file name without its extension.
         Dim sLayerName As String = " -l """ & System.IO.Path.GetFileNameWithoutExtension(inputfilename) & """"
