@@ -31,4 +31,29 @@ public class ExecutablesTests
 			Assert.True(File.Exists(Path.Combine(dir, f)), f);
 		Directory.Delete(dir, true);
 	}
+
+	[Fact]
+	public void OverviewsBuildInAFolderWithASpaceAndWorldFilesReadUnderACommaCulture()
+	{
+		string root = GdalInputs.NewFolder();
+		string dir = Directory.CreateDirectory(Path.Combine(root, "my maps")).FullName;
+		string tif = GdalInputs.WriteGeoTiff(dir);
+		Executables.GdalAddo(tif, new[] { 2 }, false, out _, out _);
+		Executables.GdalInfo("\"" + tif + "\"", out string info, out _);
+		Assert.Contains("Overviews: 2x2", info);
+
+		string wld = Path.Combine(dir, "dem.tfw");
+		File.WriteAllLines(wld, new[] { "2.5", "0", "0", "-2.5", "500001.25", "4000098.75" });
+		var culture = System.Globalization.CultureInfo.CurrentCulture;
+		System.Globalization.CultureInfo.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+		try
+		{
+			Assert.Equal(new[] { 2.5, 0, 0, -2.5, 500001.25, 4000098.75 }, Executables.ReadWLD(wld));
+		}
+		finally
+		{
+			System.Globalization.CultureInfo.CurrentCulture = culture;
+		}
+		Directory.Delete(root, true);
+	}
 }
