@@ -48,4 +48,27 @@ public class VectorTests
 		}
 		Directory.Delete(dir, true);
 	}
+
+	[Fact]
+	public void TableReadsWithADateFieldAndAFeatureWithoutGeometry()
+	{
+		string dir = GdalInputs.NewFolder();
+		File.WriteAllText(Path.Combine(dir, "in.geojson"), """
+			{"type":"FeatureCollection","features":[
+			{"type":"Feature","properties":{"name":"a","built":"2020-05-01"},"geometry":{"type":"Polygon","coordinates":[[[0,0],[0,10],[10,10],[10,0],[0,0]]]}},
+			{"type":"Feature","properties":{"name":"b","built":"2021-06-02"},"geometry":null}]}
+			""");
+		string gpkg = Path.Combine(dir, "parcels.gpkg");
+		GdalInputs.Run("ogr2ogr", "-f GPKG -nln parcels -nlt POLYGON -a_srs EPSG:32615 \"" + gpkg + "\" \"" + Path.Combine(dir, "in.geojson") + "\"");
+
+		using (var ds = new VectorDataset(gpkg))
+		using (var lyr = ds.GetLayer("parcels"))
+		{
+			var table = lyr.GetTable(true);
+			Assert.Equal(new object[] { "a", "b" }, table.Rows.Cast<System.Data.DataRow>().Select(r => r["name"]));
+			Assert.IsType<ComplexPolygon>(table.Rows[0]["Feature"]);
+			Assert.Equal(DBNull.Value, table.Rows[1]["Feature"]);
+		}
+		Directory.Delete(dir, true);
+	}
 }
