@@ -31,4 +31,18 @@ public class TileDatabaseTests
 		Assert.Equal(new byte[] { 2, 2, 1 }, File.ReadAllBytes(Path.Combine(dir, "export", "t1", "2", "2", "1.png")));
 		Directory.Delete(dir, true);
 	}
+
+	[Fact]
+	public void TilesWrittenWithoutATimeReadBack()
+	{
+		string dir = GdalInputs.NewFolder();
+		string db = Path.Combine(dir, "tiles.sqlite");
+		var box = new Extent(1000, 2000, 1000, 2000);
+
+		TMSWriter.CreateOrAddTileDB(db, box, "depth", "p", "plan", "depth", "0,1", "0,0,0,255", null, 2, (z, x, y) => new byte[] { (byte)z });
+
+		using (var tms = new SQLiteImageTMS(db))
+			Assert.Equal(new[] { ("", 1), ("", 2) }, tms.GetAllTileDescriptions("depth").Select(t => (t.TimeName, t.ZoomLevel)).OrderBy(t => t.ZoomLevel));
+		Directory.Delete(dir, true);
+	}
 }
