@@ -86,4 +86,23 @@ public class CacheTests
         Assert.Equal(5, all.GetLength(0));
         Assert.Equal(300, all[3, 2]);
     }
+
+    [Fact]
+    public void IndexedCacheGivesAnEmptyItemAtTheStartOfALine()
+    {
+        using var tmp = new TempH5();
+        string f = tmp.File();
+        using (var w = new H5Writer(f))
+        {
+            w.WriteArray("Info", new int[,] { { 0, 4 }, { 4, 0 }, { 4, 2 } });
+            w.Create1dExtendibleDataset<double>("Values", 4);
+            w.AddElements("Values", Enumerable.Range(0, 6).Select(i => i * 1.5).ToArray());
+        }
+        var cache = new H5IndexedCache1D<double>(f);
+        cache.AddDataset("Info", "Values");
+        int info = cache.GetInfoIndex("Info"), values = cache.GetValuesIndex("Values");
+        int[] infoRow = null;
+        Assert.Empty(cache.Item(info, values, 1, ref infoRow));
+        Assert.Equal(new[] { 6, 7.5 }, cache.Item(info, values, 2, ref infoRow));
+    }
 }
