@@ -29,4 +29,16 @@ public class ProbabilityAxisTests
         Assert.Equal(200 * (1 - 1.2816 / 2.3263) / 2, calculator.GetCoordinate(0.1), 1);
         Assert.Equal(200 - calculator.GetCoordinate(0.1), flipped.GetCoordinate(0.1), 6);
     }
+
+    [Fact]
+    public void ProbabilitiesPastTheStartOfTheViewportAreNotWrapped()
+    {
+        // After zooming in to 0.1 .. 0.9, a point at 0.05 lies before the start of the viewport
+        // rather than near its far end; flipped, a point at 0.95 does.
+        var calculator = new ProbabilityNumericCoordinateCalculator(200, 0.1, 0.9, true, true, false);
+        var flipped = new ProbabilityNumericCoordinateCalculator(200, 0.1, 0.9, true, true, true);
+
+        Assert.True(calculator.GetCoordinate(0.05) < 0);
+        Assert.True(flipped.GetCoordinate(0.95) < 0);
+    }
 }
