@@ -155,6 +155,18 @@ public class GdalRasterTests : IDisposable
 	}
 
 	[Fact]
+	public void PooledBandedRasterReadsProfilesAndSamplesPoints()
+	{
+		var banded = new GdalBandedRaster<float>(new global::Utility.Memory.Pool<GDALRaster>(() => new GDALRaster(_tif)));
+		float[] profile = null;
+		banded.GetProfile(0, ref profile);
+		Assert.Equal(GdalInputs.GridValues, profile);
+		var points = new List<Point> { new Point(500005, 4000025), new Point(500025, 4000005) };
+		Assert.Equal(new float[] { 1, 11 }, banded.SamplePoints(points, 0));
+		Assert.Equal(11f, banded.SamplePoints(points)[0, 1]);
+	}
+
+	[Fact]
 	public void RasterWithoutProjectionIsLacking()
 	{
 		string asc = GdalInputs.WriteGrid(_dir, "bare"), bare = Path.ChangeExtension(asc, ".tif");
