@@ -656,7 +656,7 @@ namespace Geospatial.Rendering
                 int sub0 = 0, sub1 = 0, sub2 = 0;
 
                 //  initial index
-                int idx = (y - radius) * stride;
+                int idx = (y - topLeftBoundaryPx) * stride;
                 //  alwasy bound the initial index from being negative or going beyond end
                 idx = idx.Bound(0, (h - 1) * stride);
                 // The left padding re-adds the first pixel without advancing idx, which replicates
