@@ -71,15 +71,21 @@ public class H5MultiBandRasterProvider<T> : IDisposable, IMultiBandRasterProvide
             out H5MultiBandRasterProvider<T>? output);
 
         if (!result.Result) {
-            if (output != null) {
-                output._vertDset?.Dispose();
-                output._hzDset?.Dispose();
-                GC.SuppressFinalize(output);
-            }
+            if (output != null) Release(output);
             throw new Exception("Could not open target dataset.");
         }
 
         return output!;
+    }
+
+    /// <summary>
+    /// A provider that failed to open is dropped, so its dataset handles are released here and
+    /// its finalizer is suppressed; that finalizer would dispose the caller's file wrapper.
+    /// </summary>
+    protected static void Release(H5MultiBandRasterProvider<T> item) {
+        item._vertDset?.Dispose();
+        item._hzDset?.Dispose();
+        GC.SuppressFinalize(item);
     }
     //============================================================
     // The TryInitBanded methods are designed to be composed and called in a

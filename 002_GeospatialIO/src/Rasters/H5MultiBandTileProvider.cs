@@ -84,17 +84,6 @@ namespace Geospatial.IO.Rasters
 
             return OperationResult.Success();
         }
-
-        /// <summary>
-        /// A provider that failed to open is dropped, so its dataset handles are released here and
-        /// its finalizer is suppressed; that finalizer would dispose the caller's file wrapper.
-        /// </summary>
-        private static void Release(H5MultiBandTileProvider<T> item)
-        {
-            item._vertDset?.Dispose();
-            item._hzDset?.Dispose();
-            GC.SuppressFinalize(item);
-        }
         #endregion
 
     }
