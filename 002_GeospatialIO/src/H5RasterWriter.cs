@@ -189,6 +189,8 @@ namespace Geospatial.IO
 
 			if (rasterizer.NoDataValue.HasValue)
 			{
+				// NoData replacement is turned off when writing Amount (running total) data, even if a replacement
+				// value was given.
 				if (replaceNoDataValue.HasValue && desiredWriteType != TimeSeriesDataType.Amount)
 				{
 					WriteNoData(hw, dataset, replaceNoDataValue.Value);
@@ -200,10 +202,6 @@ namespace Geospatial.IO
 					WriteNoData(hw, dataset, rasterizer.NoDataValue.Value);
 				}
 			}
-
-			// NoData replacement is turned off when writing Amount (running total) data, even if a replacement
-			// value was given.
-			canReplace = canReplace && desiredWriteType != TimeSeriesDataType.Amount;
 
 			// Sign the dataset as a band raster
 			SignRaster(hw, dataset, rasterizer.RasterDefinition);
