@@ -120,9 +120,9 @@ namespace GARNEMEX.Plotting.SciChart2D.Editors.Styles.ViewModels
 
         private void UpdateSelectedItem()
         {
-            var lineDataViewModel = _selectedItem.LineData;
-            // The chart's series are replaced by the selected one alone.
-            ChartViewModel.LineData.Set(new[] {lineDataViewModel}, true);
+            var lineDataViewModel = _selectedItem?.LineData;
+            // The chart's series are replaced by the selected one alone, or cleared when none is.
+            ChartViewModel.LineData.Set(lineDataViewModel == null ? new ILineData[0] : new[] {lineDataViewModel}, true);
 
             // An editor that can edit the new series is kept, so moving between series of the same
             // kind reuses it. Otherwise a new one is built by type, heat map checked before
