@@ -29,7 +29,7 @@ namespace GARNEMEX.Plotting.SciChart2D
         /// Implemented as a DependencyProperty so that it can be used in the UI bindings.
         /// </summary>
         public static readonly DependencyProperty CollapseTableXValuesDependencyProperty =
-            DependencyProperty.Register("CollapseTableXValues", typeof(bool), typeof(Plot2DGui));
+            DependencyProperty.Register("CollapseTableXValues", typeof(bool), typeof(Plot2DGui), new UIPropertyMetadata(false, OnCollapseTableXValuesChanged));
 
         private readonly Chart2DProvider _provider;
 
@@ -89,8 +89,7 @@ namespace GARNEMEX.Plotting.SciChart2D
             {
                 // The controller is updated before the dependency property so it already holds the
                 // new value when bound UI reacts. A value set directly through a binding skips
-                // this setter and never reaches the controller, because this property has no
-                // change callback.
+                // this setter and reaches the controller through the change callback.
                 Chart2DController.CollapseTableXValues = value;
                 SetValue(CollapseTableXValuesDependencyProperty, value);
             }
@@ -179,6 +178,14 @@ namespace GARNEMEX.Plotting.SciChart2D
             if (d is Plot2DGui gui)
             {
                 gui.Chart2DController.ZoomToExtentsOnDataChange = (bool)e.NewValue;
+            }
+        }
+
+        private static void OnCollapseTableXValuesChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
+        {
+            if (d is Plot2DGui gui)
+            {
+                gui.Chart2DController.CollapseTableXValues = (bool)e.NewValue;
             }
         }
         
