@@ -43,10 +43,9 @@ namespace GARNEMEX.Plotting.SciChart2D.Serialization
         {
             List<SciLineData> lines = new List<SciLineData>();
             List<RasData> rasDataList = new List<RasData>();
-            // Splits only on Environment.NewLine, so on Windows a file with bare "\n" endings
-            // becomes one line. Empty strings are kept, and lines with fewer tabs than the first
-            // one are still passed on.
-            string[] allLines = lineData.Split(new string[] {System.Environment.NewLine}, System.StringSplitOptions.None);
+            // Splits on "\r\n", "\n" or "\r" line endings. Empty strings are kept, and lines with
+            // fewer tabs than the first one are still passed on.
+            string[] allLines = lineData.Split(new string[] {"\r\n", "\n", "\r"}, System.StringSplitOptions.None);
             bool isFirstLine = true;
             foreach (string line in allLines)
             {
