@@ -13,8 +13,8 @@ namespace GARNEMEX.Plotting.SciChart2D.Themes
     public class SciChartPrefRegistry : BaseViewModel
     {
         /// <summary>
-        /// Held only in memory and starts at the enum's default value; the setter writes an index
-        /// to settings, but nothing here loads it back.
+        /// Held in memory and loaded from the index saved in settings; the setter writes an index
+        /// back to settings.
         /// </summary>
         private RenderQuality _renderQuality;
 
@@ -98,6 +98,12 @@ namespace GARNEMEX.Plotting.SciChart2D.Themes
 
         private SciChartPrefRegistry()
         {
+            Array renderQualityValues = Enum.GetValues(typeof(RenderQuality));
+            int savedIndex = _default.RenderQualityIndex;
+            if (savedIndex >= 0 && savedIndex < renderQualityValues.Length)
+            {
+                _renderQuality = (RenderQuality)renderQualityValues.GetValue(savedIndex);
+            }
         }
 
         /// <summary> Saves this instance.</summary>
