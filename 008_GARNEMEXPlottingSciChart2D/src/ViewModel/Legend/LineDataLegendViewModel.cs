@@ -15,6 +15,7 @@ namespace GARNEMEX.Plotting.SciChart2D.ViewModel.Legend
     class LineDataLegendViewModel : LegendViewModel
     {
         private readonly SciLineDataViewModel _dataModel;
+        private INotifyPropertyChanged _subscribedRenderSeries;
         /// <summary>
         /// Reads and writes the render series directly, so legend and plot share one selection
         /// state.
@@ -37,10 +38,11 @@ namespace GARNEMEX.Plotting.SciChart2D.ViewModel.Legend
             Update();
 
             // Rebuilds the entry when the view model reports a new RenderSeries. The selection
-            // handler below stays on the render series present at construction.
+            // handler is moved to the current render series.
             PropertyChangedEventManager.AddHandler(viewModel, (sender, args) =>
             {
                 Update();
+                AddSelectionChangedHandler();
             }, nameof(SciLineDataViewModel.RenderSeries));
 
             AddSelectionChangedHandler();
@@ -48,9 +50,14 @@ namespace GARNEMEX.Plotting.SciChart2D.ViewModel.Legend
 
         private void AddSelectionChangedHandler()
         {
-            if (_dataModel.RenderSeries != null)
+            if (_subscribedRenderSeries != null)
             {
-                PropertyChangedEventManager.AddHandler(_dataModel.RenderSeries, RenderSeriesSelectionChanged, nameof(IRenderableSeriesViewModel.IsSelected));
+                PropertyChangedEventManager.RemoveHandler(_subscribedRenderSeries, RenderSeriesSelectionChanged, nameof(IRenderableSeriesViewModel.IsSelected));
+            }
+            _subscribedRenderSeries = _dataModel.RenderSeries;
+            if (_subscribedRenderSeries != null)
+            {
+                PropertyChangedEventManager.AddHandler(_subscribedRenderSeries, RenderSeriesSelectionChanged, nameof(IRenderableSeriesViewModel.IsSelected));
             }
         }
 
