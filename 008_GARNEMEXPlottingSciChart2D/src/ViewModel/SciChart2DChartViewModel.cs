@@ -34,6 +34,8 @@ namespace GARNEMEX.Plotting.SciChart2D.ViewModel
         private Style _selectedLineStyle;
         private readonly List<AbstractLineDataViewModel<IDataSeries, IRenderableSeriesViewModel>> _lineDataViewModels =
             new List<AbstractLineDataViewModel<IDataSeries, IRenderableSeriesViewModel>>();
+        private readonly List<AbstractAnnotationData<IAnnotationViewModel>> _subscribedAnnotationData =
+            new List<AbstractAnnotationData<IAnnotationViewModel>>();
 
         /// <summary>
         /// Returns a new copy on each access, so callers can loop over it while view models are
@@ -161,10 +163,10 @@ namespace GARNEMEX.Plotting.SciChart2D.ViewModel
                     AnnotationDataAdded(args.NewItems.OfType<IAnnotationData>());
                     AnnotationDataRemoved(args.OldItems.OfType<IAnnotationData>());
                     break;
-                // On Reset, each current item is unsubscribed and then subscribed again, so it
-                // ends with one handler and one annotation rather than two.
+                // On Reset, every previously subscribed item is unsubscribed and each current item
+                // is then subscribed, so each ends with one handler and one annotation.
                 case NotifyCollectionChangedAction.Reset:
-                    AnnotationDataRemoved(AnnotationData);
+                    AnnotationDataRemoved(_subscribedAnnotationData.ToList());
                     AnnotationDataAdded(AnnotationData);
                     break;
             }
@@ -181,6 +183,7 @@ namespace GARNEMEX.Plotting.SciChart2D.ViewModel
                 // The subscription lasts until the item is removed from AnnotationData, where it
                 // is detached again.
                 annotationDatum.PropertyChanged += AnnotationUpdated;
+                _subscribedAnnotationData.Add(annotationDatum);
             }
         }
         private void AnnotationDataRemoved(IEnumerable<IAnnotationData> annotationData)
@@ -190,6 +193,7 @@ namespace GARNEMEX.Plotting.SciChart2D.ViewModel
                 var annotation = annotationDatum.Annotation;
                 Annotations.Remove(annotation);
                 annotationDatum.PropertyChanged -= AnnotationUpdated;
+                _subscribedAnnotationData.Remove(annotationDatum);
             }
         }
 
