@@ -535,12 +535,12 @@ namespace GARNEMEX.Plotting.Core
 
 		private void ReconcileRowsWithCharts()
 		{
-			// Row count becomes the largest ChartRow, never below 1. Example: ChartRow values 1
-			// and 3 with 5 definitions leave 3, removing two from the end.
+			// Row count becomes the largest ChartRow plus one, never below 1. Example: ChartRow values 1
+			// and 3 with 5 definitions leave 4, removing one from the end.
 			int maxRow = 1;
 			foreach (var chart in SortedCharts)
 			{
-				maxRow = Math.Max(maxRow, chart.ViewModel.ChartRow);
+				maxRow = Math.Max(maxRow, chart.ViewModel.ChartRow + 1);
 			}
 
 			var rows = GridInterface.RowDefinitions;
@@ -566,7 +566,7 @@ namespace GARNEMEX.Plotting.Core
 			int maxCol = 1;
 			foreach (var chart in SortedCharts)
 			{
-				maxCol = Math.Max(maxCol, chart.ViewModel.ChartColumn);
+				maxCol = Math.Max(maxCol, chart.ViewModel.ChartColumn + 1);
 			}
 
 			var columns = GridInterface.ColumnDefinitions;
