@@ -106,7 +106,7 @@ namespace GARNEMEX.Plotting.Core.Charts
             if (e.NewValue is ChartViewModel model)
             {
                 // first remove the listeners from the previous model if not null
-                if (ViewModel != null && ViewModel != model)
+                if (ViewModel != null)
                 {
                     RemoveViewModelListeners(ViewModel);
                 }
@@ -123,11 +123,22 @@ namespace GARNEMEX.Plotting.Core.Charts
                 // the chart is emptied.
                 System.Console.Error.WriteLine($"Unsupported chart view model for {this.GetType().Name}: {e.NewValue.GetType().Name}");
                 ClearChart();
+                DetachViewModel();
             }
             else
             {
                 // A null DataContext leaves the chart empty.
                 ClearChart();
+                DetachViewModel();
+            }
+        }
+
+        private void DetachViewModel()
+        {
+            if (ViewModel != null)
+            {
+                RemoveViewModelListeners(ViewModel);
+                ViewModel = null;
             }
         }
 
