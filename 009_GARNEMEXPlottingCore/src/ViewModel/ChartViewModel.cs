@@ -181,13 +181,14 @@ namespace GARNEMEX.Plotting.Core.ViewModel
         /// <param name="callback"></param>
         protected static void RunOnDispatcher(Action callback)
         {
-            if (Dispatcher.CurrentDispatcher.CheckAccess())
+            var dispatcher = Application.Current?.Dispatcher ?? Dispatcher.CurrentDispatcher;
+            if (dispatcher.CheckAccess())
             {
                 callback();
             }
             else
             {
-                Dispatcher.CurrentDispatcher.InvokeAsync(callback);
+                dispatcher.InvokeAsync(callback);
             }
         }
 
