@@ -279,10 +279,16 @@ namespace GARNEMEX.Plotting.Core.ViewModel
             List<ILineData> toUpdate = [];
 
             IEnumerable<ILineData> dataToRemove;
+            HashSet<string> specifiedChartIds = new HashSet<string>(lineData.Select(static d => d.ChartName));
 
-            //find all existing data points already in charts
+            //find all existing data points already in the specified charts
             foreach (ChartViewModel chart in ChartViewModels)
             {
+                if (!specifiedChartIds.Contains(chart.ChartId))
+                {
+                    continue;
+                }
+
                 foreach (ILineData data in chart.LineData)
                 {
                     existingData.Add(data);
@@ -295,8 +301,8 @@ namespace GARNEMEX.Plotting.Core.ViewModel
             {
                 if (GetChartFromId(data.ChartName) != null)
                 {
-                    // Matches on SeriesName across the snapshot of all charts and takes the first
-                    // hit, so one incoming item protects at most one existing item.
+                    // Matches on SeriesName across the snapshot of the specified charts and takes
+                    // the first hit, so one incoming item protects at most one existing item.
                     foreach (ILineData extData in existingData)
                     {
                         if (extData.SeriesName == data.SeriesName)
@@ -369,7 +375,7 @@ namespace GARNEMEX.Plotting.Core.ViewModel
 
             // remove the unspecified charts
             List<ChartViewModel> toClear = chartIdsToClear.Select(chartId => GetChartFromId(chartId)).ToList();
-            ChartViewModels.RemoveRange(toClear, suppressCollectionChanged: true);
+            ChartViewModels.RemoveRange(toClear, suppressCollectionChanged: false);
         }
 
         /// <summary>
@@ -520,7 +526,7 @@ namespace GARNEMEX.Plotting.Core.ViewModel
             }
 
             if (newChartVMs.Count > 0)
-                ChartViewModels.AddRange(newChartVMs, suppressCollectionChanged: true);
+                ChartViewModels.AddRange(newChartVMs, suppressCollectionChanged: false);
         }
 
         /// <summary>
