@@ -191,7 +191,7 @@ namespace TiffAssist
                             // The grid is stored row-major with no header. Example: width 1000,
                             // tile 256, row tile 1, i 3, column tile 2 gives row 259, column 512
                             // and byte offset 4 * (259 * 1000 + 512) = 1,038,048.
-                            filestream.Position = 4 * ((rowstile * Metadata.TileHeight + i) * imagewidth + colstile * Metadata.TileWidth);
+                            filestream.Position = 4L * ((long)(rowstile * Metadata.TileHeight + i) * imagewidth + colstile * Metadata.TileWidth);
                             int numbytesread = filestream.Read(buffer, i * Metadata.TileWidth * 4, readLength);
                             // A short read means the file is smaller than ncols * nrows * 4 bytes.
                             if (numbytesread != readLength)
