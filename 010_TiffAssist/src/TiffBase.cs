@@ -78,7 +78,7 @@ namespace TiffAssist
 
             //Create directory path
             string directory = Path.GetDirectoryName(filename);
-            if (!Directory.Exists(directory))
+            if (!string.IsNullOrEmpty(directory) && !Directory.Exists(directory))
                 Directory.CreateDirectory(directory);
 
             // Ensure that error messages go to the debugger if a debugger is running.
