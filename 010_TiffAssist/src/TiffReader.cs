@@ -6,6 +6,7 @@ using System;
 using System.IO;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Linq;
 using System.Runtime.InteropServices;
 using System.Xml.Linq;
@@ -339,7 +340,7 @@ namespace TiffAssist
             if (options.Count() != 1)
                 return double.NaN;
 
-            if (double.TryParse(options.ElementAt(0).Value, out var value))
+            if (double.TryParse(options.ElementAt(0).Value, NumberStyles.Float, CultureInfo.InvariantCulture, out var value))
                 return value;
             else
                 return double.NaN;
@@ -389,6 +390,8 @@ namespace TiffAssist
             using (var reader = new FloatTiffReader(tiffFilename))
             {
                 var xml = reader.GetGDALXML(0);
+                if (xml is null)
+                    return Array.Empty<int>();
                 var histogramString = TiffReader<T>.ParseGdalXMLString(xml, TiffBase.HISTOGRAM_NAME);
                 // The histogram is stored as bucket counts separated by '|'; empty entries are
                 // dropped, so "3||5" gives two buckets.
