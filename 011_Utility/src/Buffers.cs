@@ -186,15 +186,17 @@ namespace Utility
 			where TFrom : unmanaged
 			where TTo : unmanaged
 		{
-			// The byte count comes from the source. The destination must hold at least that many
-			// bytes, because the same count is passed as its capacity. Bytes are copied raw, with
+			// The byte count comes from the source, limited to what the destination can hold.
+			// Bytes are copied raw, with
 			// no type conversion.
 			int byteCount = source.Length * Marshal.SizeOf<TFrom>();
+			int destBytes = dest.Length * Marshal.SizeOf<TTo>();
+			byteCount = Math.Min(byteCount, destBytes);
 
 			fixed (TFrom* pointerFrom = &source.GetPinnableReference())
 			fixed (TTo* pointerTo = &dest.GetPinnableReference())
 			{
-				Buffer.MemoryCopy(pointerFrom, pointerTo, byteCount, byteCount);
+				Buffer.MemoryCopy(pointerFrom, pointerTo, destBytes, byteCount);
 			}
 		}
 
@@ -1212,7 +1214,7 @@ namespace Utility
 					var vTileSqrt = Avx.Sqrt(vTile);
 					Avx.Store(localPointer, vTileSqrt);
 				}
-				for (int i = (iterations - 1) * 8; i < length; i++)
+				for (int i = iterations * 8; i < length; i++)
 				{
 					spBuffer[i] = (float)Math.Sqrt(spBuffer[i]);
 				}
