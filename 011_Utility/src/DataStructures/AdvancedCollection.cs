@@ -152,6 +152,7 @@ public class AdvancedCollection<T> : ObservableCollection<T>, IAdvancedCollectio
         this._suppressCollectionChangedNotifications = true;
 		List<T>? removed = null;
 		int firstIndex = -1;
+		bool contiguous = true;
 		foreach (T datum in data)
 		{
 			if(items != null)
@@ -177,6 +178,7 @@ public class AdvancedCollection<T> : ObservableCollection<T>, IAdvancedCollectio
                 firstIndex = IndexOf(datum);
             }
 
+            contiguous &= IndexOf(datum) == firstIndex;
             removed.Add(datum);
 
 			items?.Remove(datum);
@@ -197,7 +199,14 @@ public class AdvancedCollection<T> : ObservableCollection<T>, IAdvancedCollectio
         }
         else
         {
-            OnCollectionChanged(new NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Remove, removed, firstIndex));
+            if (contiguous)
+            {
+                OnCollectionChanged(new NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Remove, removed, firstIndex));
+            }
+            else
+            {
+                Refresh();
+            }
         }
 
         return true;
@@ -212,10 +221,14 @@ public class AdvancedCollection<T> : ObservableCollection<T>, IAdvancedCollectio
 
         this._suppressCollectionChangedNotifications = true;
         List<T>? removed = [];
+        int lastIndex = -1;
+        bool contiguous = true;
         // Removing in descending order keeps the remaining indices valid. For indices 2 and 5,
         // removing 2 first would shift the item at 5 down to 4.
         foreach(int index in data.OrderDescending())
         {
+            contiguous &= lastIndex < 0 || index == lastIndex - 1;
+            lastIndex = index;
             T item = this[index];
             removed.Add(item);
             this.RemoveAt(index);
@@ -234,7 +247,15 @@ public class AdvancedCollection<T> : ObservableCollection<T>, IAdvancedCollectio
         }
         else
         {
-            OnCollectionChanged(new NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Remove, removed, 0));
+            if (contiguous)
+            {
+                removed.Reverse();
+                OnCollectionChanged(new NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Remove, removed, lastIndex));
+            }
+            else
+            {
+                Refresh();
+            }
         }
 
         return true;
