@@ -254,9 +254,8 @@ namespace Utility.Extensions
                 }
                 else
                 {
-                    // Removes from the first " (num)" occurrence onward, which need not be the
-                    // final suffix.
-                    name = name.Remove(name.IndexOf($" ({num})"));
+                    // Removes the final suffix, with the space before it when there is one.
+                    name = name.Remove(index > 0 && name[index - 1] == ' ' ? index - 1 : index);
 
                     name = name + $" ({num + 1})";
                 }
