@@ -95,7 +95,7 @@ public static class FileHelpers {
                 if(!int.TryParse(dig, out int num)) {
                     pathWithoutExtension += " (1)";
                 } else {
-                    pathWithoutExtension = pathWithoutExtension.Remove(pathWithoutExtension.LastIndexOf(" (" + num + ")"));
+                    pathWithoutExtension = pathWithoutExtension.Remove(r > 0 && pathWithoutExtension[r - 1] == ' ' ? r - 1 : r);
                     pathWithoutExtension = pathWithoutExtension +  " (" + (num + 1) + ")";
                 }
             } else {
@@ -616,7 +616,7 @@ public static class FileHelpers {
                 result.Add(dirPath);
             }
 
-            if (result.Distinct().Count() == 1) {
+            if (result.Distinct().Count() == 1 && result.First() != null) {
                 List<string> actual = [];
                 foreach(var str in absolutePaths) {
                     StringBuilder temp = new();
@@ -631,7 +631,7 @@ public static class FileHelpers {
 
             } else {
                 for(int i = 0; i < absoluteFilenames.Count; i++) {
-                    if(absoluteFilenames[i].Contains(Path.DirectorySeparatorChar) == false) {
+                    if(result[i] == null || absoluteFilenames[i].Contains(Path.DirectorySeparatorChar) == false) {
                         ex = true;
                     } else {
                         // Each entry becomes its own directory without the trailing separator, so
