@@ -53,8 +53,8 @@ namespace Utility.Matrices {
         public override bool Prepare(SparseMatrix<T> matrix, IPreconditioner<T>? preconditioner) {
             Convergence.Prepare();
 
-            // Workspaces are rebuilt only when the matrix is new or its size changed; a same-size
-            // matrix reuses the old buffers and skips sorting.
+            // Workspaces are rebuilt only when the matrix is new or its size changed; another
+            // matrix of the same size reuses the old buffers but is sorted like the first.
             if (A == null || _n != A.RowCount || !SparseMatrix<T>.HaveSameSize(A, matrix))// If size changed, re-allocate the workspaces.
             {
                 A = matrix;
@@ -63,6 +63,11 @@ namespace Utility.Matrices {
 
                 // Before fixing the ordering, preprocess the matrix such that the sparsity ordering is fixed.
                 A.Sort(false); // This pre-processing step  standardises the ordering of the non-zero values of each row of the matrix, using the column index as the key, as well as pre-computing the required indexes for the diagonal coefficients
+                A.ComputeDiagonalPointers();
+            }
+            else if (A != matrix) {
+                A = matrix;
+                A.Sort(false);
                 A.ComputeDiagonalPointers();
             }
 
