@@ -57,14 +57,16 @@ namespace Utility.Matrices
                 Allocate();
                 A.ComputeDiagonalPointers();
             }
+            else if (!ReferenceEquals(A, matrix))
+            {
+                A = matrix;
+                A.ComputeDiagonalPointers();
+            }
             if (ScaleRows)
             {
-                // Am is a separate copy, so row scaling never alters A; the copy is kept when
-                // sizes match.
-                if (Am == null || !SparseMatrix<T>.HaveSameSize(A, Am))
-                {
-                    Am = new SparseMatrix<T>(A);
-                }
+                // Am is a separate copy, so row scaling never alters A; the copy is refreshed
+                // from A on every call.
+                Am = new SparseMatrix<T>(A);
                 Am.ScaleRowsDiagonal(-1);
             }
             else
