@@ -585,9 +585,9 @@ namespace Utility.Matrices
 
             AllocateStructure(numRows, maxNonZero);
             CopyStructureFromDense(A, C, tolerance);
-            CopyIndicesFromDense(C);
             AllocateData(maxNonZero);
             CopyDataFromDense(A);
+            CopyIndicesFromDense(C);
         }
 
         public void Initialize(T[,,] A, T tolerance)
@@ -1176,7 +1176,7 @@ namespace Utility.Matrices
 
         public Span<T> GetDataAsSpan(int lev = 0)
         {
-            return _data[lev].AsSpan(0, RowCount - 1);
+            return _data[lev].AsSpan(0, NonZeroCount);
         }
 
         public int Bandwidth()
