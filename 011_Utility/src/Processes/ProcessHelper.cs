@@ -129,6 +129,10 @@ namespace Utility.Processes
                 {
                     tcs.TrySetResult(p);
                 };
+                if (p.HasExited)
+                {
+                    tcs.TrySetResult(p);
+                }
                 return tcs.Task;
             }
 
@@ -146,13 +150,19 @@ namespace Utility.Processes
             stdOutWorker.RunWorkerAsync(stdOutThread);
             stdErrWorker.RunWorkerAsync(stdErrThread);
 
-            p.Exited += (s, a) =>
+            EventHandler exited = (s, a) =>
             {
                 // The task completes only once both stream listeners have read to the end.
                 stdOutThread.ProcessCompletedEvent.Wait();
                 stdErrThread.ProcessCompletedEvent.Wait();
                 tcs.TrySetResult(p);
             };
+            p.Exited += exited;
+            // As above, a process that exits quickly may be gone before the handler is attached.
+            if (p.HasExited)
+            {
+                Task.Run(() => exited(p, EventArgs.Empty));
+            }
 
             return tcs.Task;
         }
