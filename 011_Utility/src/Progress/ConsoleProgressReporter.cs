@@ -64,6 +64,10 @@ namespace Utility.Progress
 
         static void JumpUpOneLine()
         {
+            if (Console.IsOutputRedirected)
+            {
+                return;
+            }
             var pos = Console.GetCursorPosition().Top;
             // Staying on row 0 avoids passing a negative row to SetCursorPosition.
             if (pos > 0) // Linux error if -1
@@ -73,6 +77,10 @@ namespace Utility.Progress
         }
         static void ClearCurrentConsoleLine()
         {
+            if (Console.IsOutputRedirected)
+            {
+                return;
+            }
             int currentLine = Console.CursorTop;
             Console.SetCursorPosition(0, Console.CursorTop);
             // Writes a full buffer width of spaces so longer earlier text is fully erased, then
