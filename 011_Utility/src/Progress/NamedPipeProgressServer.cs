@@ -52,12 +52,21 @@ namespace Utility.Progress
             return _server.IsConnected;
         }
         /// <summary>
-        /// Disconnect is called before Dispose, so it runs even if no client ever connected.
+        /// Disconnect is called only while a client is connected; the pipe is disposed in every case.
         /// </summary>
         public void Dispose()
         {
-            _server.Disconnect();
-            _server.Dispose();
+            try
+            {
+                if (_server.IsConnected)
+                {
+                    _server.Disconnect();
+                }
+            }
+            finally
+            {
+                _server.Dispose();
+            }
         }
     }
 }
