@@ -62,10 +62,10 @@ public class XmlNodeExpectedAncestorAttribute : Attribute
                 return false;
             }
 
-            // Returning here also skips every remaining ancestor attribute on the type.
+            // Skips only this ancestor attribute; the remaining ones are still checked.
             if (ancestorAttribute.MeetsCondition(context))
             {
-                return true;
+                continue;
             }
 
             var ancestor = parents[ancestorAttribute.AncestorIndex];
@@ -75,15 +75,15 @@ public class XmlNodeExpectedAncestorAttribute : Attribute
             }
             else
             {
-                // Without both a tag and a value path the name match is enough, and the remaining
-                // attributes are not checked.
+                // Without both a tag and a value path the name match is enough for this attribute,
+                // and the remaining attributes are still checked.
                 if (ancestorAttribute.ExpectedTag == null ||
                     ancestorAttribute.ExpectedTag.Equals("") ||
                     ancestorAttribute.ExpectedTagValuePath == null ||
                     ancestorAttribute.ExpectedTagValuePath.Equals(""))
                 {
                     // no condition to validate
-                    return true;
+                    continue;
                 }
 
                 var attribute = ancestor.Attribute(ancestorAttribute.ExpectedTag);
