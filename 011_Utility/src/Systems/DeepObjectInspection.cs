@@ -31,6 +31,10 @@ public static class DeepObjectInspection
 		var props = t.GetProperties();
 		foreach (var prop in props)
 		{
+			if (prop.GetIndexParameters().Length > 0)
+			{
+				continue;
+			}
 			PrintProp(obj, prop, hs, TabOnce(prog));
 		}
 
