@@ -122,8 +122,13 @@ public class DoubleInteractionGesture
         // A release inside the stall window is a tap; a longer press ends a hold.
         if (_lastCompleteTime - _lastStartTime < _stallTimeMS)
         {
+            // An interjected press is no longer a tap; its release ends the hold the caller began.
+            if (_taskInterjected)
+            {
+                _taskInterjected = false;
+                return GestureResult.HoldEnd;
+            }
             _waitingForDoubleGesture = true;
-            _taskInterjected = false;
 
             // Without segregation a tap reports Single at once, so a following double also
             // produces a Single first.
