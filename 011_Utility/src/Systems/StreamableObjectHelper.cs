@@ -50,6 +50,7 @@ public static class StreamableObjectHelper
 		{
 			return null;
 		}
+		await ReadPacket(stream, header.Slice(bytesRead));
 		//Read type data.
 		int len = BitConverter.ToInt32(header.Span);
 		if (len <= 0)
@@ -69,6 +70,7 @@ public static class StreamableObjectHelper
 		{
 			return null;
 		}
+		await ReadPacket(stream, header.Slice(bytesRead));
 		len = BitConverter.ToInt32(header.Span);
 		data = new byte[len];
 		await ReadPacket(stream, data);
