@@ -82,7 +82,15 @@ namespace Utility
 						int stop;
 						SliceWork(parent.count, out start, out stop);
 
-						parent.operation(start, stop);
+						try
+						{
+							parent.operation(start, stop);
+						}
+						catch ( Exception ex )
+						{
+							// Run throws it after the second barrier.
+							Interlocked.CompareExchange(ref parent.workerError, ex, null);
+						}
 
 						parent.barrier.SignalAndWait();
 					}
@@ -114,6 +122,9 @@ namespace Utility
 		private int count;
 
 		private bool active;
+
+		// The first exception thrown by a worker's slice during the current Run
+		private Exception workerError;
 
 		// Controls shutdown of workers
 		private bool canExit;
@@ -180,9 +191,9 @@ namespace Utility
 						// workers started.
 						if ( procThread.ThreadState != System.Diagnostics.ThreadState.Wait || !activeIds.Contains(procThread.Id) )
 						{
-							procThread.IdealProcessor = i;
 							if ( RuntimeInformation.IsOSPlatform(OSPlatform.Windows) )
 							{
+								procThread.IdealProcessor = i;
 								try
 								{
 									procThread.ProcessorAffinity = (IntPtr)(1 << i);
@@ -255,6 +266,7 @@ namespace Utility
 
 			// Set the end of the work range
 			this.count = count;
+			workerError = null;
 
 			// The main thread starts and runs
 			// the loop, this releases the other threads
@@ -265,12 +277,19 @@ namespace Utility
 			int stop;
 			workers[0].SliceWork(count, out start, out stop);
 
-			operation(start, stop);
+			try
+			{
+				operation(start, stop);
+			}
+			finally
+			{
+				// The main thread waits for the others to finish.
+				barrier.SignalAndWait();
 
-			// The main thread waits for the others to finish.
-			barrier.SignalAndWait();
+				active = false;
+			}
 
-			active = false;
+			if ( workerError != null ) throw new AggregateException(workerError);
 		}
 
 
