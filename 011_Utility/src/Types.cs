@@ -7,6 +7,6 @@ namespace Utility
     {
         /// <summary>Check if an object's runtime type matches a specific type. E.g.,
         /// Types.Matches&lt;SomeType>(someObject).</summary>
-        public static bool Matches<T>(Type other) { return (object)other is T; }
+        public static bool Matches<T>(Type other) { return typeof(T).IsAssignableFrom(other); }
     }
 }
