@@ -30,13 +30,13 @@ public class AirPressure : BaseUnitType
 
 		MillimeterMercury = new(
 			"mmHg", ["mm Hg", "mmHg"],
-			(mb) => { return mb * 0.00750062; },
-			(Pa) => { return Pa * 133.322; });
+			(mb) => { return mb * 133.322; },
+			(Pa) => { return Pa * 0.00750062; });
 
 		MilliBars = new(
 			"mb", ["mb", "millibar"],
-			(mb) => { return mb * 0.01; },
-			(Pa) => { return Pa * 100; });
+			(mb) => { return mb * 100; },
+			(Pa) => { return Pa * 0.01; });
 	}
 
 	public static AirPressure TryParse(string unitName)
