@@ -333,8 +333,8 @@ public class Time : BaseUnitType
             // the year: month 11 plus 3 gives 13, which is year plus 1, month 2.
             var m = dt.Month - 1; // zero-based
             var m2 = m + value;
-            var m2Dif = m2 / 12;
-            var m2Mod = m2 % 12;
+            var m2Dif = (int)Math.Floor(m2 / 12.0);
+            var m2Mod = m2 - m2Dif * 12;
             m2Mod++; // make it one-based again
 
             // Keeps the day of the month, so a date on the 31st moved into a shorter month throws.
