@@ -19,7 +19,7 @@ public class NotFalseAttribute : LeveledValidationAttribute
 			throw new ArgumentException("NotFalseAttribute can only be applied to bools.");
 		if (!valueBool)
 		{
-			return new LeveledValidationResult(ErrorMessage, ValidationErrorLevel.Error);
+			return new LeveledValidationResult(ErrorMessage ?? DefaultErrorMessage, ValidationErrorLevel.Error);
 		}
 		return LeveledValidationResult.Success;
 	}
