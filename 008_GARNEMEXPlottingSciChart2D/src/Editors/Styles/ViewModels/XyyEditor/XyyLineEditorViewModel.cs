@@ -53,8 +53,8 @@ namespace GARNEMEX.Plotting.SciChart2D.Editors.Styles.ViewModels.XyyEditor
         protected override void SelectedLineChanged()
         {
             base.SelectedLineChanged();
-            Y0LineData = new Y0LineEditorViewModel(MyLineData.LineData);
-            Y1LineData = new Y1LineEditorViewModel(MyLineData.LineData);
+            Y0LineData = MyLineData == null ? null : new Y0LineEditorViewModel(MyLineData.LineData);
+            Y1LineData = MyLineData == null ? null : new Y1LineEditorViewModel(MyLineData.LineData);
             NotifyPropertyChanged(nameof(IsStepped));
         }
     }
