@@ -539,10 +539,16 @@ namespace GARNEMEX.Plotting.Core.ViewModel
             List<IChartMetaData> toUpdate = [];
 
             IEnumerable<IChartMetaData> dataToRemove;
+            HashSet<string> specifiedChartIds = new HashSet<string>(metaData.Select(static d => d.ChartName));
 
-            //find all existing data points already in charts
+            //find all existing data points already in the specified charts
             foreach (ChartViewModel chart in ChartViewModels)
             {
+                if (!specifiedChartIds.Contains(chart.ChartId))
+                {
+                    continue;
+                }
+
                 foreach (IChartMetaData data in chart.MetaData)
                 {
                     existingData.Add(data);
