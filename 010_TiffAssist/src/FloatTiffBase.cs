@@ -2,6 +2,7 @@ using BitMiracle.LibTiff.Classic;
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Linq;
 using System.Text;
 using System.Threading.Tasks;
@@ -846,11 +847,11 @@ namespace TiffAssist
             if (TrackStats)
             {
                 var indexStats = Utility.Stats.Combine(TileStats.Values.ToArray());
-                SetGDALTagMin(indexStats.Min.ToString());
-                SetGDALTagMax(indexStats.Max.ToString());
-                SetGDALTagMean(indexStats.Mean.ToString());
-                SetGDALTagStdDev(indexStats.StdDev.ToString());
-                SetGDALTagFracNodata(indexStats.FractionNoData.ToString());
+                SetGDALTagMin(indexStats.Min.ToString(CultureInfo.InvariantCulture));
+                SetGDALTagMax(indexStats.Max.ToString(CultureInfo.InvariantCulture));
+                SetGDALTagMean(indexStats.Mean.ToString(CultureInfo.InvariantCulture));
+                SetGDALTagStdDev(indexStats.StdDev.ToString(CultureInfo.InvariantCulture));
+                SetGDALTagFracNodata(indexStats.FractionNoData.ToString(CultureInfo.InvariantCulture));
                 SetGDALTagDataType(Metadata.DataType);
                 SetGDALTagDataUnits(Metadata.DataUnits);
                 SetGDALTagRounding(Metadata.Rounding.ToString());
