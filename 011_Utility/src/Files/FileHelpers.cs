@@ -207,10 +207,9 @@ public static class FileHelpers {
     
     
     public static void EnsurePathExists(string filename) {
-        // filename must contain a directory part: for a bare name GetDirectoryName gives "" and
-        // CreateDirectory throws. CreateDirectory also creates missing parents.
+        // A bare name has no directory part to create. CreateDirectory also creates missing parents.
         string directory = Path.GetDirectoryName(filename);
-        if(Directory.Exists(directory) == false) {
+        if(string.IsNullOrEmpty(directory) == false && Directory.Exists(directory) == false) {
             Directory.CreateDirectory(directory);
         }
     }
