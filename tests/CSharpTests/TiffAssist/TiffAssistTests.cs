@@ -1,4 +1,5 @@
 using System.Diagnostics;
+using System.Globalization;
 using System.Text.Json;
 using Geospatial.Rasters;
 using TiffAssist;
@@ -166,5 +167,18 @@ public class TiffAssistTests : IDisposable
 		var band = info.GetProperty("bands")[0];
 		Assert.Equal(-9999.0, band.GetProperty("noDataValue").GetDouble());
 		Assert.Equal("299", band.GetProperty("metadata").GetProperty("").GetProperty("STATISTICS_MAXIMUM").GetString());
+	}
+
+	[Fact]
+	public void GdalStatsReadBackUnderACommaDecimalCulture()
+	{
+		var culture = CultureInfo.CurrentCulture;
+		CultureInfo.CurrentCulture = new CultureInfo("de-DE");
+		try
+		{
+			TiffReader<float>.ReadGDALStats(WriteTerrain(), 0, out _, out _, out var mean, out _, out _);
+			Assert.Equal(149.5, mean, 0.01);
+		}
+		finally { CultureInfo.CurrentCulture = culture; }
 	}
 }
