@@ -1,3 +1,4 @@
+using Utility;
 using Utility.Memory;
 
 namespace CSharpTests.Utility;
@@ -53,5 +54,17 @@ public class MemoryTests
 		using var owner = SharedMemoryPool<float>.Rent(5, -9999f, out var mem);
 		Assert.Equal(5, mem.Length);
 		Assert.All(mem.ToArray(), v => Assert.Equal(-9999f, v));
+	}
+
+	[Fact]
+	public void BuffersCopyIntoASmallerSpanAndSquareRootEachValueOnce()
+	{
+		var dest = new int[6];
+		Buffers.ArrayCopyUnsafe<int, int>(new[] { 1, 2, 3, 4, 5, 6 }, dest.AsSpan(0, 4));
+		Assert.Equal([1, 2, 3, 4, 0, 0], dest);
+
+		var squares = Enumerable.Repeat(16f, 70).ToArray();
+		Buffers.ArraySqrt(squares);
+		Assert.All(squares, v => Assert.Equal(4f, v));
 	}
 }
