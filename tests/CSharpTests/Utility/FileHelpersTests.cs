@@ -12,4 +12,10 @@ public class FileHelpersTests
 		Assert.Equal(Path.Combine(dir, "Terrain", "T1.hdf"), FileHelpers.MakeAbsoluteOLD(@".\Terrain\T1.hdf", project));
 		Assert.Equal(Path.Combine(dir, "proj.prj"), FileHelpers.MakeAbsoluteOLD("proj.prj", project));
 	}
+
+	[Fact]
+	public void UniqueNameBumpsACounterWrittenWithoutASpace()
+	{
+		Assert.Equal("report (3).txt", FileHelpers.GetUniqueFileName("report(2)", "txt", p => p == "report(2).txt"));
+	}
 }

@@ -70,4 +70,11 @@ public class TableAndXmlExtensionTests
 		bands.Add(3, DateTime.MinValue);
 		Assert.Equal(Tuple.Create(3, DateTime.MinValue), bands.Single());
 	}
+
+	[Fact]
+	public void DuplicateNumberBumpsTheFinalCounterHoweverItIsWritten()
+	{
+		Assert.Equal("Forest (3)", "Forest(2)".AssignNameADuplicateNumber());
+		Assert.Equal("Forest (3)", "Forest (02)".AssignNameADuplicateNumber());
+	}
 }
