@@ -48,6 +48,23 @@ public class MatrixTests
 	}
 
 	[Fact]
+	public void PcgWithScaledRowsSolvesANewMatrixOfTheSameSize()
+	{
+		const int n = 10;
+		var b = Enumerable.Repeat(1.0, n).ToArray();
+		var cg = new PCG<double> { ScaleRows = true };
+		cg.Solve(Tridiagonal(n), new double[n], b);
+
+		var a = Tridiagonal(n);
+		a.SetDataRowColumn(0, 0, 10.0);
+		var x = new double[n];
+		Assert.True(cg.Solve(a, x, b));
+		var ax = new double[n];
+		a.Product(x, ax);
+		for (int i = 0; i < n; i++) Assert.Equal(b[i], ax[i], 6);
+	}
+
+	[Fact]
 	public async Task MatrixRoundTripsAsAStreamableObject()
 	{
 		var a = Tridiagonal(5);
