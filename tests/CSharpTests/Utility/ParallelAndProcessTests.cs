@@ -17,6 +17,18 @@ public class ParallelAndProcessTests
 	}
 
 	[Fact]
+	public void ThreadForRaisesAnExceptionFromAWorkerSlice()
+	{
+		var pool = new global::Utility.ThreadFor(2);
+		var run = Task.Run(() => pool.Run(2, (start, stop) =>
+		{
+			if (start == 1) throw new InvalidOperationException();
+		}));
+		Assert.Throws<AggregateException>(() => { run.Wait(5000); });
+		pool.Dispose();
+	}
+
+	[Fact]
 	public void RunFeedsOutputLinesAndGdalProgressToTheParser()
 	{
 		var parser = new GDALConsoleProgressParser();
