@@ -1,4 +1,6 @@
 using Utility.Extensions;
+using Utility.Matrices;
+using Utility.Progress;
 using Utility.Systems;
 
 namespace CSharpTests.Utility;
@@ -50,5 +52,24 @@ public class PipeTests
 		var values = Enumerable.Range(0, 1000).Select(i => i * 0.5).ToArray();
 		new BinaryWriter(ms).WriteBuffer(values.AsMemory());
 		Assert.Equal(values, new BinaryReader(new TrickleStream(ms.ToArray())).ReadBuffer<double>());
+	}
+
+	[Fact]
+	public async Task StreamableObjectReadsFromAStreamThatHandsOutAFewBytesARead()
+	{
+		var a = new SparseMatrix<double>(1, 1);
+		a.BuildRow(0, [0], [2.0]);
+		var ms = new MemoryStream();
+		StreamableObjectHelper.Write(ms, a);
+		var back = Assert.IsType<SparseMatrix<double>>(await StreamableObjectHelper.ReadAsync(new TrickleStream(ms.ToArray())));
+		Assert.Equal(2.0, back.GetDataRowColumn(0, 0));
+	}
+
+	[Fact]
+	public void ProgressServerThatNoClientJoinedDisposes()
+	{
+		var server = new NamedPipeProgressServer("progress-" + Guid.NewGuid().ToString("N"));
+		server.ReportMessage("no one listens");
+		Assert.Null(Record.Exception(server.Dispose));
 	}
 }
