@@ -2,6 +2,7 @@ using System.Text;
 using Microsoft.Extensions.Logging;
 using Utility.Logging;
 using Utility.Progress;
+using Utility.Systems;
 
 namespace CSharpTests.Utility;
 
@@ -48,6 +49,20 @@ public class ProgressTests
 		Assert.False(result.Result);
 		Assert.Equal("a.shp", result.Messages[0].LogData[0].Value);
 		Assert.Equal(MessageSeverity.Error, result.Messages[0].MessageType.DefaultSeverity);
+	}
+
+	[Fact]
+	public void DeepInspectionPrintsAnObjectHoldingAListOfStrings()
+	{
+		var messages = new List<string>();
+		var pr = new ActionProgressReporter(p => { }, m => messages.Add(m.EvaluatedMessage));
+		DeepObjectInspection.Print(new Layer(), "layer", pr);
+		Assert.Contains(messages, m => m.Trim() == "Length (Int32): 5");
+	}
+
+	private sealed class Layer
+	{
+		public List<string> Names { get; } = ["Depth"];
 	}
 
 	private sealed class ListLogger : ILogger
