@@ -16,6 +16,7 @@ public class EqualToAttribute<T> : LeveledValidationAttribute
 
 	public EqualToAttribute(params T[] values)
 	{
+		ErrorMessage = DefaultErrorMessage;
 		_values = values;
 	}
 
