@@ -3,6 +3,7 @@ using System.Xml.Linq;
 using Utility.Search;
 using Utility.Serialization.XML;
 using Utility.Systems;
+using Utility.Systems.Gestures;
 using Utility.Units;
 using Utility.Validation;
 
@@ -19,6 +20,15 @@ public class UnitsXmlValidationSearchTests
 		Assert.Same(Length.Feet, BaseUnitType.TryParseUnitType("length", " FT "));
 		Assert.Null(BaseUnitType.TryParseUnitType("Velocity", "ft"));
 		Assert.Equal(TimeSpan.FromHours(6), Time.Hours.ToTimespan(6));
+	}
+
+	[Fact]
+	public void PressureAndMonthAxesConvertAcrossTheirBase()
+	{
+		Assert.Equal(1013, AirPressure.MillimeterMercury.ConvertTo(AirPressure.MilliBars, 760), 0);
+
+		Time.DateAxis(new DateTime(2020, 12, 15), new DateTime(2021, 12, 15), 6, true, out var major, out _, out _);
+		Assert.Equal(new DateTime(2020, 11, 1), major[0]);
 	}
 
 	public enum Shade { Light, Dark }
@@ -42,6 +52,29 @@ public class UnitsXmlValidationSearchTests
 
 		el.SetAttributeValue("Shade", "Purple");
 		Assert.Equal(Shade.Light, XMLParser.Parse<Style>(el).Shade);
+	}
+
+	[XmlNodeExpectedAncestor("Layer", 0)]
+	[XmlNodeExpectedAncestor("Map", 1)]
+	public class LayerStyle { }
+
+	[Fact]
+	public void EveryExpectedAncestorIsChecked()
+	{
+		var layer = new XElement("Layer");
+		Assert.True(XmlNodeExpectedAncestorAttribute.Validate(new LayerStyle(), [layer, new XElement("Map")]));
+		Assert.False(XmlNodeExpectedAncestorAttribute.Validate(new LayerStyle(), [layer, new XElement("Legend")]));
+	}
+
+	[Fact]
+	public async Task AnInterjectedQuickPressEndsAsAHoldNotAClick()
+	{
+		var gesture = new DoubleInteractionGesture(300);
+		var start = gesture.InteractionStart().AsTask();
+		Assert.Equal(GestureResult.InterjectionSucceeded, gesture.InteractionInterjection());
+
+		Assert.Equal(GestureResult.HoldEnd, await gesture.InteractionCompleted());
+		Assert.Equal(GestureResult.Ignore, await start);
 	}
 
 	[Fact]
