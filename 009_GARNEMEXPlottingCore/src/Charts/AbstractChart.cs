@@ -106,10 +106,7 @@ namespace GARNEMEX.Plotting.Core.Charts
             if (e.NewValue is ChartViewModel model)
             {
                 // first remove the listeners from the previous model if not null
-                if (ViewModel != null)
-                {
-                    RemoveViewModelListeners(ViewModel);
-                }
+                DetachViewModel();
 
                 ViewModel = model;
                 AddViewModelListeners(ViewModel);
