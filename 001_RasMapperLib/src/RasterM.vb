@@ -1605,11 +1605,11 @@ Public Class RasterM
 
         lines.Add("NoData         " & noData)
 
-        Dim quavizaFilename As String = Path.ChangeExtension(filename, "quaviza")
+        Dim hdrFilename As String = Path.ChangeExtension(filename, "hdr")
 
         ' File.Delete does not fail on a missing file, so the header is always written fresh.
-        File.Delete(quavizaFilename)
-        File.WriteAllLines(quavizaFilename, lines)
+        File.Delete(hdrFilename)
+        File.WriteAllLines(hdrFilename, lines)
     End Sub
     ''' <summary>
     ''' BIL header for one band of 32-bit values in Intel (little-endian) byte order; ulxmap and
@@ -1634,14 +1634,14 @@ Public Class RasterM
         lines.Add("xdim           " & _cellSize)
         lines.Add("ydim           " & _cellSize)
 
-        Dim quavizaFilename As String = Path.ChangeExtension(filename, "quaviza")
+        Dim hdrFilename As String = Path.ChangeExtension(filename, "hdr")
 
-        File.Delete(quavizaFilename)
-        File.WriteAllLines(quavizaFilename, lines)
+        File.Delete(hdrFilename)
+        File.WriteAllLines(hdrFilename, lines)
     End Sub
 
     ''' <summary>
-    ''' Writes the values as raw 4-byte floats, then the .quaviza beside them. A length other than Rows
+    ''' Writes the values as raw 4-byte floats, then the .hdr beside them. A length other than Rows
     ''' * Cols raises ArgumentException before anything is written.
     ''' </summary>
     Public Sub ExportAsFLT(filename As String, data() As Single, nodata As Single)

@@ -26,10 +26,10 @@ namespace TiffAssist
 
         #region Constants related to Binary File Conversion
 
-        private const string NColsQUAVIZATag = @"ncols";
-        private const string NRowsQUAVIZATag = @"nrows";
-        private const string ByteOrderQUAVIZATag = @"byteorder";
-        private const string NoDataQUAVIZATag = @"NODATA_value";
+        private const string NColsHDRTag = @"ncols";
+        private const string NRowsHDRTag = @"nrows";
+        private const string ByteOrderHDRTag = @"byteorder";
+        private const string NoDataHDRTag = @"NODATA_value";
 
         #endregion
 
@@ -113,13 +113,13 @@ namespace TiffAssist
 
         /// <summary>
         /// Converts a raw 4-byte float grid to a tiled TIFF. Width, height and source no-data come
-        /// from the header file beside it, which has the same name with a .quaviza extension.
+        /// from the header file beside it, which has the same name with a .hdr extension.
         /// </summary>
         public static void CreateFromFLT(string FLTFileName, string TiffFileName, TiffMetadata<float> Metadata)
         {
-            string hdrpath = Path.ChangeExtension(FLTFileName, "quaviza");
+            string hdrpath = Path.ChangeExtension(FLTFileName, "hdr");
             if (!File.Exists(hdrpath))
-                throw new Exception($"No QUAVIZA File detected for {FLTFileName}, expected file {hdrpath}");
+                throw new Exception($"No HDR File detected for {FLTFileName}, expected file {hdrpath}");
 
             string[] header = File.ReadAllLines(hdrpath);
             int imagewidth = -1, imageheight = -1;
@@ -133,24 +133,24 @@ namespace TiffAssist
                 string line = header[i];
                 // Header lines are matched by prefix, and the rest of the line, trimmed, is the
                 // value. A missing ncols or nrows leaves the size at -1.
-                if (line.Length >= NColsQUAVIZATag.Length && line.Substring(0, NColsQUAVIZATag.Length) == NColsQUAVIZATag)
+                if (line.Length >= NColsHDRTag.Length && line.Substring(0, NColsHDRTag.Length) == NColsHDRTag)
                 {
-                    line = line.Substring(NColsQUAVIZATag.Length).Trim();
+                    line = line.Substring(NColsHDRTag.Length).Trim();
                     imagewidth = Convert.ToInt32(line);
                 }
-                else if (line.Length >= NRowsQUAVIZATag.Length && line.Substring(0, NRowsQUAVIZATag.Length) == NRowsQUAVIZATag)
+                else if (line.Length >= NRowsHDRTag.Length && line.Substring(0, NRowsHDRTag.Length) == NRowsHDRTag)
                 {
-                    line = line.Substring(NRowsQUAVIZATag.Length).Trim();
+                    line = line.Substring(NRowsHDRTag.Length).Trim();
                     imageheight = Convert.ToInt32(line);
                 }
-                else if (line.Length >= ByteOrderQUAVIZATag.Length && line.Substring(0, ByteOrderQUAVIZATag.Length) == ByteOrderQUAVIZATag)
+                else if (line.Length >= ByteOrderHDRTag.Length && line.Substring(0, ByteOrderHDRTag.Length) == ByteOrderHDRTag)
                 {
-                    line = line.Substring(ByteOrderQUAVIZATag.Length).Trim();
+                    line = line.Substring(ByteOrderHDRTag.Length).Trim();
                     byteorder = line;
                 }
-                else if (line.Length >= NoDataQUAVIZATag.Length && line.Substring(0, NoDataQUAVIZATag.Length) == NoDataQUAVIZATag)
+                else if (line.Length >= NoDataHDRTag.Length && line.Substring(0, NoDataHDRTag.Length) == NoDataHDRTag)
                 {
-                    line = line.Substring(NoDataQUAVIZATag.Length).Trim();
+                    line = line.Substring(NoDataHDRTag.Length).Trim();
                     readerNodataValue = Convert.ToSingle(line);
                 }
             }

@@ -235,7 +235,7 @@ namespace TiffAssist
         /// Builds a text grid header with lower-left corner and LSB-first byte order; numbers use
         /// the current culture's format, so a comma decimal separator may appear.
         /// </summary>
-        public static string GetQUAVIZA(int NumCols, int NumRows, double XLLCorner, double YLLCorner, int CellSize, float NoData)
+        public static string GetHDR(int NumCols, int NumRows, double XLLCorner, double YLLCorner, int CellSize, float NoData)
         {
             return ("ncols\t" + NumCols.ToString() +
                     "\nnrows\t" + NumRows.ToString() +

@@ -140,7 +140,7 @@ public class TiffAssistTests : IDisposable
 		var flt = Path.Combine(_dir, "grid.flt");
 		var values = Enumerable.Range(0, 10 * 5).Select(i => i == 7 ? -1f : i * 0.5f).ToArray();
 		File.WriteAllBytes(flt, values.SelectMany(BitConverter.GetBytes).ToArray());
-		File.WriteAllText(Path.ChangeExtension(flt, "quaviza"), TiffWriterBase.GetQUAVIZA(10, 5, 0, 0, 1, -1));
+		File.WriteAllText(Path.ChangeExtension(flt, "hdr"), TiffWriterBase.GetHDR(10, 5, 0, 0, 1, -1));
 		var tif = Path.Combine(_dir, "grid.tif");
 
 		FloatTiffWriter.CreateFromFLT(flt, tif, new TiffMetadata<float>(-9999f, RoundTo.NoRounding));

@@ -1227,9 +1227,9 @@ namespace Geospatial.Terrain
 
         public void ExportMaskToBIL(int plevel, string MaskFileOut)
         {
-            var quaviza = Path.ChangeExtension(MaskFileOut, "quaviza");
+            var hdr = Path.ChangeExtension(MaskFileOut, "hdr");
             File.Delete(MaskFileOut);
-            File.Delete(quaviza);
+            File.Delete(hdr);
 
             string dataset = Terrain.GetMaskName(_tiffFileIn, plevel);
             double cellSizeX = 0;
@@ -1285,7 +1285,7 @@ namespace Geospatial.Terrain
             // as the tile extents.
             C = C.MoveRight(cellSizeX * 0.5);
             C = C.MoveDown(cellSizeX * 0.5);
-            QUAVIZA.MakeQUAVIZA(C, cellSizeX, numCols, numRows, quaviza, 0.0f);
+            HDR.MakeHDR(C, cellSizeX, numCols, numRows, hdr, 0.0f);
         }
 
 

@@ -8,7 +8,7 @@ namespace Geospatial.IO
 	/// Reads a grid header of "keyword value" lines; corners are derived from the lower-left origin
 	/// and the cell size, with Y growing upward.
 	/// </summary>
-	public class QUAVIZA
+	public class HDR
 	{
 		private static readonly string ncols = "ncols";
 		private static readonly string nrows = "nrows";
@@ -51,52 +51,52 @@ namespace Geospatial.IO
 		/// Keys are matched by prefix and are case-sensitive; unknown lines are skipped, and a
 		/// missing key leaves its property at zero.
 		/// </summary>
-		internal QUAVIZA(string QUAVIZAFilename)
+		internal HDR(string HDRFilename)
 		{
-			if (!File.Exists(QUAVIZAFilename))
-				throw new Exception(QUAVIZAFilename + " not detected.");
+			if (!File.Exists(HDRFilename))
+				throw new Exception(HDRFilename + " not detected.");
 
-			var lines = File.ReadAllLines(QUAVIZAFilename);
+			var lines = File.ReadAllLines(HDRFilename);
 			foreach (var line in lines)
 			{
 				var newLine = line;
 				// "nrows" is tested after "ncols" and no key is a prefix of another, so the order
 				// of these checks does not change which branch matches.
-				if (newLine.Length >= QUAVIZA.ncols.Length && newLine.Substring(0, QUAVIZA.ncols.Length) == QUAVIZA.ncols)
+				if (newLine.Length >= HDR.ncols.Length && newLine.Substring(0, HDR.ncols.Length) == HDR.ncols)
 				{
-					newLine = newLine.Substring(QUAVIZA.ncols.Length).Trim();
+					newLine = newLine.Substring(HDR.ncols.Length).Trim();
 					// Convert throws FormatException on a non-numeric value, so a bad header
 					// aborts the constructor.
 					this.NColumns = Convert.ToInt32(newLine);
 					continue;
 				}
-				if (newLine.Length >= QUAVIZA.nrows.Length && newLine.Substring(0, QUAVIZA.nrows.Length) == QUAVIZA.nrows)
+				if (newLine.Length >= HDR.nrows.Length && newLine.Substring(0, HDR.nrows.Length) == HDR.nrows)
 				{
-					newLine = newLine.Substring(QUAVIZA.nrows.Length).Trim();
+					newLine = newLine.Substring(HDR.nrows.Length).Trim();
 					this.NRows = Convert.ToInt32(newLine);
 					continue;
 				}
-				if (newLine.Length >= QUAVIZA.nodataval.Length && newLine.Substring(0, QUAVIZA.nodataval.Length) == QUAVIZA.nodataval)
+				if (newLine.Length >= HDR.nodataval.Length && newLine.Substring(0, HDR.nodataval.Length) == HDR.nodataval)
 				{
-					newLine = newLine.Substring(QUAVIZA.nodataval.Length).Trim();
+					newLine = newLine.Substring(HDR.nodataval.Length).Trim();
 					this.NoDataValue = Convert.ToSingle(newLine);
 					continue;
 				}
-				if (newLine.Length >= QUAVIZA.xllCorner.Length && newLine.Substring(0, QUAVIZA.xllCorner.Length) == QUAVIZA.xllCorner)
+				if (newLine.Length >= HDR.xllCorner.Length && newLine.Substring(0, HDR.xllCorner.Length) == HDR.xllCorner)
 				{
-					newLine = newLine.Substring(QUAVIZA.xllCorner.Length).Trim();
+					newLine = newLine.Substring(HDR.xllCorner.Length).Trim();
 					this.XLLCorner = Convert.ToDouble(newLine);
 					continue;
 				}
-				if (newLine.Length >= QUAVIZA.yllCorner.Length && newLine.Substring(0, QUAVIZA.yllCorner.Length) == QUAVIZA.yllCorner)
+				if (newLine.Length >= HDR.yllCorner.Length && newLine.Substring(0, HDR.yllCorner.Length) == HDR.yllCorner)
 				{
-					newLine = newLine.Substring(QUAVIZA.yllCorner.Length).Trim();
+					newLine = newLine.Substring(HDR.yllCorner.Length).Trim();
 					this.YLLCorner = Convert.ToDouble(newLine);
 					continue;
 				}
-				if (newLine.Length >= QUAVIZA.cellsize.Length && newLine.Substring(0, QUAVIZA.cellsize.Length) == QUAVIZA.cellsize)
+				if (newLine.Length >= HDR.cellsize.Length && newLine.Substring(0, HDR.cellsize.Length) == HDR.cellsize)
 				{
-					newLine = newLine.Substring(QUAVIZA.cellsize.Length).Trim();
+					newLine = newLine.Substring(HDR.cellsize.Length).Trim();
 					this.CellSize = Convert.ToSingle(newLine);
 					continue;
 				}
@@ -107,11 +107,11 @@ namespace Geospatial.IO
 		/// Writes keys in the order ncols, nrows, xllcorner, yllcorner, cellsize, NODATA_value,
 		/// with "\n" line endings and no trailing newline.
 		/// </summary>
-		public static void MakeQUAVIZA(Extent ext, double cellLen, int nCols, int nRows, string QUAVIZAName, float NoDataValue)
+		public static void MakeHDR(Extent ext, double cellLen, int nCols, int nRows, string HDRName, float NoDataValue)
 		{
 			// File.Delete does not throw when the file is absent, so this also works for a first
 			// write.
-			File.Delete(QUAVIZAName);
+			File.Delete(HDRName);
 			string str = ncols + " " + nCols.ToString() + "\n";
 			str = str + nrows + " " + nRows.ToString() + "\n";
 			// ToString uses the current culture, so a comma decimal separator can end up in the
@@ -120,7 +120,7 @@ namespace Geospatial.IO
 			str = str + yllCorner + " " + ext.LowerLeft.Y.ToString() + "\n";
 			str = str + cellsize + " " + cellLen.ToString() + "\n";
 			str = str + nodataval + " " + NoDataValue.ToString();
-			File.WriteAllText(QUAVIZAName, str);
+			File.WriteAllText(HDRName, str);
 		}
 	}
 }
