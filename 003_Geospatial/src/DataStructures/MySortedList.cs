@@ -132,29 +132,29 @@ namespace Geospatial.DataStructures
                 throw new ArgumentException();
             }
 
-            int num = index;
-            int num2 = index + length - 1;
-            while (num <= num2)
+            int lo = index;
+            int hi = index + length - 1;
+            while (lo <= hi)
             {
-                // This midpoint form cannot overflow the way num + num2 could.
-                int num3 = num + ((num2 - num) >> 1);
-                int num4 = comparer.Compare(_sortedList[num3].Key, value);
-                if (num4 == 0)
+                // This midpoint form cannot overflow the way lo + hi could.
+                int mid = lo + ((hi - lo) >> 1);
+                int order = comparer.Compare(_sortedList[mid].Key, value);
+                if (order == 0)
                 {
-                    return num3;
+                    return mid;
                 }
 
-                if (num4 < 0)
+                if (order < 0)
                 {
-                    num = num3 + 1;
+                    lo = mid + 1;
                 }
                 else
                 {
-                    num2 = num3 - 1;
+                    hi = mid - 1;
                 }
             }
 
-            return ~num;
+            return ~lo;
         }
 
         private int BinarySearch(TKey value)
