@@ -1,356 +1,177 @@
 using System;
+using System.Collections;
 using System.Collections.Generic;
-using System.Numerics;
-using Utility.Mathematics;
-using Geospatial;
-using Geospatial.DataStructures;
-using Utility.Extensions;
+
+using Utility.Progress;
+
+using Geospatial.Vectors;
 
 namespace Geospatial.Vectors.MeshTopology
 {
-    /// <summary>
-    /// Loss for a proposed node position. Ties to unconstrained neighbours that cross the node's
-    /// constraint line are penalised, most at the middle of a tie. An optional log-length scale
-    /// term is added.
-    /// </summary>
-    public class MinimizeConstraintIntersections : OptimizeNodeMetric
-    {
-	    protected int nIdxCached = -1;
-	    private Polyline constraintCached;
-	    private List<int> queryNeighborsCached;
 
-	    private ConceptualMesh cmesh;
-	    
-	    private double lengthScaleCached = -1.0;
 
-	    public double scaleLossFactor = 0;
-	    
-	    public MinimizeConstraintIntersections(SlidingMesh mesh, ConceptualMesh cmesh, IList<int> nodes = null) : base(mesh, nodes)
-	    {
-		    this.cmesh = cmesh;
-	    }
 
-        protected override IList<int> DefaultNodes()
-        {
-	        return HeuristicNodes();
-        }
+	/// <summary>
+	/// Abstract class for optimizing meshes by moving nodes
+	/// </summary>
+	public abstract class OptimizeNodeMetric : MeshOptimizer
+	{
 
-        /// <summary>
-        /// Returns both end nodes of every mesh face that crosses an arc, nearer-to-crossing first.
-        /// A node on several such faces appears several times.
-        /// </summary>
-        public List<int> HeuristicNodes()
-        {
-	        var intersector = new MeshIntersectionChecker(mesh);
+		/// <summary>
+		/// Loss function for node nIdx placed at point p
+		/// </summary>
+		public abstract double NodeLoss(int nIdx, Point p);
+		public int NumFunctionCalls { get; protected set; } = 0;
+		public int NodesMoved { get; protected set; } = 0;
+		public bool snapToVertex = true;
 
-	        var expandedNodes = new List<int>();
-	        
-	        // Push nodes to convergence with the conceptual mesh
-	        intersector.CheckAgainstArcs(cmesh, out var intersections);
-	        foreach (var intx in intersections)
-	        {
-		        int nIdx0 = mesh.FaceNodes[intx.faceA][0];
-		        int nIdx1 = mesh.FaceNodes[intx.faceA][1];
+		public OptimizeNodeMetric(SlidingMesh mesh, IList<int>? nodes = null) :
+			base(mesh, nodes)
+		{ }
 
-		        if (!intx.point.IsNull())
-		        {
-			        double d0 = mesh.NodePoints[nIdx0].DistanceTo(intx.point);
-			        double d1 = mesh.NodePoints[nIdx1].DistanceTo(intx.point);
-			        if (d0 < d1)
-			        {
-				        expandedNodes.Add(nIdx0);
-				        expandedNodes.Add(nIdx1);
-			        }
-			        else
-			        {
-				        expandedNodes.Add(nIdx1);
-				        expandedNodes.Add(nIdx0);
-			        }
-		        }
-		        else
-		        {
-			        expandedNodes.Add(nIdx1);
-			        expandedNodes.Add(nIdx0);
-		        }
-	        }
+		public virtual double NodeLoss(int nIdx, PointOnPolyline pop)
+			=> NodeLoss(nIdx, pop.Point);
 
-	        return expandedNodes;
-        }
-        
-        public override double NodeLoss(int nIdx, PointOnPolyline pop)
-        {
-	        return NodeLoss(nIdx, pop.Point);
-        }
 
-        public override double NodeLoss(int nIdx, Point point)
-        {
-	        // We want to minimize non-constraint intersections (mesh crossings constraints is fine, 
-	        //	since the node is meant to be along the constraint)
+		/// <summary>
+		/// Do a single pass of optimization over all nodes, relaxing as they get closer to a constraint
+		/// </summary>
+		/// <returns>true if any nodes were moved. false if iteration has converged and nothing moved</returns>
+		public override bool OptimizeOnce(ProgressReporter? reporter = null)
+		{
+			if (reporter == null)
+				reporter = ProgressReporter.None();
+			// The counters are per pass, not cumulative.
+			NodesMoved = 0;     // number of nodes which had their loss function reduced
+			NumFunctionCalls = 0;   // Number of calls to the loss function
+			if (nodes == null)
+				nodes = DefaultNodes();
+			int progressIncrement = (int)(nodes.Count / 100.0);
+			if (progressIncrement == 0)
+				progressIncrement = 1;
+			for (int i = 0; i < nodes.Count; i++)	// Step over all nodes in mesh
+			{
+				var nIdx = nodes[i];
+				if (i % progressIncrement == 0)  // Only do progress report every 1%
+					reporter.ReportProgressFraction((float)i / (float)nodes.Count);
+				if (reporter.CancelRequested)
+					return false;
+				if (mesh.NodeConstraints[nIdx] >= 0)	// Constrained node
+				{
+					if (OptimizeOnceSliding(nIdx))
+						NodesMoved++;
+				}
+				else if (mesh.NodeConstraints[nIdx] == ConstraintState.FREE)	// Free node
+				{
+					if (OptimizeOnceFree(nIdx))
+						NodesMoved++;
+				}
+			}
+			return (NodesMoved > 0);
+		}
 
-	        // Note that the norm we're trying to minimize here is slightly wrong, because:
-	        // 
-	        // ✗  If any node is moved under this loss function, the value of the loss function
-	        //  for any other node potentially changes (it gets more complicated when referring to
-	        //  neighbors when we move a node, they need to be updated too).
-	        //
-	        // ✗  The total norm (barring numeric issues, I believe) is zero when we no there aren't any
-	        //  intersections. But otherwise, I haven't figured out a way to readjust 'b' in Ax+b=0
-	        //  to compensate. The end result is not a local minimum because there are more
-	        //  valid directions that the point can still go and it still be valid solution
+		/// <summary>
+		/// Move a node to minimum loss position along the constraint it's attached to
+		/// </summary>
+		/// <param name="nIdx"></param>
+		/// <returns>True if the node was moved</returns>
+		public bool OptimizeOnceSliding(int nIdx)
+		{
+			// A new function taking a parameter describing location along the polyline
+			double SearchRadius = 0.1;
+			// For constrained nodes, NodeConstraints holds the index into mesh.constraints.
+			Polyline constraint = mesh.constraints[(int)mesh.NodeConstraints[nIdx]].polyline;
+			double distA, distB;
+			mesh.SlideNodeBounds(nIdx, out distA, out distB, SearchRadius);
+			// Equal bounds leave an empty interval to search.
+			if (distA == distB)
+				return false;	// Can't optimize if segment length is 0
 
-	        CacheNode(nIdx);
+			// Bounded optimizer
+			PointOnPolyline nOrig = mesh.NodePointOnConstraint[nIdx];
+			double dOrig = constraint.DistanceAlong(nOrig);
+			Func<double, double> bef = s =>
+			{
+				PointOnPolyline pnt = constraint.PointAtDistance(s);
+				this.NumFunctionCalls++;
+				return NodeLoss(nIdx, pnt);
+			};
+			// The search runs over distance along the constraint, starting at the current distance
+			// and bounded by [distA, distB].
+			UnivariateMinimizer uni = new UnivariateMinimizer(bef, dOrig, distA, distB);
+			uni.Minimize(out double dOpt);
+			// Check to see if true answer is exactly on a polyline node, so we can snap to it if it's close.
+			// This is to give meshes more regular shaped elements
+			if (snapToVertex && uni.stopCondition == FunctionMinimizer.StopCondition.StopXTolerance)
+			{
+				// Check to see if probe length included the corner node and try to snap the resulting 
+				// point to the node if it decreases the loss function by any amount
+				PointOnPolyline pnt = constraint.PointAtDistance(dOpt);
+				Segment seg = constraint.Segments[pnt.SegmentIndex];
+				// These are distances to the segment's two vertices. With dOpt 12, Fraction 0.25
+				// and a segment length of 4, lowdist is 11 and highdist is 15.
+				double lowdist = dOpt - (pnt.Fraction * seg.Length);
+				double highdist = dOpt + ((1 - pnt.Fraction) * seg.Length);
 
-	        double loss = 0;
+				// Track whether to snap to lower or upper vertex
+				double lossOld = uni.fOpt;
+				// Check if lower vertex is within bounds
+				if (lowdist >= uni.xOptLow)
+				{
+					double lossLow = bef(lowdist); 
+					if (lossLow < lossOld)
+					{
+						lossOld = lossLow;
+						dOpt = lowdist;
+					}
+				}
+				if (highdist <= uni.xOptHigh)
+				{
+					double lossHigh = bef(highdist); 
+					if (lossHigh < lossOld)
+					{
+						lossOld = lossHigh;
+						dOpt = highdist;
+					}
+				}
+			}
+			// An exact comparison is used, so any change counts as a move, whatever SlideNode
+			// does.
+			if (dOpt != dOrig)
+			{
+				mesh.SlideNode(nIdx, constraint.PointAtDistance(dOpt));
+				return true;
+			}
+			return false;
+		}
 
-	        if (scaleLossFactor > 0)
-	        {
-		        loss += scaleLossFactor * ScaleLoss(nIdx, point);
-	        }
+		public bool OptimizeOnceFree(int nIdx)
+		{
+			// Find the range to search within
+			Point originalpoint = mesh.NodePoints[nIdx];
+			// The free search box is the bounding box of the node and its direct neighbours.
+			double xmin = originalpoint.X, xmax = originalpoint.X, ymin = originalpoint.Y, ymax = originalpoint.Y;
+			List<HalfEdge> halfs = mesh.NodeToHalfEdges(nIdx);
+			foreach (var half in halfs)
+			{
+				int other = mesh.HalfEdgeNodeForward(half);
+				Point p = mesh.NodePoints[other];
+				xmin = Math.Min(xmin, p.X); xmax = Math.Max(xmax, p.X);
+				ymin = Math.Min(ymin, p.Y); ymax = Math.Max(ymax, p.Y);
+			}
+			// Bound the function within the extents
+			Extent ex = new Extent(xmin, xmax, ymin, ymax);
+			PointMinimizer minimizer = new PointMinimizer(x => 
+					{ this.NumFunctionCalls++; return NodeLoss(nIdx, x); }, 
+					originalpoint, ex);
+			if (minimizer.Minimize(out Point popt))
+			{
+				mesh.MovePoint(nIdx, popt);
+				return true;
+			}
+			return false;
+		}
 
-	        // With no constraint of its own or on a neighbour, nothing can be crossed, so only the
-	        // scale term applies.
-	        if (constraintCached == null || constraintCached.Count == 0)
-		        return loss;
 
-	        // Retrieve other points for the same face BESIDES our own
-	        foreach (var idx in queryNeighborsCached)
-	        {
-		        // Create segment (dangling tie) between new desired position and neighbor node
-		        var proposedLine = new Segment(point, mesh.NodePoints[idx]);
-
-		        // Count intersections between arc and tie. Penalize more centrly (higher) intersections
-		        //	than those on boundaries (lower)
-		        foreach (var intx in constraintCached.GetAllIntersections(proposedLine))
-		        {
-			        var trueX = intx;
-			        
-			        // 1 => Midpoints should be penalized the most
-			        // 0 => We penalize intersections on either edge of the face
-			        // Eg if we are closer to the intersection, the weighting is lower and
-			        //		the loss is lower
-			        
-			        var fraction = trueX.BIntersection.Fraction;
-			        double crossLen = proposedLine.Length;
-
-			        // Zero at either end of the tie and 0.25 at its middle. For example, a 10 m
-			        // tie crossed at 0.5 adds 25, and at 0.1 adds 9.
-			        double crossingBias = fraction * (1 - fraction);
-			        
-			        
-			        loss += crossingBias * crossLen*crossLen;
-		        }
-
-		        if (loss > 0)
-			        loss /= lengthScaleCached * lengthScaleCached;
-	        }
-
-	        return loss;
-        }
-
-        /// <summary>
-        /// Squared log of actual length over target length, summed over faces. Doubling and halving
-        /// a length cost the same, (ln 2)² ≈ 0.48. All lengths on target gives 0.
-        /// </summary>
-        private double ScaleLoss(int nIdx, Point point)
-        {
-	        double loss = 0;
-	        
-	        foreach (var hedge in mesh.NodeToHalfEdges(nIdx))
-	        {
-		        // Distance between proposed point and the neighbor
-		        double actualLength = mesh.NodePoints[mesh.HalfEdgeNodeForward(hedge)].DistanceTo(point);
-		        double targetLength = mesh.FaceTargetLength[hedge.fIdx];
-
-		        double logLength = Math.Log(actualLength / targetLength);
-		        loss += logLength*logLength;
-	        }
-
-	        return loss;
-        }
-
-        // NOTE
-        // If you need to reuse this function, lock the cache variables 
-        protected void CacheNode(int nIdx)
-        {
-	        if (nIdxCached == nIdx)
-		        return;
-	        
-	        // Cache neighbors, and get some avg lengths as needed for  
-	        constraintCached = Polyline.NullPolyline();
-	        var constraint = mesh.NodeConstraints[nIdx];
-
-	        if ((int)constraint >= 0)
-	        {
-		        constraintCached =  mesh.constraints[(int)constraint].polyline;
-	        }
-	        
-	        lengthScaleCached = 0;
-	        int count = 0;
-	        
-	        queryNeighborsCached = new List<int>();
-	        foreach (var fwdHedge in mesh.NodeToHalfEdges(nIdx))
-	        {
-		        if (mesh.FaceConstraints[fwdHedge.fIdx] < 0)
-		        {
-			        int otherNIdx = mesh.HalfEdgeNodeForward(fwdHedge);
-
-			        queryNeighborsCached.Add(otherNIdx);
-			        lengthScaleCached += mesh.FaceSegment(fwdHedge.fIdx).Length;
-
-			        // Only the first constrained neighbour is adopted. Once constraint is
-			        // non-negative this test fails, so later neighbours cannot switch it.
-			        if (constraint < 0 && mesh.NodeConstraints[otherNIdx] >= 0) // are we sticking to a bank?
-			        {
-				        // It is possible for a node to have neighbors on two constraintCached segments
-				        // i.e. if one end of a channel was on a forest boundary and the other on a shoreline.
-				        // If there's a discrepancy we want to keep our original constraintCached consistent.
-				        constraint = mesh.NodeConstraints[otherNIdx];
-				        constraintCached = mesh.constraints[(int)constraint].polyline;
-			        }
-			        count++;
-		        }
-
-	        }
-
-	        // With no unconstrained faces the neighbour list is empty and the scale stays 0.
-	        if (count > 0)
-	        {
-		        // Only interested in short term faces for length scale
-		        lengthScaleCached /= count;
-	        }
-
-        }
-
-    }
-    
-    /// <summary>
-    /// For a node sliding on its constraint, penalises the area cut off between the constraint line
-    /// and the straight chord to each neighbour on the same constraint.
-    /// </summary>
-    public class MinimizeBoundaryArea : OptimizeNodeMetric
-    {
-	    protected int nIdxCached = -1;
-	    private Polyline constraintCached;
-	    private List<int> queryNeighborsCached;
-
-	    private ConceptualMesh cmesh;
-	    
-	    public double scaleLossFactor = 0;
-	    
-	    public readonly double epsLength = 1e-10;
-	    
-	    public MinimizeBoundaryArea(SlidingMesh mesh, ConceptualMesh cmesh, IList<int> nodes = null) : base(mesh, nodes)
-	    {
-		    this.cmesh = cmesh;
-	    }
-
-        protected override IList<int> DefaultNodes()
-        {
-	        return mesh.SlideNodes();
-        }
-
-        public override double NodeLoss(int nIdx, Point p)
-        {
-	        CacheNode(nIdx);
-	        // Projects onto the node's constraint first, so both overloads score the same
-	        // position.
-	        return NodeLoss(nIdx, constraintCached.NearestPointOnPolyline(p));
-        }
-
-        public override double NodeLoss(int nIdx, PointOnPolyline pop)
-        {
-	        // Minimize the enclosed area in the neighboring constraint terms
-
-	        CacheNode(nIdx);
-
-	        double loss = 0;
-
-	        // Retrieve other points for the same face BESIDES our own
-	        foreach (var idx in queryNeighborsCached)
-	        {
-		        // Create segment (dangling tie) between new desired position and neighbor node
-		        PointOnPolyline popCompare;
-
-		        // Neighbours on the same constraint use their stored position on it; others are
-		        // projected onto it.
-		        if (mesh.NodeConstraints[idx] == mesh.NodeConstraints[nIdx])
-		        {
-			        popCompare = mesh.NodePointOnConstraint[idx];
-		        }
-		        else
-		        {
-			        popCompare = constraintCached.NearestPointOnPolyline(mesh.NodePoints[idx]);
-		        }
-
-		        // Points on the same segment join by a straight piece of the line, which encloses
-		        // no area.
-		        if (popCompare.SegmentIndex != pop.SegmentIndex)
-		        {
-			        Polyline subsection;
-			        // Subsection takes its earlier point first.
-			        if (popCompare.SegmentIndex < pop.SegmentIndex)
-				        subsection = constraintCached.Subsection(popCompare, pop);
-			        else
-				        subsection = constraintCached.Subsection(pop, popCompare);
-
-			        Polygon closedPoly = new Polygon(subsection.Points);
-			        double area = Math.Abs(closedPoly.Area);
-			        // The chord is floored at epsLength so coincident points do not divide by
-			        // zero. For example, 2 m² over a 4 m chord gives 0.125, independent of units.
-			        var distance = Math.Max(epsLength, popCompare.Point.DistanceTo(pop.Point));
-			        loss += area / (distance * distance);
-		        }
-	        }
-
-	        if (scaleLossFactor > 0)
-	        {
-		        loss += scaleLossFactor * ScaleLoss(nIdx, pop.Point);
-	        }
-	        
-
-	        return loss;
-        }
-
-        private double ScaleLoss(int nIdx, Point point)
-        {
-	        double loss = 0;
-	        
-	        foreach (var hedge in mesh.NodeToHalfEdges(nIdx))
-	        {
-		        // Distance between proposed point and the neighbor
-		        double actualLength = mesh.NodePoints[mesh.HalfEdgeNodeForward(hedge)].DistanceTo(point);
-		        double targetLength = mesh.FaceTargetLength[hedge.fIdx];
-
-		        double logLength = Math.Log(actualLength / targetLength);
-		        loss += logLength*logLength;
-	        }
-
-	        return loss;
-        }
-
-        // NOTE
-        // If you need to reuse this function, lock the cache variables 
-        protected void CacheNode(int nIdx)
-        {
-	        if (nIdxCached == nIdx)
-		        return;
-	        
-	        // Cache neighbors, and get some avg lengths as needed for  
-	        var constraint = mesh.NodeConstraints[nIdx];
-	        // Expects nIdx to lie on a constraint.
-	        constraintCached = mesh.constraints[(int)constraint].polyline;
-	        
-	        queryNeighborsCached = new List<int>();
-	        foreach (var fwdHedge in mesh.NodeToHalfEdges(nIdx))
-	        {
-		        // Keeps only neighbours reached along faces of the same constraint, that is along
-		        // the line itself.
-		        if (mesh.FaceConstraints[fwdHedge.fIdx] == constraint)
-		        {
-			        queryNeighborsCached.Add(mesh.HalfEdgeNodeForward(fwdHedge));
-		        }
-	        }
-        }
-
-    }
+	}
 }
