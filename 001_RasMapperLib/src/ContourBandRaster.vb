@@ -656,19 +656,19 @@ Public Class ContourBandRaster
 		' Raster bounds use the same factor 1000 as the polygon points so they can be compared
 		' directly.
 		GeoProcessing.ConvertDoublePointsToLongPoints(pointMs, longPts, 1000)
-		Dim rminX As Long = longPts(0).X, rminY As Long = longPts(0).Y
-		Dim rmaxX As Long = longPts(1).X, rmaxY As Long = longPts(1).Y
+		Dim rminX As Long = longPts(0).X, rmaxY As Long = longPts(0).Y
+		Dim rmaxX As Long = longPts(1).X, rminY As Long = longPts(1).Y
 
 		For Each polygon In merged
-			Dim minX As Long = Long.MinValue, minY As Long = Long.MinValue
-			Dim maxX As Long = Long.MaxValue, maxY As Long = Long.MaxValue
+			Dim maxX As Long = Long.MinValue, maxY As Long = Long.MinValue
+			Dim minX As Long = Long.MaxValue, minY As Long = Long.MaxValue
 			For Each pt In polygon
-				If minX < pt.X Then minX = pt.X
-				If minY < pt.Y Then minY = pt.Y
-				If maxX > pt.X Then maxX = pt.X
-				If maxY > pt.Y Then maxY = pt.Y
+				If maxX < pt.X Then maxX = pt.X
+				If maxY < pt.Y Then maxY = pt.Y
+				If minX > pt.X Then minX = pt.X
+				If minY > pt.Y Then minY = pt.Y
 			Next
-			If rminX < maxX AndAlso rminY > minY AndAlso rmaxX > minX AndAlso rmaxY < maxY Then
+			If rminX < minX AndAlso rmaxY > maxY AndAlso rmaxX > maxX AndAlso rminY < minY Then
 				' this is contained
 				contained.Add(polygon)
 			Else
