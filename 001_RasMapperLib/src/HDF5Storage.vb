@@ -337,18 +337,18 @@ Public Class HDF5Storage
     ''' <param name="datasetname">The name of the dataset to read out of</param>
     ''' <param name="hasZ">Returns true if the dataset has Z data</param>
     ''' <param name="hasM">Returns true if the dataset has M data</param>
-    ''' <param name="infoBhw">The variable to return the Info Bhw to</param>
-    ''' <param name="pointsBhw">The variable to return the Points Bhw to</param>
-    Public Shared Function BeginPointsBhr(ByVal hr As H5Reader, ByVal datasetname As String, ByRef hasZ As Boolean, ByRef hasM As Boolean, ByRef infoBhw As HDFBufferedReader(Of Integer), ByRef pointsBhw As HDFBufferedReader(Of Double)) As Boolean
+    ''' <param name="infoBhr">The variable to return the Info Bhr to</param>
+    ''' <param name="pointsBhr">The variable to return the Points Bhr to</param>
+    Public Shared Function BeginPointsBhr(ByVal hr As H5Reader, ByVal datasetname As String, ByRef hasZ As Boolean, ByRef hasM As Boolean, ByRef infoBhr As HDFBufferedReader(Of Integer), ByRef pointsBhr As HDFBufferedReader(Of Double)) As Boolean
         ' The Info and Points datasets are found by appending fixed suffixes to datasetname.
         Dim infoName As String = datasetname & " Info"
         Dim ptsName As String = datasetname & " Points"
         ' Both datasets must exist. Otherwise False is returned and the ByRef readers keep
         ' what the caller passed.
         If hr.ExistsAsDataset(infoName) AndAlso hr.ExistsAsDataset(ptsName) Then
-            infoBhw = New HDFBufferedReader(Of Integer)(hr, infoName)
-            pointsBhw = New HDFBufferedReader(Of Double)(hr, ptsName)
-            PointBhwZM(pointsBhw, hasZ, hasM)
+            infoBhr = New HDFBufferedReader(Of Integer)(hr, infoName)
+            pointsBhr = New HDFBufferedReader(Of Double)(hr, ptsName)
+            PointBhrZM(pointsBhr, hasZ, hasM)
             Return True
         Else
             Return False
@@ -363,26 +363,26 @@ Public Class HDF5Storage
     ''' <param name="hasZ">Returns true if the dataset has Z data</param>
     ''' <param name="hasM">Returns true if the dataset has M data</param>
     ''' <param name="isPolygon">Returns true if the dataset is a polygon, false if not</param>
-    ''' <param name="infoBhw">The variable to return the Info Bhw to</param>
-    ''' <param name="partBhw">The variable to return the Part Bhw to</param>
-    ''' <param name="pointsBhw">The variable to return the Points Bhw to</param>
+    ''' <param name="infoBhr">The variable to return the Info Bhr to</param>
+    ''' <param name="partBhr">The variable to return the Part Bhr to</param>
+    ''' <param name="pointsBhr">The variable to return the Points Bhr to</param>
     Public Shared Function BeginPolyBhr(hr As H5Reader, datasetname As String, ByRef hasZ As Boolean, ByRef hasM As Boolean, ByRef isPolygon As Boolean,
-                                        ByRef infoBhw As HDFBufferedReader(Of Integer), ByRef partBhw As HDFBufferedReader(Of Integer),
-                                        ByRef pointsBhw As HDFBufferedReader(Of Double)) As Boolean
+                                        ByRef infoBhr As HDFBufferedReader(Of Integer), ByRef partBhr As HDFBufferedReader(Of Integer),
+                                        ByRef pointsBhr As HDFBufferedReader(Of Double)) As Boolean
 
         Dim infoName As String = datasetname & " Info"
         Dim partName As String = datasetname & " Parts"
         Dim ptsName As String = datasetname & " Points"
 
         If hr.ExistsAsDataset(infoName) AndAlso hr.ExistsAsDataset(ptsName) Then
-            infoBhw = New HDFBufferedReader(Of Integer)(hr, infoName)
-            ' Parts is optional. When it is missing, partBhw keeps what the caller passed, and
+            infoBhr = New HDFBufferedReader(Of Integer)(hr, infoName)
+            ' Parts is optional. When it is missing, partBhr keeps what the caller passed, and
             ' ReadPolyFeatures then builds features with no part starts.
             If hr.ExistsAsDataset(partName) Then
-                partBhw = New HDFBufferedReader(Of Integer)(hr, partName)
+                partBhr = New HDFBufferedReader(Of Integer)(hr, partName)
             End If
-            pointsBhw = New HDFBufferedReader(Of Double)(hr, ptsName)
-            PointBhwZM(pointsBhw, hasZ, hasM)
+            pointsBhr = New HDFBufferedReader(Of Double)(hr, ptsName)
+            PointBhrZM(pointsBhr, hasZ, hasM)
 
             Dim ft As String = ""
             hr.ReadAttributeScalar(infoName, "Feature Type", ft)
@@ -400,18 +400,18 @@ Public Class HDF5Storage
     ''' False is returned and the ByRef readers are left as passed.
     ''' </summary>
     Public Shared Function BeginTINBhr(hr As H5Reader, datasetname As String, ByRef hasZ As Boolean, ByRef hasM As Boolean,
-                                        ByRef infoBhw As HDFBufferedReader(Of Integer), ByRef triBhw As HDFBufferedReader(Of Integer),
-                                        ByRef pointsBhw As HDFBufferedReader(Of Double)) As Boolean
+                                        ByRef infoBhr As HDFBufferedReader(Of Integer), ByRef triBhr As HDFBufferedReader(Of Integer),
+                                        ByRef pointsBhr As HDFBufferedReader(Of Double)) As Boolean
 
         Dim infoName = datasetname & " Info"
         Dim triName = datasetname & " Triangles"
         Dim ptsName = datasetname & " Points"
 
         If hr.ExistsAsDataset(infoName) AndAlso hr.ExistsAsDataset(triName) AndAlso hr.ExistsAsDataset(ptsName) Then
-            infoBhw = New HDFBufferedReader(Of Integer)(hr, infoName)
-            triBhw = New HDFBufferedReader(Of Integer)(hr, triName)
-            pointsBhw = New HDFBufferedReader(Of Double)(hr, ptsName)
-            PointBhwZM(pointsBhw, hasZ, hasM)
+            infoBhr = New HDFBufferedReader(Of Integer)(hr, infoName)
+            triBhr = New HDFBufferedReader(Of Integer)(hr, triName)
+            pointsBhr = New HDFBufferedReader(Of Double)(hr, ptsName)
+            PointBhrZM(pointsBhr, hasZ, hasM)
             Return True
         End If
         Return False
@@ -423,16 +423,16 @@ Public Class HDF5Storage
     ''' </summary>
     ''' <param name="hr">The H5Reader to read from</param>
     ''' <param name="datasetPrefix">The dataset name prefix to read out of</param>
-    ''' <param name="infoBhw">The variable to return the Info Bhw to</param>
-    ''' <param name="valuesBhw">The variable to return the Values Bhw to</param>
-    Public Shared Function BeginProfilesBhr(ByVal hr As H5Reader, ByVal datasetPrefix As String, ByRef infoBhw As HDFBufferedReader(Of Integer), ByRef valuesBhw As HDFBufferedReader(Of Single)) As Boolean
+    ''' <param name="infoBhr">The variable to return the Info Bhr to</param>
+    ''' <param name="valuesBhr">The variable to return the Values Bhr to</param>
+    Public Shared Function BeginProfilesBhr(ByVal hr As H5Reader, ByVal datasetPrefix As String, ByRef infoBhr As HDFBufferedReader(Of Integer), ByRef valuesBhr As HDFBufferedReader(Of Single)) As Boolean
         ' Profile collections use Info with Values, and the values are Single, unlike the
         ' Double points of vector features.
         Dim infoName As String = datasetPrefix & " Info"
         Dim ptsName As String = datasetPrefix & " Values"
         If hr.ExistsAsDataset(infoName) AndAlso hr.ExistsAsDataset(ptsName) Then
-            infoBhw = New HDFBufferedReader(Of Integer)(hr, infoName)
-            valuesBhw = New HDFBufferedReader(Of Single)(hr, ptsName)
+            infoBhr = New HDFBufferedReader(Of Integer)(hr, infoName)
+            valuesBhr = New HDFBufferedReader(Of Single)(hr, ptsName)
             Return True
         Else
             Return False
@@ -445,7 +445,7 @@ Public Class HDF5Storage
     ''' Works out the point layout from the column count, and for three columns from the
     ''' "Column" attribute.
     ''' </summary>
-    Private Shared Sub PointBhwZM(ByVal pointsBhr As HDFBufferedReader(Of Double), ByRef hasZ As Boolean, ByRef hasM As Boolean)
+    Private Shared Sub PointBhrZM(ByVal pointsBhr As HDFBufferedReader(Of Double), ByRef hasZ As Boolean, ByRef hasM As Boolean)
         ' Four columns are X, Y, Z, M. Any count other than 3 or 4 is taken as plain X, Y.
         If pointsBhr.Cols = 4 Then
             hasZ = True
@@ -472,7 +472,7 @@ Public Class HDF5Storage
     ''' Reads one row and sets the dimensions the dataset lacks to NaN, so callers can tell an
     ''' absent Z or M from a zero.
     ''' </summary>
-    Private Shared Sub PointFromBhw(ByVal hasZ As Boolean, ByVal hasM As Boolean, ByVal pointsBhr As HDFBufferedReader(Of Double), ByRef PointM As PointM)
+    Private Shared Sub PointFromBhr(ByVal hasZ As Boolean, ByVal hasM As Boolean, ByVal pointsBhr As HDFBufferedReader(Of Double), ByRef PointM As PointM)
         If hasZ And hasM Then
             pointsBhr.ReadRow(PointM.X, PointM.Y, PointM.Z, PointM.M)
         ElseIf hasZ Then
@@ -1224,9 +1224,9 @@ Public Class HDF5Storage
         If hr.ExistsAsDataset(datasetName) Then
             Dim hasZ As Boolean, hasM As Boolean, pointEx As PointM
             Using pointsBhr = New HDFBufferedReader(Of Double)(hr, datasetName)
-                PointBhwZM(pointsBhr, hasZ, hasM)
+                PointBhrZM(pointsBhr, hasZ, hasM)
                 For i As Integer = 0 To pointsBhr.Rows - 1
-                    PointFromBhw(hasZ, hasM, pointsBhr, pointEx)
+                    PointFromBhr(hasZ, hasM, pointsBhr, pointEx)
                     ftl.AddFeature(New Point(pointEx))
                 Next
             End Using
@@ -1259,7 +1259,7 @@ Public Class HDF5Storage
                     pointsEx.Capacity = BoundedCapacity(ptCount, pointsBhr.Rows)
                 End If
                 For j As Integer = 1 To ptCount
-                    PointFromBhw(hasZ, hasM, pointsBhr, pointEx)
+                    PointFromBhr(hasZ, hasM, pointsBhr, pointEx)
                     pointsEx.Add(pointEx)
                 Next
                 ftl.AddFeature(New MultiPoint(pointsEx))
@@ -1315,7 +1315,7 @@ Public Class HDF5Storage
                 ' (1,1).
                 Dim lastPoint As PointM = New PointM(Double.MinValue, Double.MinValue)
                 For j As Integer = 1 To ptCount
-                    PointFromBhw(hasZ, hasM, pointsBhr, pointEx)
+                    PointFromBhr(hasZ, hasM, pointsBhr, pointEx)
                     If Not sanitizeDuplicatePoints OrElse Not lastPoint.EqualXY(pointEx) Then
                         pointsEx.Add(pointEx)
                         lastPoint = pointEx
@@ -1385,7 +1385,7 @@ Public Class HDF5Storage
                     pointsEx.Capacity = BoundedCapacity(ptCount, pointsBhr.Rows)
                 End If
                 For j As Integer = 1 To ptCount
-                    PointFromBhw(hasZ, hasM, pointsBhr, pointEx)
+                    PointFromBhr(hasZ, hasM, pointsBhr, pointEx)
                     pointsEx.Add(pointEx)
                 Next
 
