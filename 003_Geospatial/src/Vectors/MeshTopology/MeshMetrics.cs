@@ -125,7 +125,7 @@ namespace Geospatial.Vectors.MeshTopology
                  area /= RegularArea(mesh.CellFaces[cIdx].Count);
             }
             
-            double minRatio = 1.0;
+            double maxRatio = 1.0;
             foreach (var face in cells)
             {
                 var cellB = mesh.HalfEdgeToOppositeCell(face);
@@ -144,9 +144,9 @@ namespace Geospatial.Vectors.MeshTopology
                 else
                     ratio = areaB / area;
                 
-                minRatio = Math.Max(minRatio, ratio);
+                maxRatio = Math.Max(maxRatio, ratio);
             }
-            return (float)minRatio;
+            return (float)maxRatio;
         }
         
         
@@ -165,7 +165,7 @@ namespace Geospatial.Vectors.MeshTopology
                 area /= RegularArea(cell.Faces.Length);
             }
             
-            double minRatio = 1.0;
+            double maxRatio = 1.0;
             foreach (var c in mesh.GetCellsAroundCell(cIdx))
             {
                 double areaB = mesh.CellSimpleArea(c);
@@ -183,9 +183,9 @@ namespace Geospatial.Vectors.MeshTopology
                 else
                     ratio = areaB / area;
                 
-                minRatio = Math.Max(minRatio, ratio);
+                maxRatio = Math.Max(maxRatio, ratio);
             }
-            return (float)minRatio;
+            return (float)maxRatio;
         }
 
         /// <summary>
