@@ -12,43 +12,43 @@ Imports System.Xml
 Partial Public Class RASGeometry
   Inherits Layer
 
-  Partial Friend NotInheritable Class ir
+  Partial Friend NotInheritable Class LayerTypeNameMatcher
 
-    Public bla As String
+    Public TypeName As String
 
     ''' <summary>
     ''' Type names match case-insensitively.
     ''' </summary>
-    Friend Function blb(lyrxml As XmlElement) As Boolean
-      Return Layer.GetTypeNameFromXML(lyrxml).Equals(bla, StringComparison.OrdinalIgnoreCase)
+    Friend Function Matches(lyrxml As XmlElement) As Boolean
+      Return Layer.GetTypeNameFromXML(lyrxml).Equals(TypeName, StringComparison.OrdinalIgnoreCase)
     End Function
 
   End Class
 
-  Friend NotInheritable Class it
+  Friend NotInheritable Class LayerNameMatcher
 
-    Public blc As String
+    Public LayerName As String
 
-    Public Sub New(other As it)
+    Public Sub New(other As LayerNameMatcher)
       If other IsNot Nothing Then
-        blc = other.blc
+        LayerName = other.LayerName
       End If
     End Sub
 
     ''' <summary>
     ''' Layer names match case-insensitively.
     ''' </summary>
-    Friend Function bld(node As XmlElement) As Boolean
-      Return Layer.GetLayerNameFromXML(node).Equals(blc, StringComparison.OrdinalIgnoreCase)
+    Friend Function Matches(node As XmlElement) As Boolean
+      Return Layer.GetLayerNameFromXML(node).Equals(LayerName, StringComparison.OrdinalIgnoreCase)
     End Function
 
   End Class
 
-  Friend NotInheritable Class iu
+  Friend NotInheritable Class StructureChildRowFilters
 
-    Public ble As Func(Of Integer, StructureLayer.StructureType, Boolean)
+    Public StructureFilter As Func(Of Integer, StructureLayer.StructureType, Boolean)
 
-    Public blf As RASGeometry
+    Public Geometry As RASGeometry
 
     Public Sub New()
     End Sub
@@ -56,190 +56,190 @@ Partial Public Class RASGeometry
     ''' <summary>
     ''' Structure ID must not be DBNull here, because CInt throws on DBNull.
     ''' </summary>
-    Friend Function blg(row As DataRow) As Boolean
+    Friend Function BridgeCulvertGroupFilter(row As DataRow) As Boolean
       Dim structureId As Integer = CInt(row("Structure ID"))
-      Return ble.Invoke(structureId, StructureLayer.StructureType.Bridge)
+      Return StructureFilter.Invoke(structureId, StructureLayer.StructureType.Bridge)
     End Function
 
-    Friend Function blh(row As DataRow) As Boolean
+    Friend Function BridgeCulvertBarrelFilter(row As DataRow) As Boolean
       ' A row with no group is kept.
       If IsDBNull(row("Group ID")) Then
         Return True
       Else
         Dim structureIdx As Integer = -1
         Dim groupId As Integer = CInt(row("Group ID"))
-        ' The group ID is range-checked before the lookup. An out-of-range ID passes -1 to ble.
-        If groupId < blf.CulvertGroups.FeatureCount() AndAlso groupId >= 0 Then
-          structureIdx = blf.CulvertGroups.TryGetStructureIndex(groupId)
+        ' The group ID is range-checked before the lookup. An out-of-range ID passes -1 to StructureFilter.
+        If groupId < Geometry.CulvertGroups.FeatureCount() AndAlso groupId >= 0 Then
+          structureIdx = Geometry.CulvertGroups.TryGetStructureIndex(groupId)
         End If
-        Return ble.Invoke(structureIdx, StructureLayer.StructureType.Bridge)
+        Return StructureFilter.Invoke(structureIdx, StructureLayer.StructureType.Bridge)
       End If
     End Function
 
-    Friend Function bli(row As DataRow) As Boolean
+    Friend Function InlineGateGroupFilter(row As DataRow) As Boolean
       Dim structureId As Integer = CInt(row("Structure ID"))
-      Return ble.Invoke(structureId, StructureLayer.StructureType.Inline)
+      Return StructureFilter.Invoke(structureId, StructureLayer.StructureType.Inline)
     End Function
 
-    Friend Function blj(row As DataRow) As Boolean
+    Friend Function InlineGateOpeningFilter(row As DataRow) As Boolean
       If IsDBNull(row("Group ID")) Then
         Return True
       Else
         Dim structureIdx As Integer = -1
         Dim groupId As Integer = CInt(row("Group ID"))
-        If groupId < blf.GateGroups.FeatureCount() AndAlso groupId >= 0 Then
-          structureIdx = blf.GateGroups.TryGetStructureIndex(groupId)
+        If groupId < Geometry.GateGroups.FeatureCount() AndAlso groupId >= 0 Then
+          structureIdx = Geometry.GateGroups.TryGetStructureIndex(groupId)
         End If
-        Return ble.Invoke(structureIdx, StructureLayer.StructureType.Inline)
+        Return StructureFilter.Invoke(structureIdx, StructureLayer.StructureType.Inline)
       End If
     End Function
 
-    Friend Function blk(row As DataRow) As Boolean
+    Friend Function InlineCulvertGroupFilter(row As DataRow) As Boolean
       Dim structureId As Integer = CInt(row("Structure ID"))
-      Return ble.Invoke(structureId, StructureLayer.StructureType.Inline)
+      Return StructureFilter.Invoke(structureId, StructureLayer.StructureType.Inline)
     End Function
 
-    Friend Function bll(row As DataRow) As Boolean
+    Friend Function InlineCulvertBarrelFilter(row As DataRow) As Boolean
       If IsDBNull(row("Group ID")) Then
         Return True
       Else
         Dim structureIdx As Integer = -1
         Dim groupId As Integer = CInt(row("Group ID"))
-        If groupId < blf.CulvertGroups.FeatureCount() AndAlso groupId >= 0 Then
-          structureIdx = blf.CulvertGroups.TryGetStructureIndex(groupId)
+        If groupId < Geometry.CulvertGroups.FeatureCount() AndAlso groupId >= 0 Then
+          structureIdx = Geometry.CulvertGroups.TryGetStructureIndex(groupId)
         End If
-        Return ble.Invoke(structureIdx, StructureLayer.StructureType.Inline)
+        Return StructureFilter.Invoke(structureIdx, StructureLayer.StructureType.Inline)
       End If
     End Function
 
     ''' <summary>
     ''' Unlike the filters above, a row with no structure is kept rather than converted.
     ''' </summary>
-    Friend Function blm(row As DataRow) As Boolean
+    Friend Function InlineOutletFilter(row As DataRow) As Boolean
       If IsDBNull(row("Structure ID")) Then
         Return True
       Else
         Dim structureId As Integer = CInt(row("Structure ID"))
-        Return ble.Invoke(structureId, StructureLayer.StructureType.Inline)
+        Return StructureFilter.Invoke(structureId, StructureLayer.StructureType.Inline)
       End If
     End Function
 
-    Friend Function bln(row As DataRow) As Boolean
+    Friend Function LateralGateGroupFilter(row As DataRow) As Boolean
       Dim structureId As Integer = CInt(row("Structure ID"))
-      Return ble.Invoke(structureId, StructureLayer.StructureType.Lateral)
+      Return StructureFilter.Invoke(structureId, StructureLayer.StructureType.Lateral)
     End Function
 
-    Friend Function blo(row As DataRow) As Boolean
+    Friend Function LateralGateOpeningFilter(row As DataRow) As Boolean
       If IsDBNull(row("Group ID")) Then
         Return True
       Else
         Dim structureIdx As Integer = -1
         Dim groupId As Integer = CInt(row("Group ID"))
-        If groupId < blf.GateGroups.FeatureCount() AndAlso groupId >= 0 Then
-          structureIdx = blf.GateGroups.TryGetStructureIndex(groupId)
+        If groupId < Geometry.GateGroups.FeatureCount() AndAlso groupId >= 0 Then
+          structureIdx = Geometry.GateGroups.TryGetStructureIndex(groupId)
         End If
-        Return ble.Invoke(structureIdx, StructureLayer.StructureType.Lateral)
+        Return StructureFilter.Invoke(structureIdx, StructureLayer.StructureType.Lateral)
       End If
     End Function
 
-    Friend Function blp(row As DataRow) As Boolean
+    Friend Function LateralCulvertGroupFilter(row As DataRow) As Boolean
       Dim structureId As Integer = CInt(row("Structure ID"))
-      Return ble.Invoke(structureId, StructureLayer.StructureType.Lateral)
+      Return StructureFilter.Invoke(structureId, StructureLayer.StructureType.Lateral)
     End Function
 
-    Friend Function blq(row As DataRow) As Boolean
+    Friend Function LateralCulvertBarrelFilter(row As DataRow) As Boolean
       If IsDBNull(row("Group ID")) Then
         Return True
       Else
         Dim structureIdx As Integer = -1
         Dim groupId As Integer = CInt(row("Group ID"))
-        If groupId < blf.CulvertGroups.FeatureCount() AndAlso groupId >= 0 Then
-          structureIdx = blf.CulvertGroups.TryGetStructureIndex(groupId)
+        If groupId < Geometry.CulvertGroups.FeatureCount() AndAlso groupId >= 0 Then
+          structureIdx = Geometry.CulvertGroups.TryGetStructureIndex(groupId)
         End If
-        Return ble.Invoke(structureIdx, StructureLayer.StructureType.Lateral)
+        Return StructureFilter.Invoke(structureIdx, StructureLayer.StructureType.Lateral)
       End If
     End Function
 
-    Friend Function blr(row As DataRow) As Boolean
+    Friend Function LateralOutletFilter(row As DataRow) As Boolean
       If IsDBNull(row("Structure ID")) Then
         Return True
       Else
         Dim structureId As Integer = CInt(row("Structure ID"))
-        Return ble.Invoke(structureId, StructureLayer.StructureType.Lateral)
+        Return StructureFilter.Invoke(structureId, StructureLayer.StructureType.Lateral)
       End If
     End Function
 
-    Friend Function bls(row As DataRow) As Boolean
+    Friend Function ConnectionGateGroupFilter(row As DataRow) As Boolean
       Dim structureId As Integer = CInt(row("Structure ID"))
-      Return ble.Invoke(structureId, StructureLayer.StructureType.Connection)
+      Return StructureFilter.Invoke(structureId, StructureLayer.StructureType.Connection)
     End Function
 
-    Friend Function blt(row As DataRow) As Boolean
+    Friend Function ConnectionGateOpeningFilter(row As DataRow) As Boolean
       If IsDBNull(row("Group ID")) Then
         Return True
       Else
         Dim structureIdx As Integer = -1
         Dim groupId As Integer = CInt(row("Group ID"))
-        If groupId < blf.GateGroups.FeatureCount() AndAlso groupId >= 0 Then
-          structureIdx = blf.GateGroups.TryGetStructureIndex(groupId)
+        If groupId < Geometry.GateGroups.FeatureCount() AndAlso groupId >= 0 Then
+          structureIdx = Geometry.GateGroups.TryGetStructureIndex(groupId)
         End If
-        Return ble.Invoke(structureIdx, StructureLayer.StructureType.Connection)
+        Return StructureFilter.Invoke(structureIdx, StructureLayer.StructureType.Connection)
       End If
     End Function
 
-    Friend Function blu(row As DataRow) As Boolean
+    Friend Function ConnectionCulvertGroupFilter(row As DataRow) As Boolean
       Dim structureId As Integer = CInt(row("Structure ID"))
-      Return ble.Invoke(structureId, StructureLayer.StructureType.Connection)
+      Return StructureFilter.Invoke(structureId, StructureLayer.StructureType.Connection)
     End Function
 
-    Friend Function blv(row As DataRow) As Boolean
+    Friend Function ConnectionCulvertBarrelFilter(row As DataRow) As Boolean
       If IsDBNull(row("Group ID")) Then
         Return True
       Else
         Dim structureIdx As Integer = -1
         Dim groupId As Integer = CInt(row("Group ID"))
-        If groupId < blf.CulvertGroups.FeatureCount() AndAlso groupId >= 0 Then
-          structureIdx = blf.CulvertGroups.TryGetStructureIndex(groupId)
+        If groupId < Geometry.CulvertGroups.FeatureCount() AndAlso groupId >= 0 Then
+          structureIdx = Geometry.CulvertGroups.TryGetStructureIndex(groupId)
         End If
-        Return ble.Invoke(structureIdx, StructureLayer.StructureType.Connection)
+        Return StructureFilter.Invoke(structureIdx, StructureLayer.StructureType.Connection)
       End If
     End Function
 
-    Friend Function blw(row As DataRow) As Boolean
+    Friend Function ConnectionOutletFilter(row As DataRow) As Boolean
       If IsDBNull(row("Structure ID")) Then
         Return True
       Else
         Dim structureId As Integer = CInt(row("Structure ID"))
-        Return ble.Invoke(structureId, StructureLayer.StructureType.Connection)
+        Return StructureFilter.Invoke(structureId, StructureLayer.StructureType.Connection)
       End If
     End Function
 
   End Class
 
-  Friend NotInheritable Class iv
+  Friend NotInheritable Class LandCoverLayerFactory
 
-    Public blx As GeometryAssociation
+    Public Association As GeometryAssociation
 
     Public Sub New()
     End Sub
 
-    Friend Function bly() As LandCoverLayer
-      Return New LandCoverLayer(blx.AbsoluteFilename, LandCoverLayer.LandCoverType.LandCover)
+    Friend Function CreateLandCoverLayer() As LandCoverLayer
+      Return New LandCoverLayer(Association.AbsoluteFilename, LandCoverLayer.LandCoverType.LandCover)
     End Function
 
   End Class
 
-  Friend NotInheritable Class iw
+  Friend NotInheritable Class GDALProgressForwarder
 
     ''' <summary> So we can compute a meaningful progress % when reporting out </summary>
-    Public blz As GDALProgressTracker
+    Public Tracker As GDALProgressTracker
 
-    Public bma As Utility.Progress.ProgressReporter
+    Public Reporter As Utility.Progress.ProgressReporter
 
-    Public Sub New(other As iw)
+    Public Sub New(other As GDALProgressForwarder)
       If other IsNot Nothing Then
-        blz = other.blz
-        bma = other.bma
+        Tracker = other.Tracker
+        Reporter = other.Reporter
       End If
     End Sub
 
@@ -247,237 +247,237 @@ Partial Public Class RASGeometry
     ''' Fed one character of GDAL output at a time. Progress is reported only when the tracker
     ''' yields a percentage.
     ''' </summary>
-    Friend Sub bmb(c As Char)
-      Dim percent As Integer? = blz.ParseGDALStdOut(c)
+    Friend Sub OnOutputChar(c As Char)
+      Dim percent As Integer? = Tracker.ParseGDALStdOut(c)
       If percent.HasValue Then
-        bma.ReportProgress(percent.Value)
+        Reporter.ReportProgress(percent.Value)
       End If
     End Sub
 
   End Class
 
-  Friend NotInheritable Class ix
-    Public bmc As Boolean
-    Public bmd As RASXS
-    Public bme As Single()
+  Friend NotInheritable Class XSCellElevations
+    Public IncludeEnds As Boolean
+    Public XSLayer As RASXS
+    Public Elevations As Single()
 
     ''' <summary>
-    ''' bme is an array, so a copy shares the same elevations with the source. A write through
+    ''' Elevations is an array, so a copy shares the same elevations with the source. A write through
     ''' either is seen by both.
     ''' </summary>
-    Public Sub New(other As ix)
+    Public Sub New(other As XSCellElevations)
       If other IsNot Nothing Then
-        bmc = other.bmc
-        bmd = other.bmd
-        bme = other.bme
+        IncludeEnds = other.IncludeEnds
+        XSLayer = other.XSLayer
+        Elevations = other.Elevations
       End If
     End Sub
 
   End Class
 
-  Friend NotInheritable Class iy
+  Friend NotInheritable Class XSElevationBlender
 
-    Public bmf As Integer, bmg As Integer
+    Public FirstXSID As Integer, SecondXSID As Integer
 
-    Public bmh As Profile
-    Public bmi As Profile
+    Public FirstProfile As Profile
+    Public SecondProfile As Profile
 
-    Public bmj As ix
+    Public Target As XSCellElevations
 
-    Public bmk As Action(Of Integer, Single, Single)
+    Public CellAction As Action(Of Integer, Single, Single)
 
     ''' <summary>
-    ''' bmj and bmk are not copied and must be assigned before bml is called.
+    ''' Target and CellAction are not copied and must be assigned before BlendCell is called.
     ''' </summary>
-    Public Sub New(other As iy)
+    Public Sub New(other As XSElevationBlender)
       If other IsNot Nothing Then
-        bmf = other.bmf
-        bmg = other.bmg
-        bmh = other.bmh
-        bmi = other.bmi
+        FirstXSID = other.FirstXSID
+        SecondXSID = other.SecondXSID
+        FirstProfile = other.FirstProfile
+        SecondProfile = other.SecondProfile
       End If
     End Sub
 
     ''' <summary>
-    ''' Blends the elevations of profiles bmh and bmi at station m, weighting by z. With z = 0.25,
+    ''' Blends the elevations of profiles FirstProfile and SecondProfile at station m, weighting by z. With z = 0.25,
     ''' elev1 = 10 and elev2 = 20, the result is 2.5 + 15 = 17.5.
     ''' </summary>
-    Friend Sub bml(i As Integer, z As Single, m As Single)
-      ' When |m| is 0.999999 or more, the point is skipped unless bmj.bmc is set.
-      If bmj.bmc OrElse Math.Abs(m) < 0.999999F Then
-        Dim sta1 As Single = bmj.bmd.ComputeStationWithCenterlineZeroValue(bmf, m)
-        Dim sta2 As Single = bmj.bmd.ComputeStationWithCenterlineZeroValue(bmg, m)
-        Dim elev1 As Single = CSng(bmh.InterpolateY(sta1))
-        Dim elev2 As Single = CSng(bmi.InterpolateY(sta2))
+    Friend Sub BlendCell(i As Integer, z As Single, m As Single)
+      ' When |m| is 0.999999 or more, the point is skipped unless Target.IncludeEnds is set.
+      If Target.IncludeEnds OrElse Math.Abs(m) < 0.999999F Then
+        Dim sta1 As Single = Target.XSLayer.ComputeStationWithCenterlineZeroValue(FirstXSID, m)
+        Dim sta2 As Single = Target.XSLayer.ComputeStationWithCenterlineZeroValue(SecondXSID, m)
+        Dim elev1 As Single = CSng(FirstProfile.InterpolateY(sta1))
+        Dim elev2 As Single = CSng(SecondProfile.InterpolateY(sta2))
         Dim elev As Single = elev1 * z + elev2 * (1.0F - z)
         ' -9999 marks a slot not yet written. Later writes keep the lowest elevation seen.
-        If bmj.bme(i) = -9999.0F Then
-          bmj.bme(i) = elev
+        If Target.Elevations(i) = -9999.0F Then
+          Target.Elevations(i) = elev
           Return
         End If
-        bmj.bme(i) = Math.Min(bmj.bme(i), elev)
+        Target.Elevations(i) = Math.Min(Target.Elevations(i), elev)
       End If
     End Sub
 
   End Class
 
-  Friend NotInheritable Class iz
-    Public bmm As Mapping.RiverMap.Junction
+  Friend NotInheritable Class JunctionNameMatcher
+    Public Junction As Mapping.RiverMap.Junction
 
-    Public Sub New(other As iz)
+    Public Sub New(other As JunctionNameMatcher)
       If other IsNot Nothing Then
-        bmm = other.bmm
+        Junction = other.Junction
       End If
     End Sub
 
-    Friend Function bmn(jj As Mapping.RiverMap.Junction) As Boolean
-      Return jj.Name = bmm.Name
+    Friend Function Matches(jj As Mapping.RiverMap.Junction) As Boolean
+      Return jj.Name = Junction.Name
     End Function
 
   End Class
 
-  Friend NotInheritable Class ja
-    Public bmo As String
-    Public bmq As String
-    Public bmr As String
-    Public bms As String
+  Friend NotInheritable Class ReachLinkNameMatcher
+    Public RiverName As String
+    Public ReachName As String
+    Public UpstreamName As String
+    Public DownstreamName As String
 
-    Public Sub New(other As ja)
+    Public Sub New(other As ReachLinkNameMatcher)
       If other IsNot Nothing Then
-        bmo = other.bmo
-        bmq = other.bmq
-        bmr = other.bmr
-        bms = other.bms
+        RiverName = other.RiverName
+        ReachName = other.ReachName
+        UpstreamName = other.UpstreamName
+        DownstreamName = other.DownstreamName
       End If
     End Sub
 
-    Friend Function bmt(river As Mapping.RiverMap.River) As Boolean
-      Return river.Name = bmo
+    Friend Function MatchesRiver(river As Mapping.RiverMap.River) As Boolean
+      Return river.Name = RiverName
     End Function
 
-    Friend Function bmu(reach As Mapping.RiverMap.Reach) As Boolean
-      Return reach.Name = bmq
+    Friend Function MatchesReach(reach As Mapping.RiverMap.Reach) As Boolean
+      Return reach.Name = ReachName
     End Function
 
-    Friend Function bmv(jj As Mapping.RiverMap.Junction) As Boolean
-      Return jj.Name = bmr
+    Friend Function MatchesUpstreamJunction(jj As Mapping.RiverMap.Junction) As Boolean
+      Return jj.Name = UpstreamName
     End Function
 
     ''' <summary>
-    ''' bmr and bms are each compared against both junction and 2D connection names, so either kind
+    ''' UpstreamName and DownstreamName are each compared against both junction and 2D connection names, so either kind
     ''' can match.
     ''' </summary>
-    Friend Function bmw(jj As Mapping.RiverMap.D2Connection) As Boolean
-      Return jj.Name = bmr
+    Friend Function MatchesUpstreamConnection(jj As Mapping.RiverMap.D2Connection) As Boolean
+      Return jj.Name = UpstreamName
     End Function
 
-    Friend Function bmx(jj As Mapping.RiverMap.Junction) As Boolean
-      Return jj.Name = bms
+    Friend Function MatchesDownstreamJunction(jj As Mapping.RiverMap.Junction) As Boolean
+      Return jj.Name = DownstreamName
     End Function
 
-    Friend Function bmy(jj As Mapping.RiverMap.D2Connection) As Boolean
-      Return jj.Name = bms
+    Friend Function MatchesDownstreamConnection(jj As Mapping.RiverMap.D2Connection) As Boolean
+      Return jj.Name = DownstreamName
     End Function
 
   End Class
 
-  Friend NotInheritable Class jb
-    Public bmz As Mapping.RiverMap.Reach
+  Friend NotInheritable Class SameRiverReachMatcher
+    Public Reach As Mapping.RiverMap.Reach
 
-    Public Sub New(other As jb)
+    Public Sub New(other As SameRiverReachMatcher)
       If other IsNot Nothing Then
-        bmz = other.bmz
+        Reach = other.Reach
       End If
     End Sub
 
     ''' <summary>
     ''' Reaches match when they belong to rivers with the same name.
     ''' </summary>
-    Friend Function bna(rr As Mapping.RiverMap.Reach) As Boolean
-      Return rr.River.Name = bmz.River.Name
+    Friend Function MatchesUSReach(rr As Mapping.RiverMap.Reach) As Boolean
+      Return rr.River.Name = Reach.River.Name
     End Function
 
-    Friend Function bnb(rr As Mapping.RiverMap.Reach) As Boolean
-      Return rr.River.Name = bmz.River.Name
+    Friend Function MatchesDSReach(rr As Mapping.RiverMap.Reach) As Boolean
+      Return rr.River.Name = Reach.River.Name
     End Function
 
   End Class
 
-  Friend NotInheritable Class jc
-    Public bnc As RASXSInterpolationSurface.StreamMtoStripM
-    Public bnd As RASXSInterpolationSurface.StreamMtoStripM
+  Friend NotInheritable Class OverbankMStrippers
+    Public LeftStripper As RASXSInterpolationSurface.StreamMtoStripM
+    Public RightStripper As RASXSInterpolationSurface.StreamMtoStripM
 
-    Public bne As Func(Of PointM, Double)
-    Public bnf As Func(Of PointM, Double)
+    Public LeftMFunction As Func(Of PointM, Double)
+    Public RightMFunction As Func(Of PointM, Double)
 
     ''' <summary>
-    ''' bne and bnf are not copied and must be set separately.
+    ''' LeftMFunction and RightMFunction are not copied and must be set separately.
     ''' </summary>
-    Public Sub New(other As jc)
+    Public Sub New(other As OverbankMStrippers)
       If other IsNot Nothing Then
-        bnc = other.bnc
-        bnd = other.bnd
+        LeftStripper = other.LeftStripper
+        RightStripper = other.RightStripper
       End If
     End Sub
 
-    Friend Function bng(ptm As PointM) As Double
-      Return bnc.MStrip(ptm)
+    Friend Function StripLeftM(ptm As PointM) As Double
+      Return LeftStripper.MStrip(ptm)
     End Function
 
-    Friend Function bnh(ptm As PointM) As Double
-      Return bnd.MStrip(ptm)
+    Friend Function StripRightM(ptm As PointM) As Double
+      Return RightStripper.MStrip(ptm)
     End Function
 
   End Class
 
-  Friend NotInheritable Class jd
-    Public bni As RasterM
-    Public bnj As Dictionary(Of Integer, List(Of Terrain.PolylineSegmentStartStation))
-    Public bnk() As Integer 'LandCover
-    Public bnl As FinalNValueLayer
-    Public bnm As Dictionary(Of Integer, List(Of ManningsNInfo))
+  Friend NotInheritable Class ManningsNGridData
+    Public Raster As RasterM
+    Public CellSegments As Dictionary(Of Integer, List(Of Terrain.PolylineSegmentStartStation))
+    Public CellLandCover() As Integer 'LandCover
+    Public FinalNLayer As FinalNValueLayer
+    Public NValuesByXS As Dictionary(Of Integer, List(Of ManningsNInfo))
 
     ''' <summary>
     ''' Copies share the same raster, dictionaries and land cover array as the source, so additions
     ''' made through one are seen by all.
     ''' </summary>
-    Public Sub New(other As jd)
+    Public Sub New(other As ManningsNGridData)
       If other IsNot Nothing Then
-        bni = other.bni
-        bnj = other.bnj
-        bnk = other.bnk
-        bnl = other.bnl
-        bnm = other.bnm
+        Raster = other.Raster
+        CellSegments = other.CellSegments
+        CellLandCover = other.CellLandCover
+        FinalNLayer = other.FinalNLayer
+        NValuesByXS = other.NValuesByXS
       End If
     End Sub
   End Class
 
-  Friend NotInheritable Class je
-    Public bnn As Integer
-    Public bno As jd
+  Friend NotInheritable Class ManningsNCrossSection
+    Public XSIndex As Integer
+    Public GridData As ManningsNGridData
 
     ''' <summary>
-    ''' bno is not copied and must be set before use.
+    ''' GridData is not copied and must be set before use.
     ''' </summary>
-    Public Sub New(other As je)
+    Public Sub New(other As ManningsNCrossSection)
       If other IsNot Nothing Then
-        bnn = other.bnn
+        XSIndex = other.XSIndex
       End If
     End Sub
   End Class
 
-  Friend NotInheritable Class jf
+  Friend NotInheritable Class ManningsNSegmentCells
 
-    Public bnp As Integer
+    Public SegmentIndex As Integer
 
-    Public bnq As jg
+    Public Station As ManningsNSegmentStation
 
     ''' <summary>
-    ''' bnq is not copied and must be set before bnr is called.
+    ''' Station is not copied and must be set before AddToCell is called.
     ''' </summary>
-    Public Sub New(other As jf)
+    Public Sub New(other As ManningsNSegmentCells)
       If other IsNot Nothing Then
-        bnp = other.bnp
+        SegmentIndex = other.SegmentIndex
       End If
     End Sub
 
@@ -485,80 +485,80 @@ Partial Public Class RASGeometry
     ''' Cell indexes outside 0..CellMaxIndex (inclusive) are dropped silently. In-range cells get
     ''' their list on first use.
     ''' </summary>
-    Friend Sub bnr(cellIdx As Integer)
-      If cellIdx >= 0 AndAlso cellIdx <= bnq.bnt.bno.bni.CellMaxIndex() Then
-        If Not bnq.bnt.bno.bnj.ContainsKey(cellIdx) Then
-          bnq.bnt.bno.bnj(cellIdx) = New List(Of Terrain.PolylineSegmentStartStation)()
+    Friend Sub AddToCell(cellIdx As Integer)
+      If cellIdx >= 0 AndAlso cellIdx <= Station.CrossSection.GridData.Raster.CellMaxIndex() Then
+        If Not Station.CrossSection.GridData.CellSegments.ContainsKey(cellIdx) Then
+          Station.CrossSection.GridData.CellSegments(cellIdx) = New List(Of Terrain.PolylineSegmentStartStation)()
         End If
-        bnq.bnt.bno.bnj(cellIdx).Add(New Terrain.PolylineSegmentStartStation(bnq.bnt.bnn, bnp, bnq.bns))
+        Station.CrossSection.GridData.CellSegments(cellIdx).Add(New Terrain.PolylineSegmentStartStation(Station.CrossSection.XSIndex, SegmentIndex, Station.StartStation))
       End If
     End Sub
 
   End Class
 
-  Friend NotInheritable Class jg
+  Friend NotInheritable Class ManningsNSegmentStation
 
-    Public bns As Double
+    Public StartStation As Double
 
-    Public bnt As je
+    Public CrossSection As ManningsNCrossSection
 
-    Public Sub New(other As jg)
+    Public Sub New(other As ManningsNSegmentStation)
       If other IsNot Nothing Then
-        bns = other.bns
+        StartStation = other.StartStation
       End If
     End Sub
 
   End Class
 
-  Friend NotInheritable Class jh
-    Public bnu As RasterM
+  Friend NotInheritable Class ManningsNTile
+    Public TileRaster As RasterM
 
-    Public bnv As jd
+    Public GridData As ManningsNGridData
 
     ''' <summary>
-    ''' bnv is not copied and must be set before use.
+    ''' GridData is not copied and must be set before use.
     ''' </summary>
-    Public Sub New(other As jh)
+    Public Sub New(other As ManningsNTile)
       If other IsNot Nothing Then
-        bnu = other.bnu
+        TileRaster = other.TileRaster
       End If
     End Sub
 
   End Class
 
-  Friend NotInheritable Class ji
-    Public bnw As SegmentM
-    Public bnx As Double '<| cumulative station upstream of this segment
-    Public bny As Integer
+  Friend NotInheritable Class ManningsNSegmentSplitter
+    Public Segment As SegmentM
+    Public StartStation As Double '<| cumulative station upstream of this segment
+    Public XSIndex As Integer
 
-    Public bnz As jh
+    Public Tile As ManningsNTile
 
     ''' <summary>
-    ''' bnz is not copied and must be set before boa is called.
+    ''' Tile is not copied and must be set before SplitOverCell is called.
     ''' </summary>
-    Public Sub New(other As ji)
+    Public Sub New(other As ManningsNSegmentSplitter)
       If other IsNot Nothing Then
-        bnw = other.bnw
-        bnx = other.bnx
-        bny = other.bny
+        Segment = other.Segment
+        StartStation = other.StartStation
+        XSIndex = other.XSIndex
       End If
     End Sub
 
     ''' <summary>
-    ''' Splits segment bnw over one raster cell and records the span it covers with that cell's land
-    ''' cover and n value, keyed by bny. Cells for which bnu(row, col) is False are skipped.
+    ''' Splits Segment over one raster cell and records the span it covers with that cell's land
+    ''' cover and n value, keyed by XSIndex. Cells for which TileRaster(row, col) is False are skipped.
     ''' </summary>
-    Friend Sub boa(row As Integer, col As Integer)
+    Friend Sub SplitOverCell(row As Integer, col As Integer)
       Dim intX As Double, intY As Double, fracThis As Double, fracOther As Double
-      If bnz.bnu(row, col) Then
-        Dim cellIdx As Integer = bnz.bnu.CellIndex(row, col)
-        ' bnk is indexed by raster cell index, so it must hold one land cover code per cell of
-        ' bnu.
-        Dim landCover As Integer = bnz.bnv.bnk(cellIdx)
-        Dim ll As New PointM(bnz.bnu.CellMinX(col), bnz.bnu.CellMinY(row))
-        Dim ul As New PointM(bnz.bnu.CellMinX(col), bnz.bnu.CellMaxY(row))
-        Dim ur As New PointM(bnz.bnu.CellMaxX(col), bnz.bnu.CellMaxY(row))
-        Dim lr As New PointM(bnz.bnu.CellMaxX(col), bnz.bnu.CellMinY(row))
+      If Tile.TileRaster(row, col) Then
+        Dim cellIdx As Integer = Tile.TileRaster.CellIndex(row, col)
+        ' CellLandCover is indexed by raster cell index, so it must hold one land cover code per cell of
+        ' TileRaster.
+        Dim landCover As Integer = Tile.GridData.CellLandCover(cellIdx)
+        Dim ll As New PointM(Tile.TileRaster.CellMinX(col), Tile.TileRaster.CellMinY(row))
+        Dim ul As New PointM(Tile.TileRaster.CellMinX(col), Tile.TileRaster.CellMaxY(row))
+        Dim ur As New PointM(Tile.TileRaster.CellMaxX(col), Tile.TileRaster.CellMaxY(row))
+        Dim lr As New PointM(Tile.TileRaster.CellMaxX(col), Tile.TileRaster.CellMinY(row))
         Dim cellEdges As New List(Of SegmentM)
         cellEdges.Add(New SegmentM(ll, ul))
         cellEdges.Add(New SegmentM(ul, ur))
@@ -572,16 +572,16 @@ Partial Public Class RASGeometry
         pts.Add(ll)
         Dim cellPoly As New Polygon(pts)
         pts = New PointMs()
-        pts.Add(bnw.A)
-        pts.Add(bnw.B)
+        pts.Add(Segment.A)
+        pts.Add(Segment.B)
         Dim segLine As New Polyline(pts)
         Dim stations As New List(Of Double)
         For Each edge As SegmentM In cellEdges
-          If bnw.Intersects(edge, intX, intY, fracThis, fracOther, 0.000001) Then
-            ' Crossing stations are measured from the start of the whole line: bnx plus the
-            ' fraction along this segment. With bnx = 100, a length of 20 and fracThis = 0.25, the
+          If Segment.Intersects(edge, intX, intY, fracThis, fracOther, 0.000001) Then
+            ' Crossing stations are measured from the start of the whole line: StartStation plus the
+            ' fraction along this segment. With StartStation = 100, a length of 20 and fracThis = 0.25, the
             ' station is 105.
-            Dim sta As Double = bnx + bnw.Length * fracThis
+            Dim sta As Double = StartStation + Segment.Length * fracThis
             stations.Add(sta)
           End If
         Next
@@ -595,10 +595,10 @@ Partial Public Class RASGeometry
           ' first two crossings are used.
           If stations.Count > 1 Then
             otherSta = stations(1)
-          ElseIf cellPoly.Contains(bnw.A) Then
-            otherSta = bnx
+          ElseIf cellPoly.Contains(Segment.A) Then
+            otherSta = StartStation
           Else
-            otherSta = bnx + bnw.Length
+            otherSta = StartStation + Segment.Length
           End If
           ' StartSta is always less than or equal to EndSta, whatever order the edges were crossed
           ' in.
@@ -611,29 +611,29 @@ Partial Public Class RASGeometry
           cellInfo.StartSta = startSta
           cellInfo.EndSta = endSta
           cellInfo.LandCover = landCover
-          cellInfo.nValue = bnz.bnv.bnl.GetManningsFromTable(landCover, -1)
+          cellInfo.nValue = Tile.GridData.FinalNLayer.GetManningsFromTable(landCover, -1)
           cellInfo.Override = -1
-          ' One list per bny is created on first use, and spans are appended in the order cells
+          ' One list per XSIndex is created on first use, and spans are appended in the order cells
           ' are visited.
-          If Not bnz.bnv.bnm.ContainsKey(bny) Then
-            bnz.bnv.bnm(bny) = New List(Of ManningsNInfo)()
+          If Not Tile.GridData.NValuesByXS.ContainsKey(XSIndex) Then
+            Tile.GridData.NValuesByXS(XSIndex) = New List(Of ManningsNInfo)()
           End If
-          bnz.bnv.bnm(bny).Add(cellInfo)
+          Tile.GridData.NValuesByXS(XSIndex).Add(cellInfo)
           Return
         End If
         ' With no edge crossing, a segment lying wholly inside the cell takes its full length. A
         ' segment that misses the cell records nothing.
         If cellPoly.Contains(segLine) Then
           Dim segInfo As ManningsNInfo
-          segInfo.StartSta = bnx
-          segInfo.EndSta = bnx + bnw.Length
+          segInfo.StartSta = StartStation
+          segInfo.EndSta = StartStation + Segment.Length
           segInfo.LandCover = landCover
-          segInfo.nValue = bnz.bnv.bnl.GetManningsFromTable(landCover, -1)
+          segInfo.nValue = Tile.GridData.FinalNLayer.GetManningsFromTable(landCover, -1)
           segInfo.Override = -1
-          If Not bnz.bnv.bnm.ContainsKey(bny) Then
-            bnz.bnv.bnm(bny) = New List(Of ManningsNInfo)()
+          If Not Tile.GridData.NValuesByXS.ContainsKey(XSIndex) Then
+            Tile.GridData.NValuesByXS(XSIndex) = New List(Of ManningsNInfo)()
           End If
-          bnz.bnv.bnm(bny).Add(segInfo)
+          Tile.GridData.NValuesByXS(XSIndex).Add(segInfo)
         End If
       End If
     End Sub
