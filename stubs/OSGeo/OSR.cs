@@ -1,6 +1,6 @@
 // Stand-in for the managed OSR spatial-reference bindings (OSGeo.OSR): the classes and members the
 // tree calls, and the OsrPINVOKE entry points that the generated AreaOfUse and
-// CoordinateTransformationOptions files of 006 call, all handing on to libgdal's C API.
+// CoordinateTransformationOptions files of GeospatialGDALAssist call, all handing on to libgdal's C API.
 using System.Runtime.InteropServices;
 using static OSGeo.Native;
 
@@ -139,7 +139,7 @@ public sealed class CoordinateTransformation : IDisposable
 }
 
 /// <summary>
-/// The entry points that 006's generated AreaOfUse and CoordinateTransformationOptions classes call.
+/// The entry points that GeospatialGDALAssist's generated AreaOfUse and CoordinateTransformationOptions classes call.
 /// An AreaOfUse is a native block of four doubles and a char* name, allocated by GDAL.
 /// </summary>
 public static class OsrPINVOKE

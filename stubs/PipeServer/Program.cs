@@ -1,4 +1,4 @@
-// Replacement for the server program that is not in the tree (PipeServer.exe): started by 005's Client as
+// Replacement for the server program that is not in the tree (PipeServer.exe): started by PipeClient's Client as
 // "PipeServer.exe -c=<command> -n=<pipe>", it serves one client on that pipe and answers the command by
 // calling the project's own code, reading and writing exactly what the client writes and reads.
 using System.IO.Pipes;

@@ -1,5 +1,5 @@
 // Replacement for the server program that is not in the tree (PipeServer.exe): the commands answered by
-// 001's RasMapperLib (meshing, streaming geometry and results, loading a rasmap, importing met rasters).
+// RasMapperLib (meshing, streaming geometry and results, loading a rasmap, importing met rasters).
 using Geospatial.GDALAssist;
 using RasMapperLib;
 using Utility.Extensions;

@@ -1,5 +1,5 @@
 // Stand-in for GARNEMEX.CS (not in the tree): the fill-pattern preview of the line and symbol editors. These two
-// classes use the plotting core's FillPattern and RmaBrushes, so they are compiled into 008, not into GarnemexCs.
+// classes use the plotting core's FillPattern and RmaBrushes, so they are compiled into GARNEMEXPlottingSciChart2D, not into GarnemexCs.
 using System.Globalization;
 using System.Windows.Data;
 using System.Windows.Media;

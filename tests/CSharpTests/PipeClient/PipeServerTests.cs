@@ -2,7 +2,7 @@ using CSharpTests.H5Assist;
 
 namespace CSharpTests.PipeClient;
 
-/// <summary>Each test starts the real PipeServer.exe from 005's client and checks what comes back.</summary>
+/// <summary>Each test starts the real PipeServer.exe from PipeClient's client and checks what comes back.</summary>
 public class PipeServerTests
 {
     [Fact]

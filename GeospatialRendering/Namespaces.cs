@@ -24,7 +24,7 @@ namespace Geospatial.Systems.Classes { }
 namespace Geospatial.Systems.Renderer { }
 
 // Geospatial and Utility namespaces that files of this part only name in a using directive. An
-// empty namespace declared in 003 or 011 is not visible from here, so these placeholders stand in
+// empty namespace declared in Geospatial or Utility is not visible from here, so these placeholders stand in
 // this part; they hold no names.
 namespace Geospatial.Core.Exceptions { }
 namespace Geospatial.Core.Primitives { }

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Least-squares plane through (x, y, value) samples, solved for the value at a base point: 003's
+''' Least-squares plane through (x, y, value) samples, solved for the value at a base point: Geospatial's
 ''' PlanarRegression taking the mesh's Point2Double locations.
 ''' </summary>
 Public Class PlanarRegressionZ

@@ -28,7 +28,7 @@ namespace Geospatial.Vectors.Voronoi { }
 namespace Generic { }
 
 // Utility namespaces that files of this part only name in a using directive. An empty namespace
-// declared in 011 is not visible from here, so these placeholders stand in this part; they hold
+// declared in Utility is not visible from here, so these placeholders stand in this part; they hold
 // no names.
 namespace Utility.Algorithms { }
 namespace Utility.Arithmetic { }

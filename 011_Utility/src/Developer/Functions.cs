@@ -1,8 +1,0 @@
-namespace Utility.Developer;
-
-/// <summary>
-/// Developer helper functions; 003's PolylineCache imports it with <c>using static</c> and calls none of them yet.
-/// </summary>
-public static class Functions
-{
-}
