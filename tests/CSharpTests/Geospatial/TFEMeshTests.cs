@@ -1,6 +1,6 @@
 using Geospatial.Vectors;
 
-namespace CSharpTests.GeospatialC;
+namespace CSharpTests.Geospatial;
 
 public class TFEMeshTests
 {

@@ -4,7 +4,7 @@ using Geospatial.Vectors;
 using Utility.DataStructures;
 using Utility.Units;
 
-namespace CSharpTests.GeospatialH;
+namespace CSharpTests.Geospatial;
 
 public class AccumulatedTimeSeriesTests
 {

@@ -4,7 +4,7 @@ using Geospatial.Transformers;
 using Geospatial.Vectors;
 using Geospatial.VelocityFields;
 
-namespace CSharpTests.GeospatialB;
+namespace CSharpTests.Geospatial;
 
 public class TransformerAndVelocityFieldTests
 {

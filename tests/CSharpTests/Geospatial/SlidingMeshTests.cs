@@ -3,7 +3,7 @@ using Geospatial.Vectors;
 using Geospatial.Vectors.MeshTopology;
 using Geospatial.Vectors.Topology;
 
-namespace CSharpTests.GeospatialS;
+namespace CSharpTests.Geospatial;
 
 public class SlidingMeshTests
 {

@@ -6,7 +6,7 @@ using VectorMeshInputs = Geospatial.Vectors.Rasterizers.VectorMeshInputs;
 using WaterSurfaceMeshInputs = Geospatial.Vectors.Meshes.WaterSurfaceMeshInputs;
 using UnitSystem = Geospatial.UnitSystem;
 
-namespace CSharpTests.GeospatialH;
+namespace CSharpTests.Geospatial;
 
 public class HydraulicMeshTests
 {

@@ -2,7 +2,7 @@ using Geospatial.Rasters;
 using Geospatial.Rasters.Classifications;
 using Geospatial.Vectors;
 
-namespace CSharpTests.GeospatialB;
+namespace CSharpTests.Geospatial;
 
 public class LandCoverTests
 {

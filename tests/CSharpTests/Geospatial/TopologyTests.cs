@@ -3,7 +3,7 @@ using Geospatial.Vectors;
 using Geospatial.Vectors.Topology;
 using Topo = Geospatial.Vectors.Topology.Topology;
 
-namespace CSharpTests.GeospatialT;
+namespace CSharpTests.Geospatial;
 
 public class TopologyTests
 {

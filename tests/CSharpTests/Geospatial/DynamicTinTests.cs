@@ -1,8 +1,8 @@
 using Geospatial.Vectors;
 using Geospatial.Vectors.MeshTopology;
-using static CSharpTests.GeospatialT.ConstrainedTinTests;
+using static CSharpTests.Geospatial.ConstrainedTinTests;
 
-namespace CSharpTests.GeospatialT;
+namespace CSharpTests.Geospatial;
 
 public class DynamicTinTests
 {

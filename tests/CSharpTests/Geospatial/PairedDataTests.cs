@@ -1,7 +1,7 @@
 using Geospatial.PairedData;
 using Utility.Units;
 
-namespace CSharpTests.GeospatialB;
+namespace CSharpTests.Geospatial;
 
 public class PairedDataTests
 {

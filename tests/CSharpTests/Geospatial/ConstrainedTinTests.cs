@@ -1,7 +1,7 @@
 using Geospatial;
 using Geospatial.Vectors;
 
-namespace CSharpTests.GeospatialT;
+namespace CSharpTests.Geospatial;
 
 public class ConstrainedTinTests
 {
