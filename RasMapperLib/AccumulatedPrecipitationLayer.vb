@@ -117,13 +117,13 @@ Public Class AccumulatedPrecipitationLayer
     End Sub
     Public Sub TrySetProfile(profile As String) Implements IAnimatingLayer.TrySetProfile
         ' A profile name not in the list leaves the current index as it is.
-        Dim index As Integer = AvailableProfiles.IndexOf(profile)
+        Dim index As Integer = If(AvailableProfiles?.IndexOf(profile), -1)
         If index <> -1 Then Me.CurrentProfileIndex = index
     End Sub
     Public Sub SetToMaxProfile() Implements IAnimatingLayer.SetToMaxProfile
         ' The last profile counts as the maximum. With an empty list this sets -1, which is the
         ' null profile.
-        Me.CurrentProfileIndex = AvailableProfiles.Count - 1
+        Me.CurrentProfileIndex = ProfileCount - 1
     End Sub
     Public Sub SetToMinProfile() Implements IAnimatingLayer.SetToMinProfile
         ' -1 is the null profile, not the first profile, so IsProfile becomes False.
