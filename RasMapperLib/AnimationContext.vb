@@ -43,7 +43,7 @@ Public Class AnimationContext
     ReadOnly Property IsProfile As Boolean Implements IAnimatingLayer.IsProfile
         Get
             ' An index of 0 counts as a profile only when the list is not empty. A new instance
-            ' starts at 0 because the field is never assigned in the constructor.
+            ' starts at the starting profile passed to the constructor.
             Return _curPfIdx >= 0 AndAlso _curPfIdx < ProfileCount
         End Get
     End Property
@@ -123,6 +123,7 @@ Public Class AnimationContext
         ' ToList makes a private copy, so later changes to the caller's list are not seen here.
         _profiles = profiles.ToList
         _CanProvideMinMax = allowMinMax
+        CurrentProfileIndex = startingProfile
     End Sub
 
     Public Sub New(getProfiles As System.Func(Of IList(Of String)))
