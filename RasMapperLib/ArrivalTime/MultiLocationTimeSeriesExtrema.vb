@@ -38,7 +38,7 @@ Public Class MultiLocationTimeSeriesExtrema
                     w1(k) = Math.Max(w1(k), LevX.Value)
                     w0(k) = Math.Min(w0(k), LevXp1.Value)
                     w1(k) = Math.Max(w1(k), LevXp1.Value)
-                    If LevX.LocalExtrema.Extrema = ExtremaType.Min Then
+                    If LevX.LocalExtrema.Extrema = ExtremaType.Minima Then
                         ' The first location sets the slope; later locations keep it only if they
                         ' agree, otherwise the step becomes Indeterminate.
                         If i = 0 OrElse xk = Slope.Increasing Then
