@@ -130,7 +130,7 @@ Public Class ContourBandRaster
 			SetCurrentBand(b)
 			For bin = 0 To ptsi.Bins.Count - 1
 				Dim fractionProgress As Single = CSng((bin + 1) / ptsi.Bins.Count)
-				reporter.ReportProgress(progressValue + (100 * fractionProgress * oneBandProgress))
+				reporter.ReportProgress(10 + (90 * (b + fractionProgress) * oneBandProgress))
 				If ptsi.Bins(bin).Count = 0 Then
 					Continue For
 				End If
@@ -762,9 +762,9 @@ Public Class ContourBandRaster
 						row(maxField) = RangeName(_currentRangeMax)
 					End If
 				End If
-				File.Delete(_currentXYFilename)
 				File.Delete(outputXYFilename)
 			End If
+			File.Delete(_currentXYFilename)
 
 		Next
 
@@ -842,6 +842,10 @@ Public Class ContourBandRaster
 
 		Dim fi As New FileInfo(mergedXY)
 		If fi.Length = 0 Then
+			File.Delete(mergedXY)
+			For Each containedFilename In containedFilenames
+				File.Delete(containedFilename)
+			Next
 			Return Nothing
 		End If
 		MergePolygonCommand.ExecuteOutOfProcess(mergedXY)
