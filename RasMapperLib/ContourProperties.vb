@@ -60,10 +60,10 @@ Public Structure ContourProperties
 
         Dim contourEl = doc.CreateElement(ContourTag)
 
-        ' Boolean and Single ToString give "True" and culture-formatted numbers, unlike the
-        ' XElement overload below.
+        ' Boolean ToString gives "True", unlike the XElement overload below; the interval is
+        ' written culture-invariant.
         contourEl.SetAttribute(OnTag, PlotContours.ToString)
-        contourEl.SetAttribute(IntervalTag, Interval.ToString)
+        contourEl.SetAttribute(IntervalTag, Interval.ToString(System.Globalization.CultureInfo.InvariantCulture))
         contourEl.SetAttribute(ColorARGBTag, ColorARGB.ToString)
 
         Return contourEl
@@ -124,10 +124,9 @@ Public Structure ContourProperties
         If cNode Is Nothing Then Return DefaultContour
 
         Dim onValue As Boolean = BooleanAttribute(cNode, OnTag, False)
-        ' Missing attributes here give NaN and Integer.MinValue, not the defaults the XElement
-        ' path uses.
-        Dim intervalValue As Single = SingleAttribute(cNode, IntervalTag, Single.NaN)
-        Dim colorValue As Integer = IntegerAttribute(cNode, ColorARGBTag, Integer.MinValue)
+        ' Missing attributes here give the same defaults the XElement path uses.
+        Dim intervalValue As Single = SingleAttribute(cNode, IntervalTag, IntervalDefault)
+        Dim colorValue As Integer = IntegerAttribute(cNode, ColorARGBTag, ContourProperties.ColorARGBDefault)
 
         Return New ContourProperties(onValue, intervalValue, colorValue)
 
