@@ -199,7 +199,9 @@ Public Class DatatableLoadManager
                     ' Type.GetType with a bare full name finds only types in the core library or
                     ' the calling assembly. Any other type comes back as Nothing.
                     AddColumn(New MappedColumnDefinition(inMemoryNames(i), diskNames(i), Type.GetType(colTypeNames(i)), Nothing, CType(viewStates(i), DataColumnViewState)))
-                    _h5MemoryMap.Add(inMemoryNames(i), diskNames(i), Type.GetType(colTypeNames(i)), False)
+                    If Not String.IsNullOrEmpty(diskNames(i)) Then
+                        _h5MemoryMap.Add(inMemoryNames(i), diskNames(i), Type.GetType(colTypeNames(i)), False)
+                    End If
                 Next
             End If
         End If
