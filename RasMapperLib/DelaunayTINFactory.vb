@@ -214,6 +214,7 @@ Partial Public Class DelaunayTINFactory
         Try
             EnforcePerimeterEdges()
         Catch ex As Exception
+            Throw
         End Try
 
         If InjectRectangleCenterPoints Then
@@ -460,15 +461,15 @@ Partial Public Class DelaunayTINFactory
         Return Utilities.Math.Max3(_points(p0).M, _points(p1).M, _points(p2).M)
     End Function
 
-    Dim _currentIndex As Integer = 0
+    Dim _currentIndex As Integer = -1
 
     Private Sub DelaunayInsertPoints(points As IPoints, translatePoint As Boolean, reporter As Utility.Progress.ProgressReporter)
         If points Is Nothing Then Return
         If reporter Is Nothing Then reporter = Utility.Progress.ProgressReporter.None
         For i As Integer = 0 To points.PointMCount() - 1
             ' The duplicate callback receives this index, so it refers to the position in the
-            ' current batch.
-            _currentIndex = i
+            ' mass point batch; other batches use -1.
+            _currentIndex = If(points Is _massPoints, i, -1)
             Dim pt = points.PointM(i)
             DelaunayInsertPoint(pt, translatePoint)
             ' Progress is reported every 1000 points, starting with the first.
@@ -476,6 +477,7 @@ Partial Public Class DelaunayTINFactory
                 reporter.ReportProgress(100 * (i / points.PointMCount()))
             End If
         Next
+        _currentIndex = -1
     End Sub
 
     ''' <summary>
@@ -491,11 +493,11 @@ Partial Public Class DelaunayTINFactory
 
         ' A point within tolerance of an existing vertex is never added. Only that vertex's
         ' Z/M is updated, and the caller's duplicate callback receives the index of the point
-        ' within the current batch.
+        ' within the mass point batch.
         If pt >= 0 Then
             'CASE 1: Pt is within "tolerance" of a mesh point
             UpdatePointZM(pt, point)
-            If _markDupes IsNot Nothing Then _markDupes(_currentIndex)
+            If _markDupes IsNot Nothing AndAlso _currentIndex >= 0 Then _markDupes(_currentIndex)
             Return False
         Else
             ' The new point's index is the list length before the add.
