@@ -81,6 +81,7 @@ Public Class ElevationControlPointLayer
                     End Using
                 End If
             Catch ex As Exception
+                Throw
 
             End Try
 
