@@ -82,6 +82,7 @@ Public Class EllipseFeatureLayer
             End Using
         Catch ex As Exception
             ErrorMessage = "Could not save layer: " & ex.Message
+            Return False
         End Try
 
         Return True

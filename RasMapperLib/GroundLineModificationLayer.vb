@@ -71,6 +71,7 @@ Public Class GroundLineModificationLayer
             End Using
         Catch ex As Exception
             ErrorMessage = "Could not save layer: " & ex.Message
+            Return False
         End Try
         Return True
     End Function

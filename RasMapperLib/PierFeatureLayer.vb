@@ -118,9 +118,8 @@ Public Class PierFeatureLayer : Inherits AffineFeatureLayer
             End Using
         Catch ex As Exception
             Me.ErrorMessage = "Could not save layer: " & ex.Message
+            Return False
         End Try
-        ' True is also returned after a caught write failure, so callers must check ErrorMessage
-        ' to tell the cases apart.
         Return True
 
     End Function

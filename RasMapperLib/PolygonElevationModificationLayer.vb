@@ -66,6 +66,7 @@ Public Class PolygonElevationModificationLayer
             End Using
         Catch ex As Exception
             ErrorMessage = "Could not save layer: " & ex.Message
+            Return False
         End Try
         Return True
     End Function
