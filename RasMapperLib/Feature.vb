@@ -378,6 +378,7 @@ Public Class Line : Inherits Feature
 
     Public Overrides ReadOnly Property MinX As Double
         Get
+            If Me.B = 0.0 Then Return -Me.C / Me.A
             Return Double.MinValue
         End Get
     End Property
@@ -391,6 +392,7 @@ Public Class Line : Inherits Feature
 
     Public Overrides ReadOnly Property MinY As Double
         Get
+            If Me.A = 0.0 Then Return -Me.C / Me.B
             Return Double.MinValue
         End Get
     End Property
