@@ -106,7 +106,7 @@ Public Class FeatureChangedEventArgs : Inherits EventArgs
                 Dim oldRowCount = currentRowCount + deletedCount
                 Dim shift = 0
                 Dim nextDeleted = deletedIdxs(0)
-                For newIdx = 0 To oldRowCount - 1
+                For newIdx = 0 To currentRowCount - 1
                     ' nextDeleted - shift is the new position that the next deleted row would have
                     ' held. Example: with {1} deleted, old 2 maps to new 1.
                     While newIdx >= nextDeleted - shift
