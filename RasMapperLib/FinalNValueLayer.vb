@@ -117,12 +117,12 @@ Public Class FinalNValueLayer
         End With
         Dim lcIDRaster() As Integer = Nothing
         ' Table values are written after the mesh values, so they win wherever the lookup returns
-        ' anything but Single.MaxValue.
+        ' a value that Resample would also accept.
         lcNValueLayer.Rasterize(tile, lcIDRaster)
         Dim regionFIDRaster() As Integer = Geometry.LandCoverRegions.Rasterize(tile)
         For i As Integer = 0 To regionFIDRaster.Length - 1
           Dim n As Single = GetManningsFromTable(lcIDRaster(i), regionFIDRaster(i))
-          If n <> Single.MaxValue Then
+          If n <> Single.MaxValue AndAlso n <> -9999.0F AndAlso n >= 0 Then
             mann(i) = n
           End If
         Next
@@ -244,11 +244,12 @@ Public Class FinalNValueLayer
     ' Land-cover ID 0 outside every region yields NoData instead of a table lookup.
     If landCoverID = 0 AndAlso regionFID = -1 Then Return NoData
     Dim lcRowIndex As Integer = _landCoverIDtoRow(landCoverID)
+    If lcRowIndex = -1 Then Return NoData
     If _regionManningsN Is Nothing Then
+      If _lcBaseManningsN Is Nothing Then Return NoData
       Return _lcBaseManningsN(lcRowIndex)
     End If
 
-    If lcRowIndex = -1 Then Return NoData
     If regionFID < 0 Then Return _lcBaseManningsN(lcRowIndex)
     'Here we have a known landCoverType AND a known region. Get the nvalue from that table.
     Dim regionValue = _regionManningsN(lcRowIndex, regionFID)
