@@ -43,7 +43,7 @@ Public Class GaugeLayer
             End Using
 
         Catch ex As Exception
-            ' swallow
+            Throw
         End Try
     End Sub
 
