@@ -165,6 +165,7 @@ Public Class GeometryAssociation
     ''' </summary>
     Public Sub ChangeAssociation(newLayer As Layer)
         _fileDateStringFromDisk = ""
+        _layerDateModStringFromDisk = ""
 
         Dim before = _resolvedLayer
 
