@@ -1362,6 +1362,7 @@ Public Class HDF5Storage
         Dim pointEx As PointM
         Dim pointsEx As PointMs
         If BeginTINBhr(hr, datasetname, hasZ, hasM, infoBhr, triBhr, pointsBhr) Then
+            Try
             pointsEx = New PointMs()
             For r As Integer = 0 To infoBhr.Rows - 1
                 Dim ptStartingIndex As Integer, ptCount As Integer, triStartingIndex As Integer, triCount As Integer
@@ -1396,9 +1397,11 @@ Public Class HDF5Storage
                 ftl.AddFeature(tin)
 
             Next
-            infoBhr.Dispose()
-            triBhr.Dispose()
-            pointsBhr.Dispose()
+            Finally
+                infoBhr.Dispose()
+                triBhr.Dispose()
+                pointsBhr.Dispose()
+            End Try
         End If
     End Sub
 
@@ -1441,6 +1444,7 @@ Public Class HDF5Storage
         If hw.ExistsAsDataset(datasetName) Then
             hw.Delete(datasetName)
         End If
+        DeletePointsDataset(hw, datasetName)
 
         Dim dt = ftl.FeatureTable()
         If dt.Rows.Count > 0 Then
