@@ -59,12 +59,12 @@ Public Structure HillshadeProperties
 
         Dim hillshadeEl = doc.CreateElement(HillshadeTag)
 
-        ' "True" and culture-formatted numbers here. The XElement overload writes "true" and
+        ' "True" and invariant numbers here. The XElement overload writes "true" and
         ' invariant numbers for the same value.
         hillshadeEl.SetAttribute(OnTag, PlotHillshade.ToString)
-        hillshadeEl.SetAttribute(AzimuthTag, Azimuth.ToString)
-        hillshadeEl.SetAttribute(ZenithTag, Zenith.ToString)
-        hillshadeEl.SetAttribute(ZFactorTag, ZFactor.ToString)
+        hillshadeEl.SetAttribute(AzimuthTag, Azimuth.ToString(System.Globalization.CultureInfo.InvariantCulture))
+        hillshadeEl.SetAttribute(ZenithTag, Zenith.ToString(System.Globalization.CultureInfo.InvariantCulture))
+        hillshadeEl.SetAttribute(ZFactorTag, ZFactor.ToString(System.Globalization.CultureInfo.InvariantCulture))
 
         Return hillshadeEl
 
