@@ -244,6 +244,11 @@ Public Class Histogram
             pV = quantiles(index - 1)
             cV = quantiles(index)
             dv = cV - pV
+            If dv = 0 Then
+                ' Equal quantiles put the whole interval share at that single value.
+                _bin(cBin) += increment
+                Continue For
+            End If
             For binIdx As Integer = pBin To cBin
                 Dim bMin As Double = BinMinimum(binIdx)
                 Dim bMax As Double = bMin + _increment

@@ -616,6 +616,12 @@ namespace Geospatial.Rasters
                 double quantilePairMaxiumum = quantiles[quadIndex];
                 // This holds the gap length; the contribution below divides by it.
                 double quantilePairLengthInverse = quantilePairMaxiumum - quantilePairMinimum;
+                if (quantilePairLengthInverse == 0)
+                {
+                    // Equal quantiles put the whole pair's share at that single value.
+                    _bins[binMaxInclusiveIndex] += areaPerQuad;
+                    continue;
+                }
 
                 for (int quantilePairIndex = binMinInclusiveIndex; quantilePairIndex <= binMaxInclusiveIndex; quantilePairIndex++)
                 {
