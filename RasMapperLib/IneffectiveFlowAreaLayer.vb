@@ -57,6 +57,8 @@ Public Class IneffectiveFlowAreaLayer
             Dim pp As Polygon = RasMapperLib.Polygon.Stream(br)
             ifaLayer.AddFeature(pp)
         Next
+        ifaLayer.SuppressFeatureChanged(False)
+        ifaLayer.SuppressTableReload(False)
         Return ifaLayer
     End Function
 
