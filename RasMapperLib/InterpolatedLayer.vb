@@ -517,7 +517,7 @@ Public Class InterpolatedLayer
     Public Shared Sub AddHistogram(filename As String, Optional tilesWithData As List(Of Integer) = Nothing,
                                            Optional reporter As Utility.Progress.ProgressReporter = Nothing)
         If reporter Is Nothing Then reporter = utility.Progress.ProgressReporter.None
-        Dim bucketCount As Integer = DefaultTileSize
+        Dim bucketCount As Integer = DefaultHistogramBucketCount
         Dim buckets() As Integer = Nothing
         ' An absent or empty tile list scans the whole file.
         If tilesWithData.IsNullOrEmpty Then
