@@ -105,14 +105,14 @@ Public Class LakeIslandFeatureLayer
                     If Me.Polygon(fid).Area < 0 Then
                         _lakes.Remove(Me.Polygon(fid))
                         Me.SetFeature(fid, Me.Polygon(fid).Reverse)
-                        _lakes.Add(Me.Polygon(fid))
                     End If
+                    _lakes.Add(Me.Polygon(fid))
                 ElseIf IsInIslandMode Then
                     If Me.Polygon(fid).Area > 0 Then
                         _islands.Remove(Me.Polygon(fid))
                         Me.SetFeature(fid, Me.Polygon(fid).Reverse)
-                        _islands.Add(Me.Polygon(fid))
                     End If
+                    _islands.Add(Me.Polygon(fid))
                 End If
             Next
         ElseIf args.ChangeType = FeatureChangedType.FeatureDeleted Then
