@@ -61,6 +61,7 @@ Partial Public Class LandCoverLayer
                     If hr.ExistsAsDataset(AttributeDatasetName) Then ReadManagedColumns(hr, AttributeDatasetName)
                 End Using
             Catch ex As Exception
+                ErrorMessage = ex.Message
                 Return
             End Try
         End Sub
@@ -413,7 +414,7 @@ Partial Public Class LandCoverLayer
     Private Sub New(filename As String, baseRasterClass As Classification, virtualDeps As String(), type As LandCoverType,
                     Optional properties As Dictionary(Of String, Single) = Nothing)
         Me.New()
-        _properties = properties
+        If properties IsNot Nothing Then _properties = properties
         Me.SourceFilename = filename
         Me.Name = IO.Path.GetFileNameWithoutExtension(filename)
         _baseRasterClassification = baseRasterClass
@@ -961,9 +962,14 @@ Partial Public Class LandCoverLayer
         files.Add(SourceFilename)
         If Not String.IsNullOrEmpty(TiffFilename) Then files.Add(TiffFilename)
         If _isVirtualDependencyMode Then
-            For Each d In _virtualLCDependencies
-                files.AddRange(d.GetAllSourceFiles)
-            Next
+            Dim deps = EvaluateVirtualDependencies()
+            If deps IsNot Nothing Then
+                For Each d In deps
+                    files.AddRange(d.GetAllSourceFiles)
+                Next
+            Else
+                files.AddRange(_virtualDependencies)
+            End If
         End If
         Return files
     End Function
@@ -1093,6 +1099,12 @@ Partial Public Class LandCoverLayer
                         Function()
                             Return New LandCoverLayer(vdepFile)
                         End Function)
+            Else
+                For g = 0 To f - 1
+                    RemoveHandler _virtualLCDependencies(g).DataChanged, AddressOf BaseDataUpdated
+                Next
+                _virtualLCDependencies = Nothing
+                Return Nothing
             End If
             AddHandler _virtualLCDependencies(f).DataChanged, AddressOf BaseDataUpdated
         Next
@@ -1113,7 +1125,7 @@ Partial Public Class LandCoverLayer
         If overrideParameters Is Nothing Then overrideParameters = Me.Parameters
 
         Dim fileValues As Integer() = Nothing
-        Rasterize(tile, fileValues)
+        If Not Rasterize(tile, fileValues) Then Return paramValues
 
         ' For the ID pseudo-parameter, the raw class IDs are copied as values.
         If paramName = DTID Then
