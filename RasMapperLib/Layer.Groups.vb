@@ -285,7 +285,7 @@ Public Class TerrainsGroup
         For Each item In Me.Nodes
             If item IsNot Nothing Then
                 Dim sLayer As Layer = TryCast(item, Layer)
-                If Not IO.File.Exists(sLayer.SourceFilename) Then
+                If sLayer IsNot Nothing AndAlso Not IO.File.Exists(sLayer.SourceFilename) Then
                     layersToRemove.Add(DirectCast(item, TreeNode))
                     removedLayers.Add(item.ToString & " - " & sLayer.SourceFilename.ToString)
                 End If
