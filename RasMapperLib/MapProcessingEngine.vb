@@ -16,6 +16,7 @@ Public Class MapProcessingEngine
 
         Dim mp As New MapProcessingEngine(map, terrain, mapBaseFilename, reporter)
 
+        Try
         ' Preprocess
         mp.PreprocessData()
 
@@ -40,7 +41,9 @@ Public Class MapProcessingEngine
 
         ' Dispose must run after storing, because it restores MeshFV2D.PixelRenderingCutoff,
         ' clears the map cache and reports 100%.
-        mp.Dispose()
+        Finally
+            mp.Dispose()
+        End Try
     End Sub
 
     Private _map As RASResultsMap
@@ -161,10 +164,10 @@ Public Class MapProcessingEngine
         _unusedBuffers = Nothing
         _getReusableBuffer = Nothing
         _returnReusableBuffer = Nothing
-        _cache.Clear()
+        If _cache IsNot Nothing Then _cache.Clear()
         _reporter.ReportProgress(100)
 
-        MeshFV2D.PixelRenderingCutoff = _prevPixelCutoff
+        If _tlMapPoints IsNot Nothing Then MeshFV2D.PixelRenderingCutoff = _prevPixelCutoff
     End Sub
 
     ''' <summary>
