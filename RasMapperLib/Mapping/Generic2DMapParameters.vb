@@ -99,7 +99,7 @@ Public Class Generic2DMapParameters
       Dim fullPath = fullBlockname & "/" & name
       If IsValid(hr, fullPath) Then
         Dim p As Generic2DMapParameters = Nothing
-        Parse(hr, fullPath, p)
+        If Not Parse(hr, fullPath, p) Then Continue For
         ' Several datasets can share one Group, so the list is created only for the first one and
         ' appended to after that.
         If Not results.ContainsKey(p.Group) Then
