@@ -903,7 +903,7 @@ Partial Public Class MeshFV2D
                         If cellData(oc).DownstreamCell = cc Then
                             cellData(oc).SinkCell = c
                             buff.Push(oc)
-                            currentSinkData.AddCell(CellPolygonArea(c), cellMinimumFaceElev(c))
+                            currentSinkData.AddCell(CellPolygonArea(oc), cellMinimumFaceElev(oc))
                         End If
                     Next
                 Loop
