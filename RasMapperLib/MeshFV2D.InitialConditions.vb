@@ -351,7 +351,7 @@ Partial Public Class MeshFV2D
         Public Sub AddCell(cellArea As Double, cellElevation As Double)
             ContributingCellCount += 1
             _ContributingArea += cellArea
-            _ContributingAreaElevation += cellArea + cellElevation
+            _ContributingAreaElevation += cellArea * cellElevation
         End Sub
     End Structure
 
