@@ -711,11 +711,11 @@ Partial Public Class MeshFV2D
 
         Dim polyPoints As New PointMs(8)
         Dim last As Tuple(Of Integer, Integer) = toProcess.Last
-        ' The walk starts at the first point of the last boundary edge and removes that edge. It
-        ' then follows edges head to tail until it reaches that edge's end point. The removed edge
+        ' The walk starts at the end point of the last boundary edge and removes that edge. It
+        ' then follows edges head to tail until it reaches that edge's first point. The removed edge
         ' closes the ring, so no vertex is repeated. An empty tris list makes Last throw.
-        ptIndex0 = last.Item1
-        Dim EndPoint As Integer = last.Item2
+        ptIndex0 = last.Item2
+        Dim EndPoint As Integer = last.Item1
         polyPoints.Add(devTin.Points(ptIndex0))
         toProcess.RemoveAt(toProcess.Count - 1)
         While True
