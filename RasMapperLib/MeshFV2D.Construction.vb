@@ -471,6 +471,7 @@ Partial Public Class MeshFV2D
                         ' perimeter, that stretch of the face lies outside, and it is traced along
                         ' the perimeter vertices instead.
                         If Not perimDevTin.ContainsPoint(midpoint) Then
+                            cornerPoints = New PointMs
                             cornerPoints.Add(segmentIntersectPrev.Point)
                             ' Walks perimeter vertices from the segment of the first crossing to
                             ' just before the segment of the second, one step in the travel
