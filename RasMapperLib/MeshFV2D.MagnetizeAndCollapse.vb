@@ -371,9 +371,9 @@ Partial Public Class MeshFV2D
         Dim TripIsConvex As Func(Of Point2Double, Point2Double, Point2Double, Boolean) = Function(pt1 As Point2Double, pt2 As Point2Double, pt3 As Point2Double) _
                                                                                              As Boolean
                                                                                              If CSng(Vector.CrossProduct(pt1, pt2, pt3)) <= 0.0001F Then
-                                                                                                 Return False
-                                                                                             Else
                                                                                                  Return True
+                                                                                             Else
+                                                                                                 Return False
                                                                                              End If
                                                                                          End Function
 
@@ -855,6 +855,7 @@ Partial Public Class MeshFV2D
                     '' We did something to this facepoint's face list item that is wrong in the previous Face pass.
                     Throw New Exception("Bad Face/FacePoint pointer agreement")
                 End If
+                fOut(f) = outFace
             Next
 
             '' We are confident that we want to update the facepoint to this position 'newIndex' in the output facepoint array
