@@ -72,7 +72,7 @@ Partial Public Class MeshFV2D
             ' This is the one-face case. The start is negated so that station zero falls at the
             ' line's start and the face begins behind it.
             Dim stationStart As Double = -1.0 * facePline.DistanceAlong(firstPointOnPline)
-            Dim stationEnd As Double = facePline.Length
+            Dim stationEnd As Double = facePline.Length + stationStart
             profileFaces.Add(New ProfileFaceRange(firstFaceIdx, firstFPIdx, secondFPIdx, stationStart, stationEnd))
             Return profileFaces
         End If
@@ -525,7 +525,7 @@ Partial Public Class MeshFV2D
             'Get next in-face facepoint, for ccw polygons.  This is the second face-point.
             Dim fp = f.GetFPNext(cidx)
 
-            Dim fv = fpValues(fc)
+            Dim fv = fpValues(fp)
 
             If fv <> -9999.0F Then
                 Dim p = FacePoints(fp)
@@ -550,7 +550,7 @@ Partial Public Class MeshFV2D
 
         'Average data.
         Dim cidA As Integer = f.cellA, cidB As Integer = f.cellB
-        Dim vA As Single = cellValues(cidA), vB As Single = cellValues(cidB)
+        Dim vA As Single = If(cidA = -1, -9999.0F, cellValues(cidA)), vB As Single = If(cidB = -1, -9999.0F, cellValues(cidB))
 
         If vA = -9999.0F Then
             Return vB
@@ -836,12 +836,6 @@ Partial Public Class MeshFV2D
             pts.Add(_perimeter.PointM(ctr + 1))
             perimLayer.AddFeature(New Polyline(pts))
         Next
-        Dim endPts As New PointMs
-        endPts.Add(_perimeter.PointM(_perimeter.Count - 2))
-        endPts.Add(_perimeter.PointM(_perimeter.Count - 1))
-
-        perimLayer.AddFeature(New Polyline(endPts))
-
         Return perimLayer
 
     End Function
