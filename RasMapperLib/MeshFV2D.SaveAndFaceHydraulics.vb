@@ -493,13 +493,16 @@ Partial Public Class MeshFV2D
                                         goodElevs = False
                                         Exit For
                                     End If
+                                    Dim iFpFraction As Double
+                                    s.NearestPoint(_cells(cellA).Point.ToPointM, iFpFraction)
+                                    faceElevs(i) = s.ZAtFraction(iFpFraction)
                                 Else
                                     Dim iFaceFraction As Double
                                     s.NearestPoint(_cells(cellA).Point.ToPointM, iFaceFraction)
                                     faceElevs(i) = s.ZAtFraction(iFaceFraction)
                                     ' The whole edge is rejected if any crossing sits at or below
                                     ' that face's minimum elevation.
-                                    If faceElevs(i) <= Faces(iFace).MinimumElevation Then
+                                    If faceElevs(i) <= FaceWithStructuresMinimum(iFace) Then
                                         goodElevs = False
                                         Exit For        'currently this will exit on first face that is not good
                                     End If
