@@ -585,9 +585,9 @@ Partial Public Class MeshFV2D
         If GetType(T) Is GetType(Polygon) Then
             layer = New PolygonFeatureLayer(layerName)
         ElseIf GetType(T) Is GetType(Polyline) Then
-            layer = New PolygonFeatureLayer(layerName)
+            layer = New PolylineFeatureLayer(layerName)
         ElseIf GetType(T) Is GetType(MultiPoint) Then
-            layer = New PolygonFeatureLayer(layerName)
+            layer = New MultiPointFeatureLayer(layerName)
         Else
             Exit Sub
         End If
