@@ -141,7 +141,7 @@ Public Class MeshRegionLayer
                 ' Geometry is Nothing for layers built from a DataTable. Then nothing is notified.
                 Geometry?.D2FlowArea.NotifyMeshInputsChanged(Polygon(idx))
             Next
-        ElseIf args.ChangeType = FeatureChangedType.Unknown Then
+        ElseIf args.ChangeType = FeatureChangedType.Unknown OrElse args.ChangeType = FeatureChangedType.PointsChanged Then
             For Each idx As Integer In args.FeatureIndicesChanged
                 Geometry?.D2FlowArea.NotifyMeshInputsChanged(Polygon(idx))
             Next
