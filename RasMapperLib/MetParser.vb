@@ -60,6 +60,7 @@ Public Class MetParser
                 End If
             Catch ex As Exception
                 prog.ReportError(ex.Message)
+                lst.Add(Nothing)
             End Try
         Next
 
@@ -109,6 +110,7 @@ Public Class MetParser
                 End If
             Catch ex As Exception
                 prog.ReportError(ex.Message)
+                lst.Add(Nothing)
             End Try
         Next
 
