@@ -104,7 +104,7 @@ Public Class MultiBandInterpolatedLayer
     Public ReadOnly Property CurrentProfileName As String
         Get
             EnsureMetadataLoaded()
-            If _currentBandIndex < 0 OrElse _currentBandIndex >= _loadedBands.Count Then
+            If _loadedBands Is Nothing OrElse _currentBandIndex < 0 OrElse _currentBandIndex >= _loadedBands.Count Then
                 Return "None"
             End If
             Return _loadedBands(_currentBandIndex)
@@ -120,6 +120,7 @@ Public Class MultiBandInterpolatedLayer
         Get
             EnsureMetadataLoaded()
             ' Returns a copy, so callers cannot change the loaded band list.
+            If _loadedBands Is Nothing Then Return New List(Of String)()
             Return _loadedBands.ToList()
         End Get
     End Property
@@ -316,7 +317,7 @@ Public Class MultiBandInterpolatedLayer
             Dim p = {pt.X, pt.Y}
             ' Converts the point between _dataProjection and SharedData.SRSProjection before the
             ' cell lookup.
-            Projector.TransformPoints(_dataProjection, SharedData.SRSProjection, p)
+            Projector.TransformPoints(SharedData.SRSProjection, _dataProjection, p)
             Dim ptNew = New PointM(p(0), p(1))
             If Not _dataRaster.Contains(ptNew) Then Return False
             Dim ci = _dataRaster.CellIndex(ptNew)
@@ -514,6 +515,10 @@ Public Class MultiBandInterpolatedLayer
     Public Sub TrySetProfile(profile As String) Implements IAnimatingLayer.TrySetProfile
         EnsureMetadataLoaded()
         ' IndexOf gives -1 for an unknown name, which selects the null profile.
+        If _loadedBands Is Nothing Then
+            _currentBandIndex = -1
+            Exit Sub
+        End If
         _currentBandIndex = _loadedBands.IndexOf(profile)
     End Sub
 
