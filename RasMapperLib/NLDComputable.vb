@@ -195,9 +195,9 @@ Public Class NLDComputable
             combined.CopyFeaturesAndAttributes(layer)
         Next
 
-        ' A dot in the last path segment counts as an extension and is replaced. For example,
-        ' "a.b_Floodwalls" becomes "a.shp".
-        Dim fn As String = IO.Path.ChangeExtension(outputFilenamePrefix, ".shp")
+        ' The extension is appended, so a dot in the last path segment is kept. For example,
+        ' "a.b_Floodwalls" becomes "a.b_Floodwalls.shp".
+        Dim fn As String = outputFilenamePrefix & ".shp"
         combined.SourceFilename = fn
 
         ' Save writes to SourceFilename, so that property must be set first.
