@@ -152,7 +152,7 @@ Public Class NetCDFDescription
             End Using
 
         Catch e As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -370,13 +370,13 @@ Public Class NetCDFDescription
                 If hasnodata AndAlso v = Me.NoData Then Continue For
 
                 'apply offset/scale factor to data if needed
-                If hasOffset Then
-                    ' The offset is added before scaling, e.g. raw 10, offset 2, scale 0.5 gives
-                    ' (10 + 2) * 0.5 = 6.
-                    v += Me.Offset
-                End If
                 If hasScale Then
                     v *= Me.ScaleFactor
+                End If
+                If hasOffset Then
+                    ' The offset is added after scaling, e.g. raw 10, offset 2, scale 0.5 gives
+                    ' 10 * 0.5 + 2 = 7.
+                    v += Me.Offset
                 End If
                 t(i, j) = v
             Next
