@@ -82,7 +82,7 @@ Public MustInherit Class ObstructionAreaLayer : Inherits PolygonFeatureLayer : I
                     Else
                         Dim s = HDFGroupName & "/Attributes"
                         WriteManagedColumns(hw2, s)
-                        HDF5Storage.WritePolygonFeatures(Me, hw, HDFGroupName & "/Polygon")
+                        HDF5Storage.WritePolygonFeatures(Me, hw2, HDFGroupName & "/Polygon")
                     End If
                 End Using
             End If
