@@ -143,8 +143,9 @@ Public Class OffsetStreamLinesFactory
       Dim halfPt As PointM = seg.PointAtFraction(1 / rat)
       ComputeSimpleOffsetArc(r, center, startArc, halfPt, arcpoints, ArcTolRatio)
       ComputeSimpleOffsetArc(r, center, halfPt, endArc, arcpoints, ArcTolRatio)
+    Else
+      arcpoints.Add(endArc)
     End If
-    arcpoints.Add(endArc)
   End Sub
   Public Shared Sub ComputeDirectionalOffset( distanceLeft As Double, distanceRight As Double,
                                               stream As PointMs, leftOffset As PointMs,
