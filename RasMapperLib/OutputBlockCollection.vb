@@ -238,7 +238,7 @@ Partial Public Class OutputBlockCollection : Implements IStreamableObject
                 Return Nothing
             End If
         Catch ex As Exception
-            errMessage = ex.StackTrace
+            errMessage = ex.Message
             Return Nothing
         End Try
     End Function
