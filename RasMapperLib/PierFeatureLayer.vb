@@ -10,10 +10,14 @@ Public Class PierFeatureLayer : Inherits AffineFeatureLayer
 
     Public Overridable ReadOnly Property HDFGroup As String = "/Piers"
     ''' <summary>
-    ''' Built from HDFGroup once, when the object is constructed, so with the defaults it is
+    ''' Built from HDFGroup each time it is read, so with the defaults it is
     ''' "/Piers/Piers".
     ''' </summary>
-    Public Overridable ReadOnly Property HDFDataset As String = HDFGroup & "/Piers"
+    Public Overridable ReadOnly Property HDFDataset As String
+        Get
+            Return HDFGroup & "/Piers"
+        End Get
+    End Property
     Private _CanExportAsShapefile As Boolean = False
     Private _SimpleFeatureTypeName As String
     Public Overrides ReadOnly Property CanExportAsShapefile As Boolean

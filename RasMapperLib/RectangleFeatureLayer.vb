@@ -9,7 +9,11 @@ Public Class RectangleFeatureLayer
     Public Const RectangleType As String = "Rectangle"
 
     Public Overridable ReadOnly Property HDFGroup As String = "/Rectangles"
-    Public Overridable ReadOnly Property HDFDataset As String = HDFGroup & "/Rectangles"
+    Public Overridable ReadOnly Property HDFDataset As String
+        Get
+            Return HDFGroup & "/Rectangles"
+        End Get
+    End Property
     Public Overrides ReadOnly Property CanExportAsShapefile As Boolean = False
     Public Overrides Property SimpleFeatureTypeName As String
     Public Sub New()

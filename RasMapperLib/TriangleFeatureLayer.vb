@@ -8,11 +8,6 @@ Public Class TriangleFeatureLayer
     Public Const TriangleType As String = "Triangle"
 
     Private _HDFGroup As String = "/Triangles"
-    ''' <summary>
-    ''' Field initialisers run in declaration order, so _HDFGroup is already set and the default
-    ''' here is "/Triangles/Triangles".
-    ''' </summary>
-    Private _HDFDataset As String = HDFGroup & "/Triangles"
     Private _CanExportAsShapefile As Boolean = False
 
     Private _SimpleFeatureTypeName As String
@@ -23,9 +18,12 @@ Public Class TriangleFeatureLayer
         End Get
     End Property
 
+    ''' <summary>
+    ''' Built from HDFGroup each time it is read, so with the defaults it is "/Triangles/Triangles".
+    ''' </summary>
     Public Overridable Shadows ReadOnly Property HDFDataset As String
         Get
-            Return _HDFDataset
+            Return HDFGroup & "/Triangles"
         End Get
     End Property
 
