@@ -474,7 +474,7 @@ Public Class PointEditable : Inherits Point : Implements IEditableFeature
     End Function
 
     Public Function GetPoints(indices As Integer()) As PointM() Implements IEditableFeature.GetPoints
-        Return {PointM(), Nothing}
+        Return {PointM()}
     End Function
 
     Public Sub DeletePoints(start As Integer, count As Integer) Implements IEditableFeature.DeletePoints
