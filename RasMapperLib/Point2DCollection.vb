@@ -53,9 +53,6 @@ Public Class Point2DCollection
             p1.X = Me.Item(i + 1).X : p1.Y = Me.Item(i + 1).Y
             ls.Add(New SegmentM(p0, p1))
         Next
-        p0.X = Me.Item(Me.Count - 2).X : p0.Y = Me.Item(Me.Count - 2).Y
-        p1.X = Me.Item(Me.Count - 1).X : p1.Y = Me.Item(Me.Count - 1).Y
-        ls.Add(New SegmentM(p0, p1))
         Return ls
     End Function
     Public Overloads Sub Add(x As Single, y As Single)
