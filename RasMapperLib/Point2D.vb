@@ -1,3 +1,5 @@
+Imports System.Globalization
+
 ''' <summary>
 ''' Point Template Structure.
 ''' 
@@ -39,8 +41,9 @@ Public Structure Point2D
     ''' </summary>
     Public Sub New(delimitedString As String, delimeter As Char)
         Dim s = delimitedString.Split(delimeter, System.StringSplitOptions.None)
-        If (s.Count < 1) OrElse Not Single.TryParse(s(0), X) Then X = Single.NaN
-        If (s.Count < 2) OrElse Not Single.TryParse(s(1), Y) Then Y = Single.NaN
+        Dim culture As IFormatProvider = If(delimeter = ","c, CType(CultureInfo.InvariantCulture, IFormatProvider), CultureInfo.CurrentCulture)
+        If (s.Count < 1) OrElse Not Single.TryParse(s(0), NumberStyles.Float Or NumberStyles.AllowThousands, culture, X) Then X = Single.NaN
+        If (s.Count < 2) OrElse Not Single.TryParse(s(1), NumberStyles.Float Or NumberStyles.AllowThousands, culture, Y) Then Y = Single.NaN
     End Sub
 
     ''' <summary>
@@ -59,7 +62,7 @@ Public Structure Point2D
     End Function
 
     Public Function ConvertToCSV(Optional xFormat As String = "", Optional yFormat As String = "") As String
-        Return X.ToString(xFormat) & "," & Y.ToString(yFormat)
+        Return X.ToString(xFormat, CultureInfo.InvariantCulture) & "," & Y.ToString(yFormat, CultureInfo.InvariantCulture)
     End Function
 
     ''' <summary>

@@ -1,3 +1,5 @@
+Imports System.Globalization
+
 ''' <summary>
 ''' Point Template Structure.
 ''' Common class for
@@ -33,8 +35,9 @@ Public Structure Point2Double
     ''' </summary>
     Public Sub New(delimitedString As String, delimeter As Char)
         Dim s = delimitedString.Split(delimeter, System.StringSplitOptions.None)
-        If (s.Count < 1) OrElse Not Double.TryParse(s(0), X) Then X = Double.NaN
-        If (s.Count < 2) OrElse Not Double.TryParse(s(1), Y) Then Y = Double.NaN
+        Dim culture As IFormatProvider = If(delimeter = ","c, CType(CultureInfo.InvariantCulture, IFormatProvider), CultureInfo.CurrentCulture)
+        If (s.Count < 1) OrElse Not Double.TryParse(s(0), NumberStyles.Float Or NumberStyles.AllowThousands, culture, X) Then X = Double.NaN
+        If (s.Count < 2) OrElse Not Double.TryParse(s(1), NumberStyles.Float Or NumberStyles.AllowThousands, culture, Y) Then Y = Double.NaN
     End Sub
 
     Public Function ToPointM() As PointM
@@ -51,7 +54,7 @@ Public Structure Point2Double
     End Function
 
     Public Function ConvertToCSV(Optional xFormat As String = "", Optional yFormat As String = "") As String
-        Return X.ToString(xFormat) & "," & Y.ToString(yFormat)
+        Return X.ToString(xFormat, CultureInfo.InvariantCulture) & "," & Y.ToString(yFormat, CultureInfo.InvariantCulture)
     End Function
 
     ''' <summary>
