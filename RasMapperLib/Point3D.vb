@@ -443,10 +443,15 @@ Public Class Point3DCollection
                 ' Twice the area of the triangle first, last, i, divided by the base length,
                 ' gives the distance from i to the infinite line through first and last, not
                 ' to the segment. For first (0,0), last (4,0) and i (2,3) this is 12 / 4 = 3.
+                ' When first and last coincide, the distance to that shared point is used.
+                If lineDistance = 0 Then
+                    fDist = Me(first).DistanceToXY(Me(i))
+                Else
                 fDist = Math.Abs(Me(first).X * Me(last).Y +
                                  Me(last).X * Me(i).Y +
                                  Me(i).X * Me(first).Y - Me(last).X * Me(first).Y -
                                  Me(i).X * Me(last).Y - Me(first).X * Me(i).Y) / lineDistance
+                End If
 
                 ' On ties, the lowest index is kept.
                 If fDist > fMaxDist Then
