@@ -1,4 +1,5 @@
 Imports System.Drawing
+Imports System.Globalization
 Imports System.Runtime.InteropServices
 Imports System.Text
 
@@ -28,13 +29,13 @@ Public Structure Point3D
     ''' <summary>
     ''' Fields are read in the order X, Y, Z. A missing or unparsable field becomes NaN, and
     ''' extra fields are ignored. "1,2" gives Z = NaN, so the point is undefined. Parsing
-    ''' follows the current culture.
+    ''' uses the invariant culture.
     ''' </summary>
     Public Sub New(delimitedString As String, delimeter As Char)
         Dim vals = delimitedString.Split(delimeter)
-        If vals.Count < 1 OrElse Not Single.TryParse(vals(0), Me.X) Then Me.X = Single.NaN
-        If vals.Count < 2 OrElse Not Single.TryParse(vals(1), Me.Y) Then Me.Y = Single.NaN
-        If vals.Count < 3 OrElse Not Single.TryParse(vals(2), Me.Z) Then Me.Z = Single.NaN
+        If vals.Count < 1 OrElse Not Single.TryParse(vals(0), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, Me.X) Then Me.X = Single.NaN
+        If vals.Count < 2 OrElse Not Single.TryParse(vals(1), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, Me.Y) Then Me.Y = Single.NaN
+        If vals.Count < 3 OrElse Not Single.TryParse(vals(2), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, Me.Z) Then Me.Z = Single.NaN
     End Sub
 
     Public Sub SetToUndefined()
@@ -56,7 +57,7 @@ Public Structure Point3D
     ''' constructor parses, so a point round-trips apart from any rounding the formats apply.
     ''' </summary>
     Public Function ConvertToCSV(Optional xFormat As String = "", Optional yFormat As String = "", Optional zFormat As String = "") As String
-        Return $"{Me.X.ToString(xFormat)},{Me.Y.ToString(yFormat)},{Me.Z.ToString(zFormat)}"
+        Return $"{Me.X.ToString(xFormat, CultureInfo.InvariantCulture)},{Me.Y.ToString(yFormat, CultureInfo.InvariantCulture)},{Me.Z.ToString(zFormat, CultureInfo.InvariantCulture)}"
     End Function
 
     ''' <summary>

@@ -1,3 +1,5 @@
+Imports System.Globalization
+
 ''' <summary>
 ''' Simple Point class with M
 ''' </summary>
@@ -26,14 +28,14 @@ Public Class Point4D
     ''' <summary>
     ''' Fields are read in the order X, Y, Z, M. A missing or unparsable field becomes NaN, and
     ''' extra fields are ignored. "1,2,3" gives M = NaN, which makes the point undefined.
-    ''' Parsing follows the current culture.
+    ''' Parsing uses the invariant culture.
     ''' </summary>
     Public Sub New(delimitedString As String, delimeter As Char)
         Dim vals = delimitedString.Split(delimeter)
-        If vals.Count < 1 OrElse Not Single.TryParse(vals(0), Me.X) Then Me.X = Single.NaN
-        If vals.Count < 2 OrElse Not Single.TryParse(vals(1), Me.Y) Then Me.Y = Single.NaN
-        If vals.Count < 3 OrElse Not Single.TryParse(vals(2), Me.Z) Then Me.Z = Single.NaN
-        If vals.Count < 4 OrElse Not Single.TryParse(vals(3), Me.M) Then Me.M = Single.NaN
+        If vals.Count < 1 OrElse Not Single.TryParse(vals(0), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, Me.X) Then Me.X = Single.NaN
+        If vals.Count < 2 OrElse Not Single.TryParse(vals(1), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, Me.Y) Then Me.Y = Single.NaN
+        If vals.Count < 3 OrElse Not Single.TryParse(vals(2), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, Me.Z) Then Me.Z = Single.NaN
+        If vals.Count < 4 OrElse Not Single.TryParse(vals(3), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, Me.M) Then Me.M = Single.NaN
     End Sub
 
     Public Sub SetToUndefined()
@@ -56,7 +58,7 @@ Public Class Point4D
     ''' constructor parses, so a point round-trips apart from any rounding the formats apply.
     ''' </summary>
     Public Function ConvertToCSV(Optional xFormat As String = "", Optional yFormat As String = "", Optional zFormat As String = "", Optional mFormat As String = "") As String
-        Return $"{Me.X.ToString(xFormat)},{Me.Y.ToString(yFormat)},{Me.Z.ToString(zFormat)},{Me.M.ToString(mFormat)}"
+        Return $"{Me.X.ToString(xFormat, CultureInfo.InvariantCulture)},{Me.Y.ToString(yFormat, CultureInfo.InvariantCulture)},{Me.Z.ToString(zFormat, CultureInfo.InvariantCulture)},{Me.M.ToString(mFormat, CultureInfo.InvariantCulture)}"
     End Function
 
     ''' <summary>
@@ -437,10 +439,14 @@ Public Class Point4DCollection
                 ' Twice the triangle area divided by the base length gives the distance to the
                 ' infinite line through first and last. For first (0,0), last (4,0) and i
                 ' (2,3) this is 12 / 4 = 3.
-                fDist = Math.Abs(Me(first).X * Me(last).Y +
-                                 Me(last).X * Me(i).Y +
-                                 Me(i).X * Me(first).Y - Me(last).X * Me(first).Y -
-                                 Me(i).X * Me(last).Y - Me(first).X * Me(i).Y) / lineDistance
+                If lineDistance = 0 Then
+                    fDist = Me(first).DistanceToXY(Me(i))
+                Else
+                    fDist = Math.Abs(Me(first).X * Me(last).Y +
+                                     Me(last).X * Me(i).Y +
+                                     Me(i).X * Me(first).Y - Me(last).X * Me(first).Y -
+                                     Me(i).X * Me(last).Y - Me(first).X * Me(i).Y) / lineDistance
+                End If
 
                 ' On ties, the lowest index is kept.
                 If fDist > fMaxDist Then
