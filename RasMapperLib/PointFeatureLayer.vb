@@ -1,4 +1,5 @@
 Imports System.Drawing
+Imports System.Globalization
 Imports Geospatial
 Imports Geospatial.DataStructures
 
@@ -98,7 +99,9 @@ Public Class PointFeatureLayer : Inherits FeatureLayer
                 Dim sw As Stopwatch = Stopwatch.StartNew()
                 For Each updateIndex As Integer In updateList
                     Dim updatePoint As Point = TryCast(Feature(updateIndex), Point)
-                    _quadtrees.Insert(updatePoint.X, updatePoint.Y, updateIndex)
+                    If Not Double.IsNaN(updatePoint.X) AndAlso Not Double.IsNaN(updatePoint.Y) Then
+                        _quadtrees.Insert(updatePoint.X, updatePoint.Y, updateIndex)
+                    End If
                 Next
                 sw.Stop()
             Case FeatureChangedType.FeatureDeleted
@@ -132,14 +135,9 @@ Public Class PointFeatureLayer : Inherits FeatureLayer
                     If Me.Features.Count > 0 Then
                         Me.CreateQuadTree(Me.Extent)
                     Else
-                        ' With no features left the index is dropped, and the loop below does not
-                        ' run.
+                        ' With no features left the index is dropped.
                         _quadtrees = Nothing
                     End If
-                    For i As Integer = 0 To Me.Features.Count - 1
-                        Dim updatePoint As Point = TryCast(Feature(i), Point)
-                        _quadtrees.Insert(updatePoint.X, updatePoint.Y, i)
-                    Next
 
                 End If
 
@@ -383,7 +381,7 @@ Public Class PointFeatureLayer : Inherits FeatureLayer
     End Function
 
     ''' <summary>
-    ''' Writes X,Y,Z,M. Numbers use the current culture, as does the parsing in CSVToFeature.
+    ''' Writes X,Y,Z,M. Numbers use the invariant culture, as does the parsing in CSVToFeature.
     ''' </summary>
     Protected Overrides Function FeatureToCSV(fId As Integer) As String
         Dim feature As Point = Me.Point(fId)
@@ -392,10 +390,10 @@ Public Class PointFeatureLayer : Inherits FeatureLayer
             Return ""
         End If
 
-        Dim csv As String = $"{feature.X}," &
-                            $"{feature.Y}," &
-                            $"{feature.Z}," &
-                            $"{feature.M}"
+        Dim csv As String = $"{feature.X.ToString(CultureInfo.InvariantCulture)}," &
+                            $"{feature.Y.ToString(CultureInfo.InvariantCulture)}," &
+                            $"{feature.Z.ToString(CultureInfo.InvariantCulture)}," &
+                            $"{feature.M.ToString(CultureInfo.InvariantCulture)}"
 
         Return csv
 
@@ -409,15 +407,15 @@ Public Class PointFeatureLayer : Inherits FeatureLayer
         Dim y As Double
         Dim z As Double = Double.NaN
         Dim m As Double = Double.NaN
-        If Double.TryParse(splitVals(0), x) AndAlso Double.TryParse(splitVals(1), y) Then
+        If Double.TryParse(splitVals(0), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, x) AndAlso Double.TryParse(splitVals(1), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, y) Then
             ' A Z or M that fails to parse becomes 0, because TryParse sets its output to 0 on
             ' failure. M is read only when there are exactly 4 fields, so a fifth field leaves M
             ' as NaN.
             If splitVals.Length >= 3 Then
-                Double.TryParse(splitVals(2), z)
+                Double.TryParse(splitVals(2), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, z)
             End If
             If splitVals.Length = 4 Then
-                Double.TryParse(splitVals(3), m)
+                Double.TryParse(splitVals(3), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, m)
             End If
             Return New Point(x, y, z, m)
         Else
