@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports Utility.Systems
 
 ''' <summary>
@@ -74,19 +75,20 @@ Public Structure PointM
     Public Sub Assign(ByVal delimitedString As String, ByVal delimeter As Char)
 
         ' Fewer than two fields throws IndexOutOfRangeException. A field that is not a number
-        ' throws FormatException. Parsing uses the current culture, and fields after the
-        ' fourth are ignored.
+        ' throws FormatException. Parsing uses the current culture, or the invariant culture
+        ' when the delimiter is a comma, and fields after the fourth are ignored.
         Dim vals() As String = delimitedString.Split(delimeter)
+        Dim provider As IFormatProvider = If(delimeter = ","c, CultureInfo.InvariantCulture, CultureInfo.CurrentCulture)
 
-        Me.X = Double.Parse(vals(0))
-        Me.Y = Double.Parse(vals(1))
+        Me.X = Double.Parse(vals(0), provider)
+        Me.Y = Double.Parse(vals(1), provider)
         If vals.Length > 2 Then
-            Me.Z = Double.Parse(vals(2))
+            Me.Z = Double.Parse(vals(2), provider)
         Else
             Me.Z = Double.NaN
         End If
         If vals.Length > 3 Then
-            Me.M = Double.Parse(vals(3))
+            Me.M = Double.Parse(vals(3), provider)
         Else
             Me.M = Double.NaN
         End If
@@ -106,21 +108,21 @@ Public Structure PointM
         If vals.Length < 2 Then Return False
 
         Dim dblX As Double
-        If Not Double.TryParse(vals(0), dblX) Then
+        If Not Double.TryParse(vals(0), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, dblX) Then
             Return False
         End If
 
         Dim dblY As Double
-        If Not Double.TryParse(vals(1), dblY) Then
+        If Not Double.TryParse(vals(1), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, dblY) Then
             Return False
         End If
 
         Dim dblZ As Double
-        If vals.Length <= 2 OrElse Not Double.TryParse(vals(2), dblZ) Then
+        If vals.Length <= 2 OrElse Not Double.TryParse(vals(2), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, dblZ) Then
             dblZ = Double.NaN
         End If
         Dim dblM As Double
-        If vals.Length <= 3 OrElse Not Double.TryParse(vals(3), dblM) Then
+        If vals.Length <= 3 OrElse Not Double.TryParse(vals(3), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, dblM) Then
             dblM = Double.NaN
         End If
 
@@ -454,7 +456,7 @@ Public Structure PointM
     ''' Comma-Delimited String output.
     ''' </summary>
     Public Function ToCSString() As String
-        ' An empty format string uses the default Double formatting of the current culture.
+        ' An empty format string uses the default Double formatting of the invariant culture.
         Return ToSString(",", "", "")
     End Function
     ''' <summary>
@@ -491,18 +493,19 @@ Public Structure PointM
                               Optional includeZ As Boolean = True, Optional includeM As Boolean = True) As String
         ' When M is written without Z, an empty field keeps M in the fourth position, for
         ' example "1,2,,5". TryParse reads that layout back as Z = NaN and M = 5.
-        Dim s As String = X.ToString(xyFormat) & seperatorCharacter & Y.ToString(xyFormat)
+        Dim provider As IFormatProvider = If(seperatorCharacter = ",", CultureInfo.InvariantCulture, CultureInfo.CurrentCulture)
+        Dim s As String = X.ToString(xyFormat, provider) & seperatorCharacter & Y.ToString(xyFormat, provider)
         Dim hasZ As Boolean = False
         If Me.HasZ Then
             If includeZ Then
-                s &= seperatorCharacter & Z.ToString(zmFormat)
+                s &= seperatorCharacter & Z.ToString(zmFormat, provider)
                 hasZ = True
             End If
         End If
         If Me.HasM Then
             If includeM Then
                 If hasZ = False Then s &= seperatorCharacter
-                s &= seperatorCharacter & M.ToString(zmFormat)
+                s &= seperatorCharacter & M.ToString(zmFormat, provider)
             End If
         End If
         Return s
