@@ -236,9 +236,9 @@ Public Class Polygon
 				Next
 				' Example for the ring (0,0), (2,0), (0,2), (0,0): the first triangle gives bx = 4
 				' and ax = ay = 2, the second has bx = 0, so Cx = Cy = 8 / (3 * 4) = 2/3.
-				Cx = Cx / (3 * A)
-				Cy = Cy / (3 * A)
 			Next
+			Cx = Cx / (3 * A)
+			Cy = Cy / (3 * A)
 			_centroid = New Point(Cx, Cy)
 		End If
 		Return _centroid.PointM
@@ -523,7 +523,7 @@ Public Class Polygon
 				popIn.Add(pline.LastPointOnPolyline)
 			End If
 		End If
-		popIn = (From pop In popIn Order By pop.Fraction).ToList
+		popIn = (From pop In popIn Order By pop.SegmentIndex, pop.Fraction).ToList
 		Dim results As New List(Of Tuple(Of PointOnPolyline, PointOnPolyline))
 		' Points are paired in order; an odd point left at the end is dropped.
 		For i As Int32 = 0 To popIn.Count - 2 Step 2
@@ -913,23 +913,23 @@ Public Class Polygon
 			Dim partAreaValue As Double = PartArea(p)
 			areas.Add(New Tuple(Of Int32, Double)(p, partAreaValue))
 		Next
-		areas = (From kvp In areas Order By kvp.Item2).ToList
+		areas = (From kvp In areas Order By kvp.Item2 Descending).ToList
 		Dim indexUsed(PartsCount - 1) As Boolean
-		' Parts are visited in ascending signed-area order. Each unused part collects every later
+		' Parts are visited in descending signed-area order. Each unused part collects every later
 		' unused part it contains as extra rings of one output polygon.
 		For i As Int32 = 0 To areas.Count - 1
 			Dim polyIdx = areas(i).Item1
 			If indexUsed(polyIdx) Then Continue For
 			'This is a new polygon, not yet marked
-			Dim pms = GetPartPoints(polyIdx)
+			Dim pms = PartPoints(polyIdx)
 			Dim partIdxs As New List(Of Int32)
 			partIdxs.Add(0)
 
-			Dim pg As New Polygon(pms)
+			Dim pg = GetPartAsPolygon(polyIdx)
 			For iinner As Int32 = i + 1 To areas.Count - 1
 				Dim polyInnerIdx = areas(iinner).Item1
 				If indexUsed(polyInnerIdx) Then Continue For
-				Dim pmsInner = GetPartPoints(polyInnerIdx)
+				Dim pmsInner = PartPoints(polyInnerIdx)
 				Dim pginner As New Polygon(pmsInner)
 				If pg.Contains(pginner) Then
 					partIdxs.Add(pms.Count)
@@ -950,10 +950,14 @@ Public Class Polygon
 	Public Function Reverse() As Polygon
 		Dim pms As New PointMs
 		pms.Capacity = Count
-		For i As Int32 = Count - 1 To 0 Step -1
-			pms.Add(PointM(i))
+		Dim partIdxs(PartsCount - 1) As Int32
+		For p As Int32 = 0 To PartsCount - 1
+			partIdxs(p) = pms.Count
+			For i As Int32 = PartEndIndex(p) To PartStartIndex(p) Step -1
+				pms.Add(PointM(i))
+			Next
 		Next
-		Return New Polygon(pms)
+		Return New Polygon(pms, partIdxs)
 	End Function
 	''' <summary>
 	''' Rotates the polygon about an axis.
@@ -1358,8 +1362,8 @@ Public Class Polygon
 	End Function
 	Public Function GetNextPointOnPart(partIndex As Int32, pointIndex As Int32) As Int32
 		Dim idx As Int32 = pointIndex + 1
-		If idx = PointCountInPart(partIndex) Then
-			Return 1
+		If idx > PartEndIndex(partIndex) Then
+			Return PartStartIndex(partIndex) + 1
 		End If
 		Return idx
 	End Function
@@ -1606,7 +1610,7 @@ Public Class Polygon
 
 #Region "Intersection"
 	Public Overrides Function Intersects(PointM As PointM, nearDistance As Double) As Boolean
-		Return Contains(PointM)
+		Return Contains(PointM) OrElse PointCloseToPerimeter(PointM, nearDistance)
 	End Function
 	Public Overrides Function Intersects(extent As Extent) As Boolean
 		If Not extent.MBROverlaps(Me) Then Return False
