@@ -67,6 +67,7 @@ Public Class PolygonEditable
     Public Sub TransFormPoints(transformer As Transform, indexes As IList(Of Integer)) Implements IEditableFeature.TransFormPoints
         For Each idx In indexes
             If idx = _pointM.Count - 1 Then
+                If indexes.Contains(0) Then Continue For
                 idx = 0
             End If
             transformer.TransformPointM(_pointM(idx))
