@@ -470,6 +470,10 @@ Public Class PointMs
         SetLinear(zStart, zEnd, True, Double.NaN, Double.NaN, False)
     End Sub
 
+    Public Sub SetLinearM(mStart As Double, mEnd As Double)
+        SetLinear(Double.NaN, Double.NaN, False, mStart, mEnd, True)
+    End Sub
+
     ''' <summary>
     ''' Z and M run linearly with distance along the points, from the start values at the first
     ''' point to the end values at the last.

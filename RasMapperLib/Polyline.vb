@@ -513,7 +513,7 @@ Public Class Polyline
     Public Function SetLinearM(startM As Double, endM As Double) As Polyline
         Dim newPointMs As New PointMs
         CopyTo(newPointMs)
-        newPointMs.SetLinearZ(startM, endM)
+        newPointMs.SetLinearM(startM, endM)
         Return New Polyline(newPointMs, _partStartIndex)
     End Function
 
@@ -528,7 +528,12 @@ Public Class Polyline
         Dim newPointMs As New PointMs
         CopyTo(newPointMs)
         newPointMs.Reverse()
-        Return New Polyline(newPointMs, _partStartIndex)
+        If _partStartIndex Is Nothing Then Return New Polyline(newPointMs, _partStartIndex)
+        Dim newPartStarts As New List(Of Integer)
+        For p As Integer = PartsCount - 1 To 0 Step -1
+            newPartStarts.Add(Count - 1 - PartEndIndex(p))
+        Next
+        Return New Polyline(newPointMs, newPartStarts.ToArray)
     End Function
 
     ''' <summary>
@@ -608,7 +613,7 @@ Public Class Polyline
         Dim segCount As Integer = SegmentCount()
         Do
             Dim nextProProfile As Single
-            If profI = prof.Count - 2 OrElse profI = prof.Count Then
+            If profI = prof.Count - 1 OrElse profI = prof.Count Then
                 nextProProfile = Single.MaxValue
             Else
                 ' Measured from the start of the current segment, whose station is
