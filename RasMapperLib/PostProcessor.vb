@@ -233,7 +233,7 @@ Public Class PostProcessor
             If PostProcessWithVerticalChunkingInternal(RasMapperLib.Names.ResultsDatasets.Unsteady.TimeSeriesOutput.FlowAreas.WaterSurface(d2f.GetFeatureName(m)), True, r) = False Then
                 reporter.ReportMessage("Warning: 2D Water-Surface dataset not found.")
             End If
-            r = reporter.WithProgressModifier(100 * m / d2fCount + 0.5 / d2fCount, 0.5 / d2fCount)
+            r = reporter.WithProgressModifier(100 * m / d2fCount + 50 / d2fCount, 0.5 / d2fCount)
             reporter.ReportMessage("Writing 2D Data: Velocity")
             If PostProcessWithVerticalChunkingInternal(RasMapperLib.Names.ResultsDatasets.Unsteady.TimeSeriesOutput.FlowAreas.FaceVelocity(d2f.GetFeatureName(m)), False, r) = False Then
                 reporter.ReportMessage("Warning: 2D Face-Velocity dataset not found.")
