@@ -646,7 +646,7 @@ Public Class RASD2FlowArea
 		Dim meshName = GetFeatureName(meshIdx)
 		Dim meshGroup = MeshFV2D.MakeMeshGroupName(meshName)
 
-		Dim shouldRecompute As Boolean = True
+		Dim shouldRecompute As Boolean = False
 		Dim shouldRecomputeReason As String = "Tolerances have changed."
 
 		Dim compareTols As Action(Of String, Single) =
@@ -656,7 +656,7 @@ Public Class RASD2FlowArea
 				Dim previousTol = hr.TryReadSingleAttributeScalar(meshGroup, tolName, Single.NaN)
 				If (previousTol <> cur) Then
 					shouldRecomputeReason &= Environment.NewLine & tolName & " changed from " & previousTol.ToString.InSingleQuotes & " to " & cur.ToString.InSingleQuotes
-					shouldRecompute = False
+					shouldRecompute = True
 				End If
 			End Sub
 
@@ -1262,6 +1262,8 @@ Public Class RASD2FlowArea
 			hw.WriteAttribute(meshGroup, "Terrain File Date", terrain.SourceFileDateString)
 
 			hw.WriteAttribute(meshGroup, sCellVolumeTol, CellVolTol)
+			hw.WriteAttribute(meshGroup, sCellMinAreaFraction, CellMaxAreaFrac)
+			hw.WriteAttribute(meshGroup, sFaceLaminarDepth, faceLaminarDepth)
 			hw.WriteAttribute(meshGroup, sFaceProfileTol, FaceProfileTol)
 			hw.WriteAttribute(meshGroup, sFaceElevAreaTol, FaceElevAreaTol)
 			hw.WriteAttribute(meshGroup, sFaceAreaConveyanceRatioTol, FaceAreaConveyanceRatioTol)
@@ -1387,7 +1389,7 @@ Public Class RASD2FlowArea
 
 			desiredVariables = Geospatial.Rasters.Classifications.ParameterNames.InfiltrationVariables.SCSCurveNumber.AllVariables.Except(
 								Geospatial.Rasters.Classifications.ParameterNames.InfiltrationVariables.SCSCurveNumber.MandatoryVariables).ToList
-		ElseIf lcLayer.LCType = LandCoverLayer.LandCoverType.InfiltrationSCSCurveNumber Then
+		ElseIf lcLayer.LCType = LandCoverLayer.LandCoverType.InfiltrationGreenAmpt Then
 			desiredVariables = Geospatial.Rasters.Classifications.ParameterNames.InfiltrationVariables.GreenAmpt.AllVariables.Except(
 								Geospatial.Rasters.Classifications.ParameterNames.InfiltrationVariables.GreenAmpt.MandatoryVariablesBase).ToList
 
@@ -1497,7 +1499,7 @@ Public Class RASD2FlowArea
 		Dim retVals(cellTVTables.Count - 1) As Single
 		For cellIDX As Integer = 0 To cellTVTables.Count - 1
 			Dim pcoll As Point2DCollection = cellTVTables(cellIDX)
-			If pcoll.Count = 0 Then
+			If pcoll Is Nothing OrElse pcoll.Count = 0 Then
 				retVals(cellIDX) = Single.NaN
 			ElseIf pcoll.Count = 1 Then
 				retVals(cellIDX) = pcoll.First.Y
