@@ -364,12 +364,14 @@ Public Class RASEdgeLines
         SharedData.ReportMessage("Edge Lines generated in " & sw.ElapsedMilliseconds & " ms", True, False)
 
         If saveToHDF Then
-          Using hw As New H5Writer(SourceFilename)
-            ' The hash is written as an attribute on the group before the feature table is saved,
-            ' and is recomputed here from the current cross sections.
-            hw.WriteAttribute(Of Byte)(HDFGroupName, HashAttributeName, ComputeSourceDataHash())
-          End Using
           Me.SaveFeatureTable()
+          If Me.FeatureCount > 0 Then
+            Using hw As New H5Writer(SourceFilename)
+              ' The hash is written as an attribute on the group after the feature table is saved,
+              ' and is recomputed here from the current cross sections.
+              hw.WriteAttribute(Of Byte)(HDFGroupName, HashAttributeName, ComputeSourceDataHash())
+            End Using
+          End If
         End If
 
         Return True
