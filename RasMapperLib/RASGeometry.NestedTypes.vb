@@ -604,7 +604,7 @@ Partial Public Class RASGeometry
           ' in.
           Dim startSta As Double = Math.Min(firstSta, otherSta)
           Dim endSta As Double = Math.Max(firstSta, otherSta)
-          If startSta = 0 Then
+          If startSta > endSta Then
             startSta = endSta
           End If
           Dim cellInfo As ManningsNInfo
