@@ -319,6 +319,8 @@ Partial Public Class RASGeometry
 
     Private Sub CompleteLoadingLayer()
         Nodes.Clear()
+        Layers.Clear()
+        Groups.Clear()
         ReadParameters()
         CompleteLoading_1D()
         CompleteLoading_2D()
