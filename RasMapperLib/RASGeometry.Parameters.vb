@@ -402,7 +402,7 @@ Partial Public Class RASGeometry
         If IsEditingData Then Exit Sub
 
         ' The writer is opened outside the Try, so a failure to open reaches the caller. Failures
-        ' while writing are reported only as a status message, and only when RasMapper exists.
+        ' while writing are reported as a status message when RasMapper exists, and then rethrown.
         Using hdfFile As New H5Writer(SourceFilename)
             Try
                 Dim geometryGroupName As String = sGeometry
@@ -428,6 +428,7 @@ Partial Public Class RASGeometry
                 If SharedData.RasMapper IsNot Nothing Then
                     SharedData.RasMapper.StatusMessageAdd("Error writing geometry parameters to file: " & SourceFilename)
                 End If
+                Throw
             End Try
         End Using
 
