@@ -375,6 +375,7 @@ Partial Public Class RASGeometry
         Set(value As LandCoverLayer)
             Me._impervAssociation?.ChangeAssociation(value)
             Me.WriteParameters()
+            Me.PercentImperviousDataChanged()
         End Set
     End Property
 
@@ -615,13 +616,13 @@ Partial Public Class RASGeometry
                                               ' Blends the two cross-section heights by the leaf
                                               ' distances. For example, downstreamHeight 100,
                                               ' upstreamHeight 110, upStreamDist 30 and
-                                              ' downstreamDist 10 give 100 + 10 * 30 / 40 = 107.5.
+                                              ' downstreamDist 10 give 100 + 10 * 10 / 40 = 102.5.
                                               Dim upstreamHeight As Double = upstreamXSProfile.GetHeightOnLeafs(pt)
                                               Dim upStreamDist As Double = upstreamXSProfile.GetDistanceOnLeaf(pt)
                                               Dim downstreamHeight As Double = downstreamXSProfile.GetHeightOnLeafs(pt)
                                               Dim downstreamDist As Double = downstreamXSProfile.GetDistanceOnLeaf(pt)
                                               dist = upStreamDist + downstreamDist
-                                              Dim newHeight As Double = downstreamHeight + (upstreamHeight - downstreamHeight) * (upStreamDist / dist)
+                                              Dim newHeight As Double = downstreamHeight + (upstreamHeight - downstreamHeight) * (downstreamDist / dist)
                                               'set the height for the corresponding cell index
                                               values(cellIdx) = newHeight
                                           End Sub)
