@@ -384,6 +384,9 @@ Partial Public Class RASGeometry
                         End If
                     Next
                 Next
+                For iafIndex = 0 To allCurrentEleb.Count - 1
+                    If Not added.Contains(allCurrentEleb(iafIndex)) Then totalBlocksToAdd.Add(allCurrentEleb(iafIndex))
+                Next
             End If
 
             ' The selected feature's blocks are always taken freshly computed and are never
@@ -391,10 +394,9 @@ Partial Public Class RASGeometry
             If Not newIAFeleb Is Nothing Then
                 totalBlocksToAdd.AddRange(newIAFeleb)
             End If
-            ' Results for each fid are appended to the cross section's list. Nothing is written to
-            ' the cross section until the caller's loop finishes.
-            If Not xsidToIneffectiveBlock.ContainsKey(seg.Item1) Then xsidToIneffectiveBlock(seg.Item1) = New List(Of RASXS.IneffectiveBlock)
-            xsidToIneffectiveBlock(seg.Item1).AddRange(totalBlocksToAdd)
+            ' Each fid's result, which already covers every feature, replaces the cross section's
+            ' list. Nothing is written to the cross section until the caller's loop finishes.
+            xsidToIneffectiveBlock(seg.Item1) = totalBlocksToAdd
         Next
 
     End Sub
@@ -541,13 +543,15 @@ Partial Public Class RASGeometry
                         End If
                     Next
                 Next
+                For bobsLayerIndex = 0 To allCurrentBlockedObs.Count - 1
+                    If Not added.Contains(allCurrentBlockedObs(bobsLayerIndex)) Then totalObsToAdd.Add(allCurrentBlockedObs(bobsLayerIndex))
+                Next
             End If
 
             If Not newEblockedObs Is Nothing Then
                 totalObsToAdd.AddRange(newEblockedObs)
             End If
-            If Not xsidToObstruction.ContainsKey(seg.Item1) Then xsidToObstruction(seg.Item1) = New List(Of RASXS.Obstruction)
-            xsidToObstruction(seg.Item1).AddRange(totalObsToAdd)
+            xsidToObstruction(seg.Item1) = totalObsToAdd
         Next
 
     End Sub
