@@ -194,8 +194,9 @@ Partial Public Class RASGeometry
                         End If
                         ' to account last nInfo differing from second last, catering for single nDvalue
                         If j = nValueCompList.Count - 1 Then
+                            lastInfo = nValuesOrdered.Last
                             lastInfo.EndSta = nInfo.EndSta
-                            nValuesOrdered(lastValIndex) = lastInfo
+                            nValuesOrdered(nValuesOrdered.Count - 1) = lastInfo
                         End If
                         currentInfo = nInfo
                         j += 1
@@ -310,10 +311,10 @@ Partial Public Class RASGeometry
                                 Dim lastOverrridenValue = -1
                                 For Each landcover In currentLandcoverList
                                     For Each nvalueinfoOutsideRegion In lastregion
-                                        If landcover = nvalueinfoOutsideRegion.Override Then
+                                        If landcover = nvalueinfoOutsideRegion.Override AndAlso nvalueinfoOutsideRegion.StartSta <= currentlandcover AndAlso nvalueinfoOutsideRegion.EndSta > currentlandcover Then
                                             ' For each covering region only its first listed piece
-                                            ' is checked. The jump target is the largest end
-                                            ' station among those pieces.
+                                            ' containing the current point is checked. The jump
+                                            ' target is the largest end station among those pieces.
                                             If nvalueinfoOutsideRegion.EndSta > lastOverriddenStart Then
                                                 lastOverriddenStart = nvalueinfoOutsideRegion.EndSta
                                                 lastOverrridenValue = nvalueinfoOutsideRegion.Override
@@ -324,9 +325,9 @@ Partial Public Class RASGeometry
                                     Next
 nextlandcover:
                                 Next
-                                ' If the jump target did not move past the previous one, stop
+                                ' If the jump target did not move past the current point, stop
                                 ' walking. Otherwise the same point would be queried forever.
-                                If lastLandCover = lastOverriddenStart Then
+                                If lastOverriddenStart <= currentlandcover Then
                                     ' this is to catch infinite looping as a result of the lastOverridenStart not increasing
                                     Exit While
                                 Else
@@ -375,7 +376,7 @@ nextlandcover:
                             LandCoverManningsNInsideRegions(xsId).Add(mnInfo)
                         End If
                     End If
-                    previousEndSta = nInfo.EndSta
+                    previousEndSta = Math.Max(previousEndSta, nInfo.EndSta)
                 Next
                 ' Fill the tail up to the section's length. A section with no entries gets one
                 ' -9999 entry covering its whole length.
