@@ -718,12 +718,17 @@ Partial Public Class RASGeometry
         ' The table is emptied first so the load replaces the existing rows instead of adding
         ' to them.
         ftLayer.InitializeEmptyFeatureTable()
-        ' Both suppression switches are set before the read and are still set when this method
-        ' returns. Nothing here clears them.
+        ' Both suppression switches are set before the read and are cleared again when this
+        ' method returns, even if the read throws.
         ftLayer.SuppressTableReload(True)
         ftLayer.SuppressFeatureChanged(True)
-        ' Every layer passed in must implement IGeometryLayer. Otherwise CType throws
-        ' InvalidCastException, and by then the table has already been emptied.
-        CType(ftLayer, IGeometryLayer).HDFLoadFeatureTable(h5r)
+        Try
+            ' Every layer passed in must implement IGeometryLayer. Otherwise CType throws
+            ' InvalidCastException, and by then the table has already been emptied.
+            CType(ftLayer, IGeometryLayer).HDFLoadFeatureTable(h5r)
+        Finally
+            ftLayer.SuppressFeatureChanged(False)
+            ftLayer.SuppressTableReload(False)
+        End Try
     End Sub
 End Class
