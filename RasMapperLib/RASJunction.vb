@@ -321,7 +321,7 @@ Public Class RASJunction
         'Then ensure the name is unique
         Dim jxnLayer = Geometry.Junctions
         ' A name already present on the Junctions layer is replaced with a generated unique name.
-        If jxnLayer.ContainsFeatureName(jxnName) Then
+        If jxnLayer.ContainsFeatureName(newJxnName) Then
             newJxnName = jxnLayer.GetUniqueFeatureName()
         End If
         Return newJxnName
