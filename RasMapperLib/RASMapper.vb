@@ -235,6 +235,7 @@ Partial Public Class RASMapper
             Dim lastNode = rootNode.SelectSingleNode("SedimentPlotFavorites")
         Catch ex As Exception
             StatusMessageAdd("Error reading RASMap file: " & SharedData.RasMapFilename)
+            Throw
         End Try
     End Sub
 
@@ -358,6 +359,7 @@ Partial Public Class RASMapper
         ' Plot layers stay disabled while groups fill, and are re-enabled only after render
         ' settings are applied.
         DisablePlotLayers = True
+        Try
         ' Pending expand and select targets are reset, so nothing left over from an earlier load
         ' is applied to this one.
         _treeNodesToExpand.Clear()
@@ -419,7 +421,9 @@ Partial Public Class RASMapper
             SharedData.UseMarksNewWarpMethod = False
         End If
 
-        DisablePlotLayers = False
+        Finally
+            DisablePlotLayers = False
+        End Try
 
     End Sub
 
