@@ -74,7 +74,8 @@ Public Class RASPipeLinks
                 HDF5Storage.WritePolylineFeatures(Me, hw, PolylineDatasetName)
                 WriteManagedColumns(hw, HDFGroupName & "/Attributes")
                 WriteManagedColumnMetadata(hw, HDFGroupName & "/Managed Columns")
-            Catch
+            Catch ex As Exception
+                ErrorMessage = ex.Message
             End Try
         End If
     End Sub
