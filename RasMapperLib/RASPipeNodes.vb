@@ -65,6 +65,7 @@ Public Class RASPipeNodes
                 WriteManagedColumns(hw, HDFGroupName & "/Attributes")
                 WriteManagedColumnMetadata(hw, HDFGroupName & "/Managed Columns")
             Catch ex As Exception
+                Throw
             End Try
         End If
     End Sub
