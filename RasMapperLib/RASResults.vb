@@ -763,6 +763,7 @@ Public Class RASResults
     Public Sub ReadUnsteadyTimeSeries(datasetName As String, col As Integer, ByRef values() As Single, Optional showProgressBar As Boolean = True)
         Dim val2D(,) As Single = Nothing
         ReadUnsteadyTimeSeries(datasetName, col, val2D, showProgressBar)
+        If val2D Is Nothing Then Return
         ReDim values(val2D.GetLength(0) - 1)
         For i As Integer = 0 To values.Length - 1
             values(i) = val2D(i, 0)
@@ -1002,13 +1003,17 @@ Public Class RASResults
                     'Try to get bounds from each mesh from the attributes.
                     Dim read2DAttributes As Boolean = False
                     Dim written2D As Boolean = False
+                    Dim missing2DAttributes As Boolean = False
                     For index As Integer = 0 To meshCount - 1
                         Dim meshMaxDataset As String = "Results/Unsteady/Output/Output Blocks/Base Output//Unsteady Time Series/2D Flow Areas/" & d2.GetFeatureName(index) & RASResults.sWaterSurface
                         Dim hasMaxMinAttrs As Boolean = hr.ExistsAsAttribute(meshMaxDataset, MaximumCrossSectionWSAttribute) AndAlso
                         hr.ExistsAsAttribute(meshMaxDataset, MinimumCrossSectionWSAttribute)
-                        ' The attribute loop stops at the first mesh that lacks either attribute.
-                        ' Later meshes are then read only through the summary fallback.
-                        If Not hasMaxMinAttrs Then Exit For
+                        ' A mesh that lacks either attribute is skipped here and is read through
+                        ' the summary fallback.
+                        If Not hasMaxMinAttrs Then
+                            missing2DAttributes = True
+                            Continue For
+                        End If
                         Dim minVal As Single = hr.TryReadSingleAttributeScalar(meshMaxDataset, MinimumCrossSectionWSAttribute, Single.NaN)
                         Dim maxVal As Single = hr.TryReadSingleAttributeScalar(meshMaxDataset, MaximumCrossSectionWSAttribute, Single.NaN)
                         If Not Double.IsNaN(minVal) Then
@@ -1022,10 +1027,10 @@ Public Class RASResults
                             written2D = True
                         End If
                     Next
-                    ' The fallback runs when no mesh attribute gave a minimum, or none gave a
-                    ' maximum. It scans every mesh again. Because only Min and Max are taken, this
-                    ' cannot loosen the bounds.
-                    If Not read2DAttributes OrElse Not written2D Then
+                    ' The fallback runs when any mesh lacked the attributes, or no mesh attribute
+                    ' gave a minimum, or none gave a maximum. It scans every mesh again. Because
+                    ' only Min and Max are taken, this cannot loosen the bounds.
+                    If missing2DAttributes OrElse Not read2DAttributes OrElse Not written2D Then
                         'If we can't get it from the attributes - try the summary datasets.
                         Dim meshNames As New List(Of String)
                         For index As Integer = 0 To meshCount - 1
