@@ -730,6 +730,7 @@ Public Class RASResultsMap
         End If
 
         Dim tempFile As String = IO.Path.GetTempFileName()
+        IO.File.Delete(tempFile)
         tempFile = IO.Path.ChangeExtension(tempFile, "hdf")
         Using writer As New H5Assist.VB.H5Writer(tempFile)
             Dim nRows As Integer = 10
@@ -753,6 +754,10 @@ Public Class RASResultsMap
                             ' Stats entry, and these are combined per tile and then across tiles.
                             stats.Add(Utility.Stats.Compute(vals, -9999.0F, vals.Length, 1, vals.Length, 1))
                         Next
+                    Else
+                        Dim singleValues() As Single = Nothing
+                        Results.ComputeSwitch(Me, mapPoints, Me.CurrentProfileIndex, terrainData, cache, singleValues, False)
+                        If singleValues IsNot Nothing Then stats.Add(Utility.Stats.Compute(singleValues, -9999.0F, singleValues.Length, 1, singleValues.Length, 1))
                     End If
                     tileStats.Add(Utility.Stats.Combine(stats))
                 End Sub)
@@ -1281,7 +1286,7 @@ Public Class RASResultsMap
         If idx < 0 OrElse idx = MaxProfileIndex Then
             Return RasMapperLib.SharedData.AppropriateDatetimeString(absDT, False)
         Else
-            Return Results.ProfileNames(idx)
+            Return OutputBlock.ProfileNames(idx)
         End If
     End Function
 
@@ -1427,7 +1432,7 @@ Public Class RASResultsMap
                 Return
             End If
 
-            Dim foundParsed As Boolean = TryParseTime(Results.ProfileNames(idx), foundTime)
+            Dim foundParsed As Boolean = TryParseTime(OutputBlock.ProfileNames(idx), foundTime)
             Dim requestedParsed As Boolean = TryParseTime(profileName, requestedTime)
             If foundParsed Then
                 If requestedParsed AndAlso foundTime = requestedTime Then
