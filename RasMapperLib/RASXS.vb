@@ -760,7 +760,7 @@ Public Class RASXS
         End If
 
         ' Stations must be true values while writing. SetZeroBasedStationing at the end puts them
-        ' back; because exceptions are swallowed below, that restore always runs.
+        ' back; because it sits in the Finally block below, that restore always runs.
         SetTrueStationing()
         Try
 
@@ -778,10 +778,10 @@ Public Class RASXS
 
             SaveManningsProfileData(hw)
 
-        Catch ex As Exception
+        Finally
+            ' Reapplies the row offsets, which the save leaves in the Stationing Offset column.
+            SetZeroBasedStationing()
         End Try
-        ' Reapplies the row offsets, which the save leaves in the Stationing Offset column.
-        SetZeroBasedStationing()
     End Sub
 
     ''' <summary>
@@ -1021,6 +1021,7 @@ Public Class RASXS
                 HDF5Storage.WritePointCollection(hw, hdfDatasetPrefix, profiles, "X", "Y")
             End If
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -2064,6 +2065,7 @@ Public Class RASXS
     ''' section is not in that output.
     ''' </summary>
     Public Function ReadXS_DSSHydrograph(fid As Integer) As List(Of TimeSeriesVariable)
+        If Geometry.Results Is Nothing Then Return Nothing
         EnsureBaseFIDToLocalFIDDictionary()
         Dim dssFID As Integer
         If _outputTypeToBaseFIDToLocalFID("Results/Unsteady/Output/Output Blocks/DSS Hydrograph Output").ContainsKey(fid) Then
@@ -2125,6 +2127,7 @@ Public Class RASXS
     End Function
 
     Public Function GetDSSHydrographXSFIDs() As List(Of Integer)
+        If Geometry.Results Is Nothing Then Return Nothing
         EnsureBaseFIDToLocalFIDDictionary()
         Return _outputTypeToBaseFIDToLocalFID("Results/Unsteady/Output/Output Blocks/DSS Hydrograph Output").Keys.ToList()
     End Function
