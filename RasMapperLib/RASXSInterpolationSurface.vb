@@ -424,6 +424,7 @@ Public Class RASXSInterpolationSurface
                     'Now we need the downstream reaches and set the pairs for those reaches between journctions.
                     Dim downstreamJunction = TryCast(r.DownstreamConnection(), RasMapperLib.Mapping.RiverMap.Junction)
                     If downstreamJunction IsNot Nothing Then
+                        Dim pairedSurfaces As New HashSet(Of Integer)
                         For Each r2 In downstreamJunction.DSReaches
                             If r2 Is Nothing Then Continue For
                             If r2.ID < 0 Then Continue For
@@ -440,6 +441,7 @@ Public Class RASXSInterpolationSurface
                                     ' XS to the junction plus the distance from the junction to
                                     ' r2's first XS, e.g. 120 + 80 = 200.
                                     SetLengthsForCourant(idx, Geometry.River.GetDownstreamXSDistance(r.ID) + Geometry.River.GetUpstreamXSDistance(r2.ID))
+                                    pairedSurfaces.Add(idx)
                                     Exit For
                                 End If
                             Next
@@ -448,7 +450,11 @@ Public Class RASXSInterpolationSurface
 
                         'Last we should handle the Upstream XS's for reaches that are heading into a junction.
                         Dim length As Double = Geometry.River.GetDownstreamXSDistance(r.ID)
-                        SetLengthsForCourant(us.ID, length)
+                        For idx As Integer = 0 To FeatureCount() - 1
+                            If GetUpstreamXSID(idx) = usid AndAlso Not pairedSurfaces.Contains(idx) Then
+                                SetLengthsForCourant(idx, length)
+                            End If
+                        Next
                     End If
                 Next
             Next
