@@ -214,7 +214,7 @@ Public Class RasLandCoverRegions
         'Format is record little different from pre-5.0.4 incarnation, because LC is placed into the same table now
         Dim names = GetLCNames()
         ' With no names or base values, an existing calibration table is left as it is.
-        If names Is Nothing OrElse _baseNValues Is Nothing Then Exit Sub
+        If names Is Nothing OrElse names.Length = 0 OrElse _baseNValues Is Nothing Then Exit Sub
 
         ' The compound layout depends on the current region names, so the table is recreated
         ' rather than updated.
