@@ -526,7 +526,14 @@ Public Class RasMapperCom
     ''' when its Type is not "TerrainLayer".
     ''' </summary>
     Public Shared Function GetTerrainFromXML(ByVal doc As Xml.XmlDocument, ByVal layername As String) As TerrainLayer
-        Dim terrainNode = doc.SelectSingleNode("RASMapper/Terrains/Layer[@Name='" & layername & "']")
+        Dim terrainNode As Xml.XmlNode = Nothing
+        For Each n As Xml.XmlNode In doc.SelectNodes("RASMapper/Terrains/Layer")
+            Dim nameAttr = If(n.Attributes Is Nothing, Nothing, n.Attributes("Name"))
+            If nameAttr IsNot Nothing AndAlso nameAttr.Value = layername Then
+                terrainNode = n
+                Exit For
+            End If
+        Next
         If terrainNode Is Nothing Then Return Nothing
 
         Dim type = RasMapperLib.Utilities.XML.StringAttribute(terrainNode, "Type", "")
