@@ -486,11 +486,11 @@ Public Class RasterM
 
     Public Function CreateRegisteredRaster(newUL As PointM, newLR As PointM) As RasterM
 
-        Dim leftBuffer = MinX - newUL.X
-        Dim topBuffer = MaxY - newUL.Y
+        Dim leftBuffer = (MinX - newUL.X) / _cellSize
+        Dim topBuffer = (newUL.Y - MaxY) / _cellSize
 
-        Dim rightBuffer = newLR.X - MaxX
-        Dim bottomBuffer = newLR.Y - MinY
+        Dim rightBuffer = (newLR.X - MaxX) / _cellSize
+        Dim bottomBuffer = (MinY - newLR.Y) / _cellSize
 
         Return ExtendRaster(Math.Ceiling(leftBuffer), Math.Ceiling(rightBuffer), Math.Ceiling(topBuffer), Math.Ceiling(bottomBuffer))
 
@@ -1378,7 +1378,7 @@ Public Class RasterM
     ''' </summary>
     Public Sub HorizontalLine(colors() As Integer, color As Integer, left As Double, right As Double, y As Double)
         If y < _minY OrElse y > _maxY Then Exit Sub
-        Dim idx = Row(y) * _cols
+        Dim idx = Math.Min(Row(y), _rows - 1) * _cols
         Dim c1 As Integer = Math.Max(Col(left), 0)
         Dim c2 As Integer = Math.Min(Col(right), _cols - 1)
         For c = c1 To c2
@@ -1388,7 +1388,7 @@ Public Class RasterM
 
     Public Sub VerticalLine(colors() As Integer, color As Integer, top As Double, bottom As Double, x As Double)
         If x < _minX OrElse x > _maxX Then Exit Sub
-        Dim c = Col(x)
+        Dim c = Math.Min(Col(x), _cols - 1)
         Dim idx1 As Integer = Math.Max(Row(top), 0)
         Dim idx2 As Integer = Math.Min(Row(bottom), _rows - 1)
         ' idx advances by _cols to move one row down in the same column.

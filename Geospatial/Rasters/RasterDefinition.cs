@@ -1126,11 +1126,11 @@ namespace Geospatial.Rasters
         {
             //Step 1: extend the UpperLeft to the nearest matching point
 
-            double distUlX = MinX - newUL.X;
-            double distUlY = MaxY - newUL.Y;
+            double distUlX = (MinX - newUL.X) / CellSize;
+            double distUlY = (newUL.Y - MaxY) / CellSize;
 
-            double distLrX = newLR.X - MaxX;
-            double distLrY = newLR.Y - MinY;
+            double distLrX = (newLR.X - MaxX) / CellSize;
+            double distLrY = (MinY - newLR.Y) / CellSize;
 
             var newRaster = this.ExtendRaster((int)Math.Ceiling(distUlX), (int)Math.Ceiling(distLrX),
                                      (int)Math.Ceiling(distUlY), (int)Math.Ceiling(distLrY));
