@@ -72,6 +72,7 @@ Public Class RectangleFeatureLayer
             End Using
         Catch ex As Exception
             Me.ErrorMessage = "Could not save layer: " & ex.Message
+            Return False
         End Try
         Return True
     End Function
