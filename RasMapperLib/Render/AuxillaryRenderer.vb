@@ -20,6 +20,7 @@ Namespace Render
         Private _rowCache As H5Assist.Caching.VB.H5RowCache(Of Single)
         Private _dr As DepthRenderer
         Private _d2MapParams As Generic2DMapParameters
+        Private _subcellBedChange As Boolean
 
         ''' <summary>
         ''' This subroutine is the SINGLE STEP Renderer.  'Single step' meaning compute
@@ -72,7 +73,7 @@ Namespace Render
                     ' Location, orientation and coverage come from the first mesh's dataset only,
                     ' and they are applied to every mesh. If parsing fails, the params stay
                     ' Nothing and ComputeVariable maps no 2D values.
-                    If Not Generic2DMapParameters.Parse(h5, _auxNames.Profile2D(0), _d2MapParams) Then _d2MapParams = Nothing
+                    If _auxNames.Profile2D.IsNullOrEmpty() OrElse Not Generic2DMapParameters.Parse(h5, _auxNames.Profile2D(0), _d2MapParams) Then _d2MapParams = Nothing
                 Catch ex As Exception
                     Throw New Exception("Error loading map: " & map.Name)
                 End Try
@@ -219,7 +220,7 @@ Namespace Render
                         '### storing the initial bed info
                         subCellVals = Nothing
                         initialBed = Nothing
-                        isBedChange = False
+                        isBedChange = _subcellBedChange
 
                         For i = 0 To _auxNames.Profile2D.Count - 1
                             Dim ds2 = _auxNames.Profile2D(i)
@@ -234,6 +235,7 @@ Namespace Render
                                 ds2 = String.Join("/"c, parts)
                                 _auxNames.Profile2D(i) = ds2
                                 isBedChange = True
+                                _subcellBedChange = True
                             End If
                         Next
 
