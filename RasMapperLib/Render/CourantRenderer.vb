@@ -121,7 +121,7 @@ Namespace Render
           Dim mesh = Me._d2FlowArea.Meshes(meshIdx)
 
           Dim timeSteps = meshTimeSteps(meshIdx)
-          If timeSteps Is Nothing OrElse timeSteps.Count < profile Then Continue For
+          If timeSteps Is Nothing OrElse timeSteps.Count <= profile Then Continue For
           Dim mestimeStep As Single = timeSteps(profile)
 
           If Me._courantMethod = CourantMethod.Courant Then
