@@ -69,6 +69,8 @@ Public Class DepthRenderer
                                         If wsi <> NullValue AndAlso ti <> NullValue Then
                                             ' Example: ws 9.5 over terrain 10 gives -0.5.
                                             wsOut(i) = wsi - ti
+                                        Else
+                                            wsOut(i) = NullValue
                                         End If
                                     Next
                                 End Sub)
