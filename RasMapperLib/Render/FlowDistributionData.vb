@@ -77,6 +77,7 @@ Namespace Render
                 Dim elevReader As New HDFBufferedReader(Of Single)(f, sWaterSurfaceDataset)
                 Dim vfReader As New HDFBufferedReader(Of Single)(f, sVelocityFactorDataset)
                 Dim sfReader As New HDFBufferedReader(Of Single)(f, sShearFactorDataset)
+                Try
 
                 _elevations = (New Single(infoReader.Rows - 1)() {})
                 _stations = (New Single(infoReader.Rows - 1)() {})
@@ -152,11 +153,13 @@ Namespace Render
                     geom.XS.GetProfile(profileIdx)
                 Next
 
+                Finally
                 infoReader.Dispose()
                 stationReader.Dispose()
                 elevReader.Dispose()
                 vfReader.Dispose()
                 sfReader.Dispose()
+                End Try
             End Using
         End Sub
 
