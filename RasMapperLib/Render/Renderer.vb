@@ -194,12 +194,12 @@ Namespace Render
       '    This is necessary to shore up rounding errors
       If cov = Coverage.Dry Then
         Dim pDepths As Single() = New Single(clipPixelDepths.Count - 1) {}
-        ' The loop bound here is Count - 1, not Count. Each pixel depth is negated, so wet pixels
+        ' The loop bound here is Count, the number of pixels. Each pixel depth is negated, so wet pixels
         ' become negative and are skipped by the "> 0" clip, while dry pixels become positive and
         ' get painted. For example, a depth of 1.2 becomes -1.2 and is skipped; a depth of -0.3
         ' becomes 0.3 and is painted. A depth of exactly 0 becomes -0 and is painted in neither
         ' mode.
-        Utility.Parallel.SmartFor(clipPixelDepths.Count - 1, Sub(start, fin)
+        Utility.Parallel.SmartFor(clipPixelDepths.Count, Sub(start, fin)
                                                                For pIdx = start To fin
                                                                  Dim depth = clipPixelDepths(pIdx)
                                                                  ' -9999 is kept as is rather than negated. Negating
@@ -1179,7 +1179,7 @@ Namespace Render
         ' Same negation as in ComputeFromCellValues: wet pixels turn negative and are skipped, dry
         ' pixels turn positive and are painted. -9999 stays -9999, so no-data pixels are never
         ' painted.
-        Utility.Parallel.SmartFor(clipPixelDepths.Count - 1, Sub(start, fin)
+        Utility.Parallel.SmartFor(clipPixelDepths.Count, Sub(start, fin)
                                                                For pIdx = start To fin
                                                                  Dim depth = clipPixelDepths(pIdx)
                                                                  If depth = -9999.0F Then
@@ -1236,7 +1236,7 @@ Namespace Render
         Dim pDepths As Single() = New Single(clipPixelDepths.Count - 1) {}
         ' Same negation as in ComputeFromCellValues. For Dry coverage, clipPixelDepths must be
         ' non-null, because its Count is read here.
-        Utility.Parallel.SmartFor(clipPixelDepths.Count - 1, Sub(start, fin)
+        Utility.Parallel.SmartFor(clipPixelDepths.Count, Sub(start, fin)
                                                                For pIdx = start To fin
                                                                  Dim depth = clipPixelDepths(pIdx)
                                                                  If depth = -9999.0F Then
@@ -1537,6 +1537,7 @@ Namespace Render
 
                                            End Sub)
       Catch ex As Exception
+        Throw
       End Try
 
 
@@ -1627,6 +1628,7 @@ Namespace Render
 
                                            End Sub)
       Catch ex As Exception
+        Throw
       End Try
 
 
