@@ -157,7 +157,7 @@ Public Class ShearRenderer
                 ComputeShearInternal2D(mps, faceMeshHR, meshFaceWaterElevations, meshFaceVelocities, _meshFaceManns, shearVectors, clipDepths)
 
                 ' This is the same array as shearStress, not a copy, so these writes go to the
-                ' caller's output. The loop writes every element, whatever value it held before.
+                ' caller's output. The loop writes only elements that a mesh touched; others keep their value.
                 Dim shearValues As Single() = shearStress
                 Utility.Parallel.SmartFor(shearStress.Count(),
                                           Sub(start As Integer, finish As Integer)
@@ -165,9 +165,7 @@ Public Class ShearRenderer
                                                   ' Only the magnitude is kept. Direction is used only
                                                   ' while averaging face vectors to facepoints or
                                                   ' cells.
-                                                  If shearVectors(j) = Vector2D.NoData Then
-                                                      shearValues(j) = -9999.0F
-                                                  Else
+                                                  If shearVectors(j) <> Vector2D.NoData Then
                                                       shearValues(j) = shearVectors(j).Magnitude
                                                   End If
                                               Next
