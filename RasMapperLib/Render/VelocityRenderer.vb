@@ -253,8 +253,7 @@ Public Class VelocityRenderer
                        tasks.Add(Task.Factory.StartNew(Sub() ComputeVelocityInternal1DFromFlow(xsFlow, xsWS, mps, depths, velX, velY, velMag)))
                    End If
 
-                   ' Only the magnitude is set to zero for wet storage area points. velX and velY
-                   ' keep their fill value there.
+                   ' Wet storage area points get zero in velX, velY and the magnitude.
                    If mps.HasMappedStorageAreas Then
                        tasks.Add(Task.Factory.StartNew(Sub()
                                                            For Each sa In mps.MappedSAs
@@ -262,6 +261,8 @@ Public Class VelocityRenderer
                                                                                                                  For i = start To finish
                                                                                                                      Dim idx = sa.MapPoints(i)
                                                                                                                      If depths(idx) > 0 Then
+                                                                                                                         velX(idx) = 0
+                                                                                                                         velY(idx) = 0
                                                                                                                          velMag(idx) = 0
                                                                                                                      End If
                                                                                                                  Next
@@ -302,7 +303,7 @@ Public Class VelocityRenderer
                 fpCount += .D2FlowArea.Mesh(meshNum).FacePointCount
             Next
 
-            Dim total As Integer = 0
+            Dim total As Long = 0
             '1D Flows for all profiles and 1D WSEs
             For i = 0 To xscnt - 1
                 'Xsflows
@@ -317,23 +318,23 @@ Public Class VelocityRenderer
             'G0: CellVels, FaceVels, FaceTrueVels, FPVels, FlVels, BathySum, BathyDiff
             For meshNum = 0 To meshcnt - 1
                 'Face Readings
-                total += faceCount * Marshal.SizeOf(GetType(Single)) 'FaceVels
-                total += cellCount * Marshal.SizeOf(GetType(Single)) 'CellVels
+                total += CLng(.D2FlowArea.Mesh(meshNum).FaceCount) * Marshal.SizeOf(GetType(Single)) 'FaceVels
+                total += CLng(.D2FlowArea.Mesh(meshNum).CellCount) * Marshal.SizeOf(GetType(Single)) 'CellVels
 
                 'Face True Velocities
-                total += faceCount * (Marshal.SizeOf(GetType(Single)) * 2 + Marshal.SizeOf(GetType(Byte))) 'Face Values
+                total += CLng(.D2FlowArea.Mesh(meshNum).FaceCount) * (Marshal.SizeOf(GetType(Single)) * 2 + Marshal.SizeOf(GetType(Byte))) 'Face Values
 
                 'Facepoint Computations
-                total += faceCount * Marshal.SizeOf(GetType(Single)) * 4 '4 Single values for velocities
+                total += CLng(.D2FlowArea.Mesh(meshNum).FaceCount) * Marshal.SizeOf(GetType(Single)) * 4 '4 Single values for velocities
                 ' Each facepoint takes 8 four-byte values, which is 32 bytes.
-                total += fpCount * Marshal.SizeOf(GetType(Single)) * 8 '4 Single values for velocities, 4 integers for faces
+                total += CLng(.D2FlowArea.Mesh(meshNum).FacePointCount) * Marshal.SizeOf(GetType(Single)) * 8 '4 Single values for velocities, 4 integers for faces
             Next
 
             Return total
         End With
     End Function
     Private Function ReadFaceTrueVelocitiesForProfile(faceTrueVelocityDatasetPath As String, profile As Integer, numFaces As Integer) As Tuple(Of Vector2D, Vector2D)()
-        Dim faceVelocities(numFaces) As Tuple(Of Vector2D, Vector2D)
+        Dim faceVelocities(numFaces - 1) As Tuple(Of Vector2D, Vector2D)
         Dim timers = Stopwatch.StartNew
         ' The dataset stores four rows per profile in the order u0, v0, u1, v1, so profile 2 reads
         ' rows 8, 9, 10 and 11. Integer arithmetic in VB is overflow-checked, so a sentinel
