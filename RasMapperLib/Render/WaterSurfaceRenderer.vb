@@ -74,7 +74,7 @@ Public Class WaterSurfaceRenderer : Inherits Renderer
                 xsWSVals = _rowCache.EnsureGetRow(xsDSName, xsDSindex)
                 xsEncroachments = _result.ReadXSEncroachments(profile)
             Catch ex As Exception
-
+                Throw
             End Try
         End If
 
