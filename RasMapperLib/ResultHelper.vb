@@ -28,7 +28,7 @@ Public Class ResultHelper
       res.UncertaintyAnalysis = resultsFile.UncertaintyAnalysis
     Else
       ' Arrays are copied before the flags. If Clone throws, the flags stay False and ErrorMessage
-      ' stays Nothing.
+      ' holds the exception message.
       Try
         ' Clone gives the caller its own array, so edits to it do not reach resultsFile.
         res.ProfileDateTimes = TryCast(resultsFile.ProfileDateTimes.Clone(), Date())
@@ -39,6 +39,7 @@ Public Class ResultHelper
         res.UnsteadySediment = resultsFile.UnsteadySediment
         res.UncertaintyAnalysis = resultsFile.UncertaintyAnalysis
       Catch ex As Exception
+        res.ErrorMessage = ex.Message
         res.ProfileDateTimes = New Date(0) {}
         res.ProfileNames = New String(0) {}
       End Try
@@ -71,6 +72,7 @@ Public Class ResultHelper
         data.UnsteadySediment = res.UnsteadySediment
         data.UncertaintyAnalysis = res.UncertaintyAnalysis
       Catch ex As Exception
+        data.ErrorMessage = ex.Message
         data.ProfileDateTimes = New Date(0) {}
         data.ProfileNames = New String(0) {}
       End Try
