@@ -101,6 +101,9 @@ Public Class RiverStations
             stations.SetRiver(fid, river, reach, actualStation)
             stations.SetUserStation(fid, station)
         Next
+        ' Table reload stays suppressed, as for the other streamed layers, so the streamed rows
+        ' are not replaced by a reload from the source file.
+        stations.SuppressFeatureChanged(False)
         Return stations
     End Function
 
