@@ -175,6 +175,11 @@ Public Class SMSFeatureLayer
             Return
         End If
 
+        If 2L + nPoints + nTris > lines.Length Then
+            ErrorMessage = "Malformed SMS Grid File"
+            Return
+        End If
+
         'Parse points
         Dim pts As New PointMs
         For i As Integer = 2 To 2 + nPoints - 1
