@@ -108,8 +108,8 @@ Public Class SMSResultLayer
             ElseIf _currentProfileIndex = Integer.MaxValue Then
                 Return "Max"
             ElseIf _currentProfileIndex >= 0 AndAlso _currentProfileIndex < Me.AvailableProfiles.Count Then
-                ' A time step gets an empty name here; only Min, Max and None are labelled.
-                Return ""
+                ' A time step is named by its stored time.
+                Return Me.AvailableProfiles(_currentProfileIndex)
             Else
                 Return "None"
             End If
