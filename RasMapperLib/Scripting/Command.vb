@@ -50,6 +50,7 @@ Namespace Scripting
         Public Shared Sub ExecuteWith(cmdName As String, kvpArgs As Dictionary(Of String, String), otherArgs As List(Of String), Optional prog As ProgressReporter = Nothing)
             Dim cmd = TryConstructFromCommandName(cmdName)
             If cmd Is Nothing Then
+                If prog Is Nothing Then prog = ProgressReporter.None()
                 prog.ReportError("Could not find command " & cmdName.InDoubleQuotes())
             Else
                 cmd.ExecuteWith(kvpArgs, otherArgs, prog)
