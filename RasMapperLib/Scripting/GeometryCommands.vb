@@ -168,10 +168,9 @@ Namespace Scripting
             If validation Then
                 If SharedData.SRSProjection Is Nothing Then
                     Dim tmpFile = IO.Path.GetFileNameWithoutExtension(GeometryFilename)
-                    ' The default name comes from the file name alone and carries no folder. For
-                    ' example, "C:\p\Proj.g01.hdf" gives "Proj.rasmap", resolved against the
-                    ' working directory.
-                    If RasmapFilename = "" Then RasmapFilename = IO.Path.ChangeExtension(tmpFile, ".rasmap")
+                    ' The default name comes from the file name, placed in the geometry's folder. For
+                    ' example, "C:\p\Proj.g01.hdf" gives "C:\p\Proj.rasmap".
+                    If RasmapFilename = "" Then RasmapFilename = IO.Path.Combine(IO.Path.GetDirectoryName(GeometryFilename), IO.Path.ChangeExtension(tmpFile, ".rasmap"))
                     If IO.File.Exists(RasmapFilename) Then
                         SharedData.RasMapFilename = RasmapFilename
                         SharedData.SRSFilename = RasMapperCom.GetSRSFromRasmapDoc(SharedData.RasMapDoc, RasmapFilename)
