@@ -25,6 +25,7 @@ Public Class LaunchRasMapperCommand
         pro.StartInfo.CreateNoWindow = True
         pro.StartInfo.UseShellExecute = False
         pro.Start()
+        pro.Dispose()
     End Sub
 
     Public Shared Sub LaunchWith(files As IEnumerable(Of String))
