@@ -61,6 +61,7 @@ Public Class RemoveResultsCommand
             End If
 
         Catch ex As Exception
+            prog.ReportMessage("Error executing: " + CommandName + ": " + ex.Message)
         End Try
 
     End Sub
