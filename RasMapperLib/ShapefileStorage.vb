@@ -696,10 +696,10 @@ Public Class ShapefileStorage
 
                     'Convert To polygons
                     If hasTriangles Then
-                        'Do nothing with triangles (for now)
+                        'Triangle parts are kept as polygon parts so every record yields a feature
+                        result.Add(New Polygon(pmsBuffer, parts))
                     Else
-                        ' Only records without triangle parts get here. Records with a triangle
-                        ' part produce no feature from this loader.
+                        ' Only records without triangle parts get here.
                         result.Add(New Polygon(pmsBuffer, parts))
                     End If
             End Select
@@ -778,6 +778,13 @@ Public Class ShapefileStorage
                         ElseIf .Type Is GetType(Single) Then
                             Dim tmp As Double = Utilities.Math.String2Double(sVal)
                             If Not Double.IsNaN(tmp) Then ht.Rows(rec)(indxCol(iField)) = CSng(tmp)
+                        ElseIf .Type Is GetType(Boolean) Then
+                            Dim flag As String = sVal.Trim.ToUpperInvariant
+                            If flag = "T" OrElse flag = "Y" Then
+                                ht.Rows(rec)(indxCol(iField)) = True
+                            ElseIf flag = "F" OrElse flag = "N" Then
+                                ht.Rows(rec)(indxCol(iField)) = False
+                            End If
                         Else
                             ' Character fields are space-padded in the file, hence the trim.
                             ht.Rows(rec)(indxCol(iField)) = sVal.Trim
@@ -821,7 +828,8 @@ Public Class ShapefileStorage
         Buffer.BlockCopy(bytes, rec, XY, 0, byteCount + byteCount)
         rec += count * 16
         ' Z and M are read only when requested and enough bytes remain; otherwise they are NaN.
-        If getZ AndAlso (rec + byteCount) < bytes.Count Then
+        If getZ AndAlso (rec + 16 + byteCount) <= bytes.Count Then
+            rec += 16
             Buffer.BlockCopy(bytes, rec, Z, 0, byteCount)
             rec += count * 8
         Else
@@ -829,7 +837,8 @@ Public Class ShapefileStorage
                 Z(i) = Double.NaN
             Next
         End If
-        If getM AndAlso (rec + byteCount) < bytes.Count Then
+        If getM AndAlso (rec + 16 + byteCount) <= bytes.Count Then
+            rec += 16
             Buffer.BlockCopy(bytes, rec, M, 0, byteCount)
             rec += count * 8
         Else
@@ -1147,11 +1156,15 @@ Public Class ShapefileStorage
                                 bwShape.Write(multiPt.Y(iPt))
                             Next
                             If fileShapeType = SHP.MultiPoint.XYZM Then
+                                bwShape.Write(feat.MinZ)
+                                bwShape.Write(feat.MaxZ)
                                 For iPt As Integer = 0 To multiPt.Count - 1
                                     bwShape.Write(multiPt.Z(iPt))
                                 Next
                             End If
                             If fileShapeType = SHP.MultiPoint.XYZM OrElse fileShapeType = SHP.MultiPoint.XYM Then
+                                bwShape.Write(feat.MinM)
+                                bwShape.Write(feat.MaxM)
                                 For iPt As Integer = 0 To multiPt.Count - 1
                                     bwShape.Write(multiPt.M(iPt))
                                 Next
@@ -1177,11 +1190,15 @@ Public Class ShapefileStorage
                                 bwShape.Write(pline.Y(iPt))
                             Next
                             If fileShapeType = SHP.Polyline.XYZM Then
+                                bwShape.Write(feat.MinZ)
+                                bwShape.Write(feat.MaxZ)
                                 For iPt As Integer = 0 To pline.Count - 1
                                     bwShape.Write(pline.Z(iPt))
                                 Next
                             End If
                             If fileShapeType = SHP.Polyline.XYZM OrElse fileShapeType = SHP.Polyline.XYM Then
+                                bwShape.Write(feat.MinM)
+                                bwShape.Write(feat.MaxM)
                                 For iPt As Integer = 0 To pline.Count - 1
                                     bwShape.Write(pline.M(iPt))
                                 Next
@@ -1207,11 +1224,15 @@ Public Class ShapefileStorage
                                 bwShape.Write(poly.Y(iPt))
                             Next
                             If fileShapeType = SHP.Polygon.XYZM Then
+                                bwShape.Write(feat.MinZ)
+                                bwShape.Write(feat.MaxZ)
                                 For iPt As Integer = 0 To poly.Count - 1
                                     bwShape.Write(poly.Z(iPt))
                                 Next
                             End If
                             If fileShapeType = SHP.Polygon.XYZM OrElse fileShapeType = SHP.Polygon.XYM Then
+                                bwShape.Write(feat.MinM)
+                                bwShape.Write(feat.MaxM)
                                 For iPt As Integer = 0 To poly.Count - 1
                                     bwShape.Write(poly.M(iPt))
                                 Next
@@ -1239,14 +1260,14 @@ Public Class ShapefileStorage
                             bwShape.Write(ext.MinY)
                             bwShape.Write(ext.MinX)
                             bwShape.Write(ext.MinY)
-                            If fileShapeType = SHP.Polyline.XYZM Then
-                                For i As Integer = 0 To 5
-                                    bwShape.Write(0.0F)
+                            If fileShapeType = SHP.Polygon.XYZM Then
+                                For i As Integer = 0 To 6
+                                    bwShape.Write(0.0)
                                 Next
                             End If
-                            If fileShapeType = SHP.Polyline.XYZM OrElse fileShapeType = SHP.Polyline.XYM Then
-                                For i As Integer = 0 To 5
-                                    bwShape.Write(0.0F)
+                            If fileShapeType = SHP.Polygon.XYZM OrElse fileShapeType = SHP.Polygon.XYM Then
+                                For i As Integer = 0 To 6
+                                    bwShape.Write(0.0)
                                 Next
                             End If
                         ElseIf TypeOf (feat) Is MeshFV2D Then
@@ -1279,7 +1300,9 @@ Public Class ShapefileStorage
                                 Next
                             Next
 
-                            If fileShapeType = SHP.Polyline.XYZM Then
+                            If fileShapeType = SHP.Polygon.XYZM Then
+                                bwShape.Write(mesh.MinZ)
+                                bwShape.Write(mesh.MaxZ)
                                 For i As Integer = 0 To mesh.NonVirtualCellCount - 1
                                     Dim poly As Polygon = mesh.CellPolygon(i)
                                     For j As Integer = 0 To poly.Count - 1
@@ -1287,7 +1310,9 @@ Public Class ShapefileStorage
                                     Next
                                 Next
                             End If
-                            If fileShapeType = SHP.Polyline.XYZM OrElse fileShapeType = SHP.Polyline.XYM Then
+                            If fileShapeType = SHP.Polygon.XYZM OrElse fileShapeType = SHP.Polygon.XYM Then
+                                bwShape.Write(mesh.MinM)
+                                bwShape.Write(mesh.MaxM)
                                 For i As Integer = 0 To mesh.NonVirtualCellCount - 1
                                     Dim poly As Polygon = mesh.CellPolygon(i)
                                     For j As Integer = 0 To poly.Count - 1
@@ -1411,7 +1436,7 @@ Public Class ShapefileStorage
                 fs.Write(emptybytes, 0, 100)
             End Using
 
-            WriteAttributes(ftLayer.FeatureTable, sDbfFile, featureWritten)
+            If Not WriteAttributes(ftLayer.FeatureTable, sDbfFile, featureWritten) Then Return False
 
 
             ' An existing prj next to the output is kept; otherwise the project's projection file
@@ -1462,8 +1487,9 @@ Public Class ShapefileStorage
 
     Private Shared Function WriteAttributes(ByVal dt As DataTable, ByVal dbfFilename As String, ByVal featureExported() As Boolean) As Boolean
 
+        Dim fs As System.IO.FileStream = Nothing
         Try
-            Dim fs As New System.IO.FileStream(dbfFilename, IO.FileMode.Create)
+            fs = New System.IO.FileStream(dbfFilename, IO.FileMode.Create)
             Dim buffer(31) As Byte
             ' Placeholder header. Counts and lengths are filled in after the records are written.
             fs.Write(buffer, 0, 32)
@@ -1548,8 +1574,8 @@ Public Class ShapefileStorage
                         End If
                     Next
                     fields(iColumn).NumDecimal = 0
-                    ' Columns whose longest value exceeds 256 bytes are left out.
-                    fields(iColumn).WriteField = fields(iColumn).Length <= Byte.MaxValue + 1
+                    ' Columns whose longest value exceeds 255 bytes are left out.
+                    fields(iColumn).WriteField = fields(iColumn).Length <= Byte.MaxValue
                 Else
                     fields(iColumn).WriteField = False
                 End If
@@ -1631,6 +1657,7 @@ Public Class ShapefileStorage
             Return True
         Catch ex As Exception
             ' Errors are reported to the user and turn into False; nothing is thrown.
+            If fs IsNot Nothing Then fs.Close()
             MsgBox("An error writing shapefile attributes file: " & dbfFilename, MsgBoxStyle.Exclamation)
             Return False
         End Try
