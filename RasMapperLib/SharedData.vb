@@ -259,11 +259,11 @@ Public Class SharedData
 
     End Sub
     ''' <summary>
-    ''' Horizontal mode also sets FacepointAdjustment to None, so this returns True in horizontal
-    ''' mode too. Only CellRenderMode separates the two.
+    ''' Horizontal mode also sets FacepointAdjustment to None, so CellRenderMode is checked as
+    ''' well. Only CellRenderMode separates the two.
     ''' </summary>
     Public Shared Function IsSlopingRenderingMode() As Boolean
-        Return (FacepointAdjustmentMode = FacepointAdjustmentMethod.None)
+        Return (CellRenderMode = CellRenderMethod.Pretty AndAlso FacepointAdjustmentMode = FacepointAdjustmentMethod.None)
     End Function
 
     Public Shared Sub SetHybridRenderingMode()
@@ -1028,9 +1028,8 @@ Public Class SharedData
                 _meshFaceSpatialIndexCache.Add(mesh, mesh.ComputeFaceSpatialIndex())
                 sw.Stop()
             End If
+            Return _meshFaceSpatialIndexCache(mesh)
         End SyncLock
-
-        Return _meshFaceSpatialIndexCache(mesh)
     End Function
 
     Public Shared Sub ClearMeshFaceSpatialIndex(ByVal mesh As MeshFV2D)
@@ -1052,9 +1051,8 @@ Public Class SharedData
             If Not _meshFacepointSpatialIndexCache.ContainsKey(mesh) Then
                 _meshFacepointSpatialIndexCache.Add(mesh, mesh.ComputeFacepointSpatialIndex())
             End If
+            Return _meshFacepointSpatialIndexCache(mesh)
         End SyncLock
-
-        Return _meshFacepointSpatialIndexCache(mesh)
     End Function
 
     Public Shared Sub ClearMeshFacePointSpatialIndex(ByVal mesh As MeshFV2D)
@@ -1114,9 +1112,8 @@ Public Class SharedData
             If Not _meshCellAreaCache.ContainsKey(mesh) Then
                 _meshCellAreaCache.Add(mesh, mesh.ComputeAllCellAreas())
             End If
+            Return _meshCellAreaCache(mesh)
         End SyncLock
-
-        Return _meshCellAreaCache(mesh)
     End Function
 
     Public Shared Sub ClearMeshCellAreas(ByVal mesh As MeshFV2D)
