@@ -103,6 +103,7 @@ Public MustInherit Class SpatialIndex
         ' The bin count uses every list entry, including those skipped above.
         Dim newIndex As New SpatialIndex(Of Integer)(allFeaturesExtent, ReasonableBinCount(feats.Count))
         For index = 0 To feats.Count - 1
+            If feats(index) Is Nothing Then Continue For
             Dim ext As Extent = feats(index).GetExtent
             ' Payloads are positions in feats, so an entry without a finite extent leaves a gap
             ' rather than shifting later indices.
@@ -120,7 +121,7 @@ Public MustInherit Class SpatialIndex
         ' Returns Nothing for a null or empty list, so callers must check the result.
         If tins.IsNullOrEmpty Then Return Nothing
         If ext Is Nothing Then
-            ext = tins.First.ComputeExtent
+            ext = tins.First(Function(t) t IsNot Nothing).ComputeExtent
             For Each rv In tins
                 If rv Is Nothing Then Continue For
                 ext = rv.ComputeExtent.UnionXY(ext)
@@ -159,7 +160,7 @@ Public MustInherit Class SpatialIndex
     Public Shared Function GetSegmentSpatialIndex(polylines As List(Of Polyline), Optional ext As Extent = Nothing) As SpatialIndex(Of Tuple(Of Integer, Integer))
         If polylines.IsNullOrEmpty Then Return Nothing
         If ext Is Nothing Then
-            ext = polylines.First.ComputeExtent
+            ext = polylines.First(Function(pl) pl IsNot Nothing).ComputeExtent
             For Each rv In polylines
                 If rv Is Nothing Then Continue For
                 ext = rv.ComputeExtent.UnionXY(ext)
