@@ -87,7 +87,7 @@ Public Class SsurgoLayer
     Private Sub LoadFeatureTableInternal(ByVal prog As Utility.Progress.ProgressReporter)
         prog = If(prog, Utility.Progress.ProgressReporter.None())
         Dim subProg1 = prog.WithProgressModifier(0, 0.37)
-        Dim subProg2 = prog.WithProgressModifier(37, 62)
+        Dim subProg2 = prog.WithProgressModifier(37, 0.62)
 
         If Not String.IsNullOrEmpty(SourceFilename) Then
 
