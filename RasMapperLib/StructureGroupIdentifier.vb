@@ -94,7 +94,13 @@ Public Class StructureIdentifier
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Return (River + Reach + RiverStation + Connection).GetHashCode()
+        If Not String.IsNullOrEmpty(Connection) Then Return Trimmed(Connection).GetHashCode()
+        If Not String.IsNullOrEmpty(PumpStation) Then Return Trimmed(PumpStation).GetHashCode()
+        Return (Trimmed(River) + Trimmed(Reach) + Trimmed(RiverStation)).GetHashCode()
+    End Function
+
+    Private Shared Function Trimmed(value As String) As String
+        Return If(value, "").Trim()
     End Function
 
     Public Overrides Function Equals(obj As Object) As Boolean
@@ -104,21 +110,21 @@ Public Class StructureIdentifier
     Public Function Matches(otherStructure As StructureIdentifier) As Boolean
         If otherStructure Is Nothing Then Return False
         ' The branch is chosen from this instance only, with Connection first, then PumpStation,
-        ' then river fields. The other instance's fields in that branch are trimmed too, so they
-        ' must not be Nothing. For example, RiverStation " 5.0" matches "5.0".
+        ' then river fields. The other instance's fields in that branch are trimmed too, and a
+        ' field that is Nothing counts as empty. For example, RiverStation " 5.0" matches "5.0".
         If String.IsNullOrEmpty(Connection) Then
             'Lateral Structure
             If String.IsNullOrEmpty(PumpStation) Then
                 'River Structure
                 If String.IsNullOrEmpty(River) AndAlso String.IsNullOrEmpty(Reach) AndAlso String.IsNullOrEmpty(RiverStation) Then Return False 'Prevent default(StructureIdentifier) from matching
-                Return River.Trim = otherStructure.River.Trim AndAlso Reach.Trim = otherStructure.Reach.Trim AndAlso RiverStation.Trim = otherStructure.RiverStation.Trim
+                Return Trimmed(River) = Trimmed(otherStructure.River) AndAlso Trimmed(Reach) = Trimmed(otherStructure.Reach) AndAlso Trimmed(RiverStation) = Trimmed(otherStructure.RiverStation)
             Else
                 'Pump Station
-                Return PumpStation.Trim = otherStructure.PumpStation.Trim
+                Return Trimmed(PumpStation) = Trimmed(otherStructure.PumpStation)
             End If
         Else
             'Connection
-            Return Connection.Trim = otherStructure.Connection.Trim
+            Return Trimmed(Connection) = Trimmed(otherStructure.Connection)
         End If
     End Function
 End Class
