@@ -753,7 +753,7 @@ Public Class StructureLayer
     ''' <param name="errorMessage"></param>
     ''' <param name="xsIDsToIgnore"></param>
     ''' <returns></returns>
-    Public Function FindBoundingRiverStationWithPoint(fid As Integer, pt As PointM, ByRef usXSID As Integer, ByRef dsXSID As Integer, Optional errorMessage As String = "", Optional xsIDsToIgnore As HashSet(Of Integer) = Nothing) As Double
+    Public Function FindBoundingRiverStationWithPoint(fid As Integer, pt As PointM, ByRef usXSID As Integer, ByRef dsXSID As Integer, Optional ByRef errorMessage As String = "", Optional xsIDsToIgnore As HashSet(Of Integer) = Nothing) As Double
         ' On this early return, usXSID and dsXSID keep whatever values the caller passed in.
         If Not Geometry.XSInterpolationSurface.EnsureInterpolationSurface Then
             errorMessage &= "Cannot generate interpolation surface."
