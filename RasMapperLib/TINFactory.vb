@@ -164,7 +164,7 @@ Public MustInherit Class TINFactory
         End If
         ' Stepping straight back to the previous triangle ends the walk. The triangle returned may
         ' not contain the point.
-        If lastNextTrianglePassed = nextTriangle Then
+        If nextTriangle <> -1 AndAlso lastNextTrianglePassed = nextTriangle Then
           'There is a problem with the tin structure somehow
           Return lastT
         End If

@@ -779,7 +779,7 @@ namespace Geospatial.Vectors {
 				}
 
 				int nextId = curTri.AdjacentTriangleIdx(e012_minV);
-				if (lastTri == nextId) {
+				if (nextId != -1 && lastTri == nextId) {
 					return;
 				}
 				lastTri = t;
