@@ -170,7 +170,7 @@ Public Class TerrainComputable
 
                 ' The copy path skips rounding, statistics, histogram and overviews because the
                 ' checks already required them. These files also never lower minCellSize.
-                If handled AndAlso translationNeeded <> TranslationTypeNeeded.Warp AndAlso Not _forceReprocessRASTiffs Then
+                If handled AndAlso translationNeeded <> TranslationTypeNeeded.Warp AndAlso Not _forceReprocessRASTiffs AndAlso Single.IsNaN(_overrideZScaleFactor) Then
                     _cw.TimeIt("Step 1 of 1: File detected as valid RAS GeoTiff. Copying...",
                                Sub()
                                    IO.File.Copy(fn, tiffFilename)
@@ -533,12 +533,13 @@ Public Class TerrainComputable
     End Function
 
     ''' <summary>
-    ''' Order matters. forceWarp overrides everything, and an invalid project projection means
+    ''' Order matters. forceWarp overrides everything except a file with no usable SRS, which
+    ''' cannot be warped, and an invalid project projection means
     ''' translating without assigning an SRS, even when the file has one. A file with no usable SRS
     ''' gets the project SRS assigned rather than being warped.
     ''' </summary>
     Private Function GetFileTranslationType(fileProjection As Projection, Optional fileExt As Extent = Nothing) As TranslationTypeNeeded
-        If _forceWarp Then Return TranslationTypeNeeded.Warp
+        If _forceWarp AndAlso fileProjection IsNot Nothing Then Return TranslationTypeNeeded.Warp
         If _projectProjection Is Nothing OrElse _projectProjection.IsValid = SRSValidation.Lacking Then
             Return TranslationTypeNeeded.TranslateWithoutSRS
         End If
