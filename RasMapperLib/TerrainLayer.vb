@@ -964,8 +964,7 @@ Public Class TerrainLayer
                                                Dim thisTerrainTileDescriptor As New TileDescriptor(draw.rfi.Filename, draw.level, htRowIndex)
                                                ' Two threads can miss the same tile at once. Both
                                                ' read it, and TryAdd stores only one copy.
-                                               If _tileCacheConcurrent.ContainsKey(thisTerrainTileDescriptor) Then
-                                                   td = _tileCacheConcurrent(thisTerrainTileDescriptor)
+                                               If _tileCacheConcurrent.TryGetValue(thisTerrainTileDescriptor, td) Then
                                                Else
                                                    td = New TileData
                                                    ' The GeoTIFF tile is read outside hdf5Lock; only
@@ -1682,10 +1681,10 @@ Public Class TerrainLayer
         Using hr As New H5Assist.VB.H5Reader(SourceFilename)
             Dim totalRasterCount As Integer = RasterFileCount
             Dim rastersComplete As Integer = 1
-            Dim interReporter = reportProgress.WithProgressModifier(0, rastersComplete / totalRasterCount)
 
             If RasterFilesInfo.Count > 0 Then
                 For Each rfi In RasterFilesInfo
+                    Dim interReporter = reportProgress.WithProgressModifier(CInt(100 * (rastersComplete - 1) / totalRasterCount), 1 / totalRasterCount)
                     ComputeProfilesOnRaster(hr, rfi, polylines, profiles, filterTol, interReporter)
 
                     rastersComplete += 1
@@ -2150,7 +2149,7 @@ Public Class TerrainLayer
 
         Dim r As RasterM = RasterM.ComputeRasterM(firstLevelPixels, polygon.MaxX, polygon.MinX, polygon.MaxY, polygon.MinY)
 
-        Resample(r, elevations)
+        If Not Resample(r, elevations) Then Return New Point2DCollection
         polygon.Rasterize(r, rasterValues)
 
         Dim maxValue As Single = Single.MinValue, minValue As Single = Single.MaxValue
