@@ -158,7 +158,7 @@ Public Class TerrainQueryProfileInfo
         If idxNeedsProcess.Count > 0 Then
             ' Terrain and filter tolerance come from the first info and are used for all. If no
             ' terrain is found, the stale entries are returned as Nothing.
-            If trLayer Is Nothing Then trLayer = pfInfos.First._trLayer
+            If trLayer Is Nothing Then trLayer = pfInfos.First.GetCurrentAssociatedTerrain()
             If trLayer Is Nothing Then
                 Return results
                 'Can't compute this, so let's just give up.
