@@ -631,8 +631,8 @@ Public Class Tin
 
     ''' <summary>
     ''' Longest edge divided by the distance from the opposite vertex to it. Example: (0,0), (4,0),
-    ''' (0,3) gives 5 / 2.4 ≈ 2.08; an equilateral triangle gives about 1.155. Ties fall to edge
-    ''' p2-p0.
+    ''' (0,3) gives 5 / 2.4 ≈ 2.08; an equilateral triangle gives about 1.155. Ties fall to the
+    ''' earlier edge in the order p0-p1, p1-p2, p2-p0.
     ''' </summary>
     Public Function TriangleAspectRatio(p0 As PointM, p1 As PointM, p2 As PointM) As Double
         Dim d01 As Double = p0.DistanceTo(p1)
@@ -640,9 +640,9 @@ Public Class Tin
         Dim d20 As Double = p2.DistanceTo(p0)
         Dim mostRemotePt As PointM
         Dim ed As SegmentM
-        If d01 > d12 AndAlso d01 > d20 Then
+        If d01 >= d12 AndAlso d01 >= d20 Then
             mostRemotePt = p2 : ed.Assign(p0, p1)
-        ElseIf d12 > d01 AndAlso d12 > d20 Then
+        ElseIf d12 >= d01 AndAlso d12 >= d20 Then
             mostRemotePt = p0 : ed.Assign(p1, p2)
         Else
             mostRemotePt = p1 : ed.Assign(p2, p0)
@@ -1404,6 +1404,8 @@ Public Class Tin
         Dim p As PointM = Me._pointM(idx)
         p.Z = value
         Me._pointM(idx) = p
+        _surfaceStatisticsZ = Nothing
+        _extent = Nothing
     End Sub
     Public Sub SetZ(values As IList(Of Single))
         ' The value count must equal the point count; otherwise an ArgumentException is thrown.
@@ -1415,6 +1417,8 @@ Public Class Tin
             p.Z = values(idx)
             Me._pointM(idx) = p
         Next
+        _surfaceStatisticsZ = Nothing
+        _extent = Nothing
     End Sub
 
     Public Sub DebugExportShapefile(shpFilename As String)
