@@ -124,9 +124,10 @@ Public Class TriangleFeatureLayer
 
         Catch e As Exception
             ErrorMessage = "Could not save layer: " & e.Message
+            Return False
         End Try
 
-        ' Write errors show only through ErrorMessage; the function still returns True.
+        ' Write errors are described in ErrorMessage and the function returns False.
         Return True
     End Function
 
