@@ -80,15 +80,17 @@ Public Class XSLSIntersectionData
 
     Private Sub EnsureLSIntersections()
         SyncLock _lsLock
-            If _lsIntersections Is Nothing OrElse _xs.FeatureChangedCount <> _xsChangeCountLongitudinal OrElse _ls.FeatureChangedCount <> _lsChangeCountLongitudinal Then
-                RecomputeLSIntersectionList()
-            End If
+            SyncLock _xsLock
+                If _lsIntersections Is Nothing OrElse _xs.FeatureChangedCount <> _xsChangeCountLongitudinal OrElse _ls.FeatureChangedCount <> _lsChangeCountLongitudinal Then
+                    RecomputeLSIntersectionList()
+                End If
+            End SyncLock
         End SyncLock
     End Sub
 
     Private Sub RecomputeLSIntersectionList()
-        ' The LS lists are regrouped from the XS results, so those results are rebuilt first.
-        Me.RecomputeXSIntersectionList()
+        ' The LS lists are regrouped from the XS results, so those results are brought up to date first.
+        Me.EnsureXSIntersections()
         _xsChangeCountLongitudinal = _xs.FeatureChangedCount
         _lsChangeCountLongitudinal = _ls.FeatureChangedCount
 
