@@ -21,6 +21,16 @@ Namespace TinBuilding
             Assert.Equal(z(3, 2), tin.TrianglePlane(t).Z(3, 2), 6)
         End Sub
 
+        <Fact>
+        Public Sub ClosedPerimeterReportsNoMassPointAsDuplicate()
+            ' The perimeter's closing vertex repeats its first; that is not a mass point duplicate.
+            Dim perimeter As New Polygon(New PointMs({New PointM(0, 0), New PointM(10, 0), New PointM(10, 10), New PointM(0, 10), New PointM(0, 0)}))
+            Dim mass As New PointMs({New PointM(2, 2), New PointM(4, 6), New PointM(6, 3), New PointM(8, 8), New PointM(5, 5)})
+            Dim dupes As New List(Of Integer)
+            Dim dtin = New DelaunayTINFactory(0.001).ComputeTIN(perimeter, Nothing, mass, Nothing, MarkDuplicates:=Sub(i) dupes.Add(i))
+            Assert.Empty(dupes)
+        End Sub
+
     End Class
 
 End Namespace
