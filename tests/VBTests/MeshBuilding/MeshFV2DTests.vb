@@ -38,6 +38,31 @@ Namespace MeshBuilding
             End Try
         End Sub
 
+        <Fact>
+        Public Sub SavingEmptyCellPointsLeavesNoStalePointsInTheFile()
+            Dim dir = IO.Directory.CreateTempSubdirectory("vbcells").FullName
+            Try
+                Dim file = IO.Path.Combine(dir, "g01.hdf")
+                Dim cells As New MultiPointFeatureLayer("")
+                cells.AddFeature(New MultiPoint(New PointM() {New PointM(5, 5), New PointM(15, 5)}))
+                Using hw As New H5Assist.VB.H5Writer(file)
+                    hw.CreateGroup("Geometry/2D Flow Areas")
+                    HDF5Storage.WriteMultiPointFeatures(cells, hw, "Geometry/2D Flow Areas/Cell")
+                End Using
+                ' Saved again once the layer has no features left.
+                Using hw As New H5Assist.VB.H5Writer(file)
+                    HDF5Storage.WriteMultiPointFeatures(New MultiPointFeatureLayer(""), hw, "Geometry/2D Flow Areas/Cell")
+                End Using
+                Dim back As New MultiPointFeatureLayer("")
+                Using hr As New H5Assist.VB.H5Reader(file)
+                    HDF5Storage.ReadMultipointFeatures(back, hr, "Geometry/2D Flow Areas/Cell")
+                End Using
+                Assert.Equal(0, back.FeatureCount())
+            Finally
+                IO.Directory.Delete(dir, True)
+            End Try
+        End Sub
+
     End Class
 
 End Namespace

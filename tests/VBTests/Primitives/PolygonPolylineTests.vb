@@ -57,6 +57,25 @@ Namespace Primitives
             Assert.Equal({14.0F, 20.0F, 10.0F}, copy.Select(Function(p) p.Y).ToArray())
         End Sub
 
+        <Fact>
+        Public Sub LakeModeKeepsACounterClockwisePolygonAsALake()
+            Dim pgon = Square()
+            If pgon.Area < 0 Then pgon = pgon.Reverse()
+            Dim layer As New LakeIslandFeatureLayer()
+            layer.AddFeature(pgon)
+            Assert.Equal(1, layer.Lakes.Count)
+            Assert.True(layer.FeatureIsHitTestable(0))
+        End Sub
+
+        <Fact>
+        Public Sub HistogramOfQuantilesWithARepeatedValueKeepsTheWholeArea()
+            ' Flat ground gives equal neighbouring quantiles, here 0 and 0.
+            Dim hist As New Histogram(0, 10, 10)
+            hist.AddQuantiles(90, {0.0, 0.0, 5.0, 10.0})
+            Assert.Equal(90.0, hist.ComputeArea(), 6)
+            Assert.Equal(30.0 + 6.0, hist(0), 6)
+        End Sub
+
     End Class
 
 End Namespace
