@@ -43,6 +43,30 @@ Namespace Functional
             Assert.Equal(10.0, ts.Sample(T0.AddHours(-1), canExtrapolate:=True))
         End Sub
 
+        <Fact>
+        Public Sub NetCDFGridIsUnpackedAsScaleThenOffset()
+            Dim file = IO.Path.Combine(IO.Path.GetTempPath(), $"nc_{Guid.NewGuid():N}.nc")
+            Try
+                Using hw As New H5Assist.VB.H5Writer(file)
+                    hw.WriteArray("/x", New Double() {0, 1})
+                    hw.WriteArray("/y", New Double() {0, 1})
+                    hw.WriteArray("/z", New Double(,) {{0, 0}, {0, 0}})
+                    hw.WriteArray("/time", New Double() {0})
+                    hw.WriteArray("/precip", New Short(,,) {{{10, 20}, {30, 40}}})
+                    hw.WriteAttribute("/precip", "add_offset", 2.0)
+                    hw.WriteAttribute("/precip", "scale_factor", 0.5)
+                End Using
+                Dim desc As New RasMapperLib.NetCDFDescription(file)
+                Using hr As New H5Assist.VB.H5Reader(file)
+                    Dim grid = desc.GetTransformedData(hr, 0)
+                    Assert.Equal(7.0, grid(0, 0), 6)
+                    Assert.Equal(22.0, grid(1, 1), 6)
+                End Using
+            Finally
+                IO.File.Delete(file)
+            End Try
+        End Sub
+
     End Class
 
 End Namespace

@@ -63,6 +63,23 @@ Namespace MeshBuilding
             End Try
         End Sub
 
+        <Fact>
+        Public Sub CellValueFromFacePointValuesReadsEachFacePointsOwnValue()
+            Dim perimeter As New Polygon(New PointMs({New PointM(0, 0), New PointM(30, 0), New PointM(30, 20), New PointM(0, 20), New PointM(0, 0)}))
+            Dim centres As New PointMs()
+            For Each y In {5.0, 15.0}
+                For Each x In {5.0, 15.0, 25.0}
+                    centres.Add(New PointM(x, y))
+                Next
+            Next
+            Dim mesh As New MeshFV2D(perimeter, centres)
+            ' Face point values equal to their x, so a plane fit gives each cell centre's x.
+            Dim fpValues = mesh.FacePoints.Select(Function(fp) CSng(fp.Point.X)).ToArray()
+            For c = 0 To mesh.NonVirtualCellCount - 1
+                Assert.Equal(mesh.Cell(c).Point.X, mesh.GetCellValueFromFacePoints(c, fpValues), 3)
+            Next
+        End Sub
+
     End Class
 
 End Namespace

@@ -76,6 +76,15 @@ Namespace Primitives
             Assert.Equal(30.0 + 6.0, hist(0), 6)
         End Sub
 
+        <Fact>
+        Public Sub OffsetArcAddsEachPointOnce()
+            ' A quarter circle of radius 10 splits into four chords at the default tolerance.
+            Dim arc As New PointMs
+            OffsetStreamLinesFactory.ComputeSimpleOffsetArc(10, New PointM(0, 0), New PointM(10, 0), New PointM(0, 10), arc, 0.95)
+            Assert.Equal(4, arc.Count)
+            Assert.Equal(4, arc.Select(Function(p) (p.X, p.Y)).Distinct().Count())
+        End Sub
+
     End Class
 
 End Namespace
