@@ -85,6 +85,39 @@ Namespace Primitives
             Assert.Equal(4, arc.Select(Function(p) (p.X, p.Y)).Distinct().Count())
         End Sub
 
+        <Fact>
+        Public Sub CentroidOfTwoPartPolygonLiesBetweenTheParts()
+            Dim pms As New PointMs({New PointM(0, 0), New PointM(0, 2), New PointM(2, 2), New PointM(2, 0), New PointM(0, 0),
+                                    New PointM(10, 0), New PointM(10, 2), New PointM(12, 2), New PointM(12, 0), New PointM(10, 0)})
+            Dim pgon As New Polygon(pms, New Integer() {0, 5})
+            Dim c = pgon.Centroid()
+            Assert.Equal(6.0, c.X, 6)
+            Assert.Equal(1.0, c.Y, 6)
+        End Sub
+
+        <Fact>
+        Public Sub SetLinearMRampsMeasureAndKeepsZ()
+            Dim pl As New Polyline(New PointMs({New PointM(0, 0, 5), New PointM(4, 0, 5), New PointM(10, 0, 5)}))
+            Dim result = pl.SetLinearM(0, 100)
+            Assert.Equal({0.0, 40.0, 100.0}, Enumerable.Range(0, 3).Select(Function(i) Math.Round(result.PointM(i).M, 6)).ToArray())
+            Assert.Equal({5.0, 5.0, 5.0}, Enumerable.Range(0, 3).Select(Function(i) result.PointM(i).Z).ToArray())
+        End Sub
+
+        <Fact>
+        Public Sub MakePolylineZFromProfileInjectsEveryInnerProfilePoint()
+            Dim pl As New Polyline(New PointMs({New PointM(0, 0), New PointM(10, 0)}))
+            Dim pf As New Profile()
+            pf.Add(0.0, 1.0)
+            pf.Add(3.0, 2.0)
+            pf.Add(6.0, 3.0)
+            pf.Add(10.0, 4.0)
+            Dim injected As List(Of PointM) = Nothing
+            Dim result = pl.MakePolylineZFromProfile(pf, injected)
+            Assert.Equal({3.0, 6.0}, injected.Select(Function(p) p.X).ToArray())
+            Assert.Equal({0.0, 3.0, 6.0, 10.0}, Enumerable.Range(0, result.PointMCount).Select(Function(i) result.PointM(i).X).ToArray())
+            Assert.Equal({1.0, 2.0, 3.0, 4.0}, Enumerable.Range(0, result.PointMCount).Select(Function(i) result.PointM(i).Z).ToArray())
+        End Sub
+
     End Class
 
 End Namespace
