@@ -37,6 +37,26 @@ Namespace Commands
             End Try
         End Sub
 
+        <Fact>
+        Public Sub TablesJustComputedNameOnlyAChangedTolerance()
+            Dim dir = Directory.CreateTempSubdirectory("vbcpt").FullName
+            Try
+                Dim g = MakeGeometry(dir)
+                Dim cmdFile = Path.Combine(dir, "cmd.xml")
+                Call New ComputePropertyTablesCommand(g).XMLSave().Save(cmdFile)
+                Command.ParseExecute({Command.ArgCommandFile & cmdFile})
+                Dim flowAreas = New RasMapperLib.RASGeometry(g).D2FlowArea
+                ' The tolerances the tables were built with still hold, so none of them is named as changed.
+                Assert.DoesNotContain("Tolerances have changed", flowAreas.ContainsCurrentTables(0).Message)
+                flowAreas.SetFilterTolCellVol(0, flowAreas.GetFilterTolCellVol(0) + 0.01F)
+                Dim state = flowAreas.ContainsCurrentTables(0)
+                Assert.Equal(RasMapperLib.TablesStatus.OutOfDate, state.Status)
+                Assert.Contains(RasMapperLib.RASD2FlowArea.sCellVolumeTol & " changed", state.Message)
+            Finally
+                Directory.Delete(dir, True)
+            End Try
+        End Sub
+
     End Class
 
 End Namespace
