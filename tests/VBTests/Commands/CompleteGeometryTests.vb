@@ -37,6 +37,24 @@ Namespace Commands
             End Try
         End Sub
 
+        <Fact>
+        Public Sub WithoutARasMapArgumentTakesTheProjectionFromTheRasMapBesideTheGeometry()
+            Dim dir = Directory.CreateTempSubdirectory("vbcg").FullName
+            Try
+                Dim g = MakeGeometry(dir)
+                MakeRasMap(dir)
+                RasMapperLib.SharedData.SRSFilename = ""
+                Dim sb As New StringBuilder
+                Command.ParseExecute({"CompleteGeometry", "GeomFilename=" & g}, ProgressReporter.BuildString(sb))
+                Assert.Contains("Completed Writing Geometry", sb.ToString())
+                Using hr As New H5Assist.VB.H5Reader(g)
+                    Assert.Equal(File.ReadAllText(Path.Combine(dir, "proj.prj")), hr.ReadAttributeScalar(Of String)("/", "Projection"))
+                End Using
+            Finally
+                Directory.Delete(dir, True)
+            End Try
+        End Sub
+
     End Class
 
 End Namespace

@@ -29,6 +29,24 @@ Namespace Primitives
         End Sub
 
         <Fact>
+        Public Sub PolylineZShapefileLoadsTheZValuesAfterTheirRange()
+            ' A line at heights 5, 6 and 7 m, written by GDAL, which stores the Z range before the Z values.
+            Dim dir = IO.Directory.CreateTempSubdirectory("vbshpz").FullName
+            Try
+                Dim shp = IO.Path.Combine(dir, "l.shp"), json = IO.Path.Combine(dir, "l.geojson")
+                IO.File.WriteAllText(json, "{""type"":""FeatureCollection"",""features"":[{""type"":""Feature"",""properties"":{""id"":1},""geometry"":{""type"":""LineString"",""coordinates"":[[0,0,5],[10,0,6],[20,0,7]]}}]}")
+                Using p = Process.Start("ogr2ogr", {"-f", "ESRI Shapefile", shp, json})
+                    p.WaitForExit()
+                End Using
+                Dim lyr = CType(ShapefileStorage.LoadFeatureLayerShell(shp), PolylineFeatureLayer)
+                Dim pline = lyr.GetPolyline(0)
+                Assert.Equal({5.0, 6.0, 7.0}, Enumerable.Range(0, pline.Count).Select(Function(i) pline.Z(i)).ToArray())
+            Finally
+                IO.Directory.Delete(dir, True)
+            End Try
+        End Sub
+
+        <Fact>
         Public Sub SpatialIndexFindsOnlyNearbyKeys()
             Dim idx As New SpatialIndex(Of Integer)(New Extent(100, 0, 100, 0), 100)
             idx.Add(5, 5, 1)

@@ -19,6 +19,11 @@ Namespace Scripting
         End Sub
 
         <Fact>
+        Public Sub UnknownCommandWithoutAReporterDoesNotThrow()
+            Command.ExecuteWith("NoSuchCommand", New Dictionary(Of String, String), New List(Of String))
+        End Sub
+
+        <Fact>
         Public Sub DiffH5ComparesTheTwoFilesNamedOnTheCommandLine()
             Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), $"cmd_{Guid.NewGuid():N}")
             IO.Directory.CreateDirectory(dir)
