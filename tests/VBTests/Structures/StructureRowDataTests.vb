@@ -45,6 +45,14 @@ Namespace Structures
             End Try
         End Sub
 
+        <Fact>
+        Public Sub ConnectionIdentifierDoesNotEqualRiverIdentifier()
+            Dim connection = RasMapperLib.StructureIdentifier.NewConnectionID("Levee 1")
+            Dim river As New RasMapperLib.StructureIdentifier("River", "Reach", "5.0")
+            Assert.False(connection.Equals(river))
+            Assert.True(New RasMapperLib.StructureIdentifier("River", "Reach", " 5.0").Equals(river))
+        End Sub
+
     End Class
 
 End Namespace

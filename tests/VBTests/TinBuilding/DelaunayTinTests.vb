@@ -31,6 +31,15 @@ Namespace TinBuilding
             Assert.Empty(dupes)
         End Sub
 
+        <Fact>
+        Public Sub SurfaceStatisticsFollowNewElevations()
+            Dim perimeter As New Polygon(New PointMs({New PointM(0, 0, 1), New PointM(10, 0, 1), New PointM(10, 10, 2), New PointM(0, 10, 2), New PointM(0, 0, 1)}))
+            Dim tin = New DelaunayTINFactory(0.001).ComputeTIN(perimeter, Nothing, New PointMs({New PointM(4, 6, 3)}), Nothing).MakeCleanTin()
+            Assert.Equal(3.0, tin.SurfaceStatisticsZ.Maximum, 6)
+            tin.SetZ(Enumerable.Repeat(7.0F, tin.PointMCount).ToList())
+            Assert.Equal(7.0, tin.SurfaceStatisticsZ.Maximum, 6)
+        End Sub
+
     End Class
 
 End Namespace
