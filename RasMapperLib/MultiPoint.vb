@@ -15,7 +15,7 @@ Public Class MultiPoint
     End Sub
 
     Public Sub New(points As IList(Of PointM))
-        _pointM = If(points, New PointMs)
+        _pointM = If(points Is Nothing, New PointMs, New PointMs(points))
     End Sub
 
     Public Sub New(points As IEnumerable(Of PointM))

@@ -47,6 +47,23 @@ Namespace Primitives
         End Sub
 
         <Fact>
+        Public Sub ShapefileWithTwoLinesKeepsEachLinesOwnPoints()
+            Dim dir = IO.Directory.CreateTempSubdirectory("vbshp2").FullName
+            Try
+                Dim shp = IO.Path.Combine(dir, "l.shp"), json = IO.Path.Combine(dir, "l.geojson")
+                IO.File.WriteAllText(json, "{""type"":""FeatureCollection"",""features"":[{""type"":""Feature"",""properties"":{""id"":1},""geometry"":{""type"":""LineString"",""coordinates"":[[0,0],[10,0],[20,0]]}},{""type"":""Feature"",""properties"":{""id"":2},""geometry"":{""type"":""LineString"",""coordinates"":[[0,5],[10,5]]}}]}")
+                Using p = Process.Start("ogr2ogr", {"-f", "ESRI Shapefile", shp, json})
+                    p.WaitForExit()
+                End Using
+                Dim lyr = CType(ShapefileStorage.LoadFeatureLayerShell(shp), PolylineFeatureLayer)
+                Assert.Equal(20.0, lyr.GetPolyline(0).Length, 6)
+                Assert.Equal(10.0, lyr.GetPolyline(1).Length, 6)
+            Finally
+                IO.Directory.Delete(dir, True)
+            End Try
+        End Sub
+
+        <Fact>
         Public Sub SpatialIndexFindsOnlyNearbyKeys()
             Dim idx As New SpatialIndex(Of Integer)(New Extent(100, 0, 100, 0), 100)
             idx.Add(5, 5, 1)
