@@ -76,7 +76,7 @@ Public MustInherit Class Layer
 
     Public ReadOnly Property SourceFileDateString As String
         Get
-            Return If(SourceFileExists, SourceFileDate.ToString(), "")
+            Return If(SourceFileExists, Utilities.DSS.ConvertToDSSDateTime(SourceFileDate), "")
         End Get
     End Property
 

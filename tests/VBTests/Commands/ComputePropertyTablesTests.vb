@@ -46,8 +46,8 @@ Namespace Commands
                 Call New ComputePropertyTablesCommand(g).XMLSave().Save(cmdFile)
                 Command.ParseExecute({Command.ArgCommandFile & cmdFile})
                 Dim flowAreas = New RasMapperLib.RASGeometry(g).D2FlowArea
-                ' The tolerances the tables were built with still hold, so none of them is named as changed.
-                Assert.DoesNotContain("Tolerances have changed", flowAreas.ContainsCurrentTables(0).Message)
+                ' The tables were just built on the terrain as it is, with the tolerances that still hold.
+                Assert.Equal(RasMapperLib.TablesStatus.Good, flowAreas.ContainsCurrentTables(0).Status)
                 flowAreas.SetFilterTolCellVol(0, flowAreas.GetFilterTolCellVol(0) + 0.01F)
                 Dim state = flowAreas.ContainsCurrentTables(0)
                 Assert.Equal(RasMapperLib.TablesStatus.OutOfDate, state.Status)
