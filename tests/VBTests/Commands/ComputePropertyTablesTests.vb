@@ -38,7 +38,7 @@ Namespace Commands
         End Sub
 
         <Fact>
-        Public Sub TablesJustComputedNameOnlyAChangedTolerance()
+        Public Sub TablesJustComputedAreCurrentUntilAToleranceChanges()
             Dim dir = Directory.CreateTempSubdirectory("vbcpt").FullName
             Try
                 Dim g = MakeGeometry(dir)

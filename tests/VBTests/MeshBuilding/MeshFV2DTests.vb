@@ -5,8 +5,8 @@ Namespace MeshBuilding
 
     Public Class MeshFV2DTests
 
-        <Fact>
-        Public Sub MeshFromPerimeterAndCellCentresCoversThePerimeter()
+        ''' <summary>A 30 x 20 perimeter with six cell centres 10 m apart.</summary>
+        Private Shared Function SixCellMesh() As MeshFV2D
             Dim perimeter As New Polygon(New PointMs({New PointM(0, 0), New PointM(30, 0), New PointM(30, 20), New PointM(0, 20), New PointM(0, 0)}))
             Dim centres As New PointMs()
             For Each y In {5.0, 15.0}
@@ -14,7 +14,12 @@ Namespace MeshBuilding
                     centres.Add(New PointM(x, y))
                 Next
             Next
-            Dim mesh As New MeshFV2D(perimeter, centres)
+            Return New MeshFV2D(perimeter, centres)
+        End Function
+
+        <Fact>
+        Public Sub MeshFromPerimeterAndCellCentresCoversThePerimeter()
+            Dim mesh = SixCellMesh()
             Assert.True(mesh.MeshCompletionState = RasMapperLib.Mesh.MeshStatus.Complete, mesh.StatusMessage)
             Assert.Equal(6, mesh.NonVirtualCellCount)
             Dim areas = mesh.ComputeAllCellAreas()
@@ -65,14 +70,7 @@ Namespace MeshBuilding
 
         <Fact>
         Public Sub CellValueFromFacePointValuesReadsEachFacePointsOwnValue()
-            Dim perimeter As New Polygon(New PointMs({New PointM(0, 0), New PointM(30, 0), New PointM(30, 20), New PointM(0, 20), New PointM(0, 0)}))
-            Dim centres As New PointMs()
-            For Each y In {5.0, 15.0}
-                For Each x In {5.0, 15.0, 25.0}
-                    centres.Add(New PointM(x, y))
-                Next
-            Next
-            Dim mesh As New MeshFV2D(perimeter, centres)
+            Dim mesh = SixCellMesh()
             ' Face point values equal to their x, so a plane fit gives each cell centre's x.
             Dim fpValues = mesh.FacePoints.Select(Function(fp) CSng(fp.Point.X)).ToArray()
             For c = 0 To mesh.NonVirtualCellCount - 1
