@@ -292,7 +292,6 @@ Public Class VelocityRenderer
         With _result.Geometry
             Dim profilecnt As Integer = _result.ProfileCount
             Dim xscnt As Integer = .XS.FeatureCount
-            Dim meshcnt As Integer = .D2FlowArea.MeshCount
             'Add up all cells, faces, and facepoints.
             Dim cellCount = 0
             Dim faceCount As Integer = 0
@@ -316,19 +315,17 @@ Public Class VelocityRenderer
             total += xscnt * Marshal.SizeOf(GetType(Single)) 'xsws
 
             'G0: CellVels, FaceVels, FaceTrueVels, FPVels, FlVels, BathySum, BathyDiff
-            For meshNum = 0 To meshcnt - 1
-                'Face Readings
-                total += CLng(.D2FlowArea.Mesh(meshNum).FaceCount) * Marshal.SizeOf(GetType(Single)) 'FaceVels
-                total += CLng(.D2FlowArea.Mesh(meshNum).CellCount) * Marshal.SizeOf(GetType(Single)) 'CellVels
+            'Face Readings
+            total += CLng(faceCount) * Marshal.SizeOf(GetType(Single)) 'FaceVels
+            total += CLng(cellCount) * Marshal.SizeOf(GetType(Single)) 'CellVels
 
-                'Face True Velocities
-                total += CLng(.D2FlowArea.Mesh(meshNum).FaceCount) * (Marshal.SizeOf(GetType(Single)) * 2 + Marshal.SizeOf(GetType(Byte))) 'Face Values
+            'Face True Velocities
+            total += CLng(faceCount) * (Marshal.SizeOf(GetType(Single)) * 2 + Marshal.SizeOf(GetType(Byte))) 'Face Values
 
-                'Facepoint Computations
-                total += CLng(.D2FlowArea.Mesh(meshNum).FaceCount) * Marshal.SizeOf(GetType(Single)) * 4 '4 Single values for velocities
-                ' Each facepoint takes 8 four-byte values, which is 32 bytes.
-                total += CLng(.D2FlowArea.Mesh(meshNum).FacePointCount) * Marshal.SizeOf(GetType(Single)) * 8 '4 Single values for velocities, 4 integers for faces
-            Next
+            'Facepoint Computations
+            total += CLng(faceCount) * Marshal.SizeOf(GetType(Single)) * 4 '4 Single values for velocities
+            ' Each facepoint takes 8 four-byte values, which is 32 bytes.
+            total += CLng(fpCount) * Marshal.SizeOf(GetType(Single)) * 8 '4 Single values for velocities, 4 integers for faces
 
             Return total
         End With
