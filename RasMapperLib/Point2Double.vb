@@ -35,7 +35,7 @@ Public Structure Point2Double
     ''' </summary>
     Public Sub New(delimitedString As String, delimeter As Char)
         Dim s = delimitedString.Split(delimeter, System.StringSplitOptions.None)
-        Dim culture As IFormatProvider = If(delimeter = ","c, CType(CultureInfo.InvariantCulture, IFormatProvider), CultureInfo.CurrentCulture)
+        Dim culture As IFormatProvider = If(delimeter = ","c, CultureInfo.InvariantCulture, CultureInfo.CurrentCulture)
         If (s.Count < 1) OrElse Not Double.TryParse(s(0), NumberStyles.Float Or NumberStyles.AllowThousands, culture, X) Then X = Double.NaN
         If (s.Count < 2) OrElse Not Double.TryParse(s(1), NumberStyles.Float Or NumberStyles.AllowThousands, culture, Y) Then Y = Double.NaN
     End Sub
