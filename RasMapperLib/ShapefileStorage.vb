@@ -684,24 +684,16 @@ Public Class ShapefileStorage
                     ' The last part runs from its start to numPoints.
                     numPointsInPart(numParts - 1) = numPoints - parts(numParts - 1)
                     Dim partTypes(numParts - 1) As Integer
-                    Dim hasTriangles As Boolean = False
                     For partIdx As Integer = 0 To numParts - 1 'Read Parts
                         partTypes(partIdx) = BitConverter.ToInt32(shpBytes, offset)
-                        If (partTypes(partIdx) = 0 Or partTypes(partIdx) = 1) Then hasTriangles = True
                         offset += 4
                     Next
 
                     'Read all X, Y, Z, and M values present
                     ReadFeatures_Points(offset, shpBytes, True, True, numPoints, bufXY, bufZ, bufM, pmsBuffer, bReproject, destProjection, SharedData.SRSProjection)
 
-                    'Convert To polygons
-                    If hasTriangles Then
-                        'Triangle parts are kept as polygon parts so every record yields a feature
-                        result.Add(New Polygon(pmsBuffer, parts))
-                    Else
-                        ' Only records without triangle parts get here.
-                        result.Add(New Polygon(pmsBuffer, parts))
-                    End If
+                    'Convert To polygons; triangle parts are kept as polygon parts so every record yields a feature
+                    result.Add(New Polygon(pmsBuffer, parts))
             End Select
         Next
         Return result

@@ -964,8 +964,7 @@ Public Class TerrainLayer
                                                Dim thisTerrainTileDescriptor As New TileDescriptor(draw.rfi.Filename, draw.level, htRowIndex)
                                                ' Two threads can miss the same tile at once. Both
                                                ' read it, and TryAdd stores only one copy.
-                                               If _tileCacheConcurrent.TryGetValue(thisTerrainTileDescriptor, td) Then
-                                               Else
+                                               If Not _tileCacheConcurrent.TryGetValue(thisTerrainTileDescriptor, td) Then
                                                    td = New TileData
                                                    ' The GeoTIFF tile is read outside hdf5Lock; only
                                                    ' the HDF5 row caches are serialized.

@@ -127,7 +127,6 @@ Public Class TriangleFeatureLayer
             Return False
         End Try
 
-        ' Write errors are described in ErrorMessage and the function returns False.
         Return True
     End Function
 
