@@ -577,7 +577,7 @@ Public Class RasMapperCom
     End Function
 
     Public Sub ImportRasterFilesAndSubDataSets(ByRef candidateFiles As String(), ByRef fileCount As Integer, ByRef filenames As String(),
-                                           BaseDatasetsExist As Boolean,
+                                           ByRef BaseDatasetsExist As Boolean,
                                            ByRef subDatasetCount As Integer, ByRef SubDatasets As String(),
                                            prog As Utility.Progress.ProgressReporter)
         BaseDatasetsExist = False

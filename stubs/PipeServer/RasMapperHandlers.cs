@@ -118,7 +118,8 @@ public static partial class Program
 			GDALSetup.InitializeMultiplatform();
 			int fileCount = 0, subCount = 0;
 			string[] files = null, subDatasets = null;
-			new RasMapperCom().ImportRasterFilesAndSubDataSets(ref candidates, ref fileCount, ref files, false, ref subCount, ref subDatasets,
+			bool baseDatasetsExist = false;
+			new RasMapperCom().ImportRasterFilesAndSubDataSets(ref candidates, ref fileCount, ref files, ref baseDatasetsExist, ref subCount, ref subDatasets,
 				Utility.Progress.ProgressReporter.None());
 			if (fileCount == 0)
 				throw new Exception("None of the " + candidates.Length + " files is a raster that can be imported.");

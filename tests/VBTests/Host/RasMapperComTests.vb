@@ -90,8 +90,9 @@ Namespace Host
                 End Using
                 Dim bad = IO.Path.Combine(dir, "bad.tif")
                 IO.File.WriteAllText(bad, "not a raster")
-                Dim count As Integer, names As String() = Nothing, subCount As Integer, subs As String() = Nothing
-                Call New RasMapperCom().ImportRasterFilesAndSubDataSets({tif, bad}, count, names, False, subCount, subs, ProgressReporter.None())
+                Dim count As Integer, names As String() = Nothing, subCount As Integer, subs As String() = Nothing, baseExist As Boolean = False
+                Call New RasMapperCom().ImportRasterFilesAndSubDataSets({tif, bad}, count, names, baseExist, subCount, subs, ProgressReporter.None())
+                Assert.True(baseExist)
                 Assert.Equal({tif}, names)
                 Assert.Equal(1, count)
                 Assert.Equal(0, subCount)
