@@ -2020,7 +2020,7 @@ Public Class FeatureLayer
         End If
         For ptIndex As Integer = mpt.Count - 1 To 0 Step -1
             Dim fea = Feature(fid)
-            If fea IsNot Nothing AndAlso fea.Intersects(ext) AndAlso FeatureIsHitTestable(fid) Then
+            If fea IsNot Nothing AndAlso ext.Contains(mpt.PointM(ptIndex)) AndAlso FeatureIsHitTestable(fid) Then
                 results.Add(ptIndex)
             End If
         Next

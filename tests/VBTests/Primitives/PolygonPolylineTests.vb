@@ -153,6 +153,13 @@ Namespace Primitives
             Assert.Equal({1.0, 2.0, 3.0, 4.0}, Enumerable.Range(0, result.PointMCount).Select(Function(i) result.PointM(i).Z).ToArray())
         End Sub
 
+        <Fact>
+        Public Sub SubfeaturesInExtentAreOnlyThePointsInside()
+            Dim lyr As New MultiPointFeatureLayer("pts")
+            lyr.AddFeature(New MultiPoint(New PointMs({New PointM(0, 0), New PointM(5, 5), New PointM(20, 20)})))
+            Assert.Equal({1}, lyr.SpatialQuerySubfeatures(0, New Extent(10, 1, 10, 1)))
+        End Sub
+
     End Class
 
 End Namespace
