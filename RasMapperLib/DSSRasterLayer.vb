@@ -258,6 +258,7 @@ Public Class DSSRasterLayer
                     Dim im As New Geospatial.GDALAssist.ReprojectionTransformer(SharedData.SRSProjection, _localProj)
                     Dim rp = dssGridNativeRaster.Convert
                     Dim rlt = raster.Convert
+                    Geospatial.Rasters.RasterOperations.WarpData(rp, gridd, rlt, values, im)
                 Else
                     Geospatial.Rasters.RasterOperations.Resample(
                         dssGridNativeRaster.Convert(),

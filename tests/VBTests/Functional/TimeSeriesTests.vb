@@ -67,6 +67,24 @@ Namespace Functional
             End Try
         End Sub
 
+        <Fact>
+        Public Sub DSSGridIsResampledIntoTheMapProjection()
+            Dim dir = IO.Directory.CreateTempSubdirectory("dssgrid").FullName
+            Try
+                Dim dss = IO.Path.Combine(dir, "p.dss"), srs = IO.Path.Combine(dir, "map.proj4"), path = "/SHG/BASIN/PRECIP/01JAN2000:0000/01JAN2000:0100/RADAR/"
+                IO.File.WriteAllLines(dss, {path, "Type: Grid", "CellSize: 2000", "NumberOfCellsX: 2", "NumberOfCellsY: 2", "Data: 1 2 3 4"})
+                IO.File.WriteAllText(srs, "+proj=aea +lat_0=23 +lat_1=29.5 +lat_2=42.5 +lon_0=-96 +x_0=100000")
+                RasMapperLib.SharedData.SRSFilename = srs
+                Dim lyr As New RasMapperLib.DSSRasterLayer("Rasters", dss, path)
+                Dim values As Single() = Nothing
+                Assert.True(lyr.Resample(New RasMapperLib.RasterM(2, 2, lyr.Extent), 0, values))
+                Assert.Equal({3.0F, 4.0F, 1.0F, 2.0F}, values)
+            Finally
+                RasMapperLib.SharedData.SRSFilename = ""
+                IO.Directory.Delete(dir, True)
+            End Try
+        End Sub
+
     End Class
 
 End Namespace
