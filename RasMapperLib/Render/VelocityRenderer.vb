@@ -566,7 +566,7 @@ Public Class VelocityRenderer
                                                                         End If
                                                                     Next
                                                                 End Sub, 256)
-                   ElseIf dvMethod = DepthVelocityMethod.Froude Then
+                   ElseIf dvMethod = DepthVelocityMethod.EnergyDepth Then
                        Dim gravity = SharedData.Gravity
                        Utility.Parallel.SmartFor(depths.Length, Sub(start, fin)
                                                                     For i = start To fin

@@ -32,6 +32,21 @@ Namespace Commands
             End Try
         End Sub
 
+        <Fact>
+        Public Sub StoresTheEnergyDepthOfAnOutputTime()
+            Dim dir = Directory.CreateTempSubdirectory("vbsm").FullName
+            Try
+                Dim p = MakePlan(dir, MakeGeometry(dir))
+                Dim cmdFile = Path.Combine(dir, "cmd.xml")
+                StoreMapCommand.ProfileMap(p, RasMapperLib.Mapping.MapTypes.EnergyDepth, "01JAN2020 02:00:00", Path.Combine(dir, "energy")).XMLSave().Save(cmdFile)
+                Command.ParseExecute({Command.ArgCommandFile & cmdFile})
+                ' 1.95 m deep at 1 m/s: the velocity head 1 / (2 g) is added to the depth.
+                Assert.Equal(1.95F + 1 / (2 * RasMapperLib.SharedData.Gravity), TiffValue(Path.Combine(dir, "energy.dem.tif"), 5.5, 5.5), 0.001F)
+            Finally
+                Directory.Delete(dir, True)
+            End Try
+        End Sub
+
     End Class
 
 End Namespace
