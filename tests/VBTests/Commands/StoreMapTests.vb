@@ -33,15 +33,18 @@ Namespace Commands
         End Sub
 
         <Fact>
-        Public Sub StoresTheEnergyDepthOfAnOutputTime()
+        Public Sub StoresTheEnergyDepthAndEnergyElevationOfAnOutputTime()
             Dim dir = Directory.CreateTempSubdirectory("vbsm").FullName
             Try
                 Dim p = MakePlan(dir, MakeGeometry(dir))
                 Dim cmdFile = Path.Combine(dir, "cmd.xml")
                 StoreMapCommand.ProfileMap(p, RasMapperLib.Mapping.MapTypes.EnergyDepth, "01JAN2020 02:00:00", Path.Combine(dir, "energy")).XMLSave().Save(cmdFile)
                 Command.ParseExecute({Command.ArgCommandFile & cmdFile})
-                ' 1.95 m deep at 1 m/s: the velocity head 1 / (2 g) is added to the depth.
+                ' 1.95 m deep at 1 m/s: the velocity head 1 / (2 g) is added to the depth, and to the water surface of 102.5 m.
                 Assert.Equal(1.95F + 1 / (2 * RasMapperLib.SharedData.Gravity), TiffValue(Path.Combine(dir, "energy.dem.tif"), 5.5, 5.5), 0.001F)
+                StoreMapCommand.ProfileMap(p, RasMapperLib.Mapping.MapTypes.EnergyElevation, "01JAN2020 02:00:00", Path.Combine(dir, "energyel")).XMLSave().Save(cmdFile)
+                Command.ParseExecute({Command.ArgCommandFile & cmdFile})
+                Assert.Equal(102.5F + 1 / (2 * RasMapperLib.SharedData.Gravity), TiffValue(Path.Combine(dir, "energyel.dem.tif"), 5.5, 5.5), 0.001F)
             Finally
                 Directory.Delete(dir, True)
             End Try
