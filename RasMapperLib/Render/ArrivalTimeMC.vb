@@ -43,6 +43,10 @@ Namespace Render
 				_postProcessor.EnsureChildPostProcess(mc.OutputFile)
 
 				Dim localCache As New H5Assist.Caching.VB.CacheCollection()
+				Dim startIdx As Integer = mc.Result.ProfileIndex(startProfile)
+				ArrivalTimeRenderer.ComputeArrivalTime(mc.Result, mps, terrain, depthThreshold, useHours, False,
+													   If(startIdx >= 0 AndAlso startIdx < mc.Result.ProfileCount, mc.Result.ProfileSimulationTimes(startIdx), 0.0),
+													   arrivalTimeProfileRaw, localCache)
 
 				Dim epStart As Integer = 0
 				Dim epEnd As Integer = arrivalTimeProfileRaw.Count

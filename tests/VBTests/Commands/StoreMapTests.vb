@@ -50,6 +50,36 @@ Namespace Commands
             End Try
         End Sub
 
+        <Fact>
+        Public Sub ArrivalTimeRangeIsTheSpreadOfTheMonteCarloRunsArrivals()
+            Dim dir = Directory.CreateTempSubdirectory("vbsm").FullName
+            Try
+                Dim p = MakePlan(dir, MakeGeometry(dir))
+                ' Run 1 is the plan; run 2 stands 1 m higher, so water reaches every point one output (an hour) sooner.
+                For Each run In {1, 2}
+                    Dim rf = Path.Combine(dir, "run", run.ToString(), $"run{run}.p01.hdf")
+                    Directory.CreateDirectory(Path.GetDirectoryName(rf))
+                    File.Copy(p, rf)
+                    If run = 2 Then
+                        Const ws = "Results/Unsteady/Output/Output Blocks/Base Output/Unsteady Time Series/2D Flow Areas/Area1/Water Surface"
+                        Dim higher(2, 31) As Single
+                        For t = 0 To 2 : For c = 0 To 31 : higher(t, c) = 101.5F + t : Next : Next
+                        Using hw As New H5Assist.VB.H5Writer(rf)
+                            hw.Delete(ws)
+                            hw.WriteArray(ws, higher)
+                        End Using
+                    End If
+                Next
+                Dim res As New RasMapperLib.RASResults(p)
+                Dim mps = res.Geometry.MapPixels(New RasMapperLib.PointMs({New RasMapperLib.PointM(5.5, 5.5), New RasMapperLib.PointM(15.5, 5.5)}))
+                Dim deltas As Single() = Nothing
+                RasMapperLib.Render.ArrivalTimeMC.ComputeArrivalTimeRange(res, mps, {100.55F, 101.55F}, 0, True, res.ProfileNames(0), deltas)
+                Assert.Equal({1.0F, 1.0F}, deltas.Select(Function(d) CSng(Math.Round(d, 3))))
+            Finally
+                Directory.Delete(dir, True)
+            End Try
+        End Sub
+
     End Class
 
 End Namespace
