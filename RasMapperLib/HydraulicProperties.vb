@@ -197,7 +197,7 @@ Public Class ProfileHydraulicPropertiesTable
     ''' This assumes the profile is ordered left to right in X. CentroidX accumulates the first
     ''' moment of area and is divided by area at the end.
     ''' </summary>
-    Private Function ComputeProfileHydraulicProperties(profile As Profile, elevations() As Single) As HydraulicProperties()
+    Friend Shared Function ComputeProfileHydraulicProperties(profile As Profile, elevations() As Single) As HydraulicProperties()
 
         Dim HD(elevations.Count - 1) As HydraulicProperties
         Dim lastCentroidX As Single

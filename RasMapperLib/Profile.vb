@@ -374,9 +374,9 @@ Public Class Profile
 
 #Region " Compute SubSection hydraulic properties "
     Public Function ComputeSubSectionProperties(ByVal elevations() As Single, ByVal stations() As Single) _
-        As ProfileHydraulicPropertiesTable(,)
+        As ProfileHydraulicPropertiesTable.HydraulicProperties(,)
 
-        Dim tables(elevations.Count - 1, stations.Count - 2) As ProfileHydraulicPropertiesTable
+        Dim tables(elevations.Count - 1, stations.Count - 2) As ProfileHydraulicPropertiesTable.HydraulicProperties
 
         Dim segm As New Profile("", "")
         For i As Integer = 0 To stations.Count - 2
@@ -436,7 +436,7 @@ Public Class Profile
                 End If
             Next
 
-            Dim prob As List(Of ProfileHydraulicPropertiesTable) = Nothing
+            Dim prob As ProfileHydraulicPropertiesTable.HydraulicProperties() = ProfileHydraulicPropertiesTable.ComputeProfileHydraulicProperties(segm, elevations)
 
             For j = 0 To elevations.Count - 1
                 tables(j, i) = prob(j)

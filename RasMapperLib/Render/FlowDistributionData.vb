@@ -149,8 +149,8 @@ Namespace Render
 
                     _divideAreaShear(profileIdx) = sf
 
-                    'Dummy load the prof so we can init hyd parameters
-                    geom.XS.GetProfile(profileIdx)
+                    'Load the prof to compute the subsection hyd parameters
+                    _hydraulicProperties(profileIdx) = geom.XS.GetProfile(profileIdx)?.ComputeSubSectionProperties(_elevations(profileIdx), stations)
                 Next
 
                 Finally
