@@ -259,7 +259,7 @@ namespace Geospatial.GDALAssist
             HttpWebRequest req = null;
             try
             {
-                req = (HttpWebRequest)WebRequest.Create("http://links.example/fwlink/?linkid=5&type=string");
+                req = (HttpWebRequest)WebRequest.Create("https://links.example/fwlink/?linkid=5&type=string");
                 req.Timeout = 5000; // 5 second timeout
                 HttpWebResponse response = (HttpWebResponse)req.GetResponse();
                 HttpStatusCode hsc = response.StatusCode;
@@ -291,7 +291,7 @@ namespace Geospatial.GDALAssist
             HttpWebRequest req = null;
             try
             {
-                req = (HttpWebRequest)WebRequest.Create("http://links.example/fwlink/?linkid=4&type=string");
+                req = (HttpWebRequest)WebRequest.Create("https://links.example/fwlink/?linkid=4&type=string");
                 req.Timeout = 5000; // 5 second timeout
                 HttpWebResponse response = (HttpWebResponse)req.GetResponse();
                 HttpStatusCode hsc = response.StatusCode;
