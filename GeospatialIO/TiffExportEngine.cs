@@ -289,6 +289,7 @@ namespace Geospatial.IO
 
 
 				IResample<T> resampler = raster;
+				if (config.OverrideSourceNoData != null) resampler = new ConvertTypeResampler<T, T>(resampler, (from, to) => from.CopyTo(to), config.OverrideSourceNoData);
 
 				if (config.SourceClip != null) resampler = resampler.ClipTo(config.SourceClip.Value);
 
@@ -334,12 +335,33 @@ namespace Geospatial.IO
 
 				if (config.OverrideExportRaster != null) rasterDef = config.OverrideExportRaster;
 
+				if (config.ConvertScaleFactor != null)
+				{
+					var scale = config.ConvertScaleFactor.Value;
+					resampler = resampler.WithTransformer(new ActionValueTransformer<T>((data, ndv) =>
+					{
+						for (int i = 0; i < data.Length; i++)
+							if (ndv == null || !data[i].Equals(ndv.Value)) data[i] *= scale;
+					}));
+				}
+
 				if (config.RoundingBase != null)
 				{
 					// Rounding is added after any reprojection transformer, so values are rounded
 					// after reprojection.
 					resampler = resampler.WithTransformer(new RoundValueTransformer<T>(config.RoundingBase.Value, config.RoundingDigits));
 					pr.ReportMessage($"Rounding Output: (1/{Math.Pow(RoundingConverters.RoundBaseToInt(config.RoundingBase.Value), config.RoundingDigits)})");
+				}
+
+				if (config.DestinationNoData != null)
+				{
+					var srcNoData = resampler.NoDataValue;
+					var dstNoData = config.DestinationNoData.Value;
+					resampler = new ConvertTypeResampler<T, T>(resampler, (from, to) =>
+					{
+						from.CopyTo(to);
+						if (srcNoData != null) Utility.Buffers.ReplaceValue(to.Span, srcNoData.Value, dstNoData);
+					}, dstNoData);
 				}
 
 				var sw = Stopwatch.StartNew();

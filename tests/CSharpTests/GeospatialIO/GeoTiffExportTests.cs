@@ -69,6 +69,25 @@ public class GeoTiffExportTests : IDisposable
 	}
 
 	[Fact]
+	public void ConvertFileAppliesTheSourceNoDataOverrideTheScaleAndTheDestinationNoData()
+	{
+		// 11 is taken as the source's no-data, so the old -9999 cell becomes a value.
+		var config = InterpolatedRasterFileConverterConfig<float>.Default();
+		config.OverrideSourceNoData = 11;
+		config.ConvertScaleFactor = 10;
+		config.DestinationNoData = -1;
+		var tif = Path.Combine(_dir, "scaled.tif");
+		Assert.True(TiffExportEngine.ConvertFile(GdalInputs.WriteGrid(_dir), tif, config).Result);
+
+		var raster = RasterReader.TryGetBestRasterizer<float>(tif, out _, out var cleanup);
+		using (cleanup)
+		{
+			Assert.Equal(-1f, raster.NoDataValue);
+			Assert.Equal(new float[] { 10, 20, 30, 40, 50, 60, 70, 80, 90, 100, -1, -99990 }, raster.Resample(raster.RasterDefinition));
+		}
+	}
+
+	[Fact]
 	public void ConvertFileRefusesAnExistingDestinationAndReportsAnUnreadableSource()
 	{
 		var asc = GdalInputs.WriteGrid(_dir);
