@@ -238,12 +238,13 @@ namespace Geospatial.IO
 		}
 
 		/// <summary>
-		/// Reads without advancing the span; the caller slices by sectionLength.
+		/// Reads without advancing the span; the caller slices by sectionLength. The 4-byte end
+		/// section "7777" has no number byte and is reported as section 8.
 		/// </summary>
 		static void PeekSectionHeader(Span<byte> bytes, out int sectionLength, out int sectionNum)
 		{
 			sectionLength = GetInt(bytes);
-			sectionNum = bytes[4];
+			sectionNum = bytes.Length > 4 ? bytes[4] : 8;
 		}
 	}
 }
