@@ -119,8 +119,8 @@ namespace Geospatial.PairedData
         /// <param name="dt">The date to shift the center of mass of the time-series to.</param>
         public void ShiftCenterOfMassTo(DateTime dt)
         {
-            // The shift passed is the center of mass minus dt.
-            this.Shift(this.CenterOfMass() - dt);
+            // The shift passed is dt minus the center of mass.
+            this.Shift(dt - this.CenterOfMass());
         }
 
         public RateTimeSeries ToPeriodAverage(Time rateTimeDenominator)

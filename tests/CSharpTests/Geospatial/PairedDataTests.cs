@@ -39,6 +39,15 @@ public class PairedDataTests
 	}
 
 	[Fact]
+	public void CumulativeSeriesShiftsItsCenterOfMassOntoALaterDate()
+	{
+		// Half of the total is reached at 1 h.
+		var ts = new CumulativeTimeSeries(new[] { H(0), H(1), H(2) }, new[] { 0d, 5, 10 });
+		ts.ShiftCenterOfMassTo(H(3));
+		Assert.Equal(new[] { H(2), H(3), H(4) }, ts.Times);
+	}
+
+	[Fact]
 	public void VelocitySeriesTakesTheValueAtTheEndOfTheStep()
 	{
 		var vs = VelocityTimeSeries.FromMagnitudeDirection(new[] { H(0), H(1), H(2) }, new[] { 1d, 2, 3 }, new[] { 90d, 90, 90 }, DirectionConvention.FromNorth);
