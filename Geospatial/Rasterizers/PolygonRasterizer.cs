@@ -442,6 +442,10 @@ namespace Geospatial.Rasterizers
             {
                 RasterizeInternal(zValues, buffer);
             }
+            else
+            {
+                Array.Fill(buffer, -9999d);
+            }
         }
 
         private void RasterizeInternal(Double[] zValues, Double[] buffer)

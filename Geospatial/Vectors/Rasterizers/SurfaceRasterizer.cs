@@ -63,12 +63,14 @@ namespace Geospatial.Vectors.Rasterizers
                 throw new ArgumentException("Z Value buffer doesn't match input point length.");
 
             // The buffer is replaced only when it is null or its length differs. If any z value equals -9999,
-            // nothing is written.
+            // every cell is set to -9999.
             if (buffer == null || _raster.CellCount != buffer.Length) buffer = new double[_raster.CellCount];
 
             // Only rasterize when none of the zValues are no-data
             if (zValues.All(a => a != -9999))
                 RasterizeInternal(zValues, buffer);
+            else
+                Array.Fill(buffer, -9999d);
 
         }
 

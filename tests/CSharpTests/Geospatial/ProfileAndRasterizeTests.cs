@@ -106,4 +106,21 @@ public class ProfileAndRasterizeTests
 		surface.Rasterize(new[] { 1.0, 3.0 }, ref buffer);
 		Assert.Equal(first, buffer);
 	}
+
+	[Fact]
+	public void SurfaceRasterizerGivesNoDataWhenAHeightIsNoData()
+	{
+		var raster = new RasterDefinition(new Extent(0, 2, 0, 1), 1.0);
+		var points = new[] { new Point(0.5, 0.5), new Point(1.5, 0.5) };
+		double[] buffer = null;
+		var surface = new global::Geospatial.Rasterizers.SurfaceRasterizer(raster, points);
+		surface.Rasterize(new[] { 1.0, 3.0 }, ref buffer);
+		surface.Rasterize(new[] { 1.0, -9999.0 }, ref buffer);
+		Assert.Equal(new[] { -9999.0, -9999.0 }, buffer);
+
+		var vectorSurface = new SurfaceRasterizer(raster, points);
+		vectorSurface.Rasterize(new[] { 1.0, 3.0 }, ref buffer);
+		vectorSurface.Rasterize(new[] { -9999.0, 3.0 }, ref buffer);
+		Assert.Equal(new[] { -9999.0, -9999.0 }, buffer);
+	}
 }
