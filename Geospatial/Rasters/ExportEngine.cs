@@ -602,6 +602,9 @@ public static partial class ExportEngine
                 // raster.Resample() called below *must* write to every pixel - due to ArrayPool shared memory pooling. 
                 // This resample call includes the ValidExtent - so we will get back ndv outside of the valid extent.
                 bufDataPacked.Span.Fill(ndv);
+                b1.Fill(ndv);
+                b2.Fill(ndv);
+                b3.Fill(ndv);
                 ResampleArgs args = new(tileDef, SamplingParams.WithoutBufferClear);
                 raster.Resample(args, 0, raster.ProfileCount, flatBufs);
 
