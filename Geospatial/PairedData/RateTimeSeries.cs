@@ -583,7 +583,7 @@ namespace Geospatial.PairedData
                 ys.Add(0);
             else
                 ys.Add(prevY);
-            double accY = 0;
+            double accY = acc.Sample(newTimes.First(), ExtrapolationBehavior.ReturnZero);
 
             for (int i = 1; i < newTimes.Count; i++)
             {

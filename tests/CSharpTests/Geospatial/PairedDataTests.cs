@@ -24,6 +24,13 @@ public class PairedDataTests
 	}
 
 	[Fact]
+	public void RateSeriesPeriodAverageStartingInsideTheSeriesCountsOnlyItsOwnPeriod()
+	{
+		var ts = new RateTimeSeries(new[] { H(0), H(1), H(2), H(3), H(4) }, new[] { 0d, 1, 1, 1, 1 }, Time.Hours, InterpolationMethod.ApplyPointToPreviousSegment);
+		Assert.Equal(1, ts.ResampleToPeriodAverage(new[] { H(2), H(3) }, Time.Hours).Values[1], 9);
+	}
+
+	[Fact]
 	public void CumulativeSeriesGivesRatesOverItsSteps()
 	{
 		var ts = new CumulativeTimeSeries(new[] { H(0), H(1), H(3) }, new[] { 10d, 14, 18 });
