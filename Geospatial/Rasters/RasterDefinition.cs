@@ -1345,7 +1345,7 @@ namespace Geospatial.Rasters
 
             var quad = new Quadrilateral(new Point(texLeft, textTop), new Point(texRight, textTop), new Point(texRight, textBot), new Point(texLeft, textBot));
 
-            quad.InterpolationWeights(ptm, out double fUpperLeft, out double fLowerLeft, out double fLowerRight, out double fUpperRight);
+            quad.InterpolationWeights(ptm, out double fUpperLeft, out double fUpperRight, out double fLowerRight, out double fLowerLeft);
 
             //Add them (if they're in-bounds)
             if (cellRow1 >= 0 && cellRow1 < Rows)
@@ -1360,7 +1360,7 @@ namespace Geospatial.Rasters
                 {
                     var idx = CellIndex(cellRow1, cellCol2);
                     indexes.Add(idx);
-                    weights.Add(0.0);
+                    weights.Add(fUpperRight);
                 }
             }
 
@@ -1370,13 +1370,13 @@ namespace Geospatial.Rasters
                 {
                     var idx = CellIndex(cellRow2, cellCol1);
                     indexes.Add(idx);
-                    weights.Add(fUpperRight);
+                    weights.Add(fLowerLeft);
                 }
                 if (cellCol2 >= 0 && cellCol2 < Cols)
                 {
                     var idx = CellIndex(cellRow2, cellCol2);
                     indexes.Add(idx);
-                    weights.Add(0.0);
+                    weights.Add(fLowerRight);
                 }
             }
 
