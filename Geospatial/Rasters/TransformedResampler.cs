@@ -39,7 +39,7 @@ namespace Geospatial.Rasters
         /// <value>
         /// The valid extent.
         /// </value>
-        public Extent ValidExtent => _resampler.ValidExtent;
+        public Extent ValidExtent => _resampler.ValidExtent.Transform(_transformer);
 
         /// <summary>
         /// Gets the no data value.
@@ -59,8 +59,8 @@ namespace Geospatial.Rasters
         /// <param name="resampler">The resampler.</param>
         /// <param name="transformer">The transformer.</param>
         public TransformedResampler(IResample<float> resampler, ISpatialTransformer transformer) {
-            // Coverage and no-data are passed through from this resampler unchanged, in its own
-            // coordinate system.
+            // No-data is passed through from this resampler unchanged; coverage is its extent
+            // expressed in the transformed coordinate system.
             _resampler = resampler;
             _transformer = transformer;
             // The inverse is computed once here and reused for every Resample call, so requests

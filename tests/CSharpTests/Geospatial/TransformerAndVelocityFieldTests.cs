@@ -29,6 +29,15 @@ public class TransformerAndVelocityFieldTests
 	}
 
 	[Fact]
+	public void TransformedResamplerReportsItsExtentInTargetSpace()
+	{
+		IResample<float> src = new MemoryRaster<float>(new RasterDefinition(new Point(0, 20), 10, 2, 2), new float[4]);
+		var ext = src.WithTransformer(new TranslateTransformer(100, 0)).ValidExtent;
+		Assert.Equal(100, ext.MinX, 9);
+		Assert.Equal(120, ext.MaxX, 9);
+	}
+
+	[Fact]
 	public void RoundingKeepsNoDataAndRoundsToTheChosenStep()
 	{
 		var data = new[] { 1.03f, -9999f, 2.2f };
