@@ -122,6 +122,13 @@ public partial class ConceptualMesh : DynamicMesh
     public override void UpdateCellFromJson(int cIdx, JsonElement rec)
     {
         base.UpdateCellFromJson(cIdx, rec);
+
+        if (rec.TryGetProperty("regionMetadata", out var patchType))
+        {
+            var metadata = CellRegionMetadata[cIdx];
+            metadata.PatchType = patchType.ValueKind == JsonValueKind.String ? Enum.Parse<PatchType>(patchType.GetString()!) : (PatchType)patchType.GetInt32();
+            CellRegionMetadata[cIdx] = metadata;
+        }
     }
 
     public override Dictionary<string, dynamic> CellSimpleRepr(int cIdx)
@@ -154,6 +161,20 @@ public partial class ConceptualMesh : DynamicMesh
             else
                 FaceType[fIdx] = (ArcType)faceType.GetInt32();
         }
+
+        if (rec.TryGetProperty("faceDiscretization", out var discretization) && discretization.ValueKind == JsonValueKind.Object)
+        {
+            var values = discretization.Deserialize<Dictionary<string, double>>(JsonOptions());
+            FaceDiscretization[fIdx] = new DiscretizeLine((int)values["count"], values["bias"]);
+            if (values.TryGetValue("lengthScale", out var lengthScale))
+                FaceDiscretization[fIdx].lengthScale = lengthScale;
+        }
+
+        if (rec.TryGetProperty("faceNodeState", out var nodeState))
+            FaceNodeState[fIdx] = (FaceDiscretizationState)nodeState.GetInt32();
+
+        if (rec.TryGetProperty("faceHalfArcAngle", out var halfArcAngle))
+            FaceHalfArcAngle[fIdx] = halfArcAngle.Deserialize<List<float>>(JsonOptions());
     }
 
     public override Dictionary<string, dynamic> FaceSimpleRepr(int fIdx)

@@ -1,3 +1,4 @@
+using System.Text.Json;
 using Geospatial.Vectors;
 using Geospatial.Vectors.MeshTopology;
 using Geospatial.Vectors.Topology;
@@ -91,5 +92,26 @@ public class TopologyMeshTests
 		Mesh result = SlidingMesh.Merge(new[] { mesh }).ToMesh();
 		Assert.True(result.IsValid() && result.SanityCheck());
 		Assert.Equal(10000, Area(result), 6);
+	}
+
+	[Fact]
+	public void AConceptualMeshKeepsItsFaceAndCellSettingsThroughJson()
+	{
+		var cmesh = new ConceptualMesh();
+		var map = cmesh.AddCartesian(2, 2, new Point(0, 0), new Point(10, 10));
+		int f = map[1, 0], c = map[1, 1];
+		cmesh.FaceDiscretization[f] = new DiscretizeLine(2.5);
+		cmesh.FaceNodeState[f] = FaceDiscretizationState.FIXED;
+		cmesh.FaceHalfArcAngle[f] = new Duple<float>(1.5f, float.NaN);
+		cmesh.CellRegionMetadata[c] = new MeshRegionMetadata(PatchType.Quad, SizeFunction.Constant, 10f);
+		var json = JsonSerializer.Serialize(cmesh.SimpleRepr(), DynamicMesh.JsonOptions());
+
+		var copy = ConceptualMesh.FromSimpleRepr(JsonSerializer.Deserialize<Dictionary<string, JsonElement>>(json, DynamicMesh.JsonOptions())!);
+
+		Assert.Equal(2.5, Assert.IsType<ConstantSizeFunction>(copy.FaceDiscretization[f].sizeFunction).size);
+		Assert.Null(copy.FaceDiscretization[map[0, 1]]);
+		Assert.Equal(FaceDiscretizationState.FIXED, copy.FaceNodeState[f]);
+		Assert.Equal(new[] { 1.5f, float.NaN }, copy.FaceHalfArcAngle[f]);
+		Assert.Equal(PatchType.Quad, copy.CellRegionMetadata[c].PatchType);
 	}
 }
