@@ -133,15 +133,12 @@ namespace Geospatial.Vectors.MeshTopology
 			        double crossLen = proposedLine.Length;
 
 			        // Zero at either end of the tie and 0.25 at its middle. For example, a 10 m
-			        // tie crossed at 0.5 adds 25, and at 0.1 adds 9.
+			        // tie crossed at 0.5 adds 25, and at 0.1 adds 9, each over the squared length scale.
 			        double crossingBias = fraction * (1 - fraction);
 			        
 			        
-			        loss += crossingBias * crossLen*crossLen;
+			        loss += crossingBias * crossLen*crossLen / (lengthScaleCached * lengthScaleCached);
 		        }
-
-		        if (loss > 0)
-			        loss /= lengthScaleCached * lengthScaleCached;
 	        }
 
 	        return loss;

@@ -114,4 +114,22 @@ public class TopologyMeshTests
 		Assert.Equal(new[] { 1.5f, float.NaN }, copy.FaceHalfArcAngle[f]);
 		Assert.Equal(PatchType.Quad, copy.CellRegionMetadata[c].PatchType);
 	}
+
+	[Fact]
+	public void ConstraintCrossingLossIsScaledOnceAndTheLengthTermNotAtAll()
+	{
+		var dm = new DynamicMesh();
+		var map = dm.AddCartesian(3, 3, new Point(0, 0), new Point(20, 20));
+		var mesh = new SlidingMesh(dm);
+		for (int f = 0; f < mesh.FaceCount; f++) mesh.FaceTargetLength[f] = 5f;
+		int centre = map[2, 2];
+		var line = new Polyline();
+		line.Add(-5, 5);
+		line.Add(25, 5);
+		mesh.NodeConstraints[centre] = (ConstraintState)mesh.constraints.Add(line);
+		var metric = new MinimizeConstraintIntersections(mesh, new ConceptualMesh()) { scaleLossFactor = 1 };
+
+		// Four faces twice their target length, and the tie to (10, 0) crossed at its middle: 0.25 * 10^2 / 10^2.
+		Assert.Equal(4 * Math.Log(2) * Math.Log(2) + 0.25, metric.NodeLoss(centre, new Point(10, 10)), 9);
+	}
 }
