@@ -44,6 +44,19 @@ Namespace MeshBuilding
         End Sub
 
         <Fact>
+        Public Sub PerimeterCellSplitTriesEachFaceWithoutTheOthersCandidate()
+            ' Cell (10,-2) reaches the corners (0,-100) and (100,0) on two perimeter faces. Taking
+            ' (100,0) as a facepoint raises its facepoint area only 1.19 times, under the 1.2 a split
+            ' needs; with (0,-100) left in the polygon as well it would seem 1.25.
+            Dim octagon As New Polygon(New PointMs({New PointM(100, 0), New PointM(70.71, 70.71), New PointM(0, 100), New PointM(-70.71, 70.71),
+                New PointM(-100, 0), New PointM(-70.71, -70.71), New PointM(0, -100), New PointM(70.71, -70.71), New PointM(100, 0)}))
+            Dim mesh As New MeshFV2D(octagon, New PointMs({New PointM(10, -2), New PointM(-10, 2), New PointM(0, 12)}))
+            Assert.True(mesh.MeshCompletionState = RasMapperLib.Mesh.MeshStatus.Complete, mesh.StatusMessage)
+            Assert.DoesNotContain(mesh.FacePoints, Function(fp) fp.Point.DistanceTo(New Point2Double(100, 0)) < 0.001)
+            Assert.Equal(7, mesh.FacePoints.Count)
+        End Sub
+
+        <Fact>
         Public Sub SavingEmptyCellPointsLeavesNoStalePointsInTheFile()
             Dim dir = IO.Directory.CreateTempSubdirectory("vbcells").FullName
             Try
