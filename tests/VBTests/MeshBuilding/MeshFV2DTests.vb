@@ -91,6 +91,23 @@ Namespace MeshBuilding
             Next
         End Sub
 
+        <Fact>
+        Public Sub FacePointDeltaVelocityFitsEachArcOnItsOwn()
+            Dim mesh = SixCellMesh()
+            mesh.EnsureFaceNormals()
+            Dim centre = mesh.FacePoints.ToList().FindIndex(Function(fp) Math.Abs(fp.Point.X - 10) < 0.000001 AndAlso Math.Abs(fp.Point.Y - 10) < 0.000001)
+            Dim mid As Func(Of Integer, Point2Double) = Function(f) New Point2Double(mesh.FaceSegment(f).MidPoint.X, mesh.FaceSegment(f).MidPoint.Y)
+            Dim ws(mesh.FaceCount - 1) As Mesh.FaceValues
+            Dim dv(mesh.FaceCount - 1) As Single
+            ' Only the faces above and below the face point connect, so the left and right faces
+            ' split it into two arcs; the plane through each arc's three faces is 0 at the point.
+            For Each f In mesh.FacePoints(centre).Faces
+                If Math.Abs(mid(f).X - 10) < 0.000001 Then ws(f).HydraulicConnection = Geospatial.Vectors.HydraulicConnection.Backfill
+                If mid(f).Y > 10.000001 Then dv(f) = 10
+            Next
+            Assert.All(mesh.ComputeFacePointDV_FacePerpLeastSquares_Weighted(centre, dv, ws, mid), Sub(v) Assert.Equal(0.0, v, 3))
+        End Sub
+
     End Class
 
 End Namespace
