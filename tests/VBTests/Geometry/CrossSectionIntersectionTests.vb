@@ -5,7 +5,8 @@ Imports Xunit
 Namespace Geometry
 
     ''' <summary>
-    ''' Ineffective flow areas laid onto a cross section of a geometry that CreateGeometry has just made.
+    ''' Cross sections of a geometry that CreateGeometry has just made: ineffective flow areas laid onto
+    ''' one, and the terrain drawn between two.
     ''' </summary>
     Public Class CrossSectionIntersectionTests
 
@@ -57,6 +58,42 @@ Namespace Geometry
                 Dim fdd As New Render.FlowDistributionData(res)
                 ' 40 m3/s at 2 m: 1 m/s over a hydraulic depth of 40 m2 / 20 m = 2 m.
                 Assert.Equal(2.0F, fdd.DepthTimesVelocity(0, fdd.ComputeWSInterpData(0, 2), 10, 40), 0.001F)
+            Finally
+                IO.Directory.Delete(dir, True)
+            End Try
+        End Sub
+
+        <Fact>
+        Public Sub TerrainNearTheUpstreamCrossSectionTakesMostlyItsHeight()
+            Dim dir = IO.Directory.CreateTempSubdirectory("vbxst").FullName
+            Try
+                Dim g = IO.Path.Combine(dir, "g.g01.hdf")
+                SharedData.RasMapper = Nothing
+                Command.ParseExecute({"CreateGeometry", "GeometryFilename=" & g, "Title=Demo", "UnitSystem=si"})
+                Dim geom As New RASGeometry(g)
+                ' A flat 110 m upstream section at y = 80 and a flat 100 m downstream one at y = 20,
+                ' joined by one surface whose Z and M carry the x and y of each corner.
+                For Each xs In {(80.0, 110.0F), (20.0, 100.0F)}
+                    geom.XS.AddFeature(New Polyline(New PointMs({New PointM(100, xs.Item1), New PointM(0, xs.Item1)})))
+                    Dim pf As New Profile()
+                    pf.Add(0, xs.Item2)
+                    pf.Add(100, xs.Item2)
+                    geom.XS.SetProfile(geom.XS.FeatureCount - 1, pf)
+                Next
+                Dim tris(1) As TinHelpers.TriangleStruct
+                tris(0).AssignPoints(0, 1, 2)
+                tris(1).AssignPoints(0, 2, 3)
+                geom.XSInterpolationSurface.AddFeature(New Tin(New PointMs({New PointM(0, 20, 0, 20), New PointM(100, 20, 100, 20),
+                    New PointM(100, 80, 100, 80), New PointM(0, 80, 0, 80)}), tris))
+                geom.XSInterpolationSurface.SetUpstreamXSID(0, 0)
+                geom.XSInterpolationSurface.SetDownstreamXSID(0, 1)
+
+                ' Cell centres at y = 74.5 lie 5.5 m from the upstream section and 54.5 m from the
+                ' downstream one: 100 + 10 * 54.5 / 60.
+                Dim cells As New RasterM(New PointM(40, 75), 1, 2, 1.0)
+                Dim values(1) As Single
+                geom.GenerateXSTerrain(cells, values, True, True)
+                Assert.All(values, Sub(v) Assert.Equal(109.083F, v, 0.001F))
             Finally
                 IO.Directory.Delete(dir, True)
             End Try
