@@ -566,27 +566,15 @@ Public Class VelocityRenderer
                                                                         End If
                                                                     Next
                                                                 End Sub, 256)
-                   ElseIf dvMethod = DepthVelocityMethod.EnergyDepth Then
+                   ElseIf dvMethod = DepthVelocityMethod.EnergyDepth OrElse dvMethod = DepthVelocityMethod.EnergyElevation Then
                        Dim gravity = SharedData.Gravity
+                       Dim addTerrain = dvMethod = DepthVelocityMethod.EnergyElevation
                        Utility.Parallel.SmartFor(depths.Length, Sub(start, fin)
                                                                     For i = start To fin
                                                                         Dim vel = velMag(i)
                                                                         Dim depth = depths(i)
                                                                         If vel <> -9999.0F AndAlso depth <> -9999.0F Then
-                                                                            velMag(i) = depth + vel * vel / (2.0F * gravity)
-                                                                        Else
-                                                                            velMag(i) = -9999.0F
-                                                                        End If
-                                                                    Next
-                                                                End Sub, 256)
-                   ElseIf dvMethod = DepthVelocityMethod.EnergyElevation Then
-                       Dim gravity = SharedData.Gravity
-                       Utility.Parallel.SmartFor(depths.Length, Sub(start, fin)
-                                                                    For i = start To fin
-                                                                        Dim vel = velMag(i)
-                                                                        Dim depth = depths(i)
-                                                                        If vel <> -9999.0F AndAlso depth <> -9999.0F Then
-                                                                            velMag(i) = terrain(i) + depth + vel * vel / (2.0F * gravity)
+                                                                            velMag(i) = If(addTerrain, terrain(i), 0.0F) + depth + vel * vel / (2.0F * gravity)
                                                                         Else
                                                                             velMag(i) = -9999.0F
                                                                         End If
