@@ -511,9 +511,35 @@ namespace Geospatial.Rendering.Layers
             out int elementIndex
         )
         {
-            // This call resolves to this same overload, so it recurses without end.
-            var output = HitTestControlPoint(args, out element, out elementIndex);
+            var output = HitTestControlPoint(Topology, args, out element, out elementIndex);
             return output;
+        }
+
+        /// <summary>
+        /// A control point is drawn 12 pixels across, so the 6-pixel node hit radius covers it; the
+        /// first control point found in that square is returned.
+        /// </summary>
+        public static bool HitTestControlPoint(
+            Topology topology,
+            HitTestArgs args,
+            out TopologyElementType element,
+            out int elementIndex
+        )
+        {
+            element = TopologyElementType.ControlPoint;
+            elementIndex = -1;
+            var queryExt = Extent.CenteredOn(args.QueryPoint, NodePixelHitDistance * args.Window.CellSize * 2);
+            var ctrlPts = topology.ControlPointSpatialIndex.GetElements(queryExt, true);
+            for (int i = 0; i < ctrlPts.Count; ++i)
+            {
+                if (queryExt.Contains(topology.RegionControlPoints[ctrlPts[i]]))
+                {
+                    elementIndex = ctrlPts[i];
+                    return true;
+                }
+            }
+
+            return false;
         }
 
         public bool HitTestNode

@@ -74,6 +74,17 @@ public class TopologyEditTests
     }
 
     [Fact]
+    public void HitTestControlPointFindsAControlPointWithinTheNodeRadius()
+    {
+        var t = OneArc();
+        t.AddRegionControlPoint(new Point(5, 0), out int cp);
+        Assert.True(TopologyRenderLayer.HitTestControlPoint(t, At(5.4, 0.2), out var element, out int index));
+        Assert.Equal((TopologyElementType.ControlPoint, cp), (element, index));
+        Assert.False(TopologyRenderLayer.HitTestControlPoint(t, At(5, 1), out _, out index));
+        Assert.Equal(-1, index);
+    }
+
+    [Fact]
     public void ANodeMayNotMoveOntoTheVertexBesideIt()
     {
         var t = OneArc();
