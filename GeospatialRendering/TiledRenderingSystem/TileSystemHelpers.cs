@@ -82,8 +82,8 @@ public class TileSystemHelpers
             var lLPossibleTileIdxCol = tileIdx.Column * 2;
             var rLPossibleTileIdxCol = tileIdx.Column * 2 + 1;
             possibleChildPixels = new PixelRange(
-                Math.Min(lRPossibleTileIdxRow, onScreenTilesForPyramidLevel.MaxRow),
                 Math.Max(uLPossibleTileIdxRow, onScreenTilesForPyramidLevel.MinRow),
+                Math.Min(lRPossibleTileIdxRow, onScreenTilesForPyramidLevel.MaxRow),
                 Math.Max(lLPossibleTileIdxCol, onScreenTilesForPyramidLevel.MinCol),
                 Math.Min(rLPossibleTileIdxCol, onScreenTilesForPyramidLevel.MaxCol)
                 );

@@ -43,6 +43,23 @@ public class PyramidTests
         Assert.False(canvas.IsValid());
     }
 
+    // A tile whose four children are all on screen is covered only once all four are present,
+    // whichever way the scheme counts rows.
+    [Theory]
+    [InlineData(TilingScheme.XYZ)]
+    [InlineData(TilingScheme.TMS)]
+    public void ATileSpaceIsCoveredOnlyWhenEveryChildOnScreenIsPresent(TilingScheme scheme)
+    {
+        var parent = new TileKey(0, new Pixel(1, 1));
+        var present = new List<TileKey> { new(1, new Pixel(2, 2)), new(1, new Pixel(2, 3)), new(1, new Pixel(3, 2)) };
+        var onScreen = new PixelRange(0, 7, 0, 7);
+        bool Covered() => TileSystemHelpers.DoesTileSpaceHaveQualityData(0, parent, present, (_, _) => onScreen, 1, scheme);
+
+        Assert.False(Covered());
+        present.Add(new(1, new Pixel(3, 3)));
+        Assert.True(Covered());
+    }
+
     // The tile manager renumbers the levels it holds, then lets the canvas replace the ends.
     private static void Shift(PyramidedTileCanvas canvas, int shift)
     {
