@@ -373,7 +373,7 @@ public abstract class GenericEditablePointCollection<T> : EditableVector<T>, IEd
 
 		// The open feature's segments and points are redrawn straight away so the display follows
 		// the moved points.
-		VectorManager.AddOrUpdateVector(ref _openFeatureSegmentsVectorId, (IReadOnlyList<Point>)Vector, DefaultEditSymbology.OpenSymbology, VectorType.Point);
+		VectorManager.AddOrUpdateVector(ref _openFeatureSegmentsVectorId, (IReadOnlyList<Point>)Vector, DefaultEditSymbology.OpenSymbology, VectorType);
 		VectorManager.AddOrUpdateVector(ref _openFeaturePointsVectorId, (IReadOnlyList<Point>)Vector, DefaultEditSymbology.InternalPointSymbology, VectorType.Point);
 	}
 
