@@ -149,8 +149,9 @@ public abstract class MapTool
             IsActive = true;
             MouseDownPoint = mouseDown;
             CurrentPoint = mouseDown;
-            IsMouseDown = true;
         }
+
+        IsMouseDown = true;
 
         var res = await _clickGestures.InteractionStart(new System.Drawing.Point((int)mouseDown.X, (int)mouseDown.Y));
         HandleRestureResult(res, mouseDown, isRightClick);
