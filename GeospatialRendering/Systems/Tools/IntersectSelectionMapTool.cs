@@ -73,9 +73,10 @@ public class IntersectSelectionMapTool : MapTool
          return;
       }
 
-      // The whole traced path is used, and it is cleared once the selection is made.
-      vectorRl.Select(_line,
-                      IsKeyPressed(KeyCode.Menu) ? SelectMode.Append : SelectMode.Toggle);
+      // The whole traced path is used, and it is cleared once the selection is made. It is
+      // appended, as Update did during the drag, because MouseHoldStarted already cleared the
+      // selection when that was wanted.
+      vectorRl.Select(_line, SelectMode.Append);
 
       ClearLine();
    }
