@@ -1596,6 +1596,10 @@ namespace Geospatial.GDALAssist
             _srcDs.Dispose();
             _srcDrv.Dispose();
             _memoryFile?.Dispose();
+            if (_pin.IsAllocated)
+            {
+                _pin.Free();
+            }
         }
 
         void NextTemp()
@@ -1607,6 +1611,7 @@ namespace Geospatial.GDALAssist
         const string VrtTimestampTag = "Timestamp";
         string _cropTempFile;
         VirtualFile _memoryFile;
+        GCHandle _pin;
         Dataset _srcDs;
         Driver _srcDrv;
         Projection _overwrittenProjection;
@@ -1659,7 +1664,7 @@ namespace Geospatial.GDALAssist
                 throw new ArgumentNullException(nameof(array));
             }
             Filename = "";
-            _srcDs = OpenMemoryRaster(array, width, height);
+            _srcDs = OpenMemoryRaster(array, width, height, out _pin);
             if (_srcDs == null)
             {
                 throw new Exception("In-memory dataset was not successfully created.");
@@ -2225,7 +2230,7 @@ namespace Geospatial.GDALAssist
             numPiecesTall = nHorizSlices + 1;
         }
 
-        private static Dataset OpenMemoryRaster<T>(T[] arr, int width, int height) where T : struct
+        private static Dataset OpenMemoryRaster<T>(T[] arr, int width, int height, out GCHandle handle) where T : struct
         {
             if (arr == null)
             {
@@ -2236,12 +2241,10 @@ namespace Geospatial.GDALAssist
                 throw new ArgumentException("Array is not the correct length.");
             }
             string dataTypeName = GetGDALTypeName<T>();
-            // The array is pinned only long enough to take its address for the MEM connection
-            // string. The dataset reads the memory at that address, so the array must stay alive
-            // and unmoved for as long as the dataset is used.
-            GCHandle handle = GCHandle.Alloc(arr, GCHandleType.Pinned);
+            // The dataset reads the memory at the array's address for as long as it is used, so the
+            // array stays pinned: the caller keeps the handle and frees it after the dataset.
+            handle = GCHandle.Alloc(arr, GCHandleType.Pinned);
             string connectionString = "MEM:::DATAPOINTER=" + handle.AddrOfPinnedObject().ToString() + ",PIXELS=" + width.ToString() + ",LINES=" + height.ToString() + ",BANDS=1,DATATYPE=" + dataTypeName;
-            handle.Free();
             return Gdal.OpenShared(connectionString, Access.GA_ReadOnly);
         }
 
@@ -2259,7 +2262,7 @@ namespace Geospatial.GDALAssist
             handle.Free();
             return Gdal.OpenShared(connectionString, Access.GA_ReadOnly);
         }
-        private static Dataset OpenMemoryRaster<T>(T[] arr, int width, int height, int bands) where T : struct
+        private static Dataset OpenMemoryRaster<T>(T[] arr, int width, int height, int bands, out GCHandle handle) where T : struct
         {
             if (arr == null)
             {
@@ -2270,9 +2273,8 @@ namespace Geospatial.GDALAssist
                 throw new ArgumentException("Array is not the correct length.");
             }
             string dataTypeName = GetGDALTypeName<T>();
-            GCHandle handle = GCHandle.Alloc(arr, GCHandleType.Pinned);
+            handle = GCHandle.Alloc(arr, GCHandleType.Pinned);
             string connectionString = "MEM:::DATAPOINTER=" + handle.AddrOfPinnedObject().ToString() + ",PIXELS=" + width.ToString() + ",LINES=" + height.ToString() + ",BANDS=" + bands.ToString() + ",DATATYPE=" + dataTypeName;
-            handle.Free();
             return Gdal.OpenShared(connectionString, Access.GA_ReadOnly);
         }
 

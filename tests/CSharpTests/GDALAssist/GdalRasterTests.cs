@@ -2,6 +2,7 @@ using Geospatial.GDALAssist;
 using Geospatial.Rasters;
 using Geospatial.Vectors;
 using OSGeo.GDAL;
+using System.Runtime.CompilerServices;
 
 namespace CSharpTests.GDALAssist;
 
@@ -74,6 +75,33 @@ public class GdalRasterTests : IDisposable
 		mem.ReadBand(1, ref back);
 		Assert.Equal(values, back);
 		Assert.Equal(190, mem.GetFullNativeExtents().MinY, 9);
+	}
+
+	[Fact]
+	public void InMemoryRasterKeepsItsArrayThroughCollections()
+	{
+		using var mem = RasterOverDroppedArray();
+		Churn();
+		float[] back = null;
+		mem.ReadBand(1, ref back);
+		Assert.Equal(Enumerable.Range(1, 64).Select(i => (float)i), back);
+	}
+
+	// The raster is the only holder of its array once this returns.
+	[MethodImpl(MethodImplOptions.NoInlining)]
+	static GDALRaster RasterOverDroppedArray() => new GDALRaster(Enumerable.Range(1, 64).Select(i => (float)i).ToArray(), 8, 8, 0, 8, 1);
+
+	// Collects and fills the heap again, so an array that is not held is moved or its memory taken.
+	static void Churn()
+	{
+		for (int i = 0; i < 3; i++)
+		{
+			GC.Collect();
+			var junk = new float[1000][];
+			for (int j = 0; j < junk.Length; j++)
+				Array.Fill(junk[j] = new float[64], -1f);
+		}
+		GC.Collect();
 	}
 
 	[Fact]
