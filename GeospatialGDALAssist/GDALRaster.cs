@@ -1628,7 +1628,7 @@ namespace Geospatial.GDALAssist
                 throw new ArgumentNullException(nameof(array));
             }
             Filename = "";
-            _srcDs = OpenMemoryRaster(array);
+            _srcDs = OpenMemoryRaster(array, out _pin);
             if (_srcDs == null)
             {
                 throw new Exception("In-memory dataset was not successfully created.");
@@ -2248,18 +2248,17 @@ namespace Geospatial.GDALAssist
             return Gdal.OpenShared(connectionString, Access.GA_ReadOnly);
         }
 
-        private static Dataset OpenMemoryRaster<T>(T[,] arr) where T : struct
+        private static Dataset OpenMemoryRaster<T>(T[,] arr, out GCHandle handle) where T : struct
         {
             if (arr == null)
             {
                 throw new ArgumentNullException(nameof(arr));
             }
             string dataTypeName = GetGDALTypeName<T>();
-            GCHandle handle = GCHandle.Alloc(arr, GCHandleType.Pinned);
+            handle = GCHandle.Alloc(arr, GCHandleType.Pinned);
             // PIXELS is the column count (dimension 1) and LINES is the row count (dimension 0).
             // This matches the row-major layout of a C# [row, col] array.
             string connectionString = "MEM:::DATAPOINTER=" + handle.AddrOfPinnedObject().ToString() + ",PIXELS=" + arr.GetLength(1).ToString() + ",LINES=" + arr.GetLength(0).ToString() + ",BANDS=1,DATATYPE=" + dataTypeName;
-            handle.Free();
             return Gdal.OpenShared(connectionString, Access.GA_ReadOnly);
         }
         private static Dataset OpenMemoryRaster<T>(T[] arr, int width, int height, int bands, out GCHandle handle) where T : struct

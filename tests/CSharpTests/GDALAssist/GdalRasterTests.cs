@@ -91,6 +91,25 @@ public class GdalRasterTests : IDisposable
 	[MethodImpl(MethodImplOptions.NoInlining)]
 	static GDALRaster RasterOverDroppedArray() => new GDALRaster(Enumerable.Range(1, 64).Select(i => (float)i).ToArray(), 8, 8, 0, 8, 1);
 
+	[Fact]
+	public void InMemoryRasterKeepsIts2DArrayThroughCollections()
+	{
+		using var mem = RasterOverDropped2DArray();
+		Churn();
+		float[] back = null;
+		mem.ReadBand(1, ref back);
+		Assert.Equal(Enumerable.Range(1, 64).Select(i => (float)i), back);
+	}
+
+	[MethodImpl(MethodImplOptions.NoInlining)]
+	static GDALRaster RasterOverDropped2DArray()
+	{
+		var values = new float[8, 8];
+		for (int i = 0; i < 64; i++)
+			values[i / 8, i % 8] = i + 1;
+		return new GDALRaster(values, 0, 8, 1);
+	}
+
 	// Collects and fills the heap again, so an array that is not held is moved or its memory taken.
 	static void Churn()
 	{
