@@ -11,7 +11,7 @@ namespace GARNEMEX.Plotting.SciChart2D.Charts.Sci;
 
 /// <summary>
 /// Keeps the chart's X and Y axis collections in step with the line data: axes are matched by title
-/// with units, created when missing and removed once no renderable series points at their id.
+/// with units and id, created when missing and removed once no renderable series points at their id.
 /// </summary>
 internal static class SciChartAxisViewModelUtilities
 {
@@ -26,8 +26,8 @@ internal static class SciChartAxisViewModelUtilities
 
     private static void AddAxesIfNeeded(ILineData data, SciChart2DChartViewModel chartViewModel, Axis axis)
     {
-        // An axis is matched by its title with units, not by id, so two series whose titles match
-        // share one axis even if their ids differ.
+        // An axis is matched by its title with units and by its id, so two series share one axis
+        // only when both match; a series with another id gets its own axis and keeps it.
         AxisBaseViewModel realAxis = GetAxis(chartViewModel, data, axis);
         if (realAxis == null)
         {
@@ -95,7 +95,7 @@ internal static class SciChartAxisViewModelUtilities
         foreach (IAxisViewModel chartAxis in axes)
         {
             // AxisTitle is called through the instance, so an axis with a null title throws here.
-            if (chartAxis.AxisTitle.Equals(axisName) && chartAxis is AxisBaseViewModel axisBase)
+            if (chartAxis.AxisTitle.Equals(axisName) && Equals(chartAxis.Id, data.GetAxisId(axis)) && chartAxis is AxisBaseViewModel axisBase)
             {
                 ret = axisBase;
                 break;
