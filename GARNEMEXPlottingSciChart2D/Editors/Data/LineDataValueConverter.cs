@@ -67,11 +67,11 @@ namespace GARNEMEX.Plotting.SciChart2D.Editors.Data
 
             if (value != null)
             {
-                model.SetValue(Parse(value.ToString(), model), _lineDataIndex, _axis);
+                model.SetValue(Parse(value.ToString(), model), GetLineIndex(model), _axis);
             }
             else
             {
-                model.UnsetValue(_lineDataIndex, _axis);
+                model.UnsetValue(GetLineIndex(model), _axis);
             }
 
             return model;
@@ -80,7 +80,7 @@ namespace GARNEMEX.Plotting.SciChart2D.Editors.Data
         private IComparable Parse(string value, Row2DViewModel model)
         {
             IComparable output;
-            if (model.GetValueType(_lineDataIndex, _axis) == typeof(DateTime))
+            if (model.GetValueType(GetLineIndex(model), _axis) == typeof(DateTime))
             {
                 output = ParseDateTime(value.ToString());
             }
@@ -108,6 +108,14 @@ namespace GARNEMEX.Plotting.SciChart2D.Editors.Data
             // Text that cannot be parsed leaves result at 0.
             Double.TryParse(value, out Double result);
             return result;
+        }
+
+        /// <summary>
+        /// The column index less the metadata columns, as in Convert: the index into the row's line data.
+        /// </summary>
+        private int GetLineIndex(Row2DViewModel model)
+        {
+            return _lineDataIndex - (model.MetaData?.Count ?? 0);
         }
 
         private Row2DViewModel GetSelectedModel()
