@@ -40,10 +40,18 @@ namespace GARNEMEX.Plotting.Core.DataModel
             ColorIndex = 0;
 
             //Color MUST be added to the GetRandomList Method in Test project if it needs test coverage
-            COLOR_LIST.Add(Color.FromRgb((byte)0, (byte)0, (byte)0));
+            // Mid-tone colours that stand out from each other on a white and on a black background.
+            COLOR_LIST.Add(Colors.Red);
+            COLOR_LIST.Add(Colors.DodgerBlue);
+            COLOR_LIST.Add(Colors.LimeGreen);
+            COLOR_LIST.Add(Colors.DarkOrange);
+            COLOR_LIST.Add(Colors.Magenta);
+            COLOR_LIST.Add(Colors.DarkTurquoise);
+            COLOR_LIST.Add(Colors.Goldenrod);
+            COLOR_LIST.Add(Colors.MediumPurple);
 
             // Starts at a random position so separate runs do not always begin with the same
-            // colour; with one entry this is always 0.
+            // colour.
             ColorIndex = RNG.Next(0, COLOR_LIST.Count);
         }
 
