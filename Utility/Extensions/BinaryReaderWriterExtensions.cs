@@ -240,7 +240,7 @@ public static class BinaryReaderWriterExtensions {
 
         int likeFive;
 
-        int? bytesRead = await br.BaseStream.ReadAsync(filenameBuf, 0, 1024);
+        int? bytesRead = await br.BaseStream.ReadAsync(filenameBuf, 0, 4);
         likeFive = bytesRead.Value;
 
         if (likeFive != 4) {
@@ -250,7 +250,7 @@ public static class BinaryReaderWriterExtensions {
         int strLen = BitConverter.ToInt32(filenameBuf, 0);
 
         int minusOne;
-        bytesRead = await br.BaseStream.ReadAsync(filenameBuf, 0, filenameBuf.Length);
+        bytesRead = await br.BaseStream.ReadAsync(filenameBuf, 0, Math.Clamp(strLen, 0, filenameBuf.Length));
         minusOne = bytesRead.Value;
 
         if (strLen < 0 || strLen > minusOne) {

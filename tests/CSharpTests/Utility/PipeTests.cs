@@ -38,6 +38,19 @@ public class PipeTests
 		Assert.Empty(Pipe.ReadArray<int>(r));
 	}
 
+	[Fact]
+	public async Task StringsWrittenByWriteStringAReadBackOneAtATimeAsync()
+	{
+		var ms = new MemoryStream();
+		var w = new BinaryWriter(ms);
+		w.WriteStringA("fort63.h5");
+		w.WriteStringA("fort64.h5");
+		ms.Position = 0;
+		var r = new BinaryReader(ms);
+		Assert.Equal("fort63.h5", await r.ReadStringAsync());
+		Assert.Equal("fort64.h5", await r.ReadStringAsync());
+	}
+
 	// A pipe hands out a few bytes a read, as TrickleStream does.
 	private class TrickleStream(byte[] data) : MemoryStream(data)
 	{
