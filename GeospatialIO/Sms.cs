@@ -306,11 +306,12 @@ namespace Geospatial.IO
 		}
 
 		/// <summary>
-		/// A timestep header needs exactly four numeric fields; the first one is the time.
+		/// A timestep header has two numeric fields (time and step, as WriteTheStupidTextFile writes
+		/// it) or four; the first one is the time.
 		/// </summary>
 		private static bool MatchesTimestepHeader(string[] split, out double timestepValue)
 		{
-			if (split.Length != 4)
+			if (split.Length != 2 && split.Length != 4)
 			{
 				timestepValue = -1;
 				return false;
@@ -320,8 +321,8 @@ namespace Geospatial.IO
 			double tempDouble;
 			if (!double.TryParse(split[0], out timestepValue) ||
 				!int.TryParse(split[1], out tempInt) ||
-				!int.TryParse(split[2], out tempInt) ||
-				!double.TryParse(split[3], out tempDouble))
+				split.Length == 4 && (!int.TryParse(split[2], out tempInt) ||
+				!double.TryParse(split[3], out tempDouble)))
 			{
 				timestepValue = -1;
 				return false;
@@ -414,6 +415,9 @@ namespace Geospatial.IO
 					bool foundGlobalHeader = false;
 					int pointCount = 0;
 					int tsCount = 0;
+					// A two-field header looks like an "id value" line, so it is taken only once the
+					// current timestep holds pointCount values.
+					int tsLines = 0;
 
 					var line = sr.ReadLine();
 					// Reading stops at the first empty line or at end of file.
@@ -431,9 +435,10 @@ namespace Geospatial.IO
 						}
 
 						double timeStepValue;
-						if (MatchesTimestepHeader(split, out timeStepValue))
+						if (MatchesTimestepHeader(split, out timeStepValue) && (split.Length == 4 || currTS < 0 || tsLines == pointCount))
 						{
 							currTS++;
+							tsLines = 0;
 							// If tsCount is 0 this divides by zero in float and the cast gives an
 							// undefined int.
 							reporter.ReportProgress((int)(100f * currTS / tsCount));
@@ -449,6 +454,7 @@ namespace Geospatial.IO
 								// ptIdx is 1-based as written; an id of zero or past pointCount
 								// throws, and the catch reports it.
 								values[currTS][ptIdx - 1] = (float)value;
+								tsLines++;
 							}
 						}
 

@@ -1,4 +1,5 @@
 using Geospatial.IO;
+using H5Assist;
 
 namespace CSharpTests.GeospatialIO;
 
@@ -27,5 +28,22 @@ public class SmsTests
 		Assert.True(Sms.TryParseFort63TextFile(fn, out double[,] values));
 		Assert.Equal(new double[,] { { 1.5, 2.5, 3.5 }, { 4, 5, 6 } }, values);
 		File.Delete(fn);
+	}
+
+	[Fact]
+	public void Fort63TextWrittenFromHdfReadsBackLineByLine()
+	{
+		string dir = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString());
+		Directory.CreateDirectory(dir);
+		string h5 = Path.Combine(dir, Sms.WaterSurfaceFilename);
+		using (var hw = new H5Writer(h5))
+		{
+			hw.WriteDataset("Datasets/Water Surface Elevation (63)/Times", new[] { 0.0, 3600.0 });
+			hw.WriteDataset("Datasets/Water Surface Elevation (63)/Values", new float[,] { { 1.5f, -99999f, 3.5f }, { 4.25f, 5.5f, 6.75f } });
+		}
+		Sms.WriteTheStupidTextFile(h5);
+		Assert.True(Sms.TryParseFort63TextFile_V2(Path.Combine(dir, "fort.63"), out var values));
+		Assert.Equal(new[] { new[] { 1.5f, -99999f, 3.5f }, new[] { 4.25f, 5.5f, 6.75f } }, values);
+		Directory.Delete(dir, true);
 	}
 }
