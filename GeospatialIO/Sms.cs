@@ -349,8 +349,9 @@ namespace Geospatial.IO
 		}
 
 		/// <summary>
-		/// Needs at least five fields: timestep count, point count, delta, and two integers. Only
-		/// the fifth is kept as nSets, which must be 1 or 2.
+		/// Needs at least five fields: timestep count, point count, delta, a number (the time step
+		/// that WriteTheStupidTextFile writes) and an integer. Only the fifth is kept as nSets,
+		/// which must be 1 or 2.
 		/// </summary>
 		private static bool MatchesGlobalHeader(string[] split, out int tsCount, out int ptCount)
 		{
@@ -370,7 +371,7 @@ namespace Geospatial.IO
 			}
 
 			int nSets;
-			if (!int.TryParse(split[3], out nSets) || !int.TryParse(split[4], out nSets))
+			if (!double.TryParse(split[3], out delta) || !int.TryParse(split[4], out nSets))
 			{
 				tsCount = -1;
 				ptCount = -1;

@@ -30,15 +30,17 @@ public class SmsTests
 		File.Delete(fn);
 	}
 
-	[Fact]
-	public void Fort63TextWrittenFromHdfReadsBackLineByLine()
+	[Theory]
+	[InlineData(3600.0)]
+	[InlineData(3599.9999997904524)] // one hour as days times 86400
+	public void Fort63TextWrittenFromHdfReadsBackLineByLine(double secondTime)
 	{
 		string dir = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString());
 		Directory.CreateDirectory(dir);
 		string h5 = Path.Combine(dir, Sms.WaterSurfaceFilename);
 		using (var hw = new H5Writer(h5))
 		{
-			hw.WriteDataset("Datasets/Water Surface Elevation (63)/Times", new[] { 0.0, 3600.0 });
+			hw.WriteDataset("Datasets/Water Surface Elevation (63)/Times", new[] { 0.0, secondTime });
 			hw.WriteDataset("Datasets/Water Surface Elevation (63)/Values", new float[,] { { 1.5f, -99999f, 3.5f }, { 4.25f, 5.5f, 6.75f } });
 		}
 		Sms.WriteTheStupidTextFile(h5);
