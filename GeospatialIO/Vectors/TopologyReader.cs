@@ -157,6 +157,13 @@ namespace Geospatial.IO.Vectors
 			if (!hw.ExistsAsGroup(group))
 				hw.CreateGroup(group);
 
+			// Row 0 of the global metadata goes into prefixed group attributes, one per non-null
+			// value, each of its own type.
+			for (int i = 0; i < topo.GlobalMetadata.ColumnCount; i++)
+			{
+				if (topo.GlobalMetadata[0][i] != null)
+					hw.WriteAttribute(group, GlobalMetadataPrefix + topo.GlobalMetadata.Columns[i].Name, (dynamic)topo.GlobalMetadata[0][i]);
+			}
 
 
 			var cpath = TopologyReader.ArcConnectivityPath(@group);

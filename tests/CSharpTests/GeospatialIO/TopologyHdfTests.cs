@@ -24,6 +24,7 @@ public class TopologyHdfTests
 		topo.ArcMetadata[2][MeshExtensions.FollowExactlyColumnName] = false;
 		topo.ControlPointMetadata[0][MeshExtensions.PatchTypeColumnName] = PatchType.Quad;
 		topo.ControlPointMetadata[0][MeshExtensions.RecipeColumnName] = "fine";
+		topo.SetGlobalData(PatchType.TrianglePaver, SizeFunction.Constant, 30f, stretchRate: 0.25f);
 
 		string fn = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".hdf");
 		Topology back;
@@ -44,5 +45,6 @@ public class TopologyHdfTests
 			(bool)back.ArcMetadata[1][MeshExtensions.FollowExactlyColumnName], (bool)back.ArcMetadata[2][MeshExtensions.FollowExactlyColumnName]));
 		Assert.Equal((PatchType.Quad, "fine"), ((PatchType)back.ControlPointMetadata[0][MeshExtensions.PatchTypeColumnName],
 			(string)back.ControlPointMetadata[0][MeshExtensions.RecipeColumnName]));
+		Assert.Equal((30f, 0.25f), (back.GetGlobalData().ConstantSize, (float)back.GlobalMetadata[0][MeshExtensions.StretchRateColumnName]));
 	}
 }
