@@ -57,6 +57,19 @@ Namespace MeshBuilding
         End Sub
 
         <Fact>
+        Public Sub FaceCrossingTwoPerimeterNotchesTracesEachNotchOnce()
+            ' The face between cells (20,5) and (20,15) runs along y = 10 and crosses two notches
+            ' cut down to y = 8, so it leaves the perimeter twice.
+            Dim notched As New Polygon(New PointMs({New PointM(0, 0), New PointM(40, 0), New PointM(40, 20), New PointM(26, 20), New PointM(26, 8), New PointM(24, 8),
+                New PointM(24, 20), New PointM(16, 20), New PointM(16, 8), New PointM(14, 8), New PointM(14, 20), New PointM(0, 20), New PointM(0, 0)}))
+            Dim mesh As New MeshFV2D(notched, New PointMs({New PointM(2, 10), New PointM(20, 5), New PointM(20, 15), New PointM(38, 10)}))
+            Dim f = Enumerable.Range(0, mesh.FaceCount).Single(Function(i) mesh.Faces(i).IsEitherCell(1) AndAlso mesh.Faces(i).IsEitherCell(2))
+            Dim pts = mesh.PointsOnFace(f).Select(Function(p) New Point2Double(p.X, p.Y)).ToArray()
+            Assert.Equal({New Point2Double(26, 10), New Point2Double(26, 8), New Point2Double(24, 8), New Point2Double(24, 10),
+                          New Point2Double(16, 10), New Point2Double(16, 8), New Point2Double(14, 8), New Point2Double(14, 10)}, pts.Skip(1).Take(pts.Length - 2))
+        End Sub
+
+        <Fact>
         Public Sub SavingEmptyCellPointsLeavesNoStalePointsInTheFile()
             Dim dir = IO.Directory.CreateTempSubdirectory("vbcells").FullName
             Try
