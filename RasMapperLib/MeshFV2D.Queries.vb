@@ -199,7 +199,7 @@ Partial Public Class MeshFV2D
                     'merge with existing profile-face-range.
                     Dim pf = profileCells(prevOverlapIdx)
                     pf.StationStart = Math.Min(pf.StationStart, seg.StationStart)
-                    pf.StationStart = Math.Max(pf.StationEnd, seg.StationEnd)
+                    pf.StationEnd = Math.Max(pf.StationEnd, seg.StationEnd)
 
                     profileCells(prevOverlapIdx) = pf
                 End If

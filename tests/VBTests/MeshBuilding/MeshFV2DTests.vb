@@ -70,6 +70,18 @@ Namespace MeshBuilding
         End Sub
 
         <Fact>
+        Public Sub CellsUnderPolylineKeepsEachVisitToACellAsItsOwnRange()
+            ' The line leaves cell 0 for cell 1 at station 8, turns in cell 1 and comes back into
+            ' cell 0 at station 20; the ranges share no stretch and add up to the length 25.
+            Dim mesh = SixCellMesh()
+            Dim line As New Polyline(New PointMs({New PointM(2, 5), New PointM(15, 5), New PointM(15, 7), New PointM(5, 7)}))
+            Dim ranges = mesh.CellsUnderPolyline(line, True)
+            Assert.Equal({0, 1, 0}, ranges.Select(Function(r) r.Cell).ToArray())
+            Assert.Equal({0.0, 8.0, 20.0}, ranges.Select(Function(r) Math.Round(r.StationStart, 6)).ToArray())
+            Assert.Equal({8.0, 20.0, 25.0}, ranges.Select(Function(r) Math.Round(r.StationEnd, 6)).ToArray())
+        End Sub
+
+        <Fact>
         Public Sub SavingEmptyCellPointsLeavesNoStalePointsInTheFile()
             Dim dir = IO.Directory.CreateTempSubdirectory("vbcells").FullName
             Try
