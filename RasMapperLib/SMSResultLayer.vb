@@ -480,9 +480,9 @@ Public Class SMSResultLayer
             If IsWaterSurfaceFile(Me.SourceFilename) Then
                 Dim times() As Double = Nothing
                 reader.ReadDataset(WaterSurfaceTimesDataset, times)
-                ' At least two time steps are needed, and the increment is taken from the first
-                ' pair only.
-                Dim timeIncrement As Double = times(1) - times(0)
+                ' The increment is taken from the first pair only, and is 0 for a single time
+                ' step.
+                Dim timeIncrement As Double = If(times.Length > 1, times(1) - times(0), 0)
                 Dim wsels(,) As Single = Nothing
                 reader.ReadDataset(WaterSurfaceValuesDataset, wsels)
 
@@ -507,7 +507,7 @@ Public Class SMSResultLayer
             ElseIf IsVelocityFile(Me.SourceFilename) Then
                 Dim times() As Double = Nothing
                 reader.ReadDataset(VelocityTimesDataset, times)
-                Dim timeIncrement As Double = times(1) - times(0)
+                Dim timeIncrement As Double = If(times.Length > 1, times(1) - times(0), 0)
                 Dim vels(,,) As Single = Nothing
                 reader.ReadDataset(VelocityValuesDataset, vels)
 
