@@ -122,15 +122,16 @@ Namespace Scripting
                     If value.StartsWith("""") Then value = value.Substring(1)
                     If value.EndsWith("""") Then value = value.Substring(0, value.Length - 1)
                     kvpArgs(key) = value
-                Else
+                ElseIf Not arg.Equals(ArgDebug, StringComparison.InvariantCultureIgnoreCase) Then
                     otherArgs.Add(arg)
                 End If
             Next
-            ' With no -Command=, the first argument is taken as the name if it has no '='. An
-            ' empty args array makes First throw.
+            ' With no -Command=, the first argument other than -debug is taken as the name if it
+            ' has no '='. An args array with no such argument makes First throw.
             If String.IsNullOrEmpty(cmdName) Then
-                If Not args.First.Contains("=") Then
-                    cmdName = args.First
+                Dim firstArg = args.First(Function(a) Not a.Equals(ArgDebug, StringComparison.InvariantCultureIgnoreCase))
+                If Not firstArg.Contains("=") Then
+                    cmdName = firstArg
                     otherArgs.Remove(cmdName)
                 Else
                     'error, no command

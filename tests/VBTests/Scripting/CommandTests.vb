@@ -49,6 +49,28 @@ Namespace Scripting
             End Try
         End Sub
 
+        <Fact>
+        Public Sub DebugFlagBeforeTheCommandNameIsNeitherTheNameNorAFile()
+            Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), $"cmd_{Guid.NewGuid():N}")
+            IO.Directory.CreateDirectory(dir)
+            Try
+                Dim a = IO.Path.Combine(dir, "base.h5"), b = IO.Path.Combine(dir, "new.h5")
+                For Each f In {a, b}
+                    Using hw As New H5Assist.VB.H5Writer(f)
+                        hw.WriteArray("/Results/Depth", New Double() {1, 2, If(f = a, 3, 4)})
+                    End Using
+                Next
+                Dim sb As New StringBuilder
+                Command.ParseExecute({"-debug", "DiffH5", a, b}, ProgressReporter.BuildString(sb))
+                Assert.DoesNotContain("Could not find command", sb.ToString())
+                Assert.Contains("differences found", sb.ToString())
+                Assert.True(RasMapperLib.SharedData.DebugMode)
+            Finally
+                RasMapperLib.SharedData.DebugMode = False
+                IO.Directory.Delete(dir, True)
+            End Try
+        End Sub
+
     End Class
 
 End Namespace
