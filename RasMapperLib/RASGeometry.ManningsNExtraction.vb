@@ -136,23 +136,26 @@ Partial Public Class RASGeometry
                         Dim segment = CType(rXS.Feature(xsIndex), Polyline).Segment(segIndex)
                         Dim tileRasterizer As New RasterizeSegment(tileRaster)
                         Dim segStartSta = segInfo.SegmentStartingStation
-                        ' Every crossed cell records the whole segment's station range, not the
-                        ' cell's own range. The compression step below merges runs of equal land
-                        ' cover.
+                        ' Every crossed cell records its own station range: where the segment
+                        ' enters and leaves the cell. The compression step below merges runs of
+                        ' equal land cover.
                         tileRasterizer.ComputeCells(segment,
-                            Sub(cellIndex, crossingIndex)
-                                Dim landCoverID = tileLandCoverIDs(cellIndex)
+                            Sub(row, col)
+                                Dim landCoverID = tileLandCoverIDs(row * tileRaster.Cols + col)
                                 ' A negative ID means the cell kept the -9999 fill or has no land
                                 ' cover, so it adds no entry.
                                 If landCoverID < 0 Then Return
+                                Dim cellSeg = segment
+                                Dim t0, t1 As Double
+                                If Not cellSeg.ClipToExtent(tileRaster.CellMinX(col), tileRaster.CellMaxX(col), tileRaster.CellMinY(row), tileRaster.CellMaxY(row), t0, t1) Then Return
 
                                 If Not nValueLayerValues.ContainsKey(xsIndex) Then
                                     nValueLayerValues.Add(xsIndex, New List(Of ManningsNInfo))
                                 End If
 
                                 Dim nValueInfo As New ManningsNInfo
-                                nValueInfo.StartSta = segStartSta
-                                nValueInfo.EndSta = segStartSta + segment.Length
+                                nValueInfo.StartSta = segStartSta + t0 * segment.Length
+                                nValueInfo.EndSta = segStartSta + t1 * segment.Length
                                 nValueInfo.LandCover = landCoverID
                                 nValueInfo.Override = -1
                                 nValueInfo.nValue = nSurfaceLayer.GetManningsN(landCoverID)
