@@ -32,6 +32,23 @@ Namespace LandCover
             End Try
         End Sub
 
+        <Fact>
+        Public Sub NewPercentImperviousLayerMakesItsFinalValuesRedraw()
+            Dim dir = IO.Directory.CreateTempSubdirectory("vblc").FullName
+            Try
+                Dim g = IO.Path.Combine(dir, "g.g01.hdf")
+                SharedData.RasMapper = Nothing
+                RasMapperLib.Scripting.Command.ParseExecute({"CreateGeometry", "GeometryFilename=" & g, "Title=Demo", "UnitSystem=si"})
+                Dim geom As New RASGeometry(g)
+                Dim redraws = 0
+                AddHandler geom.PercentImperviousRasterizer.DataChanged, Sub(sender, e) redraws += 1
+                geom.PercentImperviousLayer = New LandCoverLayer(IO.Path.Combine(dir, "imperv.hdf"))
+                Assert.Equal(1, redraws)
+            Finally
+                IO.Directory.Delete(dir, True)
+            End Try
+        End Sub
+
     End Class
 
 End Namespace
