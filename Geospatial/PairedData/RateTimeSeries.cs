@@ -461,14 +461,14 @@ namespace Geospatial.PairedData
                 DateTime end = start + interval;
 
                 // Each interval's accumulated amount weights the squared distance in hours from
-                // its midpoint to the centre.
+                // its midpoint to the centre; the sum is divided by the whole amount.
                 double sample = SampleAccumulatedDuring(start, end);
                 DateTime mid = start + TimeSpan.FromHours(interval.TotalHours / 2);
                 TimeSpan deltaTime = center - mid;
                 variance += sample * (deltaTime.TotalHours * deltaTime.TotalHours);
             }
 
-            return TimeSpan.FromHours(System.Math.Sqrt(variance / 1000));
+            return TimeSpan.FromHours(System.Math.Sqrt(variance / AccumulatedValues.Last()));
         }
 
         public void ComputeStandardDeviation(out TimeSpan leftStdDev, out TimeSpan rightStdDev)
@@ -509,9 +509,10 @@ namespace Geospatial.PairedData
                 }
             }
 
-            // Each side is normalised by half the interval count.
-            double lStd = leftVariance / 500;
-            double rStd = rightVariance / 500;
+            // Each side is normalised by half the whole amount, which lies on each side of the
+            // centre.
+            double lStd = leftVariance / (AccumulatedValues.Last() / 2);
+            double rStd = rightVariance / (AccumulatedValues.Last() / 2);
 
             double lStd2 = System.Math.Sqrt(lStd);
             double rStd2 = System.Math.Sqrt(rStd);

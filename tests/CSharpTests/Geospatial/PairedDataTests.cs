@@ -31,6 +31,20 @@ public class PairedDataTests
 	}
 
 	[Fact]
+	public void RateSeriesStandardDeviationIsTheTimeSpreadWhateverTheAmount()
+	{
+		// A steady rate over 100 h spreads its amount like a uniform distribution: 100 / sqrt(12) h.
+		foreach (var rate in new[] { 1d, 10 })
+		{
+			var ts = new RateTimeSeries(new[] { H(0), H(100) }, new[] { 0d, rate }, Time.Hours, InterpolationMethod.ApplyPointToPreviousSegment);
+			Assert.Equal(100 / Math.Sqrt(12), ts.ComputeStandardDeviation().TotalHours, 0.1);
+			ts.ComputeStandardDeviation(out var left, out var right);
+			Assert.Equal(100 / Math.Sqrt(12), left.TotalHours, 0.1);
+			Assert.Equal(100 / Math.Sqrt(12), right.TotalHours, 0.1);
+		}
+	}
+
+	[Fact]
 	public void CumulativeSeriesGivesRatesOverItsSteps()
 	{
 		var ts = new CumulativeTimeSeries(new[] { H(0), H(1), H(3) }, new[] { 10d, 14, 18 });
