@@ -45,15 +45,13 @@ namespace Geospatial.PairedData
 
         public TimeSpan ComputeStandardDeviation()
         {
-            // A negative ratio makes Math.Sqrt return NaN, and TimeSpan.FromHours then throws.
-            return TimeSpan.FromHours(_baseTS.ComputeStandardDeviation().TotalHours * System.Math.Sqrt(_ratio));
+            // Scaling the values leaves their spread in time as it is.
+            return _baseTS.ComputeStandardDeviation();
         }
 
         public void ComputeStandardDeviation(out TimeSpan leftStdDev, out TimeSpan rightStdDev)
         {
             _baseTS.ComputeStandardDeviation(out leftStdDev, out rightStdDev);
-            leftStdDev = TimeSpan.FromHours(leftStdDev.TotalHours * System.Math.Sqrt(_ratio));
-            rightStdDev = TimeSpan.FromHours(rightStdDev.TotalHours * System.Math.Sqrt(_ratio));
         }
 
         public PeriodAverageTimeSeries ResampleToPeriodAverage(IReadOnlyList<DateTime> newTimes, Time rateTimeDenominator)

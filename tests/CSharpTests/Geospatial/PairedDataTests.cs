@@ -45,6 +45,21 @@ public class PairedDataTests
 	}
 
 	[Fact]
+	public void ScaledRateSeriesKeepsTheTimeSpreadOfItsBase()
+	{
+		var ts = new RateTimeSeries(new[] { H(0), H(1), H(3) }, new[] { 0d, 4, 2 }, Time.Hours, InterpolationMethod.ApplyPointToPreviousSegment);
+		foreach (var ratio in new[] { 4d, -1 })
+		{
+			var scaled = new ScaledRateTimeSeries(ts, ratio);
+			Assert.Equal(ts.ComputeStandardDeviation(), scaled.ComputeStandardDeviation());
+			ts.ComputeStandardDeviation(out var left, out var right);
+			scaled.ComputeStandardDeviation(out var scaledLeft, out var scaledRight);
+			Assert.Equal(left, scaledLeft);
+			Assert.Equal(right, scaledRight);
+		}
+	}
+
+	[Fact]
 	public void CumulativeSeriesGivesRatesOverItsSteps()
 	{
 		var ts = new CumulativeTimeSeries(new[] { H(0), H(1), H(3) }, new[] { 10d, 14, 18 });
