@@ -510,9 +510,9 @@ public static partial class ExportEngine
             using var tileLLMem = SharedMemoryPool<T>.Rent(tileNPx, ndv, out Memory<T> bufLLGen);
             using var tileLRMem = SharedMemoryPool<T>.Rent(tileNPx, ndv, out Memory<T> bufLRGen);
 
-            // Each output pixel will be fully written to in the following function
-            // we are therefore not using allocated memory initialized with NDV
-            using var tileOutMem = SharedMemoryPool<T>.RentNoFill(tileNPx, out Memory<T> outTileMem);
+            // Quadrants whose source tile is skipped below are not written, so the output
+            // starts as NDV
+            using var tileOutMem = SharedMemoryPool<T>.Rent(tileNPx, ndv, out Memory<T> outTileMem);
 
             // always read the UL block, because we know that exists. 
             baseData.ReadBlock(outPx, bufULGen);
