@@ -30,11 +30,11 @@ namespace Geospatial.Rasters
 
 
         /// <summary>
-        /// Reported as the wrapped source gives it, without transforming it.
+        /// The wrapped source's extent, transformed onto the reference grid.
         /// </summary>
         public Extent ValidExtent
         {
-            get { return _resampler.ValidExtent; }
+            get { return _resampler.ValidExtent.Transform(_transformer); }
         }
 
         public float? NoDataValue

@@ -38,6 +38,15 @@ public class TransformerAndVelocityFieldTests
 	}
 
 	[Fact]
+	public void TransformedAccumulatedResamplerReportsItsExtentInTargetSpace()
+	{
+		var src = new ConstantTimeSeriesResampler<float>(1, new Extent(0, 20, 0, 20)).AsAccumulatedResampler(global::Geospatial.PairedData.TimeSeriesDataType.Rate, global::Utility.Units.Time.Hours);
+		var ext = src.WithTransformer(new TranslateTransformer(100, 0)).ValidExtent;
+		Assert.Equal(100, ext.MinX, 9);
+		Assert.Equal(120, ext.MaxX, 9);
+	}
+
+	[Fact]
 	public void RoundingKeepsNoDataAndRoundsToTheChosenStep()
 	{
 		var data = new[] { 1.03f, -9999f, 2.2f };
