@@ -508,8 +508,8 @@ namespace Geospatial.IO
 					double[] times = null;
 					rdr.ReadDataset(WaterSurfaceTimesDataset, ref times);
 
-					// Needs at least two times; deltaT is taken from the first interval only.
-					double deltaT = times[1] - times[0];
+					// deltaT is taken from the first interval only, and is 0 for a single time.
+					double deltaT = times.Length > 1 ? times[1] - times[0] : 0;
 
 					float[,] vals = null;
 					rdr.ReadDataset(WaterSurfaceValuesDataset, ref vals);
@@ -540,7 +540,7 @@ namespace Geospatial.IO
 					double[] times = null;
 					rdr.ReadDataset(VelocityTimesDataset, ref times);
 
-					double deltaT = times[1] - times[0];
+					double deltaT = times.Length > 1 ? times[1] - times[0] : 0;
 
 					float[,,] vals = null;
 					rdr.ReadDataset(VelocityValuesDataset, ref vals);

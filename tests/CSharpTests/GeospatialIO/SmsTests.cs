@@ -48,4 +48,21 @@ public class SmsTests
 		Assert.Equal(new[] { new[] { 1.5f, -99999f, 3.5f }, new[] { 4.25f, 5.5f, 6.75f } }, values);
 		Directory.Delete(dir, true);
 	}
+
+	[Fact]
+	public void Fort63TextOfARunWithOneOutputTimeIsWritten()
+	{
+		string dir = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString());
+		Directory.CreateDirectory(dir);
+		string h5 = Path.Combine(dir, Sms.WaterSurfaceFilename);
+		using (var hw = new H5Writer(h5))
+		{
+			hw.WriteDataset("Datasets/Water Surface Elevation (63)/Times", new[] { 0.0 });
+			hw.WriteDataset("Datasets/Water Surface Elevation (63)/Values", new float[,] { { 1.5f, 2.5f } });
+		}
+		Sms.WriteTheStupidTextFile(h5);
+		Assert.True(Sms.TryParseFort63TextFile_V2(Path.Combine(dir, "fort.63"), out var values));
+		Assert.Equal(new[] { new[] { 1.5f, 2.5f } }, values);
+		Directory.Delete(dir, true);
+	}
 }
