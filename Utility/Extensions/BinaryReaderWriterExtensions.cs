@@ -106,7 +106,7 @@ public static class BinaryReaderWriterExtensions {
         bw.Write(width);
         bw.Write(height);
 
-        int size = Marshal.SizeOf(default(T));
+        int size = System.Runtime.CompilerServices.Unsafe.SizeOf<T>();
         var byteArr = new byte[width * height * size];
         // Buffer.BlockCopy accepts only arrays of primitive types, so a struct element type throws
         // here.
@@ -125,7 +125,7 @@ public static class BinaryReaderWriterExtensions {
             throw new InvalidDataException("Array dimensions must not be negative.");
         }
 
-        int size = Marshal.SizeOf(default(T));
+        int size = System.Runtime.CompilerServices.Unsafe.SizeOf<T>();
         // Width times height is taken in long and capped at int.MaxValue / size, so the int
         // product below cannot overflow. With 8-byte items the cap is 268,435,455 cells.
         long cellCount = (long)width * height;

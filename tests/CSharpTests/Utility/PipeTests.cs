@@ -51,6 +51,17 @@ public class PipeTests
 		Assert.Equal("fort64.h5", await r.ReadStringAsync());
 	}
 
+	[Fact]
+	public void CharGridRoundTripsThroughWriteArrayAndReadBuffer()
+	{
+		var ms = new MemoryStream();
+		char[,] grid = { { 'a', 'b' }, { 'c', 'd' } };
+		new BinaryWriter(ms).WriteArray(grid);
+		ms.Position = 0;
+		new BinaryReader(ms).ReadBuffer(out char[,] back);
+		Assert.Equal(grid, back);
+	}
+
 	// A pipe hands out a few bytes a read, as TrickleStream does.
 	private class TrickleStream(byte[] data) : MemoryStream(data)
 	{
