@@ -110,11 +110,10 @@ public class ProgressReporter : IProgress<int>
 
 	public string ModifyMessage(string baseMessage)
 	{
-		// A reporter with no modifier returns the message unchanged and does not apply its
-		// parents' modifiers; the chain stops here.
+		// A reporter with no modifier passes the message on to its parents' modifiers unchanged.
 		if (MessageModifier == null)
 		{
-			return baseMessage;
+			return Parent?.ModifyMessage(baseMessage) ?? baseMessage;
 		}
 
 		string ret = MessageModifier(baseMessage);

@@ -19,10 +19,11 @@ public class ProgressTests
 
 		sub.ReportProgress(50);
 		sub.WithMessageModifier("[sub]", "").ReportMessage("done");
+		sub.WithMessageModifier("[sub]", "").SubTask("step", 0, 1).ReportMessage("step done");
 		ProgressReporter.BuildString(sb).ReportMessage("Cell {Index} is dry", 7);
 
 		Assert.Equal([75], progress);
-		Assert.Equal(["[sub] done"], messages);
+		Assert.Equal(["[sub] done", "[sub] step done"], messages);
 		Assert.Equal("Cell 7 is dry" + Environment.NewLine, sb.ToString());
 		ProgressReporter.None().ReportProgress(10);
 		Assert.Equal(-2147483648, ProgressReporter.None().MostRecentProgress);
