@@ -314,8 +314,8 @@ public class AdvancedCollection<T> : ObservableCollection<T>, IAdvancedCollectio
             T newValue = dataListList[i];
             int   itemIndex = indices[i];
 
-            // These writes go straight to Items, which raises no per-item events. Only a full
-            // refresh notifies listeners here.
+            // These writes go straight to Items, which raises no events. Listeners are told after
+            // the loop: one Replace per item, or a single Reset on a full refresh.
             replacedItems.Add(this.Items[indices[i]]);
 
             // Replace the item in the list
@@ -325,6 +325,13 @@ public class AdvancedCollection<T> : ObservableCollection<T>, IAdvancedCollectio
         if(fullRefresh)
         {
             this.Refresh();
+        }
+        else
+        {
+            for (int i = 0; i < replacedItems.Count; i++)
+            {
+                OnCollectionChanged(new NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Replace, dataListList[i], replacedItems[i], indices[i]));
+            }
         }
     }
 
