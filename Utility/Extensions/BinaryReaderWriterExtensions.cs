@@ -248,6 +248,9 @@ public static class BinaryReaderWriterExtensions {
         }
 
         int strLen = BitConverter.ToInt32(filenameBuf, 0);
+        if (strLen > filenameBuf.Length) {
+            filenameBuf = new byte[strLen];
+        }
 
         int minusOne;
         bytesRead = await br.BaseStream.ReadAsync(filenameBuf, 0, Math.Clamp(strLen, 0, filenameBuf.Length));

@@ -44,10 +44,12 @@ public class PipeTests
 		var ms = new MemoryStream();
 		var w = new BinaryWriter(ms);
 		w.WriteStringA("fort63.h5");
+		w.WriteStringA(new string('d', 1500));
 		w.WriteStringA("fort64.h5");
 		ms.Position = 0;
 		var r = new BinaryReader(ms);
 		Assert.Equal("fort63.h5", await r.ReadStringAsync());
+		Assert.Equal(new string('d', 1500), await r.ReadStringAsync());
 		Assert.Equal("fort64.h5", await r.ReadStringAsync());
 	}
 
