@@ -240,7 +240,7 @@ public static class BinaryReaderWriterExtensions {
 
         int likeFive;
 
-        int? bytesRead = await br.BaseStream.ReadAsync(filenameBuf, 0, 4);
+        int? bytesRead = await br.BaseStream.ReadAtLeastAsync(filenameBuf.AsMemory(0, 4), 4, false);
         likeFive = bytesRead.Value;
 
         if (likeFive != 4) {
@@ -253,7 +253,8 @@ public static class BinaryReaderWriterExtensions {
         }
 
         int minusOne;
-        bytesRead = await br.BaseStream.ReadAsync(filenameBuf, 0, Math.Clamp(strLen, 0, filenameBuf.Length));
+        int wanted = Math.Clamp(strLen, 0, filenameBuf.Length);
+        bytesRead = await br.BaseStream.ReadAtLeastAsync(filenameBuf.AsMemory(0, wanted), wanted, false);
         minusOne = bytesRead.Value;
 
         if (strLen < 0 || strLen > minusOne) {

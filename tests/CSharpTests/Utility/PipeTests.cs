@@ -81,6 +81,14 @@ public class PipeTests
 	}
 
 	[Fact]
+	public async Task StringReadsAsyncFromAStreamThatHandsOutAFewBytesARead()
+	{
+		var ms = new MemoryStream();
+		new BinaryWriter(ms).WriteStringA("fort63.h5");
+		Assert.Equal("fort63.h5", await new BinaryReader(new TrickleStream(ms.ToArray())).ReadStringAsync());
+	}
+
+	[Fact]
 	public async Task StreamableObjectReadsFromAStreamThatHandsOutAFewBytesARead()
 	{
 		var a = new SparseMatrix<double>(1, 1);
