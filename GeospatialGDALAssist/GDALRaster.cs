@@ -43,6 +43,7 @@ namespace Geospatial.GDALAssist
                 Dataset newDs = Gdal.OpenShared(connectionString, Access.GA_ReadOnly);
                 if (newDs == null)
                 {
+                    Gdal.UseExceptions();
                     return null;
                 }
                 Gdal.UseExceptions();

@@ -186,6 +186,8 @@ public class GdalRasterTests : IDisposable
 		string notes = Path.Combine(_dir, "notes.txt");
 		File.WriteAllText(notes, "not a raster");
 		Assert.Null(GDALRaster.TryOpen(notes));
+		// GDAL errors still throw after a refused open.
+		Assert.ThrowsAny<Exception>(() => Gdal.OpenShared(notes, Access.GA_ReadOnly));
 		Assert.False(GDALRaster.IsValidRaster(notes));
 		Assert.True(GDALRaster.IsValidRaster(_tif));
 		GDALRaster.GetStats(notes, out double min, out _, out _, out _);
