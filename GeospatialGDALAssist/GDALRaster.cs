@@ -195,11 +195,14 @@ namespace Geospatial.GDALAssist
                 Dataset newDs = Gdal.OpenShared(filename, Access.GA_ReadOnly);
                 if (newDs == null)
                 {
+                    Gdal.UseExceptions();
                     return false;
                 }
                 Driver newDrv = newDs.GetDriver();
                 if (newDrv == null)
                 {
+                    newDs.Dispose();
+                    Gdal.UseExceptions();
                     return false;
                 }
                 newDs.Dispose();

@@ -189,6 +189,7 @@ public class GdalRasterTests : IDisposable
 		// GDAL errors still throw after a refused open.
 		Assert.ThrowsAny<Exception>(() => Gdal.OpenShared(notes, Access.GA_ReadOnly));
 		Assert.False(GDALRaster.IsValidRaster(notes));
+		Assert.ThrowsAny<Exception>(() => Gdal.OpenShared(notes, Access.GA_ReadOnly));
 		Assert.True(GDALRaster.IsValidRaster(_tif));
 		GDALRaster.GetStats(notes, out double min, out _, out _, out _);
 		Assert.True(double.IsNaN(min));
