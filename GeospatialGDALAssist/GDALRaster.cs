@@ -1444,6 +1444,10 @@ namespace Geospatial.GDALAssist
             using (Band b = _srcDs.GetRasterBand(band))
             {
                 var colors = b.GetRasterColorTable();
+                if (colors == null)
+                {
+                    return null;
+                }
                 int count = colors.GetCount();
                 // Tables larger than 0xA00000 entries are refused and return null.
                 if (count > 0xA00000) //Too many colors

@@ -197,6 +197,13 @@ public class GdalRasterTests : IDisposable
 	}
 
 	[Fact]
+	public void BandWithoutColorTableHasNoColorMap()
+	{
+		using var r = new GDALRaster(_tif);
+		Assert.Null(r.GetColorMap(1));
+	}
+
+	[Fact]
 	public void BandedRasterSamplesPointsWithNoDataOutside()
 	{
 		var banded = new GdalBandedRaster<float>(_tif);
