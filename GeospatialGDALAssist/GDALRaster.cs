@@ -1574,11 +1574,12 @@ namespace Geospatial.GDALAssist
         public Extent GetNativeExtents(PixelRange pixelBBox)
         {
             double cellSizeX = GetCellSizeX();
+            double cellSizeY = GetCellSizeY();
             Extent ret = GetFullNativeExtents();
             ret = ret.ExtendLeft(-1 * cellSizeX * pixelBBox.Left);
-            ret = ret.ExtendRight(-1 * cellSizeX * (PixelsWide - pixelBBox.Right + 1));
-            ret = ret.ExtendUp(-1 * cellSizeX * pixelBBox.Top);
-            ret = ret.ExtendDown(-1 * cellSizeX * (PixelsTall - pixelBBox.Bottom + 1));
+            ret = ret.ExtendRight(-1 * cellSizeX * (PixelsWide - pixelBBox.Right - 1));
+            ret = ret.ExtendUp(-1 * cellSizeY * pixelBBox.Top);
+            ret = ret.ExtendDown(-1 * cellSizeY * (PixelsTall - pixelBBox.Bottom - 1));
             return ret;
         }
 

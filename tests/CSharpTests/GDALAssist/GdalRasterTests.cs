@@ -204,6 +204,21 @@ public class GdalRasterTests : IDisposable
 	}
 
 	[Fact]
+	public void NativeExtentsOfAPixelRange()
+	{
+		using var r = new GDALRaster(_tif);
+		var full = r.GetFullNativeExtents();
+		var got = r.GetNativeExtents(r.GetPixelCorners());
+		Assert.Equal((full.MinX, full.MaxX, full.MinY, full.MaxY), (got.MinX, got.MaxX, got.MinY, got.MaxY));
+		// Cells 5 wide and 10 tall: row 1, columns 2-5.
+		string narrow = Path.Combine(_dir, "narrow.tif");
+		GdalInputs.Run("gdal_translate", "-outsize 8 3 \"" + _tif + "\" \"" + narrow + "\"");
+		using var n = new GDALRaster(narrow);
+		got = n.GetNativeExtents(new PixelRange(1, 1, 2, 5));
+		Assert.Equal((500010.0, 500030.0, 4000010.0, 4000020.0), (got.MinX, got.MaxX, got.MinY, got.MaxY));
+	}
+
+	[Fact]
 	public void BandedRasterSamplesPointsWithNoDataOutside()
 	{
 		var banded = new GdalBandedRaster<float>(_tif);
