@@ -349,8 +349,8 @@ Public Class Profile
     ''' Find the lowest elevation in the subsection of this profile between the given section stations.
     ''' </summary>
     Public Function GetLowestElevInSubsection(ByVal startStation As Single, ByVal endStation As Single) As Single
-        ' Bounds outside the profile are not queried. If no bound or interior point falls in
-        ' range, Single.MaxValue is returned.
+        ' Bounds outside the profile are not queried; the end points are then taken by the loop
+        ' when in range. If no bound or point falls in range, Single.MaxValue is returned.
         Dim minElev As Single = Single.MaxValue
         If startStation >= Me.FirstStation() Then
             Dim startElev As Single = Me.Query(startStation)
@@ -362,7 +362,7 @@ Public Class Profile
             If endElev < minElev Then minElev = endElev
         End If
 
-        For i As Integer = 1 To Me.Count - 2
+        For i As Integer = 0 To Me.Count - 1
             If Me(i).X >= startStation AndAlso Me(i).X <= endStation Then
                 Dim elev As Single = Me(i).Y
                 If elev < minElev Then minElev = elev

@@ -12,6 +12,13 @@ Namespace Geometry
             Assert.Equal(3.0F, p.GetHighestElevInSubsection(15, 25))
         End Sub
 
+        <Fact>
+        Public Sub LowestElevInSubsectionCountsEndPointsInRange()
+            Dim p As New Profile("ft", "ft", "0,1 10,5 20,3")
+            Assert.Equal(1.0F, p.GetLowestElevInSubsection(-5, 15))
+            Assert.Equal(3.0F, p.GetLowestElevInSubsection(15, 25))
+        End Sub
+
     End Class
 
 End Namespace
