@@ -785,8 +785,8 @@ Public Class Profile
             Else
                 If j = 0 AndAlso i <> 0 Then
                     ' Add a point 0.01 unit to the left of the first point.
-                    dx = Math.Min(0.01F, (pMe.X - Me(i - 1).X) / 2)
-                    summedProfile.Add(New Point2D(pOther.X - dx, pMe.Y))
+                    dx = Math.Min(0.01F, (pOther.X - Me(i - 1).X) / 2)
+                    summedProfile.Add(New Point2D(pOther.X - dx, Me.Query(pOther.X - dx)))
                 End If
 
                 'Handle the situation where the AddProfile is crossing the last data point.

@@ -19,6 +19,18 @@ Namespace Geometry
             Assert.Equal(3.0F, p.GetLowestElevInSubsection(15, 25))
         End Sub
 
+        <Fact>
+        Public Sub MergeAddStepsUpFromTheUnsummedElevationBeforeTheFirstAddedStation()
+            ' The step point lies just left of the other profile's first station, on this profile.
+            Dim p As New Profile("ft", "ft", "0,10 10,20")
+            Dim summed = p.MergeAdd(New Profile("ft", "ft", "5,1 8,1"))
+            Assert.Equal(4.99F, summed(1).X, 3)
+            Assert.Equal(14.99F, summed(1).Y, 3)
+            summed = p.MergeAdd(New Profile("ft", "ft", "0.004,1 8,1"))
+            Assert.Equal(0.002F, summed(1).X, 4)
+            Assert.Equal(10.002F, summed(1).Y, 3)
+        End Sub
+
     End Class
 
 End Namespace
