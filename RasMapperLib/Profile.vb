@@ -830,7 +830,7 @@ Public Class Profile
             Dim pt As Point2D = Me(i)
             If firstPt = Me.Count AndAlso pt.X >= startStation Then
                 firstPt = i
-                If endStation = Me.Length Then
+                If endStation = Me.LastStation() Then
                     Exit For
                 End If
             End If

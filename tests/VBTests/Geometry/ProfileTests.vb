@@ -31,6 +31,14 @@ Namespace Geometry
             Assert.Equal(10.002F, summed(1).Y, 3)
         End Sub
 
+        <Fact>
+        Public Sub InjectPointsBetweenStationsKeepsPointsPastAnInteriorEndStation()
+            ' Stations 100 to 500 give a length of 400, which here is an interior station.
+            Dim p As New Profile("ft", "ft", "100,0 200,0 300,0 400,0 500,0")
+            p.InjectPointsBetweenStations(250, 400, True)
+            Assert.Equal({100.0F, 200.0F, 249.6F, 400.0F, 400.4F, 500.0F}, p.Select(Function(pt) pt.X).ToArray())
+        End Sub
+
     End Class
 
 End Namespace
