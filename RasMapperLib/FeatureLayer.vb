@@ -1854,7 +1854,7 @@ Public Class FeatureLayer
         Else
 
             ' Replace clears the selection first. With SelectSingle it keeps only the lowest FID
-            ' that is hit. Replace and Toggle skip features that are Nothing or have no points.
+            ' that is hit. Every mode skips features that are Nothing or have no points.
             If selectionMode = SelectionMode.Replace Then
                 SelectedFeatures.ClearSelection()
                 Dim selFIDs As New List(Of Integer)
@@ -1877,6 +1877,8 @@ Public Class FeatureLayer
                 SelectedFeatures.AddRange(selFIDs)
             ElseIf selectionMode = SelectionMode.Append Then
                 For fid As Integer = 0 To Me.FeatureCount - 1
+                    Dim f = Me.Feature(fid)
+                    If f Is Nothing OrElse f.Count = 0 Then Continue For
                     If Me.FeatureRowFilter IsNot Nothing AndAlso
                        Not Me.FeatureRowFilter(Me.FeatureRow(fid)) Then
                         Continue For
@@ -1889,6 +1891,8 @@ Public Class FeatureLayer
                 Next
             ElseIf selectionMode = SelectionMode.Deselect Then
                 For fid As Integer = 0 To Me.FeatureCount - 1
+                    Dim f = Me.Feature(fid)
+                    If f Is Nothing OrElse f.Count = 0 Then Continue For
                     If Me.FeatureRowFilter IsNot Nothing AndAlso
                        Not Me.FeatureRowFilter(Me.FeatureRow(fid)) Then
                         Continue For

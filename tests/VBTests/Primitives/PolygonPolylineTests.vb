@@ -103,6 +103,18 @@ Namespace Primitives
         End Sub
 
         <Fact>
+        Public Sub AppendAndDeselectBoxSelectionPassOverARowWithoutAFeature()
+            Dim lyr As New FeatureLayer("f")
+            lyr.AddFeature(Square())
+            lyr.AddFeature(Nothing)
+            Dim box As New Extent(20, -5, 20, -5), redraw As Boolean
+            Assert.True(lyr.SetSelection(box, SelectionMode.Append, SelectionRange.SelectMultiple, redraw))
+            Assert.Equal({0}, lyr.SelectedFeatures.CopyFIDs())
+            Assert.True(lyr.SetSelection(box, SelectionMode.Deselect, SelectionRange.SelectMultiple, redraw))
+            Assert.Equal(0, lyr.SelectedFeatures.Count)
+        End Sub
+
+        <Fact>
         Public Sub HistogramOfQuantilesWithARepeatedValueKeepsTheWholeArea()
             ' Flat ground gives equal neighbouring quantiles, here 0 and 0.
             Dim hist As New Histogram(0, 10, 10)
