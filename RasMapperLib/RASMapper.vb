@@ -392,6 +392,14 @@ Partial Public Class RASMapper
         _treeNodeToSelect = Nothing
         tvw.TopNode = CType(_featuresGroup, TreeNode)
         Dim namedViews As XmlNodeList = node.SelectNodes("NamedViews/NamedView")
+        ' Named views are read under the current culture, the one XMLSave writes them in.
+        ' CurrentView is there only when a desired extent was saved.
+        _views.Clear()
+        For Each namedView As XmlElement In namedViews
+            _views.Add(New KeyValuePair(Of String, Extent)(namedView.GetAttribute("Name"), New Extent(CDbl(namedView.GetAttribute("MaxX")), CDbl(namedView.GetAttribute("MinX")), CDbl(namedView.GetAttribute("MaxY")), CDbl(namedView.GetAttribute("MinY")))))
+        Next
+        Dim currentView As XmlNode = node.SelectSingleNode("CurrentView")
+        _extentDesired = If(currentView Is Nothing, Nothing, Extent.XMLLoad(currentView))
 
 
         ''Profile Lines (Sedimentation)

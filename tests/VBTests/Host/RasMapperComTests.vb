@@ -137,6 +137,24 @@ Namespace Host
         End Sub
 
         <Fact>
+        Public Sub LoadRasMapKeepsTheViewsForTheNextSave()
+            Dim dir = NewDir()
+            Try
+                Dim rasmap = IO.Path.Combine(dir, "views.rasmap")
+                IO.File.WriteAllText(rasmap, "<RASMapper><CurrentView MinX=""1"" MaxX=""2"" MinY=""3"" MaxY=""4"" />" &
+                    "<NamedViews><NamedView Name=""Bridge"" MinX=""10"" MaxX=""20"" MinY=""30"" MaxY=""40"" /></NamedViews></RASMapper>")
+                RasMapperCom.LoadRasMap(rasmap, "<RAS><Options><Units>SI Units</Units></Options></RAS>")
+                Dim saved = SharedData.RasMapper.GetRasMapFileDoc()
+                Dim view = CType(saved.SelectSingleNode("RASMapper/NamedViews/NamedView"), Xml.XmlElement)
+                Assert.Equal({"Bridge", "10", "20", "30", "40"}, {"Name", "MinX", "MaxX", "MinY", "MaxY"}.Select(Function(a) view.GetAttribute(a)).ToArray())
+                Dim current = CType(saved.SelectSingleNode("RASMapper/CurrentView"), Xml.XmlElement)
+                Assert.Equal({"1", "2", "3", "4"}, {"MinX", "MaxX", "MinY", "MaxY"}.Select(Function(a) current.GetAttribute(a)).ToArray())
+            Finally
+                IO.Directory.Delete(dir, True)
+            End Try
+        End Sub
+
+        <Fact>
         Public Sub Get2DFlowAreaMeshesAndStoresTheMesh()
             Dim dir = NewDir()
             Try
