@@ -1396,7 +1396,7 @@ Public Class Polyline
         For i As Integer = flowFrom.SegmentIndex + 1 To flowTo.SegmentIndex
             Dim pMInside As PointM = pgon.PointM(i)
             Dim pop As PointOnPolyline = Me.NearestPointOnPolyline(pMInside, dist)
-            If dist > tol AndAlso devTin.ContainsPointBufferedFavorOutOfBounds(pop.PointM, tol) Then
+            If dist > tol AndAlso devTin.ContainsPointBufferedFavorInBounds(pop.PointM, tol) = False Then
                 'stream flowpath out of the polygon
                 Return False
             End If

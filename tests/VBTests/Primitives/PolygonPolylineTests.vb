@@ -166,6 +166,13 @@ Namespace Primitives
         End Sub
 
         <Fact>
+        Public Sub LineInsideAPolygonRoughlyFollowsOrIsInside()
+            ' The nearest point on the line to the corner (10, 0) is (7, 3), inside the square.
+            Dim pl As New Polyline(New PointMs({New PointM(5, 1), New PointM(9, 5)}))
+            Assert.True(pl.RoughlyFollowsOrIsInside(Square(), 0.1))
+        End Sub
+
+        <Fact>
         Public Sub SubfeaturesInExtentAreOnlyThePointsInside()
             Dim lyr As New MultiPointFeatureLayer("pts")
             lyr.AddFeature(New MultiPoint(New PointMs({New PointM(0, 0), New PointM(5, 5), New PointM(20, 20)})))
