@@ -1750,8 +1750,8 @@ namespace Geospatial.Vectors
 
             Func<Point, Point, Point, bool> testCcwPolyBend = (pt1, pt2, pt3) =>
             {
-                if (Vector.CrossProduct(pt1, pt2, pt3) <= 0.0001f) return false;
-                return true;
+                if (Vector.CrossProduct(pt1, pt2, pt3) <= 0.0001f) return true;
+                return false;
             };
 
             int c = pts.Count;
