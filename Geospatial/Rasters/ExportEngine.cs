@@ -301,7 +301,8 @@ public static partial class ExportEngine
             else
                 inputLevel = (ITileProvider<T>)pyramidLevels[pLevel - 1];
             // Discrete levels use SampleInternal rather than AverageInternal, so integer class
-            // values are picked instead of blended. This path always runs the parallel version.
+            // values are picked instead of blended. Tiles are built in parallel unless the level's
+            // writer cannot write tiles in parallel.
             CreateDiscreteOverviewInternal_MT(inputLevel, pyramidLevels[pLevel], GetOverviewProgress(pr, pLevel));
         }
 
@@ -547,7 +548,11 @@ public static partial class ExportEngine
         }
         #endregion
 
-        System.Threading.Tasks.Parallel.For(0, targetTileCount, catTile);
+        if (writer.CanWriteTilesInParallel)
+            System.Threading.Tasks.Parallel.For(0, targetTileCount, catTile);
+        else
+            for (int i = 0; i < targetTileCount; i++)
+                catTile(i);
     }
     #endregion
 
