@@ -1392,7 +1392,9 @@ namespace Geospatial.Vectors.Meshes {
 
             if ((i - 1) == fStart && wsel <= FaceElevationTable[i - 1]) { //special index, the lowest, wsel is below the lowest value in the table
                 // At or below the bottom row, the outputs take the bottom row's values. faceWsel
-                // holds the bottom elevation, not wsel, and prevFoundIndexes is left unchanged.
+                // holds the bottom elevation, not wsel, and prevFoundIndexes points at row 1, so the
+                // depth and conveyance helpers give 0.
+                prevFoundIndexes[fIdx] = 1;
                 --i; //decrement i by one, so it represents an index into FaceElevationTable and FaceAreaTable, etc...
                 faceWsel[fIdx] = FaceElevationTable[i];
                 faceArea[fIdx] = FaceAreaTable[i];

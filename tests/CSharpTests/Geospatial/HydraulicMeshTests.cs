@@ -65,6 +65,23 @@ public class HydraulicMeshTests
 	}
 
 	[Fact]
+	public void FaceDepthIsZeroOnceTheLevelDropsBelowTheFace()
+	{
+		// The top face of cell 0 rises from 0 to 10; a level of 5 is found, then one below the face.
+		var mesh = Grid(2, 1);
+		var t = Tables(mesh, p => (float)p.X);
+		int top = FaceOn(mesh, 5, 10);
+		int n = mesh.FaceCount;
+		var found = new int[n];
+		var a = new double[8][];
+		for (int k = 0; k < a.Length; k++) a[k] = new double[n];
+		foreach (double wsel in new[] { 5.0, -1.0 })
+			t.UpdateFaceONE(top, found, a[0], a[1], a[2], a[3], a[4], a[5], a[6], a[7], wsel);
+
+		Assert.Equal(0, t.ComputeFaceHydraulicDepth(top, found, -1.0));
+	}
+
+	[Fact]
 	public void CellAndFaceVelocitiesRebuildUniformFlow()
 	{
 		var mesh = Grid(2, 2);
