@@ -65,7 +65,7 @@ Namespace Render
             'Throw new validation warning
             _auxNames.Validate(_hdfFilename)
 
-            _rowCache = cache.GetRowCache(Of Single)(_hdfFilename)
+            _rowCache = _cache.GetRowCache(Of Single)(_hdfFilename)
             _dr = New DepthRenderer(map.Results, cache, 0)
 
             Using h5 As New H5Reader(_hdfFilename)
