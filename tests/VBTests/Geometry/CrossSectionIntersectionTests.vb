@@ -35,6 +35,30 @@ Namespace Geometry
         End Sub
 
         <Fact>
+        Public Sub RecomputingOneAreaKeepsTheBlockOfAnAreaThatNewlyCrossesTheSection()
+            Dim dir = IO.Directory.CreateTempSubdirectory("vbxsi").FullName
+            Try
+                Dim g = IO.Path.Combine(dir, "g.g01.hdf")
+                SharedData.RasMapper = Nothing
+                Command.ParseExecute({"CreateGeometry", "GeometryFilename=" & g, "Title=Demo", "UnitSystem=si"})
+                Dim geom As New RASGeometry(g)
+                ' The section holds the block of area 0 (10-20 m); area 1 (60-80 m) then crosses it too.
+                geom.XS.AddFeature(New Polyline(New PointMs({New PointM(0, 0), New PointM(100, 0)})))
+                Dim addArea = Sub(x1 As Double, x2 As Double) geom.IneffectiveFlowAreas.AddFeature(New Polygon(New PointMs({New PointM(x1, -5),
+                    New PointM(x2, -5), New PointM(x2, 5), New PointM(x1, 5), New PointM(x1, -5)})))
+                addArea(10, 20)
+                geom.ComputeIneffectiveAreasUsingIAFID(0, True)
+                addArea(60, 80)
+                geom.ComputeIneffectiveAreasUsingIAFID(0, True)
+                Dim blocks = geom.XS.GetIneffectives(0).OrderBy(Function(b) b.LeftStation).ToList()
+                Assert.Equal(2, blocks.Count)
+                Assert.Equal(80.0F, blocks(1).RightStation, 0.01F)
+            Finally
+                IO.Directory.Delete(dir, True)
+            End Try
+        End Sub
+
+        <Fact>
         Public Sub FlowDistributionDepthTimesVelocityUsesTheSubsectionsHydraulicDepth()
             Dim dir = IO.Directory.CreateTempSubdirectory("vbxsi").FullName
             Try
