@@ -1706,7 +1706,7 @@ namespace Geospatial.GDALAssist
 
         public static void ExportToGoodTiff(string fileInput, string TiffFileOut)
         {
-            Executables.GdalTranslate("-of GTIFF -co COMPRESS=DEFLATE -co TILED=YES " + fileInput + " " + TiffFileOut, out _, out _);
+            Executables.GdalTranslate("-of GTIFF -co COMPRESS=DEFLATE -co TILED=YES \"" + fileInput + "\" \"" + TiffFileOut + "\"", out _, out _);
             int max = 0;
             using (var ds = new GDALRaster(TiffFileOut))
             {
@@ -1715,7 +1715,7 @@ namespace Geospatial.GDALAssist
                 // 512 px or less on both sides gets no overviews.
                 max = (int)Math.Max((double)ds.PixelsWide / 256, (double)ds.PixelsTall / 256);
             }
-            string optionString = "-r average --config COMPRESS_OVERVIEW DEFLATE " + TiffFileOut + " ";
+            string optionString = "-r average --config COMPRESS_OVERVIEW DEFLATE \"" + TiffFileOut + "\" ";
             int listVal = 1;
             while (listVal < max)
             {

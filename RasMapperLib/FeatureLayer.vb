@@ -323,7 +323,10 @@ Public Class FeatureLayer
                 FeatureTableLoadedInternal()
             End SyncLock
         Else
-            ReloadFeatureTableIfNecessary()
+            ' A reader on another thread waits here until a load in progress has finished.
+            SyncLock _loadFeatureTableLock
+                ReloadFeatureTableIfNecessary()
+            End SyncLock
         End If
 
         Return _dt

@@ -42,6 +42,13 @@ public class ExecutablesTests
 		Executables.GdalInfo("\"" + tif + "\"", out string info, out _);
 		Assert.Contains("Overviews: 2x2", info);
 
+		// A raster over 512 px wide gets overviews from ExportToGoodTiff.
+		string wide = Path.Combine(dir, "wide.asc"), good = Path.Combine(dir, "good.tif");
+		File.WriteAllText(wide, "ncols 600\nnrows 1\nxllcorner 0\nyllcorner 0\ncellsize 1\n" + string.Join(" ", Enumerable.Repeat("1", 600)) + "\n");
+		GDALRaster.ExportToGoodTiff(wide, good);
+		Executables.GdalInfo("\"" + good + "\"", out info, out _);
+		Assert.Contains("Overviews: 300x1", info);
+
 		string wld = Path.Combine(dir, "dem.tfw");
 		File.WriteAllLines(wld, new[] { "2.5", "0", "0", "-2.5", "500001.25", "4000098.75" });
 		var culture = System.Globalization.CultureInfo.CurrentCulture;

@@ -114,6 +114,32 @@ Namespace Primitives
             Assert.Equal(0, lyr.SelectedFeatures.Count)
         End Sub
 
+        Private Class LayerThatLoadsInTwoSteps
+            Inherits FeatureLayer
+            Public ReadOnly FirstRowAdded As New Threading.ManualResetEventSlim, MayFinish As New Threading.ManualResetEventSlim
+            Public Sub New()
+                MyBase.New("two steps")
+            End Sub
+            Protected Overrides Sub LoadFeatureTable()
+                AddFeature(Square())
+                FirstRowAdded.Set()
+                MayFinish.Wait()
+                AddFeature(Square())
+            End Sub
+        End Class
+
+        <Fact>
+        Public Sub AReaderOnAnotherThreadWaitsForTheFirstLoadToFinish()
+            Dim lyr As New LayerThatLoadsInTwoSteps()
+            Dim loader = Task.Run(Function() lyr.FeatureTable())
+            lyr.FirstRowAdded.Wait()
+            Dim reader = Task.Run(Function() lyr.FeatureTable().Rows.Count)
+            Threading.Thread.Sleep(300)
+            lyr.MayFinish.Set()
+            Assert.Equal(2, reader.Result)
+            loader.Wait()
+        End Sub
+
         <Fact>
         Public Sub HistogramOfQuantilesWithARepeatedValueKeepsTheWholeArea()
             ' Flat ground gives equal neighbouring quantiles, here 0 and 0.
